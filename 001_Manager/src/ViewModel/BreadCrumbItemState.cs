@@ -1,0 +1,11 @@
+namespace Manager.ViewModel
+{
+    /// <summary>
+    /// Whether a breadcrumb entry has loaded its content.
+    /// </summary>
+    public enum BreadCrumbItemState
+    {
+        Loaded,
+        Unloaded
+    }
+}

@@ -1,0 +1,11 @@
+using Core.ViewModel;
+
+namespace Manager.ViewModel
+{
+    /// <summary>
+    ///     View model for the Help page
+    /// </summary>
+    public class HelpPageViewModel : ViewModelBase
+    {
+    }
+}

@@ -1,0 +1,15 @@
+namespace Core
+{
+    /// <summary>
+    /// Licence categories of the product installation.
+    /// </summary>
+    public enum EvalTypes
+    {
+        Expired,
+        Eval,
+        Full,
+        NFRLicense,
+        MultiServer,
+        Consulting
+    }
+}

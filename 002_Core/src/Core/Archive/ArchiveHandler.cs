@@ -10,8 +10,6 @@ using System.Threading.Tasks;
 using System.Windows.Threading;
 using ArchiveLogging;
 using Core.Archive.Models;
-using Core.Constants;
-using Core.Helpers;
 using Core.Utilities;
 using Core.ViewModel;
 using Diagnostics2;

@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using Core.Archive;
-using Core.Library;
 using Core.FileSystem;
 using Core.FileWriter;
 

@@ -1,4 +1,3 @@
-using Core.Archive.Filters;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -8,7 +7,6 @@ using Pelvera.SharePoint.Core;
 namespace Core.Restore
 {
     using Core.Archive;
-    using Core.SPTaxonomy;
     using Diagnostics2;
     using System.Xml.Serialization;
 

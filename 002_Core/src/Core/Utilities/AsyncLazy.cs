@@ -1,4 +1,5 @@
 using System;
+using System.Threading;
 using System.Threading.Tasks;
 
 namespace Core.Utilities
@@ -8,6 +9,10 @@ namespace Core.Utilities
     /// </summary>
     public sealed class AsyncLazy<T> : Lazy<Task<T>>
     {
+        public AsyncLazy(Func<T> valueFactory, LazyThreadSafetyMode mode) : base(() => Task.Factory.StartNew(valueFactory), mode) { }
+
+        public AsyncLazy(Func<Task<T>> taskFactory, LazyThreadSafetyMode mode) : base(() => Task.Factory.StartNew(taskFactory).Unwrap(), mode) { }
+
         public System.Runtime.CompilerServices.TaskAwaiter<T> GetAwaiter() { return Value.GetAwaiter(); }
     }
 }

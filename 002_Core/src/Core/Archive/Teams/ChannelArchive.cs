@@ -6,7 +6,6 @@ using Vyapin.SharePoint.Core.Teams;
 using System.IO;
 using System.Threading.Tasks;
 using System.Threading;
-using Core.Common;
 using Microsoft.SharePoint.Client;
 using Core.Archive.Models;
 using System.Linq;

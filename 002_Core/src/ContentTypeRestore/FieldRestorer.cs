@@ -748,9 +748,9 @@ namespace ContentTypeRestore
                             }
 
                             var i = 0;
-                            while (i < _client.Handler.Job.RestoreItems.Count)
+                            while (i < _client.Handler.settings.RestoreItems.Count)
                             {
-                                RestoreItem restoreItem = _client.Handler.Job.RestoreItems[i];
+                                RestoreItem restoreItem = _client.Handler.settings.RestoreItems[i];
                                 FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
                                 var sourceWeb = await ArchiveWebCache.CreateCache(traversor.CreateDirectoryCache(restoreItem.Source.WebConfigFolderPath));
                                 if (sourceWeb != null)

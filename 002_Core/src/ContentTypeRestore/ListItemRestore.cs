@@ -49,7 +49,7 @@ namespace ContentTypeRestore
             // restore the post and then its attachments.
             if (baseTemplate == SPListTemplateType.MicroFeed)
             {
-                this.Client.Handler.RestoreStats.abn = "Restoring '" + this.FieldNameMap["Title"] + "'...";
+                this.Client.Handler.RestoreStats.StatusMessage = "Restoring '" + this.FieldNameMap["Title"] + "'...";
                 await this.RestoreNewsfeedAsync();
                 await this.PrepareAttachmentsAsync(this.FileInfoCache);
             }
@@ -63,7 +63,7 @@ namespace ContentTypeRestore
                 {
                     foreach (FileSystemInfoVersion version in this.FileInfoCache.FileVersions)
                     {
-                        this.Client.Handler.RestoreStats.abn = string.Concat(new string[]
+                        this.Client.Handler.RestoreStats.StatusMessage = string.Concat(new string[]
                         {
                             "Restoring '",
                             this.FieldNameMap["Title"],
@@ -84,7 +84,7 @@ namespace ContentTypeRestore
                         versionRestored = true;
                     }
                 }
-                this.Client.Handler.RestoreStats.abn = "Restoring '" + this.FieldNameMap["Title"] + "' item...";
+                this.Client.Handler.RestoreStats.StatusMessage = "Restoring '" + this.FieldNameMap["Title"] + "' item...";
                 if (!versionRestored)
                 {
                     await this.RestoreListItemAsync(this.FileInfoCache);
@@ -93,7 +93,7 @@ namespace ContentTypeRestore
                 {
                     await this.RestoreFileVersionAsync(this.FileInfoCache);
                 }
-                this.Client.Handler.RestoreStats.abn = "Restoring '" + this.FieldNameMap["Title"] + "' item permissions...";
+                this.Client.Handler.RestoreStats.StatusMessage = "Restoring '" + this.FieldNameMap["Title"] + "' item permissions...";
                 // Item permissions are applied last, after all versions and field values are
                 // written.
                 await this.RestoreItemPermissionsAsync(this.FileInfoCache);
@@ -847,7 +847,7 @@ namespace ContentTypeRestore
                     }
                     // The status is recorded against the top-level cache. When called with a
                     // version file, that status still refers to the item rather than the version.
-                    this.UpdateRestoreStatusAsync(this.FileInfoCache, success ? RestoreStatus.Success : RestoreStatus.Failed, RestoreItemType.ListItem, folderUrl);
+                    this.UpdateRestoreStatusAsync(this.FileInfoCache, success ? RestoreStatus.Done : RestoreStatus.Failed, RestoreItemType.ListItem, folderUrl);
                 }
             }
             catch (Exception ex)
@@ -884,7 +884,7 @@ namespace ContentTypeRestore
                         {
                             '\\'
                         });
-                        this.Client.Handler.RestoreStats.abn = "Restoring '" + fileName + "' attachment...";
+                        this.Client.Handler.RestoreStats.StatusMessage = "Restoring '" + fileName + "' attachment...";
                         List list = clientContext.Web.Lists.GetByTitle(this.TargetList.Title);
                         clientContext.Load(list);
                         await clientContext.ExecuteQueryAsync();
@@ -954,8 +954,8 @@ namespace ContentTypeRestore
                 {
                     // Interlocked keeps the shared counters correct when several restores run at
                     // once.
-                    Interlocked.Increment(ref this.Client.Handler.RestoreStats.GMMfQZ);
-                    Interlocked.Add(ref this.Client.Handler.RestoreStats.abm, attachmentFile.Length);
+                    Interlocked.Increment(ref this.Client.Handler.RestoreStats.ListAttachmentFilesRestoredCount);
+                    Interlocked.Add(ref this.Client.Handler.RestoreStats.SizeRestoredInKBCount, attachmentFile.Length);
                 }
             }
             catch (Exception ex)
@@ -1587,7 +1587,7 @@ namespace ContentTypeRestore
             }
             // Newsfeed entries record their status with an empty target URL, and attachments are
             // restored afterwards by the caller.
-            this.UpdateRestoreStatusAsync(this.FileInfoCache, success ? RestoreStatus.Success : RestoreStatus.Failed, RestoreItemType.Newsfeed, "");
+            this.UpdateRestoreStatusAsync(this.FileInfoCache, success ? RestoreStatus.Done : RestoreStatus.Failed, RestoreItemType.Newsfeed, "");
         }
 
         private async Task<string> CreateNewsFeedReplyAsync(FileSystemInfoCache fileSystemInfoCache)

@@ -886,9 +886,9 @@ namespace ContentTypeRestore
                 try
                 {
                     // 1. attempt to map using in-place domain mapping
-                    if (m_client.IsDomainMappingAvailable && site_user.Value != null && m_client.Handler.sysWeb != null)
+                    if (m_client.IsDomainMappingAvailable && site_user.Value != null && m_client.Handler.settings != null)
                     {
-                        List<DomainMapping> userMaps = m_client.Handler.sysWeb.DomainMapping;
+                        List<DomainMapping> userMaps = m_client.Handler.settings.DomainMapping;
                         // Names without '|' are not claims-encoded, so they are tried as-is first.
                         // A hit returns at once and skips the domain rewrite.
                         if (!site_user.Value.Name.Contains('|'))

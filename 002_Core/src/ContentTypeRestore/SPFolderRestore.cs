@@ -70,7 +70,7 @@ namespace ContentTypeRestore
                     if (sourceInfo.IsDirectory)
                         await SPItemRestore.CreateInstance(Client, sourceInfo, this.TargetList, RestoreSourceType.Folder, null, relativeAddress).RestoreItemCoreAsync();
                     else
-                        await SPItemRestore.CreateInstance(Client, sourceInfo, this.TargetList, sourceInfo.ContainingList.BaseType == SPBaseType.DocumentLibrary ? RestoreSourceType.DocumentVersion : RestoreSourceType.ListItemVersion, null, relativeAddress).RestoreItemCoreAsync();
+                        await SPItemRestore.CreateInstance(Client, sourceInfo, this.TargetList, sourceInfo.ContainingList.BaseType == SPBaseType.DocumentLibrary ? RestoreSourceType.File : RestoreSourceType.ListItem, null, relativeAddress).RestoreItemCoreAsync();
                     return FileSystemTraversalCallbackResult.Continue;
                 }, "*.*");
             }
@@ -121,12 +121,12 @@ namespace ContentTypeRestore
                 // content type is restored as a plain folder.
                 if (contentTypeId.StartsWith("0x0120D520", StringComparison.InvariantCultureIgnoreCase))
                 {
-                    this.Client.Handler.RestoreStats.StatusText = "Restoring '" + this.FileInfoCache.ArchiveEntity.Name + "' document set...";
+                    this.Client.Handler.RestoreStats.StatusMessage = "Restoring '" + this.FileInfoCache.ArchiveEntity.Name + "' document set...";
                     await this.RestoreDocumentSetAsync(contentTypeId);
                 }
                 else
                 {
-                    this.Client.Handler.RestoreStats.StatusText = "Restoring '" + this.FileInfoCache.ArchiveEntity.Name + "' folder...";
+                    this.Client.Handler.RestoreStats.StatusMessage = "Restoring '" + this.FileInfoCache.ArchiveEntity.Name + "' folder...";
 
                     // Context versions above 2 use RestoreFolderAsync, which also handles
                     // moderation. Lower versions use the SP2010 path, which restores only
@@ -137,7 +137,7 @@ namespace ContentTypeRestore
                         await this.RestoreFolderSP2010Async(this.FileInfoCache);
                 }
 
-                this.Client.Handler.RestoreStats.StatusText = "Restoring '" + this.FileInfoCache.ArchiveEntity.Name + "' folder permissions...";
+                this.Client.Handler.RestoreStats.StatusMessage = "Restoring '" + this.FileInfoCache.ArchiveEntity.Name + "' folder permissions...";
                 // Permissions are applied after the item has been created. This also runs when
                 // creation failed, because errors there are caught and logged inside the restore
                 // methods.
@@ -659,7 +659,7 @@ namespace ContentTypeRestore
 
                     // Not awaited, so status reporting runs without blocking the end of this
                     // method.
-                    UpdateRestoreStatusAsync(fileSystemInfoCache, isRestoreSuccess ? RestoreStatus.Success : RestoreStatus.Failure, RestoreItemType.Folder, directoryRelativeURl);
+                    UpdateRestoreStatusAsync(fileSystemInfoCache, isRestoreSuccess ? RestoreStatus.Done : RestoreStatus.Failed, RestoreItemType.Folder, directoryRelativeURl);
                 }
             }
             catch (Exception ex)
@@ -1107,7 +1107,7 @@ namespace ContentTypeRestore
                         isRestoreSuccess = false;
                     }
 
-                    UpdateRestoreStatusAsync(fileSystemInfoCache, isRestoreSuccess ? RestoreStatus.Success : RestoreStatus.Failure, RestoreItemType.Folder, directoryRelativeURl);
+                    UpdateRestoreStatusAsync(fileSystemInfoCache, isRestoreSuccess ? RestoreStatus.Done : RestoreStatus.Failed, RestoreItemType.Folder, directoryRelativeURl);
                 }
             }
             catch (Exception ex)
@@ -1653,7 +1653,7 @@ namespace ContentTypeRestore
 
                 // Reported as DocumentSet and not as Folder. This runs after the context has been
                 // disposed.
-                UpdateRestoreStatusAsync(this.FileInfoCache, isRestoreSuccess ? RestoreStatus.Success : RestoreStatus.Failure, RestoreItemType.DocumentSet, directoryRelativeURl);
+                UpdateRestoreStatusAsync(this.FileInfoCache, isRestoreSuccess ? RestoreStatus.Done : RestoreStatus.Failed, RestoreItemType.DocumentSet, directoryRelativeURl);
             }
         }
 
@@ -2074,7 +2074,7 @@ namespace ContentTypeRestore
             if (sourceInfo.IsDirectory)
                 await SPItemRestore.CreateInstance(Client, sourceInfo, this.TargetList, RestoreSourceType.Folder, null, relativeAddress).RestoreItemCoreAsync();
             else
-                await SPItemRestore.CreateInstance(Client, sourceInfo, this.TargetList, sourceInfo.ContainingList.BaseType == SPBaseType.DocumentLibrary ? RestoreSourceType.DocumentVersion : RestoreSourceType.ListItemVersion, null, relativeAddress).RestoreItemCoreAsync();
+                await SPItemRestore.CreateInstance(Client, sourceInfo, this.TargetList, sourceInfo.ContainingList.BaseType == SPBaseType.DocumentLibrary ? RestoreSourceType.File : RestoreSourceType.ListItem, null, relativeAddress).RestoreItemCoreAsync();
             return FileSystemTraversalCallbackResult.Continue;
         }
     }

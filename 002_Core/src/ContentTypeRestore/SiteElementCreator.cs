@@ -196,7 +196,7 @@ namespace ContentTypeRestore {
     {
         // archiveList is read outside the try, so a null list escapes to the caller instead of
         // being logged as failed.
-        restoreClient.Handler.RestoreStats.abn = $"Restoring '{archiveList.Title}' list...";
+        restoreClient.Handler.RestoreStats.StatusMessage = $"Restoring '{archiveList.Title}' list...";
 
         Guid listGuid = Guid.Empty;
         try
@@ -256,7 +256,7 @@ namespace ContentTypeRestore {
                 {
                     restoreClient.archiveListCaches.Add(listGuid, archiveList);
                 }
-                restoreClient.Handler.RestoreStats.abn = $"Restoring '{archiveList.Title}' permissions...";
+                restoreClient.Handler.RestoreStats.StatusMessage = $"Restoring '{archiveList.Title}' permissions...";
                 // Permissions are applied even to lists that already existed. If the list lookup
                 // and creation both failed, listGuid is empty here.
                 await ApplyListElementsAsync(archiveList, listGuid);
@@ -300,10 +300,10 @@ namespace ContentTypeRestore {
                     break;
                 }
 
-                restoreClient.Handler.RestoreStats.abn = $"Restoring '{p.Value.Title}' fields...";
+                restoreClient.Handler.RestoreStats.StatusMessage = $"Restoring '{p.Value.Title}' fields...";
                 await new FieldRestorer(restoreClient, currentItem, this).RestoreFieldsAsync(p);
 
-                restoreClient.Handler.RestoreStats.abn = $"Restoring '{p.Value.Title}' content types...";
+                restoreClient.Handler.RestoreStats.StatusMessage = $"Restoring '{p.Value.Title}' content types...";
                 await new ContentTypeRestorer(restoreClient, this).RestoreContentTypesAsync(p);
             }
 
@@ -418,7 +418,7 @@ namespace ContentTypeRestore {
 
     private async Task<bool> CreateWebAsync(ArchiveWebCache archiveWeb)
     {
-        restoreClient.Handler.RestoreStats.abn = $"Restoring '{archiveWeb.Title}' site...";
+        restoreClient.Handler.RestoreStats.StatusMessage = $"Restoring '{archiveWeb.Title}' site...";
 
         bool resultFlag = true;
         string webAbsoluteUrl = string.Empty;
@@ -568,11 +568,11 @@ namespace ContentTypeRestore {
 
                 if (list.BaseType == SPBaseType.DocumentLibrary)
                 {
-                    System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.abg);
+                    System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.LibrariesRestoredCount);
                 }
                 else
                 {
-                    System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.abh);
+                    System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.ListsRestoredCount);
                 }
             }
             else if (status == RestoreStatus.Failed)
@@ -587,7 +587,7 @@ namespace ContentTypeRestore {
                 restoreItem.Remarks = "List already exists";
                 // Ignored lists add to the same counter as restored document libraries whatever
                 // their base type; ignored webs add to no counter.
-                System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.abg);
+                System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.LibrariesRestoredCount);
                 await restoreClient.WriteItemLogAsync(restoreItem);
             }
         }
@@ -617,7 +617,7 @@ namespace ContentTypeRestore {
             if (status == RestoreStatus.Done)
             {
                 await restoreClient.WriteItemLogAsync(restoreItem);
-                System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.fR8BKZ);
+                System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.SitesRestoredCount);
             }
             else if (status == RestoreStatus.Failed)
             {

@@ -370,7 +370,7 @@ namespace Core
 
         public static void CommenceRestore()
         {
-            Core.Archive.ArchiveRepository archiveRepository = Core.Archive.ArchiveRepository.CommenceJob("/Restore");
+            Core.Archive.ArchiveRepository.CommenceJob("/Restore");
         }
 
         internal static GeneralSettings generalSettings = new GeneralSettings();

@@ -108,7 +108,7 @@ namespace Core.Restore
             {
                 var sourceInfoCache = await GetSourceInfoCacheAsync(item);
 
-                if (item.Source.Type == RestoreSourceType.Site ||
+                if (item.Source.Type == RestoreSourceType.Web ||
                     item.Source.Type == RestoreSourceType.List)
                 {
                     await new SiteElementCreator(this, item).RestoreAsync();
@@ -246,7 +246,7 @@ namespace Core.Restore
             {
                 // Sites and lists need no archived file cache, so null is returned for them; every
                 // other type depends on the archive web and list being mounted first.
-                if ((item.Source.Type == RestoreSourceType.Site ||
+                if ((item.Source.Type == RestoreSourceType.Web ||
                         item.Source.Type == RestoreSourceType.List))
                     return _returnValue;
 

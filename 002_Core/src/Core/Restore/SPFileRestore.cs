@@ -68,11 +68,11 @@ namespace Core.Restore
                         {
                             foreach(var f in fileSystemInfoCache.FileVersions)
                             {
-                                this.Client.Handler.RestoreStats.ItemInProgress = "Restoring " + f.File.ArchiveEntity.Name + " v" + f.VersionLabel + "...";
+                                this.Client.Handler.RestoreStats.StatusMessage = "Restoring " + f.File.ArchiveEntity.Name + " v" + f.VersionLabel + "...";
                                 await this.RestoreFile2013Async(f.File);
                             }
                         }
-                        this.Client.Handler.RestoreStats.ItemInProgress = "Restoring " + fileSystemInfoCache.ArchiveEntity.Name + "...";
+                        this.Client.Handler.RestoreStats.StatusMessage = "Restoring " + fileSystemInfoCache.ArchiveEntity.Name + "...";
                         await this.RestoreFile2013Async(fileSystemInfoCache);
                     }
                     else
@@ -82,14 +82,14 @@ namespace Core.Restore
                         {
                             foreach (var f in fileSystemInfoCache.FileVersions)
                             {
-                                this.Client.Handler.RestoreStats.ItemInProgress = "Restoring " + f.File.ArchiveEntity.Name + " v" + f.VersionLabel + "...";
+                                this.Client.Handler.RestoreStats.StatusMessage = "Restoring " + f.File.ArchiveEntity.Name + " v" + f.VersionLabel + "...";
                                 await this.RestoreFileSP2010Async(f.File);
                             }
                         }
-                        this.Client.Handler.RestoreStats.ItemInProgress = "Restoring " + fileSystemInfoCache.ArchiveEntity.Name + "...";
+                        this.Client.Handler.RestoreStats.StatusMessage = "Restoring " + fileSystemInfoCache.ArchiveEntity.Name + "...";
                         await this.RestoreFileSP2010Async(fileSystemInfoCache);
                     }
-                    this.Client.Handler.RestoreStats.ItemInProgress = "Restoring '" + fileSystemInfoCache.ArchiveEntity.Name + "' item permissions...";
+                    this.Client.Handler.RestoreStats.StatusMessage = "Restoring '" + fileSystemInfoCache.ArchiveEntity.Name + "' item permissions...";
                     await this.RestoreItemPermissionsAsync(fileSystemInfoCache);
                 }
             }
@@ -843,7 +843,7 @@ namespace Core.Restore
 
                     // The call is not awaited. A true hasError means success: it is set to false
                     // only in the catch blocks.
-                    this.UpdateRestoreStatusAsync(fileSystemInfoCache, hasError ? RestoreStatus.Success : RestoreStatus.Failure, RestoreItemType.File, _fileRel);
+                    this.UpdateRestoreStatusAsync(fileSystemInfoCache, hasError ? RestoreStatus.Done : RestoreStatus.Failed, RestoreItemType.File, _fileRel);
                     _spList = null;
                     _spFile = null;
                     _checkInComment = null;
@@ -1687,7 +1687,7 @@ namespace Core.Restore
 
                     // The call is not awaited. A true hasError means success: it is set to false
                     // only in the catch blocks.
-                    this.UpdateRestoreStatusAsync(fileSystemInfoCache, hasError ? RestoreStatus.Success : RestoreStatus.Failure, RestoreItemType.File, _fileRel);
+                    this.UpdateRestoreStatusAsync(fileSystemInfoCache, hasError ? RestoreStatus.Done : RestoreStatus.Failed, RestoreItemType.File, _fileRel);
                     _spList = null;
                     _spFile = null;
                     _checkInComment = null;

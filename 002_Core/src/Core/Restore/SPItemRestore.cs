@@ -200,9 +200,9 @@ namespace Core.Restore
                 {
                     if (Client.IsDomainMappingAvailable && user.Value != null)
                     {
-                        if (Client.Handler.spObjectIDMapping != null)
+                        if (Client.Handler.settings != null)
                         {
-                            var mappings = Client.Handler.spObjectIDMapping.DomainMapping;
+                            var mappings = Client.Handler.settings.DomainMapping;
 
                             // A name with no claim separator is tried as it stands first; success
                             // returns at once and mapping is not tried.
@@ -540,22 +540,22 @@ namespace Core.Restore
                     {
                         if(fileSystemInfoCache.IsDirectory)
                         {
-                            Interlocked.Increment(ref Client.Handler.RestoreStats.folderSuccessCount);
-                            Interlocked.Increment(ref Client.Handler.RestoreStats.successCount);
+                            Interlocked.Increment(ref Client.Handler.RestoreStats.LibraryFoldersRestoredCount);
+                            Interlocked.Increment(ref Client.Handler.RestoreStats.LibraryItemsRestoredCount);
                         }
                         else
                         {
                             if (fileSystemInfoCache.IsLatestVersion)
                             {
-                                Interlocked.Increment(ref Client.Handler.RestoreStats.fileSuccessCount);
-                                Interlocked.Increment(ref Client.Handler.RestoreStats.successCount);
+                                Interlocked.Increment(ref Client.Handler.RestoreStats.LibraryFilesRestoredCount);
+                                Interlocked.Increment(ref Client.Handler.RestoreStats.LibraryItemsRestoredCount);
                             }
                             else
                             {
-                                Interlocked.Increment(ref Client.Handler.RestoreStats.versionCount);
+                                Interlocked.Increment(ref Client.Handler.RestoreStats.LibraryFileVersionsRestoredCount);
                             }
                         }
-                        Interlocked.Add(ref Client.Handler.RestoreStats.size, fileSystemInfoCache.Length);
+                        Interlocked.Add(ref Client.Handler.RestoreStats.SizeRestoredInKBCount, fileSystemInfoCache.Length);
                     }
                     else
                     {
@@ -563,13 +563,13 @@ namespace Core.Restore
                         // version.
                         if (fileSystemInfoCache.IsDirectory)
                         {
-                            Interlocked.Increment(ref Client.Handler.RestoreStats.folderCount);
-                            Interlocked.Increment(ref Client.Handler.RestoreStats.itemSuccessCount);
-                            Interlocked.Add(ref Client.Handler.RestoreStats.size, fileSystemInfoCache.Length);
+                            Interlocked.Increment(ref Client.Handler.RestoreStats.ListFoldersRestoredCount);
+                            Interlocked.Increment(ref Client.Handler.RestoreStats.ListItemsRestoredCount);
+                            Interlocked.Add(ref Client.Handler.RestoreStats.SizeRestoredInKBCount, fileSystemInfoCache.Length);
                         }
                         else if (fileSystemInfoCache.IsLatestVersion)
                         {
-                            Interlocked.Increment(ref Client.Handler.RestoreStats.itemSuccessCount);
+                            Interlocked.Increment(ref Client.Handler.RestoreStats.ListItemsRestoredCount);
                         }
                     }
 
@@ -578,10 +578,10 @@ namespace Core.Restore
                 {
                     report.Status = "Failed";
                     report.Remarks = type.ToString() + " restore failed.";
-                    Interlocked.Increment(ref Client.Handler.RestoreStats.errorCount);
+                    Interlocked.Increment(ref Client.Handler.RestoreStats.ErrorCount);
                     await Client.WriteItemLogAsync(report);
                 }
-                else if (status == RestoreStatus.Skipped)
+                else if (status == RestoreStatus.Ignored)
                 {
                     report.Status = "Ignored";
                     report.Remarks = type.ToString() + " already exists.";

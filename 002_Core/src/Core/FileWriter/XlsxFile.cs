@@ -62,7 +62,7 @@ namespace Core.FileWriter
             if (xlDocument != null)
             {
                 xlDocument.WorkbookPart.Workbook.Save();
-                xlDocument.Close();
+                xlDocument.Dispose();
             }
         }
 

@@ -271,7 +271,7 @@ namespace ArchiveLogging
 								Interlocked.Increment(ref this.client.ArchiveStats.listAttachmentFilesExportedCount);
 								if (this.client.Context.Version == SPVersionFamily.ThreeSixtyFive)
 								{
-									Interlocked.Add(ref this.client.Handler.aor.SYKVk, length);
+									Interlocked.Add(ref this.client.statisticsManager.TotalBytes, length);
 								}
 							}
 							catch (Exception ex)
@@ -586,15 +586,15 @@ namespace ArchiveLogging
 						bool flag = await this.item.CopyToAsync(outputFile);
 						if (flag)
 						{
-							this.client.Handler.aon.ArchiveStatistics.CurrentState = State.Completed;
+							this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.Completed;
 						}
 						else if (this.DownloadFileUsingRpcLegacy(context, this.item.ContainingList.ParentWeb.Url, serverRelativeUrl, outputFile))
 						{
-							this.client.Handler.aon.ArchiveStatistics.CurrentState = State.Completed;
+							this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.Completed;
 						}
 						else
 						{
-							this.client.Handler.aon.ArchiveStatistics.CurrentState = State.faulted;
+							this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.faulted;
 							Interlocked.Increment(ref this.client.ArchiveStats.errorCount);
 						}
 					}
@@ -602,11 +602,11 @@ namespace ArchiveLogging
 					{
 						if (this.DownloadFileUsingRpcLegacy(context, this.item.ContainingList.ParentWeb.Url, serverRelativeUrl, outputFile))
 						{
-							this.client.Handler.aon.ArchiveStatistics.CurrentState = State.Completed;
+							this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.Completed;
 						}
 						else
 						{
-							this.client.Handler.aon.ArchiveStatistics.CurrentState = State.faulted;
+							this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.faulted;
 							Interlocked.Increment(ref this.client.ArchiveStats.errorCount);
 						}
 					}
@@ -616,7 +616,7 @@ namespace ArchiveLogging
 						{
 							if (httpResponseMessage == null)
 							{
-								this.client.Handler.aon.ArchiveStatistics.CurrentState = State.faulted;
+								this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.faulted;
 								Interlocked.Increment(ref this.client.ArchiveStats.errorCount);
 							}
 							else if (httpResponseMessage.IsSuccessStatusCode)
@@ -625,15 +625,15 @@ namespace ArchiveLogging
 								// The response content is flushed before the file is closed and
 								// reported complete.
 								await outputFile.FlushAsync();
-								this.client.Handler.aon.ArchiveStatistics.CurrentState = State.Completed;
+								this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.Completed;
 							}
 							else if (this.DownloadFileUsingRpcLegacy(context, this.item.ContainingList.ParentWeb.Url, serverRelativeUrl, outputFile))
 							{
-								this.client.Handler.aon.ArchiveStatistics.CurrentState = State.Completed;
+								this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.Completed;
 							}
 							else
 							{
-								this.client.Handler.aon.ArchiveStatistics.CurrentState = State.faulted;
+								this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.faulted;
 								Interlocked.Increment(ref this.client.ArchiveStats.errorCount);
 							}
 						}
@@ -646,7 +646,7 @@ namespace ArchiveLogging
 			catch (Exception ex)
 			{
 				Interlocked.Increment(ref this.client.ArchiveStats.errorCount);
-				this.client.Handler.aon.ArchiveStatistics.CurrentState = State.faulted;
+				this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.faulted;
 				result = false;
 				remarks = ex.Message;
 				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "DownloadFileAsync", new string[]
@@ -802,7 +802,7 @@ namespace ArchiveLogging
 				// LIST jobs read version history through the lists web service, one call per
 				// field. Every other job type reads it through a single Graph versions request
 				// instead.
-				if (this.client.ContentSource.TypeOfArchive == ContentArchiveType.LIST)
+				if (this.client.ContentSource.TypeOfArchive == ArchiveJobType.SPOnPremises)
 				{
 					using (Lists listsData = new Lists(this.client.Context))
 					{

@@ -222,7 +222,7 @@ namespace ArchiveLogging
                     return;
                 }
 
-                this.client.ArchiveStats.CurrentStatus = string.Concat("Archiving '", this.list.Title, "'...");
+                this.client.ArchiveStats.statusMessage = string.Concat("Archiving '", this.list.Title, "'...");
                 Task configTask = Task.Run(() => this.ArchiveConfigAsync());
                 await this.ArchiveItemsAsync();
                 await this.CompleteArchiveAsync();
@@ -233,11 +233,11 @@ namespace ArchiveLogging
                 {
                     if (this.list.BaseType == SPBaseType.DocumentLibrary)
                     {
-                        Interlocked.Increment(ref this.client.ArchiveStats.LibraryCount);
+                        Interlocked.Increment(ref this.client.ArchiveStats.librariesExportedCount);
                     }
                     else
                     {
-                        Interlocked.Increment(ref this.client.ArchiveStats.ListCount);
+                        Interlocked.Increment(ref this.client.ArchiveStats.listsExportedCount);
                     }
                 }
             }
@@ -464,7 +464,7 @@ namespace ArchiveLogging
                 await this.list.GetItemsAsync(async item =>
                 {
                     string str = await item.Name;
-                    this.client.ArchiveStats.CurrentStatus = string.Concat("Archiving '", str, "'...");
+                    this.client.ArchiveStats.statusMessage = string.Concat("Archiving '", str, "'...");
                     if (this.client.CanProceed && this.client.HaveLicensedUnits)
                     {
                         // SendAsync waits while the buffer is full, so listing moves at the pace
@@ -525,7 +525,7 @@ namespace ArchiveLogging
         {
             bool flag;
             string str = await item.Name;
-            this.client.ArchiveStats.CurrentStatus = string.Concat("Archiving '", str, "'...");
+            this.client.ArchiveStats.statusMessage = string.Concat("Archiving '", str, "'...");
             if ((!this.client.CanProceed ? true : !this.client.HaveLicensedUnits))
             {
                 flag = false;

@@ -147,7 +147,7 @@ namespace ArchiveLogging
                     {
                         try
                         {
-                            this.client.ArchiveStats.Status = "Archiving '" + sweb.Title + "'...";
+                            this.client.ArchiveStats.statusMessage = "Archiving '" + sweb.Title + "'...";
                             SPClaimsContext.WaitIfThrottled();
                             // The subsite is mounted before its archiver is built, because the
                             // constructor reads its context and IDs.
@@ -158,7 +158,7 @@ namespace ArchiveLogging
                             // incremented atomically. ArchiveWebAsync catches its own exceptions,
                             // so a subsite is counted even when it stopped early; only a failure
                             // before that call leaves it uncounted.
-                            Interlocked.Increment(ref this.client.Handler.Job.Completed);
+                            Interlocked.Increment(ref this.client.ArchiveStats.sitesExportedCount);
                         }
                         catch (Exception ex)
                         {

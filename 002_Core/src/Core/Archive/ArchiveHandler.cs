@@ -36,7 +36,7 @@ namespace Core.Archive
         private readonly ArchiveItemQueue _listArchiveService;
         private readonly TimerService _timerService;
         internal readonly DispatcherTimer elapsedTimer;
-        internal SourceStatisticsCalculator statisticsCalculator;
+        internal SharePointStatisticsManager statisticsCalculator;
         internal ExportCounters archiveProgress;
         internal readonly DateTime startTimeUtc;
         private readonly string oneRepoLockFilePath;
@@ -65,7 +65,7 @@ namespace Core.Archive
             jobStatistics = new ArchiveJobStatistics();
             jobStatistics.StartTime = DateTime.Now.ToString();
             cancellation = new CancellationTokenSource();
-            statisticsCalculator = new SourceStatisticsCalculator(this);
+            statisticsCalculator = new SharePointStatisticsManager(this);
             archiveProgress = new ExportCounters();
             _timerService = new TimerService(this);
             _listArchiveService = new ArchiveItemQueue(this);

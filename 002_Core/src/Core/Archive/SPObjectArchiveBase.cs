@@ -112,7 +112,7 @@ namespace Core.Archive
                                     groupName = groupDetails.Attributes["Name"].Value;
                                 if (groupDetails.Attributes["ID"] != null)
                                     int.TryParse(groupDetails.Attributes["ID"].Value, out groupId);
-                                Client2.ArchiveStats.Stats = $"Archiving '{groupName}'...";
+                                Client2.ArchiveStats.statusMessage = $"Archiving '{groupName}'...";
                                 var groupUsers = await UserGroupsHelper.GetAllUserCollectionFromGroupAsync(userGroup, groupName);
                                 // The ID is zero-padded to eight digits, so group 42 becomes
                                 // Group_00000042.xml. Groups with the same ID overwrite each
@@ -154,7 +154,7 @@ namespace Core.Archive
                     // groupId is a string, so the numeric format has no effect and the name holds
                     // the raw ID text, for example SiteGroup_7.xml.
                     var siteGroupFileName = $"SiteGroup_{groupId:00000000}.xml";
-                    Client2.ArchiveStats.Stats = $"Archiving '{groupTitle}'...";
+                    Client2.ArchiveStats.statusMessage = $"Archiving '{groupTitle}'...";
                     await WriteTextFileAsync(Path.Combine(filepath, siteGroupFileName), groupUsersDocumentNavigator.OuterXml);
                 }
             }

@@ -38,7 +38,7 @@ namespace Core.Export
                 // Team, Channel and Messages still get the web and list mounted as a side effect.
                 FileSystemInfoCache fsicCached = await this.GetSourceInfoCacheAsync();
 
-                if(this.Handler.ExportSettings.Type == ExportType.Site || this.Handler.ExportSettings.Type == ExportType.List)
+                if(this.Handler.ExportSettings.Type == ExportType.Web || this.Handler.ExportSettings.Type == ExportType.List)
                    await new FSElementCreator(this).ExecuteExportAsync();
 
                 else if (this.Handler.ExportSettings.Type == ExportType.File)
@@ -129,7 +129,7 @@ namespace Core.Export
             try
             {
                 FileSystemInfoCache fileCached = null;
-                if (this.Handler.ExportSettings.Type != ExportType.List && this.Handler.ExportSettings.Type != ExportType.Site)
+                if (this.Handler.ExportSettings.Type != ExportType.List && this.Handler.ExportSettings.Type != ExportType.Web)
                     await this.MountArchiveSiteAndListAsync();
 
                 string pathToUse = string.Empty;

@@ -54,7 +54,7 @@ namespace Core.FileSystem
 
             if(type == FileSystemFolderTraversalType.TeamsFolderTraversal)
                 this.traversor = new TeamChannelDirectoryTraverser(this);
-            else if(type == FileSystemFolderTraversalType.FolderTraversal)
+            else if(type == FileSystemFolderTraversalType.RegularFolderTraversal)
                 this.traversor = new PlainDirectoryTraverser(this);
             else
                 this.traversor = new WebListDirectoryTraverser(this);

@@ -1,3 +1,4 @@
+using Core.Archive;
 using Core.Utilities;
 using System;
 using System.IO;

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Xml.Serialization;
+using Core.Restore;
 using Vyapin.SharePoint.Core;
 
 namespace Core.Archive.Models

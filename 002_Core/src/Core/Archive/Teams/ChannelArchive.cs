@@ -102,12 +102,12 @@ namespace Core.Archive.Teams
                 {
                     if (client.CanProceed && client.HaveLicensedUnits)
                     {
-                        client.ArchiveStats.CurrentStatus = $"Archiving '{channel.Name}'...";
+                        client.ArchiveStats.statusMessage = $"Archiving '{channel.Name}'...";
                         // The config is written before the message count is bumped and before
                         // messages are archived. Task.Run keeps the synchronous parts off the
                         // caller's context.
                         await Task.Run(() => ArchiveConfigAsync());
-                        Interlocked.Increment(ref client.ArchiveStats.ChannelCount);
+                        Interlocked.Increment(ref client.ArchiveStats.channelsExportedCount);
                         await ArchiveMessagesAsync();
                     }
                 }
@@ -159,7 +159,7 @@ namespace Core.Archive.Teams
                             // archived.
                             if (client.CanProceed && client.HaveLicensedUnits)
                             {
-                                Interlocked.Increment(ref client.ArchiveStats.MessageCount);
+                                Interlocked.Increment(ref client.ArchiveStats.messagesExportedCount);
                                 var fileName = replyMessage.Id + ".json";
                                 // The reply JSON goes flat into the channel folder next to the
                                 // root messages. The replies file under the conversation folder
@@ -204,7 +204,7 @@ namespace Core.Archive.Teams
                 {
                     if (attachment.ContentUrl != null)
                     {
-                        Interlocked.Increment(ref client.ArchiveStats.AttachmentCount);
+                        Interlocked.Increment(ref client.ArchiveStats.listAttachmentFilesExportedCount);
                         // Leading slashes are trimmed because Path.Combine returns the second
                         // argument unchanged when it is rooted, which would drop the archive
                         // folder.
@@ -239,7 +239,7 @@ namespace Core.Archive.Teams
                                 // throws on Length.
                                 var streamLength = stream.Length;
                                 stream.Close();
-                                Interlocked.Add(ref client.ArchiveStats.TotalBytes, streamLength);
+                                Interlocked.Add(ref client.ArchiveStats.archivedSizeKb, streamLength);
                             }
                         }
                     }
@@ -303,7 +303,7 @@ namespace Core.Archive.Teams
         {
             if (client.CanProceed && client.HaveLicensedUnits)
             {
-                Interlocked.Increment(ref client.ArchiveStats.MessageCount);
+                Interlocked.Increment(ref client.ArchiveStats.messagesExportedCount);
 
                 var fileName = message.Id + ".json";
                 await WriteTextFileAsync(Path.Combine(channelFolderPath, fileName), message.MessageSchemaJson);

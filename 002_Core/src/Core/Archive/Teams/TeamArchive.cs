@@ -29,7 +29,7 @@ namespace Core.Archive.Teams
         /// <summary>
         /// The client.
         /// </summary>
-        private readonly Core.Archive.Teams.ArchiveClient client;
+        private readonly Core.Archive.ArchiveClient client;
 
         /// <summary>
         /// Archive team folder path.
@@ -137,7 +137,7 @@ namespace Core.Archive.Teams
                     // The counter goes up whenever the outer check passes, even if folder
                     // preparation or the JSON writes were skipped. Interlocked keeps it correct
                     // when several teams run at once.
-                    Interlocked.Increment(ref this.client.ArchiveStats.TeamsArchived);
+                    Interlocked.Increment(ref this.client.ArchiveStats.teamsExportedCount);
 
                     // Channels are archived only when the content source type is exactly "Team";
                     // any other value leaves just the configuration JSON.

@@ -1,4 +1,5 @@
 using System.Xml.Serialization;
+using Core.Archive.Models;
 
 namespace Core.Restore.Models
 {

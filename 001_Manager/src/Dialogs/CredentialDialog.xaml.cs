@@ -13,7 +13,7 @@ namespace Manager.Dialogs
     using System.IO;
     using System.Linq;
     using System.Windows;
-    using Vyapin.SharePoint.Core;
+    using Pelvera.SharePoint.Core;
     using Core.Archive.Models;
     using Manager;
     using Core;

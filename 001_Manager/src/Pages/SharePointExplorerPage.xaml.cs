@@ -15,9 +15,9 @@ using Core;
 using Core.Archive.Models;
 
 
-using Vyapin.SharePoint.Core;
-using Vyapin.SharePoint.Core.OneDrive;
-using Vyapin.SharePoint.Core.Teams;
+using Pelvera.SharePoint.Core;
+using Pelvera.SharePoint.Core.OneDrive;
+using Pelvera.SharePoint.Core.Teams;
 using Manager.ViewModel;
 using Newtonsoft.Json.Linq;
 using Vyapin.Windows;

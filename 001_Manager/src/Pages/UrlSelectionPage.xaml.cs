@@ -5,8 +5,8 @@ using System;
 using System.IO;
 using System.Runtime.CompilerServices;
 using System.Windows;
-using Vyapin.SharePoint.Core;
-using Vyapin.SharePoint.Core.OneDrive;
+using Pelvera.SharePoint.Core;
+using Pelvera.SharePoint.Core.OneDrive;
 
 namespace Manager.Pages
 {

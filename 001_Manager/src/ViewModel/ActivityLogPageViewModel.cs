@@ -20,7 +20,7 @@ namespace Manager.ViewModel
     using System.Threading.Tasks;
     using System.Windows;
     using System.Windows.Input;
-    using Vyapin.SharePoint.Core.Extensions;
+    using Pelvera.SharePoint.Core.Extensions;
 
     /// <summary>
     /// View model for one job's activity log page. It has Done, Failed and Search tabs, each backed

@@ -1,6 +1,6 @@
 using System.Collections.Generic;
-using Vyapin.SharePoint.Core;
-using Vyapin.SharePoint.Core.Teams;
+using Pelvera.SharePoint.Core;
+using Pelvera.SharePoint.Core.Teams;
 
 namespace Manager.ViewModel
 {

@@ -15,7 +15,7 @@ using System.Net;
 using System.Security;
 using System.Threading;
 using System.Threading.Tasks;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 namespace Manager.ViewModel
 {
     public class OneDriveCredentialPageViewModel : ViewModelBase

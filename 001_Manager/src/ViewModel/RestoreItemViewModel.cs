@@ -8,7 +8,7 @@ namespace Manager.ViewModel
     using CSOM.SharePoint;
     using System;
     using System.Windows.Input;
-    using Vyapin.SharePoint.Core;
+    using Pelvera.SharePoint.Core;
 
     /// <summary>
     /// View model for one restore job row; copies the job's source, target, profile and snapshot

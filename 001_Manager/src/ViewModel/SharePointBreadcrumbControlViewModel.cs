@@ -10,7 +10,7 @@ using System.Windows.Input;
 using Core;
 using Core.Archive.Models;
 using Core.ViewModel;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 using Vyapin.SharePoint.DataStructures;
 
 namespace Manager.ViewModel

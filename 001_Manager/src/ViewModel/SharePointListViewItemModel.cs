@@ -7,7 +7,7 @@ namespace Manager.ViewModel
     using System.Threading;
     using System.Threading.Tasks;
     using System.Windows.Media.Imaging;
-    using Vyapin.SharePoint.Core;
+    using Pelvera.SharePoint.Core;
 
     /// <summary>
     /// One row in a SharePoint browsing list; the constructor used decides the category (site,

@@ -1,4 +1,4 @@
-using Vyapin.SharePoint.Core.Extensions;
+using Pelvera.SharePoint.Core.Extensions;
 using System;
 using System.Text;
 using System.IO;
@@ -102,7 +102,7 @@ namespace ArchiveLogging
         protected override async Task OnBufferedExecution(ItemRecord data)
         {
             // Waits out any throttling first, so log writes keep pace with the rest of the job.
-            Vyapin.SharePoint.Core.SPClaimsContext.WaitIfThrottled();
+            Pelvera.SharePoint.Core.SPClaimsContext.WaitIfThrottled();
 
             try
             {

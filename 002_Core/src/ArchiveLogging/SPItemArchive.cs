@@ -16,9 +16,9 @@ using Core.Archive.Models;
 using Core.Native;
 using Diagnostics2;
 using Newtonsoft.Json.Linq;
-using Vyapin.SharePoint.Core;
-using Vyapin.SharePoint.Core.Extensions;
-using Vyapin.SharePoint.Core.ListManagement;
+using Pelvera.SharePoint.Core;
+using Pelvera.SharePoint.Core.Extensions;
+using Pelvera.SharePoint.Core.ListManagement;
 
 namespace ArchiveLogging
 {

@@ -12,7 +12,7 @@ using Core.Archive;
 using Core.Archive.Models;
 using Core.Utilities;
 using Diagnostics2;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 
 namespace ArchiveLogging
 {

@@ -5,8 +5,8 @@ using System.Threading.Tasks;
 using Core.FileSystem;
 using Core.Utilities;
 using Diagnostics2;
-using Vyapin.SharePoint.Core;
-using Vyapin.SharePoint.Core.Extensions;
+using Pelvera.SharePoint.Core;
+using Pelvera.SharePoint.Core.Extensions;
 
 namespace ArchiveLogging
 {

@@ -13,8 +13,8 @@ using Core.FileSystem;
 using Core.Settings;
 using Core.Utilities;
 using Diagnostics2;
-using Vyapin.SharePoint.Core;
-using Vyapin.SharePoint.Core.Teams;
+using Pelvera.SharePoint.Core;
+using Pelvera.SharePoint.Core.Teams;
 
 namespace ArchiveLogging
 {

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using Core;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 using System.IO;
 using Diagnostics2;
 using System.Threading;

@@ -8,7 +8,7 @@ using Core.Archive;
 using Core.FileSystem;
 using Core.Restore;
 using Core.Restore.Models;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 
 namespace ContentTypeRestore
 {

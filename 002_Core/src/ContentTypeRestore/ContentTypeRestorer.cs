@@ -6,7 +6,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 
 namespace ContentTypeRestore
 {

@@ -7,7 +7,7 @@ using Diagnostics2;
 using Microsoft.SharePoint.Client;
 using Microsoft.SharePoint.Client.Taxonomy;
 using System;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 using System.Collections.Generic;
 using System.Xml.Linq;
 using System.Xml.XPath;

@@ -6,7 +6,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Xml;
 using System.Xml.XPath;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 using Microsoft.SharePoint.Client;
 using Core.Archive;
 using Core.FileSystem;

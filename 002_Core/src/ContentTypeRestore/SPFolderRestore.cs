@@ -14,7 +14,7 @@ using System.Text;
 using System.Threading.Tasks;
 using System.Xml;
 using System.Xml.Linq;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 using File = Microsoft.SharePoint.Client.File;
 
 namespace ContentTypeRestore

@@ -1,7 +1,7 @@
 using System.Windows;
 using Core.Pages;
 using Core.ViewModel;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 
 namespace Core
 {

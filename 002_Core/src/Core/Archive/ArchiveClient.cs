@@ -11,9 +11,9 @@ using System.Collections.Concurrent;
 using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
-using Vyapin.SharePoint.Core;
-using Vyapin.SharePoint.Core.OneDrive;
-using Vyapin.SharePoint.Core.Teams;
+using Pelvera.SharePoint.Core;
+using Pelvera.SharePoint.Core.OneDrive;
+using Pelvera.SharePoint.Core.Teams;
 using ArchiveLogging;
 
 namespace Core.Archive

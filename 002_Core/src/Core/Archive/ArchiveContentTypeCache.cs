@@ -4,8 +4,8 @@ using System.Threading.Tasks;
 using System.Xml;
 using System.Xml.XPath;
 using Microsoft.SharePoint.Client;
-using Vyapin.SharePoint.Core;
-using Vyapin.SharePoint.Core.Extensions;
+using Pelvera.SharePoint.Core;
+using Pelvera.SharePoint.Core.Extensions;
 using Diagnostics2;
 
 namespace Core.Archive

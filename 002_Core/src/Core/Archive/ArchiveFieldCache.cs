@@ -9,8 +9,8 @@ namespace Core.Archive
 	using System.Xml.XPath;
 	using SharePoint.Helpers;
 	using Core.FileSystem;
-	using Vyapin.SharePoint.Core;
-	using Vyapin.SharePoint.Core.Extensions;
+	using Pelvera.SharePoint.Core;
+	using Pelvera.SharePoint.Core.Extensions;
 	#endregion
 
 	/// <summary>
@@ -611,7 +611,7 @@ namespace Core.Archive
 									// The fennodex prefix must be bound to this context before
 									// Compile/SetContext, or string-equals-invariant-ignorecase
 									// cannot be resolved.
-									var xpCtx = new Vyapin.SharePoint.Core.Utilities.XPathXsltContext();
+									var xpCtx = new Pelvera.SharePoint.Core.Utilities.XPathXsltContext();
 									xpCtx.AddNamespace("fennodex", "urn:schemas-vyapin-com:xslt");
 									var expr = navigator.Compile(xpathTest);
 									expr.SetContext(xpCtx);

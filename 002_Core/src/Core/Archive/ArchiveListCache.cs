@@ -12,7 +12,7 @@ using Core.FileSystem;
 using Core.Utilities;
 using Diagnostics2;
 using SharePoint.Helpers;
-using Vyapin.SharePoint.Core.Extensions;
+using Pelvera.SharePoint.Core.Extensions;
 
 namespace Core.Archive
 {
@@ -91,7 +91,7 @@ namespace Core.Archive
                                 var document = new XPathDocument(propertiesStream);
                                 // The REST export wraps the list's fields in an m:properties
                                 // element. The first one found anywhere in the document is used.
-                                var propertiesNavigator = document.CreateNavigator().SelectSingleNode("//m:properties", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces);
+                                var propertiesNavigator = document.CreateNavigator().SelectSingleNode("//m:properties", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces);
                                 return new ArchiveListCache(listConfigFolder.FullName, parentWeb, propertiesNavigator, listMetadata);
                             }
                             else if (listMetadata?.ServerProtocolName == "Soap")
@@ -196,7 +196,7 @@ namespace Core.Archive
         /// <summary>
         /// List BaseType
         /// </summary>
-        public Vyapin.SharePoint.Core.SPBaseType BaseType
+        public Pelvera.SharePoint.Core.SPBaseType BaseType
         {
             get
             {
@@ -413,7 +413,7 @@ namespace Core.Archive
             }
 
             protected internal bool EnableVersioning2;
-            protected internal Vyapin.SharePoint.Core.SPBaseType BaseType2;
+            protected internal Pelvera.SharePoint.Core.SPBaseType BaseType2;
             protected internal bool EnableMinorVersions2;
             protected internal string ParentWebUrl2;
             protected internal int ItemCount2;
@@ -430,7 +430,7 @@ namespace Core.Archive
             protected internal Guid ListId;
             protected internal string _fieldsSchemaXml;
             protected internal string SourceXml;
-            protected internal Vyapin.SharePoint.Core.SPListTemplateType BaseTemplate2;
+            protected internal Pelvera.SharePoint.Core.SPListTemplateType BaseTemplate2;
             protected internal ListMetadataSettings ListMetadata2;
 
             protected internal readonly AsyncLazy<bool> ContentTypesEnabledLazy;
@@ -476,25 +476,25 @@ namespace Core.Archive
             {
                 // EnsureAvailability is applied to the required REST properties. Description falls
                 // back to empty when absent.
-                EnableVersioning2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EnableVersioning", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EnableVersioning").ValueAsBoolean;
-                BaseTemplate2 = (Vyapin.SharePoint.Core.SPListTemplateType)(XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:BaseTemplate", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "BaseTemplate").ValueAsInt);
-                BaseType2 = (Vyapin.SharePoint.Core.SPBaseType)(XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:BaseType", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "BaseType").ValueAsInt);
-                EnableMinorVersions2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EnableMinorVersions", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EnableMinorVersions").ValueAsBoolean;
-                ParentWebUrl2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:ParentWebUrl", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "ParentWebUrl").Value;
-                ItemCount2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:ItemCount", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "ItemCount").ValueAsInt;
-                LastItemModifiedDate2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:LastItemModifiedDate", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "LastItemModifiedDate").ValueAsDateTime;
-                ListId = new Guid(XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:Id", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "Id").Value);
-                Title2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:Title", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "Title").Value;
-                Description3 = XPathExtensions.GetNodeValueOrEmpty(propertiesNavigator.SelectSingleNode("d:Description", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces));
-                EntityTypeName2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EntityTypeName", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EntityTypeName").Value;
-                Hidden2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:Hidden", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "Hidden").ValueAsBoolean;
-                EnableModeration2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EnableModeration", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EnableModeration").ValueAsBoolean;
+                EnableVersioning2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EnableVersioning", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EnableVersioning").ValueAsBoolean;
+                BaseTemplate2 = (Pelvera.SharePoint.Core.SPListTemplateType)(XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:BaseTemplate", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "BaseTemplate").ValueAsInt);
+                BaseType2 = (Pelvera.SharePoint.Core.SPBaseType)(XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:BaseType", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "BaseType").ValueAsInt);
+                EnableMinorVersions2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EnableMinorVersions", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EnableMinorVersions").ValueAsBoolean;
+                ParentWebUrl2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:ParentWebUrl", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "ParentWebUrl").Value;
+                ItemCount2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:ItemCount", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "ItemCount").ValueAsInt;
+                LastItemModifiedDate2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:LastItemModifiedDate", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "LastItemModifiedDate").ValueAsDateTime;
+                ListId = new Guid(XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:Id", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "Id").Value);
+                Title2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:Title", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "Title").Value;
+                Description3 = XPathExtensions.GetNodeValueOrEmpty(propertiesNavigator.SelectSingleNode("d:Description", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces));
+                EntityTypeName2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EntityTypeName", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EntityTypeName").Value;
+                Hidden2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:Hidden", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "Hidden").ValueAsBoolean;
+                EnableModeration2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EnableModeration", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EnableModeration").ValueAsBoolean;
                 // These three nodes are read without EnsureAvailability, so a missing node throws
                 // a null reference instead of the named-property error.
-                ContentTypesEnabled2 = propertiesNavigator.SelectSingleNode("d:ContentTypesEnabled", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces).ValueAsBoolean;
-                ForceCheckout2 = propertiesNavigator.SelectSingleNode("d:ForceCheckout", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces).ValueAsBoolean;
-                EnableAttachments2 = propertiesNavigator.SelectSingleNode("d:EnableAttachments", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces).ValueAsBoolean;
-                ImageUrl2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:ImageUrl", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "ImageUrl").Value;
+                ContentTypesEnabled2 = propertiesNavigator.SelectSingleNode("d:ContentTypesEnabled", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces).ValueAsBoolean;
+                ForceCheckout2 = propertiesNavigator.SelectSingleNode("d:ForceCheckout", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces).ValueAsBoolean;
+                EnableAttachments2 = propertiesNavigator.SelectSingleNode("d:EnableAttachments", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces).ValueAsBoolean;
+                ImageUrl2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:ImageUrl", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "ImageUrl").Value;
             }
 
             protected override Task<string> GetServerRelativeUrlAsync()
@@ -514,7 +514,7 @@ namespace Core.Archive
                                 var document = new XPathDocument(relativeUrlStream);
                                 // If the node is absent, or ServerRelativeUrl.xml is missing or
                                 // unreadable, the result is an empty string rather than null.
-                                return document.CreateNavigator().SelectSingleNode("//m:properties/d:ServerRelativeUrl", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces)?.Value ?? string.Empty;
+                                return document.CreateNavigator().SelectSingleNode("//m:properties/d:ServerRelativeUrl", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces)?.Value ?? string.Empty;
                             }
                         }
                     }
@@ -545,7 +545,7 @@ namespace Core.Archive
                                 var document = new XPathDocument(fieldsStream);
 
                                 var navigator = document.CreateNavigator();
-                                var fieldsPropertiesNavigators = navigator.Select("//m:properties", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces);
+                                var fieldsPropertiesNavigators = navigator.Select("//m:properties", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces);
 
                                 // A field that fails to build is logged and skipped, so the
                                 // returned list may hold fewer entries than the file. A missing
@@ -605,7 +605,7 @@ namespace Core.Archive
                                 var document = new XPathDocument(contentTypesStream);
 
                                 var navigator = document.CreateNavigator();
-                                var fieldsPropertiesNavigators = navigator.Select("//m:properties", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces);
+                                var fieldsPropertiesNavigators = navigator.Select("//m:properties", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces);
 
                                 // As with fields, a content type that fails is logged and skipped,
                                 // and a missing file gives an empty list.
@@ -727,7 +727,7 @@ namespace Core.Archive
                 // Bad or missing values in these TryParse calls leave the field at the default
                 // TryParse gives on failure (false, or the enum's zero value) without any log
                 // entry.
-                Enum.TryParse<Vyapin.SharePoint.Core.SPBaseType>(document.Attributes["BaseType"].Value, out BaseType2);
+                Enum.TryParse<Pelvera.SharePoint.Core.SPBaseType>(document.Attributes["BaseType"].Value, out BaseType2);
                 bool.TryParse(document.Attributes["EnableVersioning"].Value, out EnableVersioning2);
                 //Major and minor versioning can be enabled at the same time, refer 'List.xml' file
                 bool.TryParse(document.Attributes["EnableMinorVersion"].Value, out EnableMinorVersions2);
@@ -761,7 +761,7 @@ namespace Core.Archive
                                 string listTemplate = listNode.GetAttribute("ServerTemplate", string.Empty);
                                 bool.TryParse(listNode.GetAttribute("EnabledContentTypes", string.Empty), out contentTypesEnabled);
                                 templateElements.ContentTypeEnabled = contentTypesEnabled;
-                                templateElements.BaseTemplate = (Vyapin.SharePoint.Core.SPListTemplateType)Enum.Parse(typeof(Vyapin.SharePoint.Core.SPListTemplateType), listTemplate, true);
+                                templateElements.BaseTemplate = (Pelvera.SharePoint.Core.SPListTemplateType)Enum.Parse(typeof(Pelvera.SharePoint.Core.SPListTemplateType), listTemplate, true);
                             }
                         }
                     }
@@ -919,7 +919,7 @@ namespace Core.Archive
 
         public class SPListTemplateElements
         {
-            public Vyapin.SharePoint.Core.SPListTemplateType BaseTemplate { get; set; }
+            public Pelvera.SharePoint.Core.SPListTemplateType BaseTemplate { get; set; }
 
             public bool ContentTypeEnabled { get; set; }
         }

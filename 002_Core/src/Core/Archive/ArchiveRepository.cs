@@ -7,9 +7,9 @@ using Core.Archive.Models;
 using Core.FileSystem;
 using Core.Utilities;
 using Diagnostics2;
-using Vyapin.SharePoint.Core;
-using Vyapin.SharePoint.Core.Extensions;
-using Vyapin.SharePoint.Core.Utilities;
+using Pelvera.SharePoint.Core;
+using Pelvera.SharePoint.Core.Extensions;
+using Pelvera.SharePoint.Core.Utilities;
 namespace Core.Archive
 {
     /// <summary>

@@ -5,7 +5,7 @@ using System.Xml;
 using System.Xml.XPath;
 using Core.FileSystem;
 using Diagnostics2;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 namespace Core.Archive
 {
     /// <summary>
@@ -160,7 +160,7 @@ namespace Core.Archive
 
                     // Every m:properties element in the document is read as one principal, using
                     // the namespace prefixes defined by the claims context.
-                    var enumerator = document.CreateNavigator().Select("//m:properties", Vyapin.SharePoint.Core.SPClaimsContext.DefaultNamespaces);
+                    var enumerator = document.CreateNavigator().Select("//m:properties", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces);
                     foreach (XPathNavigator navigator in enumerator)
                     {
                         AddPrincipal(navigator);

@@ -13,8 +13,8 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Xml;
 using System.Xml.XPath;
-using Vyapin.SharePoint.Core;
-using Vyapin.SharePoint.Core.Extensions;
+using Pelvera.SharePoint.Core;
+using Pelvera.SharePoint.Core.Extensions;
 
 namespace Core.Archive
 {

@@ -104,7 +104,7 @@ namespace Core.Export {
                                                              // local location and its metadata row can differ.
                                                              string _LocalDestinationDetails = Path.Combine(_sourcePath, relativeAddress, sourceinfo.Name);
                                                              // For :: Library
-                                                             if (sourceinfo.ContainingList.BaseType == Vyapin.SharePoint.Core.SPBaseType.DocumentLibrary) {
+                                                             if (sourceinfo.ContainingList.BaseType == Pelvera.SharePoint.Core.SPBaseType.DocumentLibrary) {
                                                                  // For a document library, the archive entity name is
                                                                  // used as the last local segment. For example,
                                                                  // "Docs\A" and "Report" under list folder

@@ -6,7 +6,7 @@ using System.Xml.XPath;
 using Diagnostics2;
 using Newtonsoft.Json;
 using SharePoint.Helpers;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 
 namespace Core.Extensions
 {

@@ -5,7 +5,7 @@ namespace Core.FileSystem
     using System;
     using System.Linq;
     using System.Xml.XPath;
-    using Vyapin.SharePoint.Core;
+    using Pelvera.SharePoint.Core;
     using System.Collections.Generic;
     using global::Core.FileSystem.Providers;
     using global::Diagnostics2;

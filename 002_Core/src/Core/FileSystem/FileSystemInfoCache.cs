@@ -15,7 +15,7 @@ using Core.Utilities;
 using Diagnostics2;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 namespace Core.FileSystem
 {
 

@@ -5,7 +5,7 @@ namespace Core.Restore
     /// </summary>
     public class MappedFieldCache
     {
-        public Vyapin.SharePoint.Core.SPFieldCache SPFieldCache { get; set; }
+        public Pelvera.SharePoint.Core.SPFieldCache SPFieldCache { get; set; }
         public Core.Archive.ArchiveFieldCache ArchiveFieldCache { get; set; }
         
         /// <summary>

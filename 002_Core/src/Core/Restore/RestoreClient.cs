@@ -8,7 +8,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Threading.Tasks.Dataflow;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 
 namespace Core.Restore
 {

@@ -15,7 +15,7 @@ using System.Windows;
 using System.Windows.Threading;
 using TaskScheduler = VyapinTaskScheduler.ScheduleTaskSettings;
 using Core.Utilities;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 
 namespace Core.Restore
 {
@@ -500,11 +500,11 @@ namespace Core.Restore
 
 		internal readonly DateTime startTime;
 
-		internal Vyapin.SharePoint.Core.SPClaimsContext claimsContext;
+		internal Pelvera.SharePoint.Core.SPClaimsContext claimsContext;
 
 		internal RestoreJobStatistics jobStats;
 
-		public ConcurrentDictionary<Guid, Vyapin.SharePoint.Core.SPListCache> _allTargetLists;
+		public ConcurrentDictionary<Guid, Pelvera.SharePoint.Core.SPListCache> _allTargetLists;
 
 		internal CookieContainer cookies;
 

@@ -11,7 +11,7 @@ using Core.Archive.Models;
 using Core.FileSystem;
 using System.Linq;
 using System.Globalization;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 using Diagnostics2;
 using ContentTypeRestore;
 

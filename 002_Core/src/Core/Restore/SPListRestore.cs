@@ -5,7 +5,7 @@ namespace Core.Restore
     using System.IO;
     using System.Linq;
     using System.Threading.Tasks;
-    using Vyapin.SharePoint.Core;
+    using Pelvera.SharePoint.Core;
 
     /// <summary>
     /// Represents class to restore a SharePoint list.
@@ -103,13 +103,13 @@ namespace Core.Restore
         {
             var template = await this.ArchiveList.SPListTemplate;
             // Each listed base template returns false, and any other template returns true.
-            if (template.BaseTemplate == Vyapin.SharePoint.Core.SPListTemplateType.GenericList ||
-                template.BaseTemplate == Vyapin.SharePoint.Core.SPListTemplateType.DiscussionBoard ||
-                template.BaseTemplate == Vyapin.SharePoint.Core.SPListTemplateType.GenericList ||
-                template.BaseTemplate == Vyapin.SharePoint.Core.SPListTemplateType.Events ||
-                template.BaseTemplate == Vyapin.SharePoint.Core.SPListTemplateType.Announcements ||
-                template.BaseTemplate == Vyapin.SharePoint.Core.SPListTemplateType.MicroFeed ||
-                template.BaseTemplate == Vyapin.SharePoint.Core.SPListTemplateType.Tasks)
+            if (template.BaseTemplate == Pelvera.SharePoint.Core.SPListTemplateType.GenericList ||
+                template.BaseTemplate == Pelvera.SharePoint.Core.SPListTemplateType.DiscussionBoard ||
+                template.BaseTemplate == Pelvera.SharePoint.Core.SPListTemplateType.GenericList ||
+                template.BaseTemplate == Pelvera.SharePoint.Core.SPListTemplateType.Events ||
+                template.BaseTemplate == Pelvera.SharePoint.Core.SPListTemplateType.Announcements ||
+                template.BaseTemplate == Pelvera.SharePoint.Core.SPListTemplateType.MicroFeed ||
+                template.BaseTemplate == Pelvera.SharePoint.Core.SPListTemplateType.Tasks)
                 return false;
             return true;
         }
@@ -150,7 +150,7 @@ namespace Core.Restore
             {
                 // Library entries are restored as files or folders. Entries from any other list
                 // are restored as list items or folders.
-                if (sourceInfo.ContainingList.BaseType == Vyapin.SharePoint.Core.SPBaseType.Library)
+                if (sourceInfo.ContainingList.BaseType == Pelvera.SharePoint.Core.SPBaseType.Library)
                 {
                     this.currentItem = SPItemRestore.CreateInstance(this.restoreClient, sourceInfo, this.targetList, sourceInfo.IsDirectory ? Core.Restore.Models.RestoreSourceType.Folder : Core.Restore.Models.RestoreSourceType.File, this, relativeAddress);
                     await this.currentItem.RestoreItemCoreAsync();

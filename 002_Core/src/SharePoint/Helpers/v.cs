@@ -4,7 +4,7 @@ using System.Net.Http;
 using System.Net.Http.Headers;
 using System.Text;
 
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core;
 
 using System.Xml.XPath;
 

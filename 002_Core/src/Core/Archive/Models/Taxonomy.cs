@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Xml.Serialization;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core.Taxonomy.Models;
 
 namespace Core.Archive.Models
 {

@@ -1,8 +1,8 @@
 using System;
 using System.Collections.Generic;
-using Vyapin.SharePoint.Core;
-using Vyapin.SharePoint.Core.Extensions;
-using Vyapin.SharePoint.Core.Teams;
+using Pelvera.SharePoint.Core;
+using Pelvera.SharePoint.Core.Extensions;
+using Pelvera.SharePoint.Core.Teams;
 using System.IO;
 using System.Threading.Tasks;
 using System.Threading;

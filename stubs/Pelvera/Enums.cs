@@ -1,0 +1,59 @@
+// Stand-in for the maker's SharePoint library (Pelvera.SharePoint.Core): the enums its callers use, with the values they use.
+namespace Pelvera.SharePoint.Core
+{
+    /// <summary>Sign-in modes; the credential dialog casts its drop-down index to this type, so the first values follow its items.</summary>
+    public enum SPAuthenticationMode
+    {
+        CloudIdentity = 0, Cloud = 0, Office365 = 0, MsOnline = 0, M365 = 0, SAML_Login = 0,
+        Federated = 1, Claims = 1, ClaimsBased = 1, ADFS = 1, WebLogin = 1,
+        Windows = 2, Default = 2, AD_Authentication = 2, Basic = 2,
+        OAuth = 3, OnlineJobTask = 3,
+        Forms = 4, FormsBased = 4, Form_Based_Authentication = 4,
+    }
+
+    public enum SPBaseType
+    {
+        GenericList = 0,
+        DocumentLibrary = 1,
+        Library = 1,
+        DiscussionBoard = 3,
+        Survey = 4,
+        Issue = 5,
+    }
+
+    public enum SPListTemplateType
+    {
+        GenericList = 100,
+        DocumentLibrary = 101,
+        Survey = 102,
+        Links = 103,
+        Announcements = 104,
+        Contacts = 105,
+        Events = 106,
+        Tasks = 107,
+        DiscussionBoard = 108,
+        DiscussionForum = 108,
+        PictureLibrary = 109,
+        XMLForm = 115,
+        WebPageLibrary = 119,
+        MicroFeed = 544,
+    }
+
+    public enum SPUserQueryResultStatus { Success, Found, NotFound, Failed }
+
+    public enum WebApiHandlerType { Rest, AtmosphereRest, Soap, ClientSideApi, SharePointClientObjectModel, ServerSideApi }
+
+    public enum SPPrincipalType
+    {
+        None = 0,
+        User = 1,
+        DistributionList = 2,
+        SecurityGroup = 4,
+        SharePointGroup = 8,
+        UnresolvedUser = 16,
+    }
+
+    public enum SPVersionFamily { SP2003, SharePoint2003 = SP2003, SP2007, SharePoint2007 = SP2007, SP2010, SP2013, SP2016, SP2019, ThreeSixtyFive }
+
+    public enum SPSiteOptionType { None, CreateAsNeeded }
+}

@@ -1,8 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Xml.Serialization;
-using Core.Restore;
-using Vyapin.SharePoint.Core;
+using Pelvera.SharePoint.Core.Taxonomy.Models;
 
 namespace Core.Archive.Models
 {

@@ -53,16 +53,6 @@ Module LicenseManager
     Public LICENSEINFO_SEPARATOR As String = StringTable.DecodeAt5086Len2()
     Public lstModules As New List(Of String)
 
-    Public Enum CReturn
-        AppCancel = 0
-        Appeval = 1 'other than commercial license, Current License is Eval.
-        AppFull = 2 'CommercialLicense etc
-        AppNFRLicense = 3
-        AppMultiServer = 4
-        AppConsultingLicense = 5
-        AppFreeLicense = 6
-    End Enum
-
     Public Enum COMPUTER_NAME_FORMAT
         ComputerNameNetBIOS
         ComputerNameDnsHostname
@@ -618,29 +608,29 @@ Module LicenseManager
     ''' <param name="strInputLicenseType">Type of license</param>
     ''' <param name="appflag">[CReturn] Enumerator</param>
     ''' <returns>Corresponding to License Type returns as [CReturn]</returns>
-    Public Function GetEvalFlag_common(ByVal strInputLicenseType As String, ByVal appflag As CReturn) As CReturn
+    Public Function GetEvalFlag_common(ByVal strInputLicenseType As String, ByVal appflag As Fennodex_LicEvaluation.CReturn) As Fennodex_LicEvaluation.CReturn
 
         Select Case strInputLicenseType
             Case StringTable.DecodeAt6134Len26()
-                GetEvalFlag_common = CReturn.AppMultiServer
+                GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppMultiServer
 
             Case StringTable.DecodeAt4924Len28()
-                GetEvalFlag_common = CReturn.AppFull
+                GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppFull
             Case StringTable.DecodeAt2804Len22()
-                GetEvalFlag_common = CReturn.AppNFRLicense
+                GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppNFRLicense
             Case StringTable.DecodeAt45514Len30()
-                If appflag = CReturn.AppFull Then
-                    GetEvalFlag_common = CReturn.AppFull
-                ElseIf appflag = CReturn.Appeval Then
-                    GetEvalFlag_common = CReturn.Appeval
+                If appflag = Fennodex_LicEvaluation.CReturn.AppFull Then
+                    GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppFull
+                ElseIf appflag = Fennodex_LicEvaluation.CReturn.Appeval Then
+                    GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.Appeval
                 Else
-                    GetEvalFlag_common = CReturn.AppCancel
+                    GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppCancel
                 End If
 
             Case StringTable.DecodeAt6072Len36()
-                GetEvalFlag_common = CReturn.AppConsultingLicense
+                GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppConsultingLicense
             Case StringTable.DecodeAt2468Len24()
-                GetEvalFlag_common = CReturn.AppFreeLicense
+                GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppFreeLicense
         End Select
 
     End Function
@@ -650,11 +640,11 @@ Module LicenseManager
                                     , ByVal strLicenseFilePath As String _
                                     , ByRef retVal As Integer _
                                     , ByVal m_resourceManager As Resources.ResourceManager _
-                                    , ByRef strActionResultMessage As String) As CReturn
+                                    , ByRef strActionResultMessage As String) As Fennodex_LicEvaluation.CReturn
 
         Dim Evalperiod As Short
         Dim app As Boolean
-        Dim flag As CReturn
+        Dim flag As Fennodex_LicEvaluation.CReturn
         Dim action, i As Short
         Dim lstrProductName As String = ""
         Dim lstrCodeProductName As String = ""
@@ -693,7 +683,7 @@ Module LicenseManager
                             , lstrCodeActivationID, lstrValidFromDate, "", "" _
                             , Nothing, Nothing, "")
 
-        flag = GetEvalFlag_common(lstrLicenseType, CReturn.Appeval)
+        flag = GetEvalFlag_common(lstrLicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
 
         ' If code not entered yet
         If lstrstartkey = "" Then
@@ -771,11 +761,11 @@ Module LicenseManager
 
                         action = 1
                         retVal = 1
-                        flag = GetEvalFlag_common(lstrstartkey, CReturn.Appeval)
+                        flag = GetEvalFlag_common(lstrstartkey, Fennodex_LicEvaluation.CReturn.Appeval)
 
                     Else
                         action = 4
-                        flag = GetEvalFlag_common(lstrLicenseType, CReturn.Appeval)
+                        flag = GetEvalFlag_common(lstrLicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
                     End If
 
                     If Not gobjLicenseActivationHandler Is Nothing Then
@@ -811,11 +801,11 @@ ExitCode:
                                     , ByVal ModuleVersion As String _
                                     , ByRef retVal As Integer _
                                     , ByVal m_resourcemanager As Resources.ResourceManager _
-                                    , ByRef strActionResultMessage As String) As CReturn
+                                    , ByRef strActionResultMessage As String) As Fennodex_LicEvaluation.CReturn
 
         Dim Evalperiod As Short
         Dim app As Boolean
-        Dim flag As CReturn
+        Dim flag As Fennodex_LicEvaluation.CReturn
         Dim action, i As Short
         Dim lstrProductName As String = ""
         Dim lstrCodeProductName As String = ""
@@ -855,7 +845,7 @@ ExitCode:
                             , "", "", "", "" _
                             , lstrCodeActivationID, lstrValidFromDate, "", "" _
                             , Nothing, Nothing, "")
-        flag = GetEvalFlag_common(lstrLicenseType, CReturn.Appeval)
+        flag = GetEvalFlag_common(lstrLicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
 
         ' If code not entered yet
         If lstrstartkey = "" Then
@@ -924,11 +914,11 @@ ExitCode:
                         SaveCFG_Modules(i, strLicenseFilePath, ModuleName, Evalperiod)
                         action = 1
                         retVal = 1
-                        flag = GetEvalFlag_common(lstrstartkey, CReturn.Appeval)
+                        flag = GetEvalFlag_common(lstrstartkey, Fennodex_LicEvaluation.CReturn.Appeval)
 
                     Else
                         action = 4
-                        flag = GetEvalFlag_common(lstrLicenseType, CReturn.Appeval)
+                        flag = GetEvalFlag_common(lstrLicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
                     End If
 
 
@@ -1844,7 +1834,7 @@ ExitCode:
         End If
     End Function
 
-    Public Function GetDateDiffValues(ByVal strInputDate As String, ByVal strDiffOrder As String, ByRef lDateDiff As Short, ByRef lMonthDiff As Short, ByRef lYearDiff As Short, ByRef lHourDiff As Integer, ByRef lMinuteDiff As Integer) As Boolean
+    Public Function GetDateDiffValues(ByVal strInputDate As String, ByVal strDiffOrder As String, ByRef lDateDiff As Short, Optional ByRef lMonthDiff As Short = 0, Optional ByRef lYearDiff As Short = 0, Optional ByRef lHourDiff As Integer = 0, Optional ByRef lMinuteDiff As Integer = 0) As Boolean
         Dim lDate As Date
         Dim strDateSeparator, strTimeSeparator As String
         Dim sbTimeLocaleInfo As New System.Text.StringBuilder(10)
@@ -2210,7 +2200,7 @@ ExitCode:
             iFileIndex = CType(FreeFile(), Short)
             FileOpen(iFileIndex, strLogFilePathName, OpenMode.Append)
 
-            Print(iFileIndex, Format(Month(Now), StringTable.TwoDigitFormat()) & StringTable.FieldSeparator() & Format(Day(Now), StringTable.TwoDigitFormat()) & StringTable.FieldSeparator() & Format(Year(Now), StringTable.YearFormat()))
+            Print(iFileIndex, Format(Month(Now), StringTable.TwoDigitFormat()) & StringTable.FieldSeparator() & Format(DateAndTime.Day(Now), StringTable.TwoDigitFormat()) & StringTable.FieldSeparator() & Format(Year(Now), StringTable.YearFormat()))
             Print(iFileIndex, StringTable.SpaceSeparator() & Format(Hour(Now), StringTable.TwoDigitFormat()) & StringTable.TimeSeparator() & Format(Minute(Now), StringTable.TwoDigitFormat()) & StringTable.TimeSeparator() & Format(Second(Now), StringTable.TwoDigitFormat()))
             PrintLine(iFileIndex, Space(3) & strModuleName & StringTable.FieldSeparator() & strFunctionName & StringTable.LogColumnSeparator() & CStr(lngErrorNumber) & StringTable.LogColumnSeparator() & strErrorMessage)
 

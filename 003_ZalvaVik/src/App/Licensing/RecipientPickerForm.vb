@@ -34,6 +34,12 @@ Friend Class RecipientPickerForm
     Private mstrPickerDialogText As String
     Private mstrPickerDialogDesc As String
 
+    ' Directory property names the search loads and reads. Their texts are not in the tree, so,
+    ' like a StringTable member whose slice is unknown, they are Nothing.
+    Private Const adsGroup As String = Nothing
+    Private Const adsUser As String = Nothing
+    Private Const adsName As String = Nothing
+
     Private mstrADsPath As String
     Private mstrADsPathFilter As String
 
@@ -286,7 +292,7 @@ Friend Class RecipientPickerForm
             If Not String.IsNullOrEmpty(strFilter) Then
 
                 ' Uses GC.
-                strGCPath = LDAP & DesignatedServernameWithPortNo & "/rootDSE"
+                strGCPath = StringTable.ServerRootDsePrefix() & DesignatedServernameWithPortNo & "/rootDSE"
 
                 ' If succeed in connecting to GC, get base path and base dn and try to bind to the base patch; otherwise exit.
                 If OpenDirectoryEntryObject(strGCPath, mstrUserName, mstrPassword, AuthenticationTypes.Secure, deDomain) Then
@@ -301,7 +307,7 @@ Friend Class RecipientPickerForm
                         ' The search is rebound from rootDSE to the default naming context on the
                         ' same server. For example, "dc01:3268" with "DC=corp,DC=local" gives a
                         ' root path ending in "dc01:3268/DC=corp,DC=local".
-                        strGCPath = LDAP & DesignatedServernameWithPortNo & "/" & strSearchBasePath
+                        strGCPath = StringTable.ServerRootDsePrefix() & DesignatedServernameWithPortNo & "/" & strSearchBasePath
 
                         'must close deDomain and set to nothing before continuing to avoide error "RootDse" on Set deDomain = gcGetObject(strGCPath) - they are different objects
                         deDomain.Close()

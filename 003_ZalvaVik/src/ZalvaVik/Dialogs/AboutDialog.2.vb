@@ -78,10 +78,10 @@ Partial Public Class AboutDialog
         ' 1041 is the Windows locale ID for Japanese; every other code falls back to the English
         ' resource set.
         If LanguageCode = 1041 Then
-            _resourceManager = New ResourceManager(ResFile.AboutDialog_jp, System.Reflection.Assembly.GetExecutingAssembly())
+            _resourceManager = New ResourceManager(StringTable.JapaneseResourceName(), System.Reflection.Assembly.GetExecutingAssembly())
 
         Else
-            _resourceManager = New ResourceManager(ResFile.AboutDialog, System.Reflection.Assembly.GetExecutingAssembly())
+            _resourceManager = New ResourceManager(StringTable.DefaultResourceName(), System.Reflection.Assembly.GetExecutingAssembly())
 
         End If
 
@@ -98,7 +98,7 @@ Partial Public Class AboutDialog
                 If _languageId = 1041 Then
                     Me.cmdClose.Text = _resourceManager.GetString(Me.Name & ".cancel")
                 Else
-                    Me.cmdClose.Text = StringConstants.cLicence_Close
+                    Me.cmdClose.Text = StringTable.DecodeAt41736Len12()
                 End If
                 Me.cmdClose.Font = New Font(Me.Font, System.Drawing.FontStyle.Bold)
             End If
@@ -125,11 +125,11 @@ Partial Public Class AboutDialog
                 Call LicenseManager.GetProductCommonInfo(moduleName, "", "", "", "", 0, productDesc, "", "")
                 If _languageId = 1041 Then
                     ' Japanese puts the product name before the resource title, while English puts
-                    ' the title first, both joined by cAbout_Title.
-                    Me.Text = LicenseManager.gstrProductShortName + StringConstants.cAbout_Title + _resourceManager.GetString(Me.Name & ".Title")
+                    ' the title first, both joined by TitleSeparator.
+                    Me.Text = LicenseManager.gstrProductShortName + StringTable.TitleSeparator() + _resourceManager.GetString(Me.Name & ".Title")
 
                 Else
-                    Me.Text = _resourceManager.GetString(Me.Name & ".Title") + StringConstants.cAbout_Title + LicenseManager.gstrProductShortName
+                    Me.Text = _resourceManager.GetString(Me.Name & ".Title") + StringTable.TitleSeparator() + LicenseManager.gstrProductShortName
 
                 End If
                 ' The module banner carries no version. The core banner below adds the build on a
@@ -142,12 +142,12 @@ Partial Public Class AboutDialog
                 Call LicenseManager.GetProductCommonInfo(coreProdName, "", "", "", "", 0, productDesc, "", "")
 
                 If _languageId = 1041 Then
-                    Me.Text = productDesc + StringConstants.cAbout_Title + _resourceManager.GetString(Me.Name & ".Title")
+                    Me.Text = productDesc + StringTable.TitleSeparator() + _resourceManager.GetString(Me.Name & ".Title")
                 Else
-                    Me.Text = _resourceManager.GetString(Me.Name & ".Title") + StringConstants.cAbout_Title + productDesc
+                    Me.Text = _resourceManager.GetString(Me.Name & ".Title") + StringTable.TitleSeparator() + productDesc
                 End If
-                Me.lblProductBanner.Text = LicenseManager.gstrProductLongName & _productNameSuffix & Environment.NewLine & StringConstants.cBuild & LicenseManager.gstrProductVersion
-                Me.txtProductBanner.Text = StringConstants.cAbout_Title & LicenseManager.gstrProductLongName & _productNameSuffix & StringConstants.cVersion_v & LicenseManager.gstrProductVersion
+                Me.lblProductBanner.Text = LicenseManager.gstrProductLongName & _productNameSuffix & Environment.NewLine & StringTable.LogHeaderVersionLabel() & LicenseManager.gstrProductVersion
+                Me.txtProductBanner.Text = StringTable.TitleSeparator() & LicenseManager.gstrProductLongName & _productNameSuffix & StringTable.DecodeAt20Len4() & LicenseManager.gstrProductVersion
             End If
 
             Me.lblCopyRight.Text = LicenseManager.gstrCopyright
@@ -159,20 +159,20 @@ Partial Public Class AboutDialog
             hostName = LicenseManager.GetDiffNameFormatForComputer(LicenseManager.COMPUTER_NAME_FORMAT.ComputerNameNetBIOS)
             strFullComputerName = LicenseManager.GetDiffNameFormatForComputer(LicenseManager.COMPUTER_NAME_FORMAT.ComputerNameDnsFullyQualified)
 
-            ' An empty or null name shows cNotAvailable in red; otherwise the name is shown
+            ' An empty or null name shows LoadText044 in red; otherwise the name is shown
             ' lower-cased in black.
             If Not String.IsNullOrEmpty(hostName) Then
                 Me.txtComputerName.Text = hostName.ToLower()
                 Me.txtComputerName.ForeColor = Color.Black
             Else
-                Me.txtComputerName.Text = StringConstants.cNotAvailable
+                Me.txtComputerName.Text = StringTable.LoadText044()
                 Me.txtComputerName.ForeColor = Color.Red
             End If
             If Not String.IsNullOrEmpty(strFullComputerName) Then
                 Me.txtFullComputerName.Text = strFullComputerName.ToLower()
                 Me.txtFullComputerName.ForeColor = Color.Black
             Else
-                Me.txtFullComputerName.Text = StringConstants.cNotAvailable
+                Me.txtFullComputerName.Text = StringTable.LoadText044()
                 Me.txtFullComputerName.ForeColor = Color.Red
             End If
 
@@ -195,21 +195,21 @@ Partial Public Class AboutDialog
         Try
             Dim strLicInfo As String = ""
 
-            ' The module branch keys on hEXPLoader_GUID with the module name and version; the core
-            ' branch keys on gstrprodkey with the product short name and version.
+            ' Both branches key on DecodeAt47092Len30 and DecodeAt46068Len6; the module branch passes the module name and version; the core
+            ' branch passes the product short name and version.
             If Me._evaluation.IsModuleBased = True Then
                 ' UpdateLicenseInfo is called first on both branches, ahead of the read that fills
                 ' the license fields.
-                Me._evaluation.UpdateLicenseInfo(3, hEXPLoader_GUID, LicenseManager.gstrConfigFileName, LicenseManager.gstrProductShortName, LicenseManager.gstrProductVersion, "", "", "", "", 0, "")
-                LicenseManager.GetORPutModuleLicenseInfo(hEXPLoader_GUID, hEXPLoader_CallerName, LicenseManager.gstrConfigFileName, LicenseManager.gstrModuleName, LicenseManager.gstrModuleVersion,
+                Me._evaluation.UpdateLicenseInfo(3, StringTable.DecodeAt47092Len30(), LicenseManager.gstrConfigFileName, LicenseManager.gstrProductShortName, LicenseManager.gstrProductVersion, "", "", "", "", 0, "")
+                LicenseManager.GetORPutModuleLicenseInfo(StringTable.DecodeAt47092Len30(), StringTable.DecodeAt46068Len6(), LicenseManager.gstrConfigFileName, LicenseManager.gstrModuleName, LicenseManager.gstrModuleVersion,
                             "", "", _licenseCode, _licenseNumber, _licenseFlags, _licenseProfile, LicenseCode, ProductName, _description, _evalDurationDays, "", _licensedTo, "", "", "", _validToDate, "", _validFromDate, _licenseMode, _licenseCounter, _licenseWarnings, _licenseErrors, _licenseEdition)
                 ' Module licenses go through PopulateLicenseDetails, and core licenses go through
                 ' RefreshLicenseDisplay.
                 Call PopulateLicenseDetails(strLicInfo)
             Else
-                Me._evaluation.UpdateLicenseInfo(3, gstrprodkey, LicenseManager.gstrConfigFileName, LicenseManager.gstrProductShortName, LicenseManager.gstrProductVersion, "", "", "", "", 0, "")
+                Me._evaluation.UpdateLicenseInfo(3, StringTable.DecodeAt47092Len30(), LicenseManager.gstrConfigFileName, LicenseManager.gstrProductShortName, LicenseManager.gstrProductVersion, "", "", "", "", 0, "")
 
-                LicenseManager.GetORPutLicenseInfo(gstrprodkey, gstrCallerName, LicenseManager.gstrConfigFileName, LicenseManager.gstrProductShortName, LicenseManager.gstrProductVersion, "", "", _licenseCode, _licenseNumber, _licenseFlags, _licenseProfile, LicenseCode, ProductName, _description, _evalDurationDays, "", _licensedTo, "", "", "", _validToDate, "", _validFromDate, _licenseMode, _licenseCounter, _licenseWarnings, _licenseErrors, _licenseEdition)
+                LicenseManager.GetORPutLicenseInfo(StringTable.DecodeAt47092Len30(), StringTable.DecodeAt46068Len6(), LicenseManager.gstrConfigFileName, LicenseManager.gstrProductShortName, LicenseManager.gstrProductVersion, "", "", _licenseCode, _licenseNumber, _licenseFlags, _licenseProfile, LicenseCode, ProductName, _description, _evalDurationDays, "", _licensedTo, "", "", "", _validToDate, "", _validFromDate, _licenseMode, _licenseCounter, _licenseWarnings, _licenseErrors, _licenseEdition)
                 Call RefreshLicenseDisplay(strLicInfo)
             End If
 
@@ -220,7 +220,7 @@ Partial Public Class AboutDialog
             Me.pnlExpiration.Visible = True
             Me.pnlExpiration.BringToFront()
             Me.txtLicenseInfo.SelectionColor = System.Drawing.Color.FromKnownColor(Drawing.KnownColor.ControlText)
-            Me.txtLicenseInfo.SelectedText = StringConstants.cLicenseNotfound & Environment.NewLine & Environment.NewLine
+            Me.txtLicenseInfo.SelectedText = StringTable.TextAt41134Len126() & Environment.NewLine & Environment.NewLine
             Me.txtLicenseInfo.SelectionColor = System.Drawing.Color.Red
             Me.txtLicenseInfo.SelectedText = ex.Message
         End Try

@@ -167,7 +167,7 @@ namespace Manager
             }
             catch (Exception ex)
             {
-                Core.Log.Trace.Listener().WriteError(Guid.Empty, nameof(MainWindow), nameof(Window_Loaded), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(MainWindow), nameof(Window_Loaded), ex.Message);
             }
 
                 
@@ -237,7 +237,7 @@ namespace Manager
                         }
                         catch (Exception ex)
                         {                            
-                            Core.Log.Trace.Listener().WriteError(Guid.Empty, nameof(MainWindow), nameof(AppSideBar_SideBarItemClicked), "IsRestoreJobRun", ex.Message);
+                            ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(MainWindow), nameof(AppSideBar_SideBarItemClicked), "IsRestoreJobRun", ex.Message);
                         }
                         // History is rebuilt on every visit to the restore page.
                         restoreHomeViewModel.RestoreHistoryViewModel = new RestoreHistoryViewModel();
@@ -284,7 +284,7 @@ namespace Manager
             }
             catch (Exception ex)
             {
-                Core.Log.Trace.Listener().WriteError(Guid.Empty, nameof(MainWindow), nameof(AppSideBar_SideBarItemClicked), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(MainWindow), nameof(AppSideBar_SideBarItemClicked), ex.Message);
             }
         }
 
@@ -353,7 +353,7 @@ namespace Manager
         {
             var ex = e.GetException();
             NotificationBoxHelper.OpenNotification(ex.Message, "Error");
-            Core.Log.Trace.Listener().WriteError(Guid.Empty, nameof(MainWindow), nameof(OnErrorRaised), ex.Message);
+            ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(MainWindow), nameof(OnErrorRaised), ex.Message);
         }
 
         /// <summary>
@@ -441,7 +441,7 @@ namespace Manager
             }
             catch (Exception ex)
             {
-                Core.Log.Trace.Listener().WriteError(Guid.Empty, nameof(MainWindow), nameof(mainFrame_ContentRendered), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(MainWindow), nameof(mainFrame_ContentRendered), ex.Message);
             }
         }
 
@@ -475,7 +475,7 @@ namespace Manager
             }
             catch (Exception ex)
             {
-                Core.Log.Trace.Listener().WriteError(Guid.Empty, nameof(MainWindow), nameof(OpenPermissionItems_Click), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(MainWindow), nameof(OpenPermissionItems_Click), ex.Message);
             }
         }       
     }

@@ -2,7 +2,6 @@ using c;
 using System.Timers;
 using System.Windows;
 using System.Windows.Input;
-using __n744f207432b7cda76e390e7b;
 
 namespace Manager
 {
@@ -49,7 +48,7 @@ namespace Manager
             }
             catch (System.Exception ex)
             {
-                XrcRlZ.__n11f437edcd80159c3002a383().WriteError(System.Guid.Empty, typeof(SplashScreen).Name, nameof(this.HandleTimerElapsed), ex.Message);
+                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(System.Guid.Empty, typeof(SplashScreen).Name, nameof(this.HandleTimerElapsed), ex.Message);
             }
         }
 

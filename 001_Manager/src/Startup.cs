@@ -5,7 +5,6 @@ using System.Diagnostics;
 using System.Net;
 using System.Security.Cryptography.X509Certificates;
 using System.Net.Security;
-using __n744f207432b7cda76e390e7b;
 using Core;
 
 namespace Manager
@@ -39,7 +38,7 @@ namespace Manager
                 // IsEvaluationReached keeps whatever value it already had.
                 if (!check)
                 {
-                    XrcRlZ.__n11f437edcd80159c3002a383().WriteError(System.Guid.Empty, typeof(Startup).Name, nameof(Main), "Evaluation has expired");
+                    ErrorLogger.__n11f437edcd80159c3002a383().WriteError(System.Guid.Empty, typeof(Startup).Name, nameof(Main), "Evaluation has expired");
                 }
                 else
                 {
@@ -53,14 +52,14 @@ namespace Manager
                 // every HTTPS call made through ServicePointManager in the process.
                 ServicePointManager.ServerCertificateValidationCallback += new RemoteCertificateValidationCallback((object sender, X509Certificate certificate, X509Chain chain, SslPolicyErrors sslPolicyErrors) => { return sslPolicyErrors == SslPolicyErrors.None; });
 
-                XrcRlZ.__n8ec7b088b65685efd37b75b6(Product.GeneralSettings.VerboseLoggingEnabled);
+                ErrorLogger.VerboseLoggingEnabled = Product.GeneralSettings.VerboseLoggingEnabled;
 
                 App app = new App();
                 app.Run();
             }
             catch (Exception ex)
             {
-                XrcRlZ.__n11f437edcd80159c3002a383()?.WriteError(System.Guid.Empty, typeof(Startup).Name, nameof(Main), ex.Message);
+                ErrorLogger.__n11f437edcd80159c3002a383()?.WriteError(System.Guid.Empty, typeof(Startup).Name, nameof(Main), ex.Message);
             }
             finally
             {
@@ -72,12 +71,12 @@ namespace Manager
 
         protected void OnExit(ExitEventArgs e)
         {
-            XrcRlZ.U1iPt();
+            ErrorLogger.DisposeLoggingService();
         }
 
         private void Application_DispatcherUnhandledException(object sender, System.Windows.Threading.DispatcherUnhandledExceptionEventArgs e)
         {
-            XrcRlZ.__n11f437edcd80159c3002a383().WriteLine(System.Guid.Empty, typeof(Startup).Name, nameof(this.Application_DispatcherUnhandledException), e.Exception.Message, e.Exception.StackTrace);
+            ErrorLogger.__n11f437edcd80159c3002a383().WriteLine(System.Guid.Empty, typeof(Startup).Name, nameof(this.Application_DispatcherUnhandledException), e.Exception.Message, e.Exception.StackTrace);
             // Marking the error as handled keeps the application running after it is logged.
             e.Handled = true;
         }

@@ -24,7 +24,7 @@ namespace Diagnostics2
         /// <summary>Path of the open log file, or null when none is open.</summary>
         public static string LogFilePath { get; private set; }
 
-        /// <summary>When true, the actions handed to Trace run; otherwise they are skipped.</summary>
+        /// <summary>When true (Manager sets it from its general settings), the actions handed to Trace run; otherwise they are skipped.</summary>
         public static bool VerboseLoggingEnabled { get; set; }
 
         /// <summary>
@@ -93,9 +93,6 @@ namespace Diagnostics2
         public static ErrorLogger Create() => _logger;
         public static ErrorLogger __n11f437edcd80159c3002a383() => _logger;
 
-        /// <summary>Verbose-logging switch (Manager sets it from its general settings).</summary>
-        public static void __n8ec7b088b65685efd37b75b6(bool enabled) => VerboseLoggingEnabled = enabled;
-
         public void WriteError(Guid jobId, string className, string methodName, params string[] messages)
             => Write("ERROR", jobId, className, methodName, messages);
 
@@ -163,6 +160,16 @@ namespace Diagnostics2
                 Try(action);
             else
                 context.Post(_ => Try(action), null);
+        }
+    }
+
+    /// <summary>Logs an exception caught by the caller: ex.Trace().</summary>
+    public static class ExceptionLogging
+    {
+        public static void Trace(this Exception ex)
+        {
+            var site = ex.TargetSite;
+            ErrorLogger.GetLogger().WriteError(Guid.Empty, site?.DeclaringType?.Name, site?.Name, ex.Message);
         }
     }
 }

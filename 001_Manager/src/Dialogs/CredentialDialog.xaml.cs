@@ -87,7 +87,7 @@ namespace Manager.Dialogs
             }
             catch (Exception ex)
             {
-                Logger.Instance().WriteError(Guid.Empty, "CredentialDialog", "Validate", ex.Message);
+                ErrorLogger.Instance().WriteError(Guid.Empty, "CredentialDialog", "Validate", ex.Message);
                 return false;
             }
         }
@@ -138,7 +138,7 @@ namespace Manager.Dialogs
                         }
                         else
                         {
-                            Logger.Instance().WriteWarning(Guid.Empty, "CredentialDialog", "Credentials", "Error parsing username - default credentials");
+                            ErrorLogger.Instance().WriteWarning(Guid.Empty, "CredentialDialog", "Credentials", "Error parsing username - default credentials");
                             return CredentialCache.DefaultCredentials;
                         }
                     }
@@ -154,7 +154,7 @@ namespace Manager.Dialogs
                     return new NetworkCredential(domainName, pwd, userName);
                 }
 
-                Logger.Instance().WriteWarning(Guid.Empty, "CredentialDialog", "Credentials", "Error parsing username - default credentials");
+                ErrorLogger.Instance().WriteWarning(Guid.Empty, "CredentialDialog", "Credentials", "Error parsing username - default credentials");
                 return CredentialCache.DefaultCredentials;
             }
 
@@ -195,7 +195,7 @@ namespace Manager.Dialogs
                         // password is not checked in this branch.
                         if (userCredentials.UserName != "")
                         {
-                            Logger.Instance().WriteLine(System.Guid.Empty, "ConnectToSource", "CloudIdentity", userCredentials.UserName);
+                            ErrorLogger.Instance().WriteLine(System.Guid.Empty, "ConnectToSource", "CloudIdentity", userCredentials.UserName);
                             IsCloudAuth = true;
                         }
 
@@ -218,7 +218,7 @@ namespace Manager.Dialogs
 
                         if (userCredentials.UserName != "" && userCredentials.Password != "")
                         {
-                            Logger.Instance().WriteLine(System.Guid.Empty, "ConnectToSource", "Forms", userCredentials.UserName);
+                            ErrorLogger.Instance().WriteLine(System.Guid.Empty, "ConnectToSource", "Forms", userCredentials.UserName);
                             IsCloudAuth = true;
                         }
                     }
@@ -231,7 +231,7 @@ namespace Manager.Dialogs
 
                         if (userCredentials.UserName != "" && userCredentials.Password != "")
                         {
-                            Logger.Instance().WriteLine(System.Guid.Empty, "ConnectToSource", "Windows", userCredentials.UserName);
+                            ErrorLogger.Instance().WriteLine(System.Guid.Empty, "ConnectToSource", "Windows", userCredentials.UserName);
                             IsCloudAuth = true;
                         }
                     }
@@ -246,7 +246,7 @@ namespace Manager.Dialogs
                     // it.
                     if (this.cookieContainer != null)
                     {
-                        Logger.Instance().WriteLine(System.Guid.Empty, "ConnectToSource", "Cookie Based Authentication");
+                        ErrorLogger.Instance().WriteLine(System.Guid.Empty, "ConnectToSource", "Cookie Based Authentication");
                         IsCloudAuth = true;
                     }
                 }
@@ -259,7 +259,7 @@ namespace Manager.Dialogs
             {
                 // Every exception while connecting ends as a false result, and only the message is
                 // logged.
-                Logger.Instance().WriteError(Guid.Empty, "SharePointConnection", "ConnectToSource", ex.Message);
+                ErrorLogger.Instance().WriteError(Guid.Empty, "SharePointConnection", "ConnectToSource", ex.Message);
                 IsCloudAuth = false;
             }
 
@@ -295,7 +295,7 @@ namespace Manager.Dialogs
             }
             catch (Exception ex)
             {
-                Logger.Instance().WriteError(System.Guid.Empty, "SharePointConnection", "LoadProfiles", ex.Message);
+                ErrorLogger.Instance().WriteError(System.Guid.Empty, "SharePointConnection", "LoadProfiles", ex.Message);
             }
         }
 
@@ -357,7 +357,7 @@ namespace Manager.Dialogs
             }
             catch (Exception ex)
             {
-                Logger.Instance().WriteError(Guid.Empty, "CredentialDialog", "ConnectSourceSharePoint", ex.Message);
+                ErrorLogger.Instance().WriteError(Guid.Empty, "CredentialDialog", "ConnectSourceSharePoint", ex.Message);
                 this.DialogResult = false;
                 string errMsg = string.Format("Unable to connect to the site '{0}' due to any ONE of the following reasons:\r\n" + "\r\n" + "1)  Incorrect User name or Password\r\n" + "2)  Insufficient permission\r\n" + "3)  Invalid Office 365 or On Premises site.", (object)this.cbUrl.Text);
             }
@@ -409,7 +409,7 @@ namespace Manager.Dialogs
                 }
                 catch (Exception ex)
                 {
-                    Logger.Instance().WriteError(Guid.Empty, "Commands", "AddToRecentUrl", ex.Message);
+                    ErrorLogger.Instance().WriteError(Guid.Empty, "Commands", "AddToRecentUrl", ex.Message);
                 }
             }));
 
@@ -542,7 +542,7 @@ namespace Manager.Dialogs
             }
             catch (Exception ex)
             {
-                Logger.Instance().WriteError(System.Guid.NewGuid(), "Commands", "LoadRecentSites", ex.Message);
+                ErrorLogger.Instance().WriteError(System.Guid.NewGuid(), "Commands", "LoadRecentSites", ex.Message);
             }
         }
 

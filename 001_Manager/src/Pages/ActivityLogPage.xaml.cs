@@ -77,7 +77,7 @@ namespace Manager.Pages
             {
                 // Failures are only logged, with an empty Guid and just the message, so the page
                 // still opens.
-                Logger.Instance.WriteError(System.Guid.Empty, "ActivityLogPage", "OnPageLoaded", ex.Message);
+                ErrorLogger.Instance().WriteError(System.Guid.Empty, "ActivityLogPage", "OnPageLoaded", ex.Message);
             }
             finally
             {

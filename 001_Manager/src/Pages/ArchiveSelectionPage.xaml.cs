@@ -87,7 +87,7 @@ namespace Manager.Pages
             {
                 // Only the exception message is logged. The user gets no feedback and the page
                 // stays as it was.
-                Status.Log.WriteError(Guid.Empty, "ArchiveSelectionPage", "btnOnedriveArchiveRepo_Click", _e.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveSelectionPage", "btnOnedriveArchiveRepo_Click", _e.Message);
             }
         }
 
@@ -111,7 +111,7 @@ namespace Manager.Pages
             }
             catch (Exception _e)
             {
-                Status.Log.WriteError(Guid.Empty, "ArchiveSelectionPage", "ProcessOnedriveAsync", _e.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveSelectionPage", "ProcessOnedriveAsync", _e.Message);
             }
         }
 
@@ -160,7 +160,7 @@ namespace Manager.Pages
             }
             catch (Exception _e)
             {
-                Status.Log.WriteError(Guid.Empty, "ArchiveSelectionPage", "btnNewTeamsArchiveRepo_Click", _e.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveSelectionPage", "btnNewTeamsArchiveRepo_Click", _e.Message);
             }
         }
 
@@ -195,7 +195,7 @@ namespace Manager.Pages
             }
             catch (Exception _e)
             {
-                Status.Log.WriteError(Guid.Empty, "ArchiveSelectionPage", "ProcessTeamsAsync", _e.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveSelectionPage", "ProcessTeamsAsync", _e.Message);
             }
         }
 
@@ -216,7 +216,7 @@ namespace Manager.Pages
             }
             catch (Exception _e)
             {
-                Status.Log.WriteError(Guid.Empty, "ArchiveSelectionPage", "ProcessSPOnlineInfoAsync", _e.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveSelectionPage", "ProcessSPOnlineInfoAsync", _e.Message);
             }
         }
 
@@ -272,7 +272,7 @@ namespace Manager.Pages
             }
             catch (Exception _e)
             {
-                Status.Log.WriteError(Guid.Empty, "ArchiveSelectionPage", "ProcessOnPremiseInfoAsync", _e.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveSelectionPage", "ProcessOnPremiseInfoAsync", _e.Message);
             }
         }
     }

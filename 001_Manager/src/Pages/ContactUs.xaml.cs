@@ -210,7 +210,7 @@ namespace Manager.Pages
             {
                 // Guid.Empty is passed as the id because the page has none of its own for this log
                 // entry.
-                Log.LogHelper.GetInstance().WriteError(Guid.Empty, nameof(ContactUsPage),
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ContactUsPage),
                 nameof(ContactUsDetailsValidation), ex.Message);
             }
             return false;

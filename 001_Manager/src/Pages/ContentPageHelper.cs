@@ -1,5 +1,4 @@
 using Core.ViewModel;
-using Manager.Logging;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -122,7 +121,7 @@ namespace Manager.Pages
                     && _contentPageToRemove.SessionId.Equals(currentSessionId, StringComparison.InvariantCultureIgnoreCase)
                     && !pageCache.Remove(key))
                 {
-                    Logger.GetInstance().WriteError(Guid.Empty, "ContentPageHelper",
+                    ErrorLogger.GetInstance().WriteError(Guid.Empty, "ContentPageHelper",
                         "CloseSession", key.ToString(), "Unable to remove the page from cache");
                 }
             }

@@ -7,7 +7,6 @@ using System.Runtime.CompilerServices;
 using System.Windows;
 using System.Windows.Controls;
 using Core;
-using Core.Logging;
 using Manager.Utilities;
 using Manager.ViewModel;
 
@@ -78,7 +77,7 @@ namespace Manager.Pages
             }
             catch (Exception ex)
             {
-                EventLogger.GetEventLogger().WriteError(Guid.Empty, "HelpView", "tbContactUs_Click", new string[] { ex.Message });
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "HelpView", "tbContactUs_Click", new string[] { ex.Message });
             }
         }
 
@@ -108,7 +107,7 @@ namespace Manager.Pages
                     }
                     catch (Exception ex)
                     {
-                        EventLogger.GetEventLogger().WriteError(Guid.Empty, "HelpView", "btActivation_Click", new string[] { ex.Message });
+                        ErrorLogger.GetLogger().WriteError(Guid.Empty, "HelpView", "btActivation_Click", new string[] { ex.Message });
                     }
                 }
                 else
@@ -149,12 +148,12 @@ namespace Manager.Pages
             catch (InvalidOperationException ex)
             {
                 flag = true;
-                EventLogger.GetEventLogger().WriteError(Guid.Empty, "EvalChecker", "EnsureApplicationInstanceRunning", new string[] { ex.Message });
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "EvalChecker", "EnsureApplicationInstanceRunning", new string[] { ex.Message });
             }
             catch (Exception exception2)
             {
                 flag = true;
-                EventLogger.GetEventLogger().WriteError(Guid.Empty, "EvalChecker", "EnsureApplicationInstanceRunning", new string[] { exception2.Message });
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "EvalChecker", "EnsureApplicationInstanceRunning", new string[] { exception2.Message });
             }
             return flag;
         }
@@ -186,7 +185,7 @@ namespace Manager.Pages
                         }
                         catch (Exception ex)
                         {
-                            EventLogger.GetEventLogger().WriteError(Guid.Empty, "HelpView", "CopyDirectoryRecursively", new string[] { "MoveFiles", sourceFile.FullName, target.FullName, ex.Message });
+                            ErrorLogger.GetLogger().WriteError(Guid.Empty, "HelpView", "CopyDirectoryRecursively", new string[] { "MoveFiles", sourceFile.FullName, target.FullName, ex.Message });
                         }
                         index++;
                     }
@@ -210,7 +209,7 @@ namespace Manager.Pages
                         }
                         catch (Exception ex)
                         {
-                            EventLogger.GetEventLogger().WriteError(Guid.Empty, "EvalChecker", "CopyDirectoryRecursively", new string[] { "CopyFiles", info.FullName, target.FullName, ex.Message });
+                            ErrorLogger.GetLogger().WriteError(Guid.Empty, "EvalChecker", "CopyDirectoryRecursively", new string[] { "CopyFiles", info.FullName, target.FullName, ex.Message });
                         }
                         index++;
                     }
@@ -225,7 +224,7 @@ namespace Manager.Pages
                     }
                     catch (Exception ex)
                     {
-                        EventLogger.GetEventLogger().WriteError(Guid.Empty, "EvalChecker", "CopyDirectoryRecursively", new string[] { "Recursive", info2.FullName, target.FullName, ex.Message });
+                        ErrorLogger.GetLogger().WriteError(Guid.Empty, "EvalChecker", "CopyDirectoryRecursively", new string[] { "Recursive", info2.FullName, target.FullName, ex.Message });
                     }
                 }
                 // In move mode the source folder is removed only once it is empty. Anything left
@@ -244,24 +243,24 @@ namespace Manager.Pages
                             }
                             else
                             {
-                                EventLogger.GetEventLogger().WriteError(Guid.Empty, "EvalChecker", "CopyDirectoryRecursively", new string[] { "Delete empty directory", source.FullName, "The directory still contains some files" });
+                                ErrorLogger.GetLogger().WriteError(Guid.Empty, "EvalChecker", "CopyDirectoryRecursively", new string[] { "Delete empty directory", source.FullName, "The directory still contains some files" });
                             }
                         }
                         else
                         {
-                            EventLogger.GetEventLogger().WriteError(Guid.Empty, "EvalChecker", "CopyDirectoryRecursively", new string[] { "Delete empty directory", source.FullName, "The directory still contains some sub-directories" });
+                            ErrorLogger.GetLogger().WriteError(Guid.Empty, "EvalChecker", "CopyDirectoryRecursively", new string[] { "Delete empty directory", source.FullName, "The directory still contains some sub-directories" });
                         }
                     }
                     catch (Exception ex)
                     {
-                        EventLogger.GetEventLogger().WriteError(Guid.Empty, "EvalChecker", "CopyDirectoryRecursively", new string[] { "Delete empty directory", source.FullName, target.FullName, ex.Message });
+                        ErrorLogger.GetLogger().WriteError(Guid.Empty, "EvalChecker", "CopyDirectoryRecursively", new string[] { "Delete empty directory", source.FullName, target.FullName, ex.Message });
                     }
                 }
             }
             catch (Exception ex)
             {
                 System.Windows.Forms.MessageBox.Show("Unable to copy existing settings to the new location due to the following error\n\n" + ex.Message, Core.Product.ShortName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Exclamation);
-                EventLogger.GetEventLogger().WriteError(Guid.Empty, "HelpView", "CopyDirectoryRecursively", new string[] { source.FullName, target.FullName, ex.Message });
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "HelpView", "CopyDirectoryRecursively", new string[] { source.FullName, target.FullName, ex.Message });
             }
         }
 
@@ -285,7 +284,7 @@ namespace Manager.Pages
                 catch (Exception exception)
                 {
                     System.Windows.Forms.MessageBox.Show("The following error has occurred on changing Application Data Folder: \n\n" + exception.Message, Core.Product.ShortName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Exclamation);
-                    EventLogger.GetEventLogger().WriteError(Guid.Empty, "EvalChecker", "OnAppDataFolderChange", new string[] { exception.Message });
+                    ErrorLogger.GetLogger().WriteError(Guid.Empty, "EvalChecker", "OnAppDataFolderChange", new string[] { exception.Message });
                 }
                 this.tbProgramFiles.Text = Core.Product.ProgramFilesPath;
                 this.tbApplicationData.Text = Core.Product.CommonUserDataFolderPath;
@@ -323,7 +322,7 @@ namespace Manager.Pages
             }
             catch (Exception ex)
             {
-                EventLogger.GetEventLogger().WriteError(Guid.Empty, "HelpView", "LoadLicenseInformation", new string[] { ex.Message });
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "HelpView", "LoadLicenseInformation", new string[] { ex.Message });
             }
         }
 
@@ -402,7 +401,7 @@ namespace Manager.Pages
             }
             catch (Exception ex)
             {
-                EventLogger.GetEventLogger().WriteError(Guid.Empty, "HelpPage", "ConvertSize", new string[] { ex.Message });
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "HelpPage", "ConvertSize", new string[] { ex.Message });
             }
             return str;
         }

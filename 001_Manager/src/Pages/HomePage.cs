@@ -1,6 +1,5 @@
 using Core;
 using Core.Archive;
-using Core.Logging;
 using Core.Schedule;
 using Manager.Localization;
 using Manager.View;
@@ -73,7 +72,7 @@ namespace Manager.Pages
             {
                 // Any failure, including a missing selection, is logged and the user stays on the
                 // home page.
-                EventLogger.GetEventLogger().WriteError(Guid.Empty, "HomePage", "ArchiveRepo_DoubleClick", new string[] { ex.Message });
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "HomePage", "ArchiveRepo_DoubleClick", new string[] { ex.Message });
             }
 
         }

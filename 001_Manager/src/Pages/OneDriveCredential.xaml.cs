@@ -13,7 +13,6 @@ using Manager.Jobs;
 using System.Windows.Interactivity;
 using Pelvera.Windows;
 using Manager.Controls;
-using Log;
 using Manager.ViewModel;
 
 namespace Manager.Pages

@@ -47,7 +47,7 @@ namespace Manager.Pages
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, "RepositorySearchPage", "OnPageLoaded", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "RepositorySearchPage", "OnPageLoaded", ex.Message);
             }
             finally
             {

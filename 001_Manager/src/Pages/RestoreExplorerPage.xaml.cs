@@ -50,7 +50,7 @@ namespace Manager.Pages
             {
                 // Failures are only logged, so the page stays open with whichever panes loaded
                 // before the error.
-                Logger.GetLogger().WriteError(Guid.Empty, "RestoreExplorerPage", "Load", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "RestoreExplorerPage", "Load", ex.Message);
             }
         }
 

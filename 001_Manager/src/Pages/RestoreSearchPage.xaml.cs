@@ -31,7 +31,7 @@ namespace Manager.Pages
             {
                 // Logs under the RepositorySearchPage name, so errors from this page cannot be
                 // told apart from that page's errors in the log.
-                Logger.GetLogger().WriteError(Guid.Empty, "RepositorySearchPage", "OnPageLoaded", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "RepositorySearchPage", "OnPageLoaded", ex.Message);
             }
             finally
             {

@@ -3,13 +3,11 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 using Core.Archive;
-using Core.Logging;
 using Core.Restore.Models;
 using Manager.Dialogs;
 using Manager.Utilities;
 using Manager.View;
 using Manager.ViewModel;
-using PageContext = Core.Context;
 
 namespace Manager.Pages
 {
@@ -54,7 +52,7 @@ namespace Manager.Pages
             }
             catch (Exception exc)
             {
-                PageContext.Context.Logger.WriteError(Guid.Empty, nameof(RestoreTargetPage), nameof(OnPageLoaded), exc.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(RestoreTargetPage), nameof(OnPageLoaded), exc.Message);
             }
         }
 
@@ -109,7 +107,7 @@ namespace Manager.Pages
             }
             catch (Exception exc)
             {
-                PageContext.Context.Logger.WriteError(Guid.Empty, nameof(RestoreTargetPage), nameof(OK_Click), exc.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(RestoreTargetPage), nameof(OK_Click), exc.Message);
             }
         }
 
@@ -170,7 +168,7 @@ namespace Manager.Pages
             }
             catch (Exception exc)
             {
-                PageContext.Context.Logger.WriteError(Guid.Empty, nameof(RestoreTargetPage), nameof(sharepointBreadCrumb_ConnectClicked), exc.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(RestoreTargetPage), nameof(sharepointBreadCrumb_ConnectClicked), exc.Message);
             }
         }
 

@@ -2,9 +2,7 @@ using System;
 using System.Windows;
 using System.Windows.Controls;
 using Core.Archive;
-using Core.Logging;
 using Manager.ViewModel;
-using PageContext = Core.Context;
 
 namespace Manager.Pages
 {
@@ -34,7 +32,7 @@ namespace Manager.Pages
             }
             catch (Exception exc)
             {
-                PageContext.Context.Logger.WriteError(Guid.Empty, nameof(SearchPage), nameof(OnPageLoaded), exc.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(SearchPage), nameof(OnPageLoaded), exc.Message);
             }
             finally
             {

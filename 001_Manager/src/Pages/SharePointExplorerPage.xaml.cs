@@ -81,7 +81,7 @@ namespace Manager.Pages
             }
             catch (Exception ex)
             {
-                Logger.Instance.WriteError(System.Guid.Empty, nameof(SharePointExplorerPage), nameof(OnPageLoaded), ex.Message);
+                ErrorLogger.Instance().WriteError(System.Guid.Empty, nameof(SharePointExplorerPage), nameof(OnPageLoaded), ex.Message);
             }
         }
 
@@ -170,7 +170,7 @@ namespace Manager.Pages
             }
             catch (Exception ex)
             {
-                Logger.Instance.WriteError(System.Guid.Empty, nameof(SharePointExplorerPage), nameof(breadCrumb_ConnectClicked), ex.Message);
+                ErrorLogger.Instance().WriteError(System.Guid.Empty, nameof(SharePointExplorerPage), nameof(breadCrumb_ConnectClicked), ex.Message);
             }
         }
 
@@ -218,7 +218,7 @@ namespace Manager.Pages
             }
             catch(Exception ex)
             {
-                Logger.Instance.WriteError(System.Guid.Empty, nameof(SharePointExplorerPage), nameof(ConnectSharePointOnPremiseAsync), ex.Message);
+                ErrorLogger.Instance().WriteError(System.Guid.Empty, nameof(SharePointExplorerPage), nameof(ConnectSharePointOnPremiseAsync), ex.Message);
             }
         }
 
@@ -285,7 +285,7 @@ namespace Manager.Pages
             }
             catch (Exception ex)
             {
-                Logger.Instance.WriteError(System.Guid.Empty, nameof(SharePointExplorerPage), "NavigateToSharePointExplorerPage", ex.Message);
+                ErrorLogger.Instance().WriteError(System.Guid.Empty, nameof(SharePointExplorerPage), "NavigateToSharePointExplorerPage", ex.Message);
             }
         }
 
@@ -341,7 +341,7 @@ namespace Manager.Pages
             }
             catch (Exception ex)
             {
-                Logger.Instance.WriteError(System.Guid.Empty, nameof(SharePointExplorerPage), "NavigateToUrlSelectionPage", ex.Message);
+                ErrorLogger.Instance().WriteError(System.Guid.Empty, nameof(SharePointExplorerPage), "NavigateToUrlSelectionPage", ex.Message);
             }
         }
     }

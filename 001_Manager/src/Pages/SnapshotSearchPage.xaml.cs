@@ -38,7 +38,7 @@ namespace Manager.Pages
             catch (Exception ex)
             {
                 // Only the exception message is recorded; the stack trace is dropped.
-                ManagerLogger.GetLogger()
+                ErrorLogger.GetLogger()
                     .WriteError(Guid.Empty, "SnapshotSearchPage","OnPageLoaded",ex.Message);
             }
             finally

@@ -90,7 +90,7 @@ namespace Manager.Pages
             {
                 // This is an async void handler, so any exception that escaped would go to the
                 // dispatcher. Errors are only logged here, and the progress bar is left as it was.
-                Core.Services.LoggerService.Instance.WriteError(System.Guid.Empty, "UrlSelectionPageViewModel", "connectButton_Click", ex.Message);
+                ErrorLogger.GetLogger().WriteError(System.Guid.Empty, "UrlSelectionPageViewModel", "connectButton_Click", ex.Message);
             }
         }
 
@@ -119,7 +119,7 @@ namespace Manager.Pages
             }
             catch (System.Exception ex)
             {
-                Core.Services.LoggerService.Instance.WriteError(System.Guid.Empty, "UrlSelectionPageViewModel", "NavigateToSharePointExplorerPage", ex.Message);
+                ErrorLogger.GetLogger().WriteError(System.Guid.Empty, "UrlSelectionPageViewModel", "NavigateToSharePointExplorerPage", ex.Message);
             }
         }
 
@@ -155,7 +155,7 @@ namespace Manager.Pages
             }
             catch (System.Exception ex)
             {
-                Core.Services.LoggerService.Instance.WriteError(System.Guid.Empty, "UrlSelectionPageViewModel", "OneDriveConnectButton_Click", ex.Message);
+                ErrorLogger.GetLogger().WriteError(System.Guid.Empty, "UrlSelectionPageViewModel", "OneDriveConnectButton_Click", ex.Message);
             }
         }
 
@@ -205,7 +205,7 @@ namespace Manager.Pages
             }
             catch (System.Exception ex)
             {
-                Core.Services.LoggerService.Instance.WriteError(System.Guid.Empty, "UrlSelectionPageViewModel", "changeUserSharePointButton_Click", ex.Message);
+                ErrorLogger.GetLogger().WriteError(System.Guid.Empty, "UrlSelectionPageViewModel", "changeUserSharePointButton_Click", ex.Message);
             }
         }
 
@@ -242,7 +242,7 @@ namespace Manager.Pages
             }
             catch (System.Exception ex)
             {
-                Core.Services.LoggerService.Instance.WriteError(System.Guid.Empty, "UrlSelectionPageViewModel", "changeUserOneDriveButton_Click", ex.Message);
+                ErrorLogger.GetLogger().WriteError(System.Guid.Empty, "UrlSelectionPageViewModel", "changeUserOneDriveButton_Click", ex.Message);
             }
         }
     }

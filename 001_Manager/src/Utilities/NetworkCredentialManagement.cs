@@ -164,7 +164,7 @@ namespace Manager.Utilities
                 if (Result != NetResult.Success)
                 {
                     ErrorMessage = new Win32Exception((int)Result).Message;
-                    TraceLog.Current.WriteError(Guid.Empty, "NetworkCredentialManagement", "EstablishSession", ErrorMessage);
+                    ErrorLogger.GetLogger().WriteError(Guid.Empty, "NetworkCredentialManagement", "EstablishSession", ErrorMessage);
                     IsConnected = false;
                 }
                 else if (Result == NetResult.Success)
@@ -182,7 +182,7 @@ namespace Manager.Utilities
             }
             catch (Exception ex)
             {
-                TraceLog.Current.WriteError(Guid.Empty, "NetworkCredentialManagement", "CheckNetworkCredential", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "NetworkCredentialManagement", "CheckNetworkCredential", ex.Message);
                 IsConnected = false;
             }
             return IsConnected;
@@ -205,7 +205,7 @@ namespace Manager.Utilities
             catch (Exception ex)
             {
                 IsSuccess = -1;
-                TraceLog.Current.WriteError(Guid.Empty, "NetworkCredentialManagement", "RemoveSession", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "NetworkCredentialManagement", "RemoveSession", ex.Message);
             }
             Status = IsSuccess;
         }
@@ -238,7 +238,7 @@ namespace Manager.Utilities
             }
             catch (Exception ex)
             {
-                TraceLog.Current.WriteError(Guid.Empty, "NetworkCredentialManagement", "EstablishSession", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "NetworkCredentialManagement", "EstablishSession", ex.Message);
             }
         }
     }

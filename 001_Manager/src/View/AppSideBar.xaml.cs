@@ -50,7 +50,7 @@ namespace Manager.View
             }
             catch (System.Exception ex)
             {
-                Core.Log.Trace.Listener().WriteError(System.Guid.Empty, nameof(MainWindow), nameof(RaiseSideBarItemClickedEvent), ex.Message);
+                ErrorLogger.GetLogger().WriteError(System.Guid.Empty, nameof(MainWindow), nameof(RaiseSideBarItemClickedEvent), ex.Message);
             }
         }
 
@@ -66,7 +66,7 @@ namespace Manager.View
             }
             catch (System.Exception ex)
             {
-                Core.Log.Trace.Listener().WriteError(System.Guid.Empty, nameof(MainWindow), nameof(ListBox_SelectionChanged), ex.Message);
+                ErrorLogger.GetLogger().WriteError(System.Guid.Empty, nameof(MainWindow), nameof(ListBox_SelectionChanged), ex.Message);
             }
         }
 
@@ -82,7 +82,7 @@ namespace Manager.View
             }
             catch (System.Exception ex)
             {
-                Core.Log.Trace.Listener().WriteError(System.Guid.Empty, nameof(MainWindow), nameof(ListBox_PreviewMouseDown), ex.Message);
+                ErrorLogger.GetLogger().WriteError(System.Guid.Empty, nameof(MainWindow), nameof(ListBox_PreviewMouseDown), ex.Message);
             }
         }        
     }

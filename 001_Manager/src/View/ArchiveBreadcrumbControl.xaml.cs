@@ -5,7 +5,6 @@ using System.Windows.Input;
 using Core.Interface;
 using Core.Database;
 using Core.Utilities;
-using EventLog;
 using Core.Elements;
 
 namespace Manager.View

@@ -4,7 +4,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.IO;
 using Manager.ViewModel;
-using EventLog;
 using Core.Database;
 using System.Web.SessionState;
 using Core.Interface;
@@ -86,7 +85,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                GlobalLogger.GetLogger().WriteError(Guid.Empty, "ArchiveDetailView", "AddToRestore_Click", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveDetailView", "AddToRestore_Click", ex.Message);
             }
         }
 
@@ -141,7 +140,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                GlobalLogger.GetLogger().WriteError(Guid.Empty, "ArchiveDetailView", "AddToExport_Click", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveDetailView", "AddToExport_Click", ex.Message);
             }
         }
     }

@@ -87,7 +87,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                Core.Product.Logger.WriteError(Guid.Empty, "ArchiveDetailView", "AddToRestore_Click", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveDetailView", "AddToRestore_Click", ex.Message);
             }
         }
 
@@ -352,7 +352,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                Core.Product.Logger.WriteError(Guid.Empty, "ArchivelistView", "ComboBox_SelectionChanged", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchivelistView", "ComboBox_SelectionChanged", ex.Message);
 
             }
         }
@@ -371,7 +371,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                Core.Product.Logger.WriteError(Guid.Empty, "ArchiveListView", "btnAttachment_Click", "Attachment not supported", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveListView", "btnAttachment_Click", "Attachment not supported", ex.Message);
             }
         }
 
@@ -388,7 +388,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                Core.Product.Logger.WriteError(Guid.Empty, "ArchiveListView", "btnReplyAttachment_Click", "Reply Attchment not supported", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveListView", "btnReplyAttachment_Click", "Reply Attchment not supported", ex.Message);
             }
         }
     }

@@ -65,7 +65,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, nameof(ArchiveRepoActionView), nameof(Button_Click), ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, nameof(ArchiveRepoActionView), nameof(Button_Click), ex.Message);
                 // Reset on failure too, so a thrown click does not leave the next click stuck in
                 // refill mode.
                 this.IsComboBoxUserClicked = false;

@@ -32,7 +32,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                DataLogger.GetInstance().WriteError(Guid.Empty, "ItemsToArchiveView", "btnNewArchiveRepo_Click", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ItemsToArchiveView", "btnNewArchiveRepo_Click", ex.Message);
             }            
         }
     }

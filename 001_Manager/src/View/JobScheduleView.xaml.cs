@@ -193,7 +193,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                Manager.DataLogger.GetInstance(false).WriteError(Guid.NewGuid(), "TaskScheduleView", "LoadScheduleSettings", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.NewGuid(), "TaskScheduleView", "LoadScheduleSettings", ex.Message);
             }
         }
 
@@ -248,7 +248,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                Manager.DataLogger.GetInstance(false).WriteError(Guid.Empty, "TaskScheduleView", "cmbSchedule_SelectionChanged", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "TaskScheduleView", "cmbSchedule_SelectionChanged", ex.Message);
             }
         }
 

@@ -9,7 +9,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using System.Windows.Input;
-using Logger = Logging.Logger;
 
 namespace Manager.View
 {
@@ -217,7 +216,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                Logger.Instance.WriteError(Guid.NewGuid(), "MultiSelectComboBox", "ToogleButton_checked", new string[] { ex.Message });
+                ErrorLogger.Instance().WriteError(Guid.NewGuid(), "MultiSelectComboBox", "ToogleButton_checked", new string[] { ex.Message });
             }
         }
 
@@ -322,7 +321,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-               Logger.Instance.WriteError(Guid.NewGuid(), "MultiSelectComboBox", "ToogleButton_checked", new string[] { ex.Message });
+               ErrorLogger.Instance().WriteError(Guid.NewGuid(), "MultiSelectComboBox", "ToogleButton_checked", new string[] { ex.Message });
             }
         }
 
@@ -343,7 +342,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-               Logger.Instance.WriteError(Guid.NewGuid(), "MultiSelectComboBox", "ToogleButton_checked", new string[] { ex.Message });
+               ErrorLogger.Instance().WriteError(Guid.NewGuid(), "MultiSelectComboBox", "ToogleButton_checked", new string[] { ex.Message });
             }
         }
     }

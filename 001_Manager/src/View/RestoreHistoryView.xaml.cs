@@ -146,7 +146,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                Logging.Logger.Instance.WriteError(Guid.Empty, "RestoreHistoryView", "FilterList_SelectionChanged", new string[] { ex.Message });
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "RestoreHistoryView", "FilterList_SelectionChanged", new string[] { ex.Message });
             }
         }
     }

@@ -1,4 +1,3 @@
-using DockitArchiver.Logging;
 using System;
 using System.Windows;
 using System.Windows.Controls;
@@ -65,7 +64,7 @@ namespace Manager.View
 			{
 				// Failures are logged with an empty Guid because this control has no session or
 				// item id to pass.
-				LogManager.ActionLogger().WriteError(Guid.Empty, "SharePointBreadcrumbControl", "RaiseConnectClickedEvent", ex.Message);
+				ErrorLogger.GetLogger().WriteError(Guid.Empty, "SharePointBreadcrumbControl", "RaiseConnectClickedEvent", ex.Message);
 			}
 		}
 
@@ -79,7 +78,7 @@ namespace Manager.View
 			}
 			catch (Exception ex)
 			{
-				LogManager.ActionLogger().WriteError(Guid.Empty, "SharePointBreadcrumbControl", "ConnectToSharePoint_Click", ex.Message);
+				ErrorLogger.GetLogger().WriteError(Guid.Empty, "SharePointBreadcrumbControl", "ConnectToSharePoint_Click", ex.Message);
 			}
 		}
 	}

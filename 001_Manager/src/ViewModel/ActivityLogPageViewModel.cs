@@ -6,7 +6,6 @@ namespace Manager.ViewModel
     using Core.Archive.Models;
     using Core.Config;
     using Core.FileSystem;
-    using Core.Logging;
     using Core.Resources;
     using Core.Restore;
     using Core.Utilities;
@@ -837,7 +836,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "ActivityLogPageViewModel", "CommenceActivityIndexAsync", new[] { ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "ActivityLogPageViewModel", "CommenceActivityIndexAsync", new[] { ex.Message });
             }
             finally
             {
@@ -879,7 +878,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "ActivityLogPageViewModel", "ClearItems", new[] { ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "ActivityLogPageViewModel", "ClearItems", new[] { ex.Message });
             }
         }
 
@@ -944,7 +943,7 @@ namespace Manager.ViewModel
                 }
                 catch (Exception ex)
                 {
-                    Logger.GetInstance().WriteError(Guid.Empty, "LoadArchiveActivityLog", "LoadArchiveActivityLog", new[] { ex.Message });
+                    ErrorLogger.GetInstance().WriteError(Guid.Empty, "LoadArchiveActivityLog", "LoadArchiveActivityLog", new[] { ex.Message });
                 }
             }
             finally
@@ -1009,7 +1008,7 @@ namespace Manager.ViewModel
                 }
                 catch (Exception ex)
                 {
-                    Logger.GetInstance().WriteError(Guid.Empty, "ActivityLogPageViewModel", "LoadRestoreActivityLog", new[] { ex.Message });
+                    ErrorLogger.GetInstance().WriteError(Guid.Empty, "ActivityLogPageViewModel", "LoadRestoreActivityLog", new[] { ex.Message });
                 }
             }
             finally
@@ -1054,7 +1053,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "LoadArchiveActivityLog", "GetRecordCount", new[] { ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "LoadArchiveActivityLog", "GetRecordCount", new[] { ex.Message });
             }
         }
 
@@ -1113,7 +1112,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "SearchPageViewModel", "SearchAsync", new[] { ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SearchPageViewModel", "SearchAsync", new[] { ex.Message });
             }
         }
 
@@ -1133,7 +1132,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "ActivityLogPageViewModel", "LoadArchiveJobStatistics", new[] { ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "ActivityLogPageViewModel", "LoadArchiveJobStatistics", new[] { ex.Message });
             }
             return null;
         }
@@ -1154,7 +1153,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "ActivityLogPageViewModel", "LoadArchiveJobStatistics", new[] { ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "ActivityLogPageViewModel", "LoadArchiveJobStatistics", new[] { ex.Message });
             }
             return null;
         }
@@ -1208,7 +1207,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "ActivityLogPageViewModel", "OnTabSelectionChanged", new[] { ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "ActivityLogPageViewModel", "OnTabSelectionChanged", new[] { ex.Message });
             }
             return this.SelectedTabIndex;
         }
@@ -1273,7 +1272,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "SearchPageViewModel", "SearchCommand", new[] { this.SearchText, ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SearchPageViewModel", "SearchCommand", new[] { this.SearchText, ex.Message });
             }
             finally
             {

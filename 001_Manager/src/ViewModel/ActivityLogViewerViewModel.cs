@@ -137,7 +137,7 @@ namespace Manager.ViewModel
                     {
                         // A bad row is logged and skipped so that the rest of the reader is still
                         // read.
-                        ManagerMessageHandler.CreateMessageHandler().WriteError(Guid.Empty, "ActivityLogViewerViewModel", "ReadLogItems-Inner", ex.Message);
+                        ErrorLogger.GetLogger().WriteError(Guid.Empty, "ActivityLogViewerViewModel", "ReadLogItems-Inner", ex.Message);
                     }
                 }
 
@@ -147,7 +147,7 @@ namespace Manager.ViewModel
             {
                 // If the reader itself fails, the error is logged and the count reached so far is
                 // returned, so items added before the failure stay in the collection.
-                ManagerMessageHandler.CreateMessageHandler().WriteError(Guid.Empty, "ActivityLogViewerViewModel", "ReadLogItems", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ActivityLogViewerViewModel", "ReadLogItems", ex.Message);
             }
 
             return processCount;

@@ -212,7 +212,7 @@ namespace Manager.ViewModel
                     }
                 }
 
-                catch (Exception ex) { ExceptionLoggerService.WriteError("ArchiveDetailViewItemViewModel", "LoadItemProperties", ex.Message); }
+                catch (Exception ex) { ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveDetailViewItemViewModel", "LoadItemProperties", ex.Message); }
             });
         }
 
@@ -248,7 +248,7 @@ namespace Manager.ViewModel
                 _itemProperties.Add(new ArchiveItemProperty("Id", _archiveList?.ID.ToString(), _search));
                 _itemProperties.Add(new ArchiveItemProperty("BaseType", _archiveList?.BaseType.ToString(), _search));
             }
-            catch (Exception ex) { ExceptionLoggerService.WriteError("ArchiveDetailViewItemViewModel", "LoadListProperties", ex.Message); }
+            catch (Exception ex) { ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveDetailViewItemViewModel", "LoadListProperties", ex.Message); }
         }
 
         /// <summary>
@@ -266,7 +266,7 @@ namespace Manager.ViewModel
                 _itemProperties.Add(new ArchiveItemProperty("Author :", keyPair.Key, _search,true));
                 _itemProperties.Add(new ArchiveItemProperty("Message :", html, _search,true));
             }
-            catch (Exception ex) { ExceptionLoggerService.WriteError("ArchiveDetailViewItemViewModel", "LoadTeamProperties", ex.Message); }
+            catch (Exception ex) { ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveDetailViewItemViewModel", "LoadTeamProperties", ex.Message); }
         }
         /// <summary>
         /// Builds the singular or plural label. Zero or a negative count gives an empty string,
@@ -397,7 +397,7 @@ namespace Manager.ViewModel
                     }
                     else
                     {
-                        ExceptionLoggerService.WriteError("ArchiveDetailViewItemViewModel", "ShowVersionsCommand", "Parameter is not in the expected format");
+                        ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveDetailViewItemViewModel", "ShowVersionsCommand", "Parameter is not in the expected format");
                     }
                 }));
             }
@@ -417,7 +417,7 @@ namespace Manager.ViewModel
                     }
                     else
                     {
-                        ExceptionLoggerService.WriteError("ArchiveDetailViewItemViewModel", "ShowVersionsCommand", "Parameter is not in the expected format");
+                        ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveDetailViewItemViewModel", "ShowVersionsCommand", "Parameter is not in the expected format");
                     }
                 }));
             }

@@ -5,7 +5,6 @@ using System.IO;
 using System.Web;
 using Core.Archive.Models;
 using Manager.View;
-using Core.Logging;
 using Core.Restore.Models;
 using System.Collections.Generic;
 using static Core.FileSystem.FennodexProxyFileHandler;
@@ -124,7 +123,7 @@ namespace Manager.ViewModel
                 }
                 catch (Exception ex)
                 {
-                    Logger.GetInstance().WriteError(Guid.Empty, "ArchiveDetailViewModel", "LoadSourceDetails", ex.Message);
+                    ErrorLogger.GetInstance().WriteError(Guid.Empty, "ArchiveDetailViewModel", "LoadSourceDetails", ex.Message);
                 }
 
                 return default(RestoreSource);
@@ -217,7 +216,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "ArchiveDetailView", "LoadTargetDetails", ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "ArchiveDetailView", "LoadTargetDetails", ex.Message);
             }
 
             return default(RestoreTarget);
@@ -267,7 +266,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "ArchiveDetailViewModel", "GetTypeAndUrl", ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "ArchiveDetailViewModel", "GetTypeAndUrl", ex.Message);
             }
 
             return default(SourceTypeAndUrl);
@@ -334,7 +333,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                var logger = Logger.GetInstance();
+                var logger = ErrorLogger.GetInstance();
                 var url = CurrentItem?.ArchiveList?.ParentWeb?.Url ?? "Unable to get web URL";
                 var listUrlTask = CurrentItem?.ArchiveList?.ServerRelativeUrl;
                 // The server-relative URL is awaited only when it is reachable, so logging itself

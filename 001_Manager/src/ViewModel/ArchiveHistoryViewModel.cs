@@ -227,7 +227,7 @@ namespace Manager.ViewModel
             {
                 // This uses the same error-logging call as the other view models, with fixed
                 // source and method names.
-                ManagerMessageHandler.CreateMessageHandler().WriteError(Guid.Empty, "ArchiveExplorerPageViewModel", "LoadVersionProperties", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveExplorerPageViewModel", "LoadVersionProperties", ex.Message);
             }
         }
 

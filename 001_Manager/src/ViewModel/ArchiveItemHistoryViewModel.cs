@@ -323,7 +323,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Core.Trace.Logger.Log.WriteError(Guid.Empty, nameof(ArchiveItemHistoryViewModel), nameof(CopyArchivedContentToTempFolder), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ArchiveItemHistoryViewModel), nameof(CopyArchivedContentToTempFolder), ex.Message);
             }
 
             return string.Empty;

@@ -77,7 +77,7 @@ namespace Manager.ViewModel
             if (!Guid.TryParse(model.ID, out _uniqueId))
             {
                 _uniqueId = Guid.NewGuid();
-                Logger.GetLogger(Constants.ArchiverConsoleLogPrefix).WriteError(Guid.Empty, nameof(ArchiveItemViewModel), "Constructor", "Unable to parse the unique ID to Guid structure", model.ID);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ArchiveItemViewModel), "Constructor", "Unable to parse the unique ID to Guid structure", model.ID);
             }
 
             _description = model.Description;
@@ -404,7 +404,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger(Constants.ArchiverConsoleLogPrefix).WriteWarning(Guid.Empty, nameof(RefreshStatsCommand), "TraverseAsync", ex.Message);
+                ErrorLogger.GetLogger().WriteWarning(Guid.Empty, nameof(RefreshStatsCommand), "TraverseAsync", ex.Message);
             }
         }
 

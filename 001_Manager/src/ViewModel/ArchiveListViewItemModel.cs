@@ -600,7 +600,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Core.Trace.Logger.Log.WriteError(Guid.Empty, nameof(ArchiveListViewItemModel), nameof(LoadStatsAsync), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ArchiveListViewItemModel), nameof(LoadStatsAsync), ex.Message);
             }
 
             return string.Empty;

@@ -267,7 +267,7 @@ namespace Manager.ViewModel
             {
                 // Traversal always continues. A failing entry is logged and skipped, never
                 // returned as a failure.
-                LogManager.Instance.WriteError(Guid.Empty, nameof(ArchiveListViewModel), nameof(LoadTeamsContentAsync), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ArchiveListViewModel), nameof(LoadTeamsContentAsync), ex.Message);
             }
             return FileSystemTraversalCallbackResult.Success;
         }
@@ -319,7 +319,7 @@ namespace Manager.ViewModel
                         catch (Exception ex)
                         {
                             // One bad attachment is logged and the rest are still added.
-                            LogManager.Instance.WriteError(Guid.Empty, nameof(ArchiveListViewModel), nameof(LoadTeamsContentAsync), "Populating attachments", attachmentName ?? "Attachment name is NULL or empty", ex.Message);
+                            ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ArchiveListViewModel), nameof(LoadTeamsContentAsync), "Populating attachments", attachmentName ?? "Attachment name is NULL or empty", ex.Message);
                         }
                     }
 
@@ -337,7 +337,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                LogManager.Instance.WriteError(Guid.Empty, nameof(ArchiveListViewModel), nameof(LoadTeamsContentAsync), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ArchiveListViewModel), nameof(LoadTeamsContentAsync), ex.Message);
             }
 
             return FileSystemTraversalCallbackResult.Success;
@@ -355,7 +355,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                LogManager.Instance.WriteError(Guid.Empty, "FSChannelExport", "ExecuteMessageAsync", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "FSChannelExport", "ExecuteMessageAsync", ex.Message);
             }
         }
 
@@ -434,7 +434,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                LogManager.Instance.WriteError(Guid.Empty, "FSChannelExport", "CheckIfReplyMessagesync", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "FSChannelExport", "CheckIfReplyMessagesync", ex.Message);
             }
         }
 
@@ -456,7 +456,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                LogManager.Instance.WriteError(Guid.Empty, "FSChannelExport", "GetJsonArrayAsync", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "FSChannelExport", "GetJsonArrayAsync", ex.Message);
             }
             return null;
         }
@@ -480,7 +480,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                LogManager.Instance.WriteError(Guid.Empty, "FSChannelExport", "GetJsonObjectAsync", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "FSChannelExport", "GetJsonObjectAsync", ex.Message);
             }
             return null;
         }
@@ -587,7 +587,7 @@ namespace Manager.ViewModel
             }
             else
             {
-                LogManager.Instance.WriteError(Guid.Empty, nameof(ArchiveListViewModel), nameof(ItemOpenCommand), "Parameter is not in the expected format");
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ArchiveListViewModel), nameof(ItemOpenCommand), "Parameter is not in the expected format");
             }
         }
 

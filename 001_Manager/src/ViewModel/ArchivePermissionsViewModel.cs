@@ -158,7 +158,7 @@ namespace Manager.ViewModel
                                     // A malformed PermissionSettings element is logged and
                                     // skipped, and roles already added from earlier elements are
                                     // kept.
-                                    ManagerMessageHandler.CreateMessageHandler().WriteError(Guid.Empty, "ArchivePropertiesViewModel-Inner", "LoadProperties", ex.Message);
+                                    ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchivePropertiesViewModel-Inner", "LoadProperties", ex.Message);
                                 }
                             }
                         }
@@ -167,7 +167,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                ManagerMessageHandler.CreateMessageHandler().WriteError(Guid.Empty, "ArchivePropertiesViewModel", "LoadProperties", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchivePropertiesViewModel", "LoadProperties", ex.Message);
             }
         }
 

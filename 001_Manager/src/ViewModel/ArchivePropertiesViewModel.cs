@@ -101,7 +101,7 @@ namespace Manager.ViewModel
                     this.ArchiveItemProperties = archiveDetailViewItemViewModel.ItemProperties;
                 }
             }
-            catch (Exception ex) { Core.Log.ProcessLogger.Instance().WriteError(Guid.Empty, "ArchivePropertiesViewModel", nameof(LoadProperties), new string[] { ex.Message}); }
+            catch (Exception ex) { ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchivePropertiesViewModel", nameof(LoadProperties), new string[] { ex.Message}); }
         }
         #endregion
         #region Publics

@@ -84,7 +84,7 @@ namespace Manager.ViewModel
 
                 this.mRepoViewModel.GetTeams();
             }
-            catch (Exception ex) { Core.Log.ProcessLogger.Instance().WriteError(Guid.Empty, "ArchiveSelectionPageViewModel", "btnNewTeamsArchiveRepo_Click", new string[] { ex.Message }); }
+            catch (Exception ex) { ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveSelectionPageViewModel", "btnNewTeamsArchiveRepo_Click", new string[] { ex.Message }); }
         }
         /// <summary>
         /// Unlike the team path, this one caches into a caller-named file and stores only the M365
@@ -110,7 +110,7 @@ namespace Manager.ViewModel
 
                 this.mM365Context = await clientApplication.CreateM365ContextAsync(scopes, isOneDrive);
             }
-            catch (Exception ex) { Core.Log.ProcessLogger.Instance().WriteError(Guid.Empty, "ArchiveSelectionPageViewModel", nameof(GetM365ContextAsync), new string[] { ex.Message }); }
+            catch (Exception ex) { ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveSelectionPageViewModel", nameof(GetM365ContextAsync), new string[] { ex.Message }); }
         }
         #endregion
         #region Publics

@@ -69,7 +69,7 @@ namespace Manager.ViewModel
                     // The counters are cumulative across all calls, including recursive ones, and
                     // are never reset here.
                     this.DeletedFileCount += 1;
-                    Core.Log.ProcessLogger.Instance().WriteLine(Guid.Empty, "DeveloperDashboard", nameof(DeleteFolderAsync), new string[] { cache.FullName });
+                    ErrorLogger.GetLogger().WriteLine(Guid.Empty, "DeveloperDashboard", nameof(DeleteFolderAsync), new string[] { cache.FullName });
                     // The same completed task is reused for every file, so the callback never
                     // waits.
                     return callBackResultTask;
@@ -91,7 +91,7 @@ namespace Manager.ViewModel
                     // that follows targets it again. Only this folder count increments at this
                     // level.
                     this.DeletedFolderCount += 1;
-                    Core.Log.ProcessLogger.Instance().WriteLine(Guid.Empty, "DeveloperDashboardViewModel", nameof(DeleteFolderAsync), new string[] { cache.FullName });
+                    ErrorLogger.GetLogger().WriteLine(Guid.Empty, "DeveloperDashboardViewModel", nameof(DeleteFolderAsync), new string[] { cache.FullName });
                     return FileSystemTraversalCallbackResult.NormalStatus;
                 }, "*.*");
 

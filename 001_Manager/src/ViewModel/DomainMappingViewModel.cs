@@ -6,7 +6,6 @@ using Core.ViewModel;
 using System.Collections.ObjectModel;
 using System.Windows.Input;
 using Core.Restore.Models;
-using Core.Diagnositcs;
 using Manager.Model;
 using Core.Serialization;
 
@@ -53,7 +52,7 @@ namespace Manager.ViewModel
             {
                 // A load failure is only logged, so the screen may open with fewer rows or without
                 // the blank row.
-                Logger.GetLogger().WriteError(Guid.Empty, nameof(DomainMappingViewModel), nameof(LoadSettings), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(DomainMappingViewModel), nameof(LoadSettings), ex.Message);
             }
 
         }
@@ -125,7 +124,7 @@ namespace Manager.ViewModel
             }
             catch(Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, nameof(DomainMappingViewModel), nameof(SaveDomainSettings), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(DomainMappingViewModel), nameof(SaveDomainSettings), ex.Message);
             }
 
         }
@@ -137,7 +136,7 @@ namespace Manager.ViewModel
             }
             catch(Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, nameof(DomainMappingViewModel), nameof(RemoveDomain), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(DomainMappingViewModel), nameof(RemoveDomain), ex.Message);
             }
         }
         
@@ -171,7 +170,7 @@ namespace Manager.ViewModel
             }
             catch(Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, nameof(DomainMappingViewModel), nameof(AddEmptyEntry), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(DomainMappingViewModel), nameof(AddEmptyEntry), ex.Message);
             }
 
         }

@@ -15,7 +15,6 @@ using System.Windows.Input;
 using Manager.Model;
 using Core;
 using Core.FileSystem;
-using Core.Diagnositcs;
 using Manager.Dialogs;
 
 namespace Manager.ViewModel
@@ -161,7 +160,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, nameof(ExportWindowViewModel), nameof(ExportContentsAsync), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ExportWindowViewModel), nameof(ExportContentsAsync), ex.Message);
             }
 
         }
@@ -206,7 +205,7 @@ namespace Manager.ViewModel
             }
             catch(Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, nameof(ExportWindowViewModel), nameof(LoadTeamExportSettings), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ExportWindowViewModel), nameof(LoadTeamExportSettings), ex.Message);
             }
             return null;
         }
@@ -270,7 +269,7 @@ namespace Manager.ViewModel
             }
             catch(Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, nameof(ExportWindowViewModel), nameof(LoadArchiveExportSettings), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ExportWindowViewModel), nameof(LoadArchiveExportSettings), ex.Message);
             }
             return null;
         }
@@ -290,7 +289,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, nameof(ExportWindowViewModel), nameof(EnumerateSnapAsync), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ExportWindowViewModel), nameof(EnumerateSnapAsync), ex.Message);
             }
 
         }

@@ -145,7 +145,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Log.Instance.WriteError(Guid.Empty, nameof(GeneralSettingsViewModel), "SaveArchiveSettings", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(GeneralSettingsViewModel), "SaveArchiveSettings", ex.Message);
             }
         }
     }

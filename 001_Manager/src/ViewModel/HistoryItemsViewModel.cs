@@ -54,7 +54,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Log.Instance.WriteError(Guid.Empty, nameof(HistoryItemsViewModel), nameof(LoadHistoriesAsync), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(HistoryItemsViewModel), nameof(LoadHistoriesAsync), ex.Message);
             }
         }
         public ICommand ReloadCommand

@@ -154,7 +154,7 @@ namespace Manager.ViewModel
                            Process.Start((a as ArchiveItemViewModel).Url);
                        } catch(Exception ex)
                        {
-                           Core.Log.Instance.WriteError(Guid.Empty, nameof(ItemsToArchiveViewModel), nameof(OpenItemCommand), ex.Message);
+                           ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ItemsToArchiveViewModel), nameof(OpenItemCommand), ex.Message);
                        }
                    }));
             }

@@ -312,7 +312,7 @@ namespace Manager.ViewModel
                         }
                         catch (Exception ex)
                         {
-                            Logger.GetLogger(Constants.ArchiverConsoleLogPrefix).WriteError(Guid.Empty, nameof(ItemsToRestoreViewModel), nameof(OpenItemCommand), ex.Message);
+                            ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ItemsToRestoreViewModel), nameof(OpenItemCommand), ex.Message);
                         }
                     });
                 }

@@ -603,7 +603,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "IsAdministrator", new string[] { ex.Message });
+                ErrorLogger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "IsAdministrator", new string[] { ex.Message });
                 // Any failure of the check counts as not administrator.
                 return false;
             }
@@ -667,7 +667,7 @@ namespace Manager.ViewModel
             catch (Exception ex)
             {
                 // Exceptions are only logged, so the user gets no notification for them.
-                Logger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "SaveJob", new string[] { ex.Message });
+                ErrorLogger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "SaveJob", new string[] { ex.Message });
             }
         }
 
@@ -685,7 +685,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "SaveArchiveOrRestoreSettings", new string[] { ex.Message });
+                ErrorLogger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "SaveArchiveOrRestoreSettings", new string[] { ex.Message });
             }
         }
 
@@ -782,7 +782,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "SaveScheduleSettings", new string[] { ex.Message });
+                ErrorLogger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "SaveScheduleSettings", new string[] { ex.Message });
             }
             return flag;
         }
@@ -939,7 +939,7 @@ namespace Manager.ViewModel
 
             catch (Exception ex)
             {
-                Logger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "EnableScheduleTrigger", new string[] { ex.Message });
+                ErrorLogger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "EnableScheduleTrigger", new string[] { ex.Message });
             }
             return flag;
         }
@@ -979,7 +979,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "IsTaskAvailable", new string[] { ex.Message });
+                ErrorLogger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "IsTaskAvailable", new string[] { ex.Message });
             }
             return Task.FromResult(flag);
         }
@@ -1062,7 +1062,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "ValidateScheduleSettingsAsync", new string[] { ex.Message });
+                ErrorLogger.Instance().WriteError(Guid.Empty, "JobScheduleViewModel", "ValidateScheduleSettingsAsync", new string[] { ex.Message });
             }
             // Also returns true after an exception, since the catch only logs.
             return true;

@@ -116,7 +116,7 @@ namespace Manager.ViewModel
             catch (Exception ex)
             {
                 // A null name lands here through TrimEnd, so the log shows the fallback text.
-                LogUtility.Instance().WriteError(Guid.Empty, nameof(NewRepositoryPageViewModel), nameof(CreateRepo),
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(NewRepositoryPageViewModel), nameof(CreateRepo),
                     name ?? "Name was not set properly", ex.Message);
             }
 

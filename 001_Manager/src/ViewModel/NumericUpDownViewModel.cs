@@ -104,7 +104,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.Instance().WriteError(Guid.Empty, "NumericUpDownViewModel", "NumberTextChanged", new string[] { ex.Message });
+                ErrorLogger.Instance().WriteError(Guid.Empty, "NumericUpDownViewModel", "NumberTextChanged", new string[] { ex.Message });
             }
         }
     }

@@ -1,7 +1,6 @@
 using Core;
 using Core.Archive;
 using Core.Archive.Models;
-using Core.Common.Logging;
 using Core.Security;
 using Core.Settings;
 using Core.Utilities;
@@ -86,7 +85,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, "OneDriveCredentialPageViewModel", "GetAllRepoArchiveSettings", new string[]
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "OneDriveCredentialPageViewModel", "GetAllRepoArchiveSettings", new string[]
                 {
                     ex.Message
                 });
@@ -136,7 +135,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, "OneDriveCredentialPageViewModel", "LoadProfiles", new string[]
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "OneDriveCredentialPageViewModel", "LoadProfiles", new string[]
                 {
                     ex.Message
                 });
@@ -178,7 +177,7 @@ namespace Manager.ViewModel
                 }
                 catch (Exception ex)
                 {
-                    Logger.GetLogger().WriteError(Guid.Empty, "OneDriveCredentialPageViewModel", "LoadConnectedSites", new string[]
+                    ErrorLogger.GetLogger().WriteError(Guid.Empty, "OneDriveCredentialPageViewModel", "LoadConnectedSites", new string[]
                     {
                         ex.Message
                     });
@@ -213,7 +212,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.NewGuid(), "SPCredentialDialog", "LoadRecentSiteUrl", new string[]
+                ErrorLogger.GetLogger().WriteError(Guid.NewGuid(), "SPCredentialDialog", "LoadRecentSiteUrl", new string[]
                 {
                     ex.Message
                 });
@@ -259,7 +258,7 @@ namespace Manager.ViewModel
                         {
                             return new NetworkCredential(username, securePassword, domain);
                         }
-                        Logger.GetLogger().WriteWarning(Guid.Empty, "OneDriveCredentialPageViewModel", "Credentials", new string[]
+                        ErrorLogger.GetLogger().WriteWarning(Guid.Empty, "OneDriveCredentialPageViewModel", "Credentials", new string[]
                         {
                             "Error parsing username - default credentials"
                         });
@@ -280,7 +279,7 @@ namespace Manager.ViewModel
                     {
                         return new NetworkCredential(username, securePassword, domain);
                     }
-                    Logger.GetLogger().WriteWarning(Guid.Empty, "OneDriveCredentialPageViewModel", "Credentials", new string[]
+                    ErrorLogger.GetLogger().WriteWarning(Guid.Empty, "OneDriveCredentialPageViewModel", "Credentials", new string[]
                     {
                         "Error parsing username - default credentials"
                     });
@@ -609,7 +608,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, "SPCredentialDialog", "Validate", new string[]
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "SPCredentialDialog", "Validate", new string[]
                 {
                     ex.Message
                 });
@@ -747,7 +746,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, "OneDriveCredentialPageViewModel", "ConnectSourceSharePoint", new string[]
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "OneDriveCredentialPageViewModel", "ConnectSourceSharePoint", new string[]
                 {
                     ex.Message
                 });
@@ -789,7 +788,7 @@ namespace Manager.ViewModel
                         this._userPassword = this.PasswordBoxText;
                         if (cloudCredential.UserName != "")
                         {
-                            Logger.GetLogger().WriteLine(Guid.Empty, "ConnectToSource", "CloudIdentity", new string[]
+                            ErrorLogger.GetLogger().WriteLine(Guid.Empty, "ConnectToSource", "CloudIdentity", new string[]
                             {
                                 cloudCredential.UserName
                             });
@@ -809,7 +808,7 @@ namespace Manager.ViewModel
                         this._netCredentials = formsCredential;
                         if (formsCredential.UserName != "" && formsCredential.Password != "")
                         {
-                            Logger.GetLogger().WriteLine(Guid.Empty, "ConnectToSource", "Forms", new string[]
+                            ErrorLogger.GetLogger().WriteLine(Guid.Empty, "ConnectToSource", "Forms", new string[]
                             {
                                 formsCredential.UserName
                             });
@@ -826,7 +825,7 @@ namespace Manager.ViewModel
                             this._netCredentials = networkCredential;
                             if (networkCredential.UserName != "" && networkCredential.Password != "")
                             {
-                                Logger.GetLogger().WriteLine(Guid.Empty, "ConnectToSource", "Windows", new string[]
+                                ErrorLogger.GetLogger().WriteLine(Guid.Empty, "ConnectToSource", "Windows", new string[]
                                 {
                                     networkCredential.UserName
                                 });
@@ -840,7 +839,7 @@ namespace Manager.ViewModel
                             this._cookies = await SPClaimsContext.GetCookiesAsync(this.SiteUrlText, true);
                             if (this._cookies != null)
                             {
-                                Logger.GetLogger().WriteLine(Guid.Empty, "ConnectToSource", "Cookie Based Authentication", Array.Empty<string>());
+                                ErrorLogger.GetLogger().WriteLine(Guid.Empty, "ConnectToSource", "Cookie Based Authentication", Array.Empty<string>());
                                 flag = true;
                             }
                         }
@@ -849,7 +848,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, "OneDriveCredentialPageViewModel", "ConnectToSource", new string[]
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "OneDriveCredentialPageViewModel", "ConnectToSource", new string[]
                 {
                     ex.Message
                 });
@@ -881,7 +880,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, "OneDriveCredentialPageViewModel", "AddToRecentUrl", new string[]
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "OneDriveCredentialPageViewModel", "AddToRecentUrl", new string[]
                 {
                     ex.Message
                 });

@@ -10,7 +10,6 @@ namespace Manager.ViewModel
     using Core.Archive;
     using Core.Archive.Models;
     using Core.Product;
-    using Pelvera.Common.Logging;
 
     #endregion Namespaces
 
@@ -105,7 +104,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                VisualLogger.Instance().WriteError(Guid.Empty, "RepoStatsViewModel", "LoadStatsAsync", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "RepoStatsViewModel", "LoadStatsAsync", ex.Message);
             }
         }
 
@@ -169,7 +168,7 @@ namespace Manager.ViewModel
                 }
                 catch (Exception ex)
                 {
-                    VisualLogger.Instance().WriteError(Guid.Empty, "RepoStatsViewModel", "GoToFileShareCommand", ex.Message);
+                    ErrorLogger.GetLogger().WriteError(Guid.Empty, "RepoStatsViewModel", "GoToFileShareCommand", ex.Message);
                 }
             }
         }
@@ -196,7 +195,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                VisualLogger.Instance().WriteError(Guid.Empty, "RepoStatsViewModel", "CalculateRepoSizeOnDiskAsync", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "RepoStatsViewModel", "CalculateRepoSizeOnDiskAsync", ex.Message);
             }
 
             this.TotalSizeOnDisk = totalSnapSizeInBytes;

@@ -123,7 +123,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                LogUtility.Instance().WriteError(Guid.Empty, nameof(RepoViewModel), nameof(LoadStatsAsync),
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(RepoViewModel), nameof(LoadStatsAsync),
                     ex.Message);
             }
         }
@@ -169,7 +169,7 @@ namespace Manager.ViewModel
                 {
                     // On failure the sizes summed so far are still published, so the total can be
                     // partial.
-                    LogUtility.Instance().WriteError(Guid.Empty, nameof(RepoStatsViewModel), "CalculateRepoSizeOnDiskAsync",
+                    ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(RepoStatsViewModel), "CalculateRepoSizeOnDiskAsync",
                         ex.Message);
                 }
 

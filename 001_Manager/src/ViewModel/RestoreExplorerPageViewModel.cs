@@ -6,7 +6,6 @@ namespace Manager.ViewModel
     using Core;
     using Core.Restore.Models;
     using Core.ViewModel;
-    using Pelvera.Common.Logging;
 
     #endregion Namespaces
 

@@ -14,7 +14,6 @@ using Core.CustomError;
 using System.Windows.Threading;
 using Core.Config;
 using Core.Restore.Models;
-using Core.Restore.LogGeneration;
 using static Core.Restore.RestoreJobStatistics;
 using Manager.Events;
 
@@ -146,7 +145,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Core.Logging.Log.SharepointLogger().WriteError(Guid.Empty, "ArchiveRepository", "IsLocked", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveRepository", "IsLocked", ex.Message);
             }
             return false;
         }
@@ -179,7 +178,7 @@ namespace Manager.ViewModel
                 }
                 catch (Exception ex)
                 {
-                    Core.Logging.Log.SharepointLogger().WriteError(Guid.Empty, "RestoreHistoryItemViewModel", "LoadHistory", ex.Message);
+                    ErrorLogger.GetLogger().WriteError(Guid.Empty, "RestoreHistoryItemViewModel", "LoadHistory", ex.Message);
                 }
             });
         }

@@ -61,7 +61,7 @@ namespace Manager.ViewModel
             if (!Guid.TryParse(item.Target.ID, out this.uniqueId))
             {
                 this.uniqueId = Guid.NewGuid();
-                ServiceIoc.Default.LoggingService().WriteError(Guid.Empty, "RestoreItemViewModel", "Constructor", "Unable to parse the unique ID to Guid structure", item.Target.ID);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "RestoreItemViewModel", "Constructor", "Unable to parse the unique ID to Guid structure", item.Target.ID);
             }
 
             // The null-conditional here does not protect the constructor, since item.Source is

@@ -152,7 +152,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Core.Logging.Log.SharepointLogger().WriteError(Guid.Empty, "RestoreTargetPageViewModel", "LoadTargetDetails", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "RestoreTargetPageViewModel", "LoadTargetDetails", ex.Message);
             }
 
             return null;

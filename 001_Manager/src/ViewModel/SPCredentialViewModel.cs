@@ -73,7 +73,7 @@ namespace Manager.ViewModel
         }
         catch (Exception e)
         {
-          Log.Default.WriteError(Guid.Empty, "SPCredentialViewModel", "GetAllRepoArchiveSettings", e.Message);
+          ErrorLogger.GetLogger().WriteError(Guid.Empty, "SPCredentialViewModel", "GetAllRepoArchiveSettings", e.Message);
         }
 
         return allRepoSetings;
@@ -144,7 +144,7 @@ namespace Manager.ViewModel
       }
       catch (Exception ex)
       {
-        Log.Default.WriteError(Guid.Empty, "SPCredentialViewModel", "LoadProfiles", ex.Message);
+        ErrorLogger.GetLogger().WriteError(Guid.Empty, "SPCredentialViewModel", "LoadProfiles", ex.Message);
       }
     }
 
@@ -181,7 +181,7 @@ namespace Manager.ViewModel
         }
         catch (Exception ex)
         {
-          Log.Default.WriteError(Guid.Empty, "SPCredentialViewModel", "LoadConnectedSites", ex.Message);
+          ErrorLogger.GetLogger().WriteError(Guid.Empty, "SPCredentialViewModel", "LoadConnectedSites", ex.Message);
         }
       });
     }
@@ -343,7 +343,7 @@ namespace Manager.ViewModel
       }
       catch (Exception e1)
       {
-        Log.Default.WriteError(Guid.Empty, "SPCredentialDialog", "ConnectSourceSharePoint", e1.Message);
+        ErrorLogger.GetLogger().WriteError(Guid.Empty, "SPCredentialDialog", "ConnectSourceSharePoint", e1.Message);
         this.ErrorText = "Unable to connect to the site '" + this.SiteUrlText + "' due to any ONE of the following reasons:" +
                               "\r\n                                1)  Incorrect User name or Password" +
                               "\r\n                                2)  Invalid Url" +
@@ -658,7 +658,7 @@ namespace Manager.ViewModel
             }
             else
             {
-              Log.Default.WriteWarning(Guid.Empty, "SPCredentialDialog", "Credentials", "Error parsing username - default credentials");
+              ErrorLogger.GetLogger().WriteWarning(Guid.Empty, "SPCredentialDialog", "Credentials", "Error parsing username - default credentials");
               credentials = CredentialCache.DefaultCredentials;
             }
           }
@@ -673,7 +673,7 @@ namespace Manager.ViewModel
           }
           else
           {
-            Log.Default.WriteWarning(Guid.Empty, "CredentialDialog", "Credentials", "Error parsing username - default credentials");
+            ErrorLogger.GetLogger().WriteWarning(Guid.Empty, "CredentialDialog", "Credentials", "Error parsing username - default credentials");
             return CredentialCache.DefaultCredentials;
           }
         }
@@ -739,7 +739,7 @@ namespace Manager.ViewModel
       }
       catch (Exception e)
       {
-        Log.Default.WriteError(Guid.Empty, "SPCredentialDialog", "Validate", e.Message);
+        ErrorLogger.GetLogger().WriteError(Guid.Empty, "SPCredentialDialog", "Validate", e.Message);
         return false;
       }
     }
@@ -778,7 +778,7 @@ namespace Manager.ViewModel
           // container is already set.
           if (nCredential.UserName != "")
           {
-            Log.Default.WriteLine(Guid.Empty, "ConnectToSource", "CloudIdentity", nCredential.UserName);
+            ErrorLogger.GetLogger().WriteLine(Guid.Empty, "ConnectToSource", "CloudIdentity", nCredential.UserName);
             return true;
           }
         }
@@ -798,7 +798,7 @@ namespace Manager.ViewModel
 
           if (networkCredential.UserName != "" && networkCredential.Password != "")
           {
-            Log.Default.WriteLine(Guid.Empty, "ConnectToSource", "Forms", networkCredential.UserName);
+            ErrorLogger.GetLogger().WriteLine(Guid.Empty, "ConnectToSource", "Forms", networkCredential.UserName);
             return true;
           }
         }
@@ -810,7 +810,7 @@ namespace Manager.ViewModel
           this.eclUserCredentials = networkCredential;
           if (networkCredential.UserName != "" && networkCredential.Password != "")
           {
-            Log.Default.WriteLine(Guid.Empty, "ConnectToSource", "Windows", networkCredential.UserName);
+            ErrorLogger.GetLogger().WriteLine(Guid.Empty, "ConnectToSource", "Windows", networkCredential.UserName);
             return true;
           }
         }
@@ -822,14 +822,14 @@ namespace Manager.ViewModel
 
           if (this.eclClientContext != null)
           {
-            Log.Default.WriteLine(Guid.Empty, "ConnectToSource", "Cookie Based Authentication");
+            ErrorLogger.GetLogger().WriteLine(Guid.Empty, "ConnectToSource", "Cookie Based Authentication");
             return true;
           }
         }
       }
       catch (Exception e)
       {
-        Log.Default.WriteError(Guid.Empty, "SPCredentialDialog", "ConnectToSource", e.Message);
+        ErrorLogger.GetLogger().WriteError(Guid.Empty, "SPCredentialDialog", "ConnectToSource", e.Message);
         return false;
       }
 
@@ -859,7 +859,7 @@ namespace Manager.ViewModel
       }
       catch (Exception e)
       {
-        Log.Default.WriteError(Guid.Empty, "SPCredentialDialog", "AddToRecentUrl", e.Message);
+        ErrorLogger.GetLogger().WriteError(Guid.Empty, "SPCredentialDialog", "AddToRecentUrl", e.Message);
       }
 
       // The save runs even if adding failed. It sits outside the try, so a save error reaches the
@@ -897,7 +897,7 @@ namespace Manager.ViewModel
       }
       catch (Exception ex)
       {
-        Log.Default.WriteError(Guid.NewGuid(), "SPCredentialDialog", "LoadRecentSiteUrl", ex.Message);
+        ErrorLogger.GetLogger().WriteError(Guid.NewGuid(), "SPCredentialDialog", "LoadRecentSiteUrl", ex.Message);
       }
     }
 

@@ -3,7 +3,6 @@ using Core.Archive;
 using Core.Archive.Models;
 using Core.Archive.Teams;
 using Core.FileSystem;
-using Core.Logging;
 using Core.Models;
 using Core.Properties;
 using Core.Search;
@@ -226,7 +225,7 @@ namespace Manager.ViewModel
                         }
                         else
                         {
-                            LogWriterFactory.CreateLogWriter().WriteError(Guid.Empty, "SearchListViewModel", "ItemOpenCommand", "Parameter is not in the expected format");
+                            ErrorLogger.GetLogger().WriteError(Guid.Empty, "SearchListViewModel", "ItemOpenCommand", "Parameter is not in the expected format");
                         }
                     }
                     catch (Exception ex)
@@ -275,7 +274,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                LogWriterFactory.CreateLogWriter().WriteError(Guid.Empty, "SearchListViewModel", "SearchAsync", searchText, ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "SearchListViewModel", "SearchAsync", searchText, ex.Message);
             }
         }
 
@@ -302,7 +301,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                LogWriterFactory.CreateLogWriter().WriteError(Guid.Empty, "SearchListViewModel", "SearchAsync", searchText, repoName, ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "SearchListViewModel", "SearchAsync", searchText, repoName, ex.Message);
             }
         }
 
@@ -469,7 +468,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                LogWriterFactory.CreateLogWriter().WriteError(Guid.Empty, "SearchPageViewModel", "SearchAsync", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "SearchPageViewModel", "SearchAsync", ex.Message);
             }
         }
 

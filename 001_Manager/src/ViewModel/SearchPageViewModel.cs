@@ -1,6 +1,5 @@
 using Core.Archive;
 using Core.FileSystem;
-using Core.Logging;
 using Core.Search;
 using Core.ViewModel;
 using System;
@@ -251,7 +250,7 @@ namespace Manager.ViewModel
                     {
                         // Failures are only logged; the finally block still clears the status and
                         // re-enables the button.
-                        Logger.GetLogger().WriteError(Guid.Empty, "SearchPageViewModel", "SearchCommand", this._searchText, ex.Message);
+                        ErrorLogger.GetLogger().WriteError(Guid.Empty, "SearchPageViewModel", "SearchCommand", this._searchText, ex.Message);
                     }
                     finally
                     {
@@ -311,7 +310,7 @@ namespace Manager.ViewModel
             }
             catch(Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, "SearchPageViewModel", "LoadAsync", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "SearchPageViewModel", "LoadAsync", ex.Message);
             }
         }
 
@@ -343,7 +342,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, "SearchPageViewModel", "CommenceSearchIndexAsync", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "SearchPageViewModel", "CommenceSearchIndexAsync", ex.Message);
             }
             finally
             {
@@ -448,7 +447,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, "SearchPageViewModel", "LoadAllRepos",ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "SearchPageViewModel", "LoadAllRepos",ex.Message);
             }
         }
 
@@ -469,7 +468,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, "SearchPageViewModel", "LoadSelectedRepo", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "SearchPageViewModel", "LoadSelectedRepo", ex.Message);
             }
         }
 
@@ -532,7 +531,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetLogger().WriteError(Guid.Empty, "SearchPageViewModel", "LoadAllSnaps", ex.Message, ex.StackTrace);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "SearchPageViewModel", "LoadAllSnaps", ex.Message, ex.StackTrace);
             }
         }        
         private bool IsSearchable()

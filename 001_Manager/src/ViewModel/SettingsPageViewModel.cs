@@ -42,7 +42,7 @@ namespace Manager.ViewModel
             catch (Exception ex)
             {
 
-                AppLog.WriteError(System.Guid.Empty, "SettingsPageViewModel", "SettingsPageViewModel-Constructor", ex.Message);
+                ErrorLogger.GetLogger().WriteError(System.Guid.Empty, "SettingsPageViewModel", "SettingsPageViewModel-Constructor", ex.Message);
             }
 
             _dateFormat = Product.GeneralSettings.DateFormat;
@@ -240,7 +240,7 @@ namespace Manager.ViewModel
                 {
                     // If the subfolder cannot be created, nothing is saved.
                     NotificationBoxHelper.OpenNotification(ex.Message, "Notification");
-                    AppLog.WriteError(System.Guid.Empty, "SettingsPageViewModel", "SaveSettingsCommand", ex.Message);
+                    ErrorLogger.GetLogger().WriteError(System.Guid.Empty, "SettingsPageViewModel", "SaveSettingsCommand", ex.Message);
                     return;
                 }
             }

@@ -184,7 +184,7 @@ namespace Manager.ViewModel
 			}
 			catch (Exception ex)
 			{
-				Logger.Instance.WriteError(Guid.Empty, "SPCredentialViewModel", "GetAllRepoArchiveSettings", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, "SPCredentialViewModel", "GetAllRepoArchiveSettings", ex.Message);
 			}
 			return allRepoSetings;
 		}
@@ -615,7 +615,7 @@ namespace Manager.ViewModel
 			}
 			catch (Exception ex)
 			{
-				Logger.Instance.WriteError(Guid.Empty, "SharePointExplorerPageViewModel", "CheckIfEval", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, "SharePointExplorerPageViewModel", "CheckIfEval", ex.Message);
 
 			}
 			return true;
@@ -658,7 +658,7 @@ namespace Manager.ViewModel
 			}
 			catch (Exception ex)
 			{
-				Logger.Instance.WriteError(Guid.Empty, "SharePointExplorerPageViewModel", "CheckIfTeamsEval", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, "SharePointExplorerPageViewModel", "CheckIfTeamsEval", ex.Message);
 
 			}
 			return true;

@@ -227,7 +227,7 @@ namespace Manager.ViewModel
       }
       catch (Exception exception)
       {
-        AppLogger.Logger.WriteError(
+        ErrorLogger.GetLogger().WriteError(
                                     Guid.Empty,
                                     "SharePointListViewModel",
                                     "LoadSiteCollectionAsync",
@@ -284,7 +284,7 @@ namespace Manager.ViewModel
       }
       catch (Exception exception)
       {
-        AppLogger.Logger.WriteError(
+        ErrorLogger.GetLogger().WriteError(
                                     Guid.Empty,
                                     "SharePointListViewModel",
                                     "LoadTeamsAsync",
@@ -338,7 +338,7 @@ namespace Manager.ViewModel
       }
       catch (Exception exception)
       {
-        AppLogger.Logger.WriteError(
+        ErrorLogger.GetLogger().WriteError(
                                     Guid.Empty,
                                     "SharePointListViewModel",
                                     "LoadSiteCollectionPropertiesAsync",
@@ -387,7 +387,7 @@ namespace Manager.ViewModel
       }
       catch (Exception exception)
       {
-        AppLogger.Logger.WriteError(
+        ErrorLogger.GetLogger().WriteError(
                                     Guid.Empty,
                                     "SharePointExplorerListViewModel",
                                     "LoadChannelsAsync",
@@ -432,7 +432,7 @@ namespace Manager.ViewModel
       }
       catch (Exception exception)
       {
-        AppLogger.Logger.WriteError(
+        ErrorLogger.GetLogger().WriteError(
                                     Guid.Empty,
                                     "SharePointExplorerListViewModel",
                                     "SendOneDriveUsers",
@@ -500,7 +500,7 @@ namespace Manager.ViewModel
       }
       catch (Exception exception)
       {
-        AppLogger.Logger.WriteError(
+        ErrorLogger.GetLogger().WriteError(
                                     Guid.Empty,
                                     "SharePointExplorerListViewModel",
                                     "ClearItems",
@@ -579,7 +579,7 @@ namespace Manager.ViewModel
       }
       catch (Exception exception)
       {
-        AppLogger.Logger.WriteError(
+        ErrorLogger.GetLogger().WriteError(
                                     Guid.Empty,
                                     "SharePointExplorerListViewModel",
                                     "LoadAsync",
@@ -609,7 +609,7 @@ namespace Manager.ViewModel
       }
       catch (Exception exception)
       {
-        AppLogger.Logger.WriteError(
+        ErrorLogger.GetLogger().WriteError(
                                     Guid.Empty,
                                     "SharePointExplorerListViewModel",
                                     "LoadAsync",
@@ -639,7 +639,7 @@ namespace Manager.ViewModel
       }
       catch (Exception exception)
       {
-        AppLogger.Logger.WriteError(
+        ErrorLogger.GetLogger().WriteError(
                                     Guid.Empty,
                                     "SharePointExplorerListViewModel",
                                     "LoadAsync",
@@ -737,7 +737,7 @@ namespace Manager.ViewModel
         }
         catch (Exception exception)
         {
-          AppLogger.Logger.WriteError(
+          ErrorLogger.GetLogger().WriteError(
                                       Guid.Empty,
                                       "SharePointExplorerListViewModel",
                                       "LoadFoldersAsync",
@@ -757,7 +757,7 @@ namespace Manager.ViewModel
       }
       catch (Exception exception)
       {
-        AppLogger.Logger.WriteError(
+        ErrorLogger.GetLogger().WriteError(
                                     Guid.Empty,
                                     "SharePointExplorerListViewModel",
                                     "LoadFoldersAsync",
@@ -812,7 +812,7 @@ namespace Manager.ViewModel
         }
         catch (Exception exception)
         {
-          AppLogger.Logger.WriteError(
+          ErrorLogger.GetLogger().WriteError(
                                       Guid.Empty,
                                       "SharePointExplorerListViewModel",
                                       "LoadWebAndListsAsync",
@@ -892,7 +892,7 @@ namespace Manager.ViewModel
                 }
                 catch (Exception exception)
                 {
-                  AppLogger.Logger.WriteError(
+                  ErrorLogger.GetLogger().WriteError(
                                               Guid.Empty,
                                               "SharePointListViewModel",
                                               "LoadOneDriveUsersAsync",
@@ -906,7 +906,7 @@ namespace Manager.ViewModel
         }
         catch (Exception exception)
         {
-          AppLogger.Logger.WriteError(
+          ErrorLogger.GetLogger().WriteError(
                                       Guid.Empty,
                                       "SharePointListViewModel",
                                       "LoadOneDriveUsersAsync",
@@ -946,7 +946,7 @@ namespace Manager.ViewModel
       }
       catch (Exception exception)
       {
-        AppLogger.Logger.WriteLine(
+        ErrorLogger.GetLogger().WriteLine(
                                    Guid.NewGuid(),
                                    "SharePointListViewModel",
                                    "CreateWebItem",
@@ -1010,7 +1010,7 @@ namespace Manager.ViewModel
           }
           catch (Exception exception)
           {
-            AppLogger.Logger.WriteError(
+            ErrorLogger.GetLogger().WriteError(
                                         Guid.Empty,
                                         "SharePointExplorerListViewModel",
                                         "LoadSubWebsAsync",
@@ -1026,7 +1026,7 @@ namespace Manager.ViewModel
       }
       catch (Exception exception)
       {
-        AppLogger.Logger.WriteError(
+        ErrorLogger.GetLogger().WriteError(
                                     Guid.Empty,
                                     "SharePointExplorerListViewModel",
                                     "LoadSubWebsAsync",
@@ -1103,7 +1103,7 @@ namespace Manager.ViewModel
           }
           catch (Exception exception)
           {
-            AppLogger.Logger.WriteError(
+            ErrorLogger.GetLogger().WriteError(
                                         Guid.Empty,
                                         "SharePointExplorerListViewModel",
                                         "LoadListsAsync",
@@ -1118,7 +1118,7 @@ namespace Manager.ViewModel
       }
       catch (Exception exception)
       {
-        AppLogger.Logger.WriteError(
+        ErrorLogger.GetLogger().WriteError(
                                     Guid.Empty,
                                     "SharePointExplorerListViewModel",
                                     "LoadListsAsync",
@@ -1209,7 +1209,7 @@ namespace Manager.ViewModel
       }
       else
       {
-        AppLogger.Logger.WriteError(
+        ErrorLogger.GetLogger().WriteError(
                                     Guid.Empty,
                                     "SharePointListViewModel",
                                     "ItemOpenCommand",

@@ -173,7 +173,7 @@ namespace Manager.ViewModel
 			}
 			catch (Exception ex)
 			{
-				AppLog.WriteError(System.Guid.Empty, "SnapViewModel", "LoadStatsAsync", ex.Message);
+				ErrorLogger.GetLogger().WriteError(System.Guid.Empty, "SnapViewModel", "LoadStatsAsync", ex.Message);
 				statsText = string.Empty;
 			}
 			return statsText;

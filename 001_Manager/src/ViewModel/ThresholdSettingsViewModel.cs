@@ -1,5 +1,4 @@
 using Core.Archive.Models;
-using Core.Logging;
 using Core.ViewModel;
 using System;
 using System.Threading.Tasks;
@@ -104,7 +103,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "FileSystemInfoCache", "GetAttachments", new string[] { ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "FileSystemInfoCache", "GetAttachments", new string[] { ex.Message });
             }
         }
         private async Task Save()
@@ -119,7 +118,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "FileSystemInfoCache", "GetAttachments", new string[] { ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "FileSystemInfoCache", "GetAttachments", new string[] { ex.Message });
             }
         }
 
@@ -152,7 +151,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "FileSystemInfoCache", "GetAttachments", new string[] { ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "FileSystemInfoCache", "GetAttachments", new string[] { ex.Message });
             }
             return val;
         }
@@ -188,7 +187,7 @@ namespace Manager.ViewModel
             }
             catch (Exception ex)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "FileSystemInfoCache", "GetAttachments", new string[] { ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "FileSystemInfoCache", "GetAttachments", new string[] { ex.Message });
             }
             return val;
         }

@@ -1,7 +1,6 @@
 using Core.Messages;
 using Core.ViewModel;
 using Core.Archive.Models;
-using Core.Logging;
 using System;
 using System.Windows;
 using Infrastructure;
@@ -47,7 +46,7 @@ namespace Manager.ViewModel
             _archivePageVM = vm;
             if (vm.M365Context == null)
             {
-                Logger.GetInstance().WriteError(Guid.Empty, "UrlSelectionPageViewModel", "UrlSelectionPageViewModel", new string[] { "Microsoft 365 context is null" });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "UrlSelectionPageViewModel", "UrlSelectionPageViewModel", new string[] { "Microsoft 365 context is null" });
             }
             _userName = vm.M365Context?.UserName;
             _adminUrl = vm.M365Context?.AdminUrl;

@@ -57,7 +57,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "EnumerateSPStructureAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "EnumerateSPStructureAsync", new[] { ex.Message });
         }
     }
 
@@ -86,7 +86,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "EnumerateWebAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "EnumerateWebAsync", new[] { ex.Message });
         }
     }
 
@@ -108,7 +108,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "ProcessAndEnumerateWebAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "ProcessAndEnumerateWebAsync", new[] { ex.Message });
         }
     }
 
@@ -174,7 +174,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "CreateSiteAndListsAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "CreateSiteAndListsAsync", new[] { ex.Message });
         }
         return continueShift;
     }
@@ -188,7 +188,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "CreateWebElementsAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "CreateWebElementsAsync", new[] { ex.Message });
         }
     }
 
@@ -264,7 +264,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "CreateListAsync", new[] { archiveList.Title, ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "CreateListAsync", new[] { archiveList.Title, ex.Message });
             UpdateRestoreStatus(archiveList, RestoreStatus.Failed);
         }
 
@@ -313,7 +313,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "CreateListElementsAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "CreateListElementsAsync", new[] { ex.Message });
         }
     }
 
@@ -361,7 +361,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "ProcessListOnlyAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "ProcessListOnlyAsync", new[] { ex.Message });
         }
     }
 
@@ -393,7 +393,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "ProceedRestore", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "ProceedRestore", new[] { ex.Message });
         }
     }
 
@@ -409,7 +409,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "IsListCreationNeeded", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "IsListCreationNeeded", new[] { ex.Message });
         }
         // If the target ID cannot be compared, for example because it does not parse as a GUID,
         // the method falls back to creating the list.
@@ -469,7 +469,7 @@ namespace ContentTypeRestore {
                     }
                     catch (Exception ex)
                     {
-                        ErrorLogger.Instance.WriteWarning(Guid.Empty, "SPElementCreator", "Web Created", "Error ocurred while retrieving Url", ex.Message);
+                        ErrorLogger.Instance().WriteWarning(Guid.Empty, "SPElementCreator", "Web Created", "Error ocurred while retrieving Url", ex.Message);
                     }
 
                     // If reading the returned URL fails, the URL is built from the context
@@ -487,7 +487,7 @@ namespace ContentTypeRestore {
             catch (Exception ex)
             {
                 resultFlag = false;
-                ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "CreateWebAync", new[] { ex.Message });
+                ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "CreateWebAync", new[] { ex.Message });
             }
         }
 
@@ -593,7 +593,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "UpdateRestoreStatus", "List",
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "UpdateRestoreStatus", "List",
             ex.Message, list.Title, status.ToString());
         }
     }
@@ -634,7 +634,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "UpdateRestoreStatus", "Web",
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "UpdateRestoreStatus", "Web",
             ex.Message, web.Title, status.ToString());
         }
     }
@@ -675,7 +675,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "UpdateRestoreStatus", "Field",
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "UpdateRestoreStatus", "Field",
             ex.Message, field.DisplayName, status.ToString());
         }
     }

@@ -49,7 +49,7 @@ namespace Core
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.Instance.WriteError(Guid.Empty, "ProductLicenseManager", "CheckLicense", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, "ProductLicenseManager", "CheckLicense", ex.Message);
 			}
 			return false;
 		}
@@ -70,7 +70,7 @@ namespace Core
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.Instance.WriteError(Guid.Empty, "ProductLicenseManager", "Register", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, "ProductLicenseManager", "Register", ex.Message);
 			}
 
 			return false;
@@ -109,7 +109,7 @@ namespace Core
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.Instance.WriteError(Guid.Empty, "ProductLicenseManager", "ShowAboutDialog", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, "ProductLicenseManager", "ShowAboutDialog", ex.Message);
 			}
 		}
 
@@ -130,7 +130,7 @@ namespace Core
 				var folderChangeIsDueToRestore = currentUserDataFolderInfo.FullName.StartsWith(previousUserDataFolderInfo.FullName + @"\", StringComparison.InvariantCultureIgnoreCase);
 
 				System.Threading.Tasks.Task.Factory.StartNew(() => {
-					ErrorLogger.Instance.WriteLine(Guid.Empty, "ProductLicenseManager", "OnAppDataFolderChange", currentUserDataFolderInfo.FullName, previousUserDataFolderInfo.FullName);
+					ErrorLogger.Instance().WriteLine(Guid.Empty, "ProductLicenseManager", "OnAppDataFolderChange", currentUserDataFolderInfo.FullName, previousUserDataFolderInfo.FullName);
 				});
 				if (
 					!string.Equals(currentUserDataFolderInfo.FullName, previousUserDataFolderInfo.FullName, StringComparison.InvariantCultureIgnoreCase)
@@ -152,12 +152,12 @@ namespace Core
 				}
 				else
 				{
-					ErrorLogger.Instance.WriteWarning(Guid.Empty, nameof(ProductLicenseManager), nameof(OnAppDataFolderChange), "Move or copy operation not triggered", newAppDataPath, oldAppDataPath);
+					ErrorLogger.Instance().WriteWarning(Guid.Empty, nameof(ProductLicenseManager), nameof(OnAppDataFolderChange), "Move or copy operation not triggered", newAppDataPath, oldAppDataPath);
 				}
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.Instance.WriteError(Guid.Empty, "ProductLicenseManager", "OnAppDataFolderChange", oldAppDataPath, newAppDataPath, ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, "ProductLicenseManager", "OnAppDataFolderChange", oldAppDataPath, newAppDataPath, ex.Message);
 			}
 		}
 
@@ -175,7 +175,7 @@ namespace Core
 						}
 						catch (Exception exForFile)
 						{
-							ErrorLogger.Instance.WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), "MoveFiles", file.FullName, destination.FullName, exForFile.Message);
+							ErrorLogger.Instance().WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), "MoveFiles", file.FullName, destination.FullName, exForFile.Message);
 						}
 					}
 				}
@@ -189,7 +189,7 @@ namespace Core
 						}
 						catch (Exception exForFile)
 						{
-							ErrorLogger.Instance.WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), "CopyFiles", file.FullName, destination.FullName, exForFile.Message);
+							ErrorLogger.Instance().WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), "CopyFiles", file.FullName, destination.FullName, exForFile.Message);
 						}
 					}
 				}
@@ -202,7 +202,7 @@ namespace Core
 					}
 					catch (Exception exForDirectory)
 					{
-						ErrorLogger.Instance.WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), "Recursive", subDir.FullName, destination.FullName, exForDirectory.Message);
+						ErrorLogger.Instance().WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), "Recursive", subDir.FullName, destination.FullName, exForDirectory.Message);
 					}
 
 				}
@@ -219,24 +219,24 @@ namespace Core
 							}
 							else
 							{
-								ErrorLogger.Instance.WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), "Delete empty directory", source.FullName, "The directory still contains some files");
+								ErrorLogger.Instance().WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), "Delete empty directory", source.FullName, "The directory still contains some files");
 							}
 						}
 						else
 						{
-							ErrorLogger.Instance.WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), "Delete empty directory", source.FullName, "The directory still contains some sub-directories");
+							ErrorLogger.Instance().WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), "Delete empty directory", source.FullName, "The directory still contains some sub-directories");
 						}
 					}
 					catch (Exception exForMoveCleanup)
 					{
-						ErrorLogger.Instance.WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), "Delete empty directory", source.FullName, destination.FullName, exForMoveCleanup.Message);
+						ErrorLogger.Instance().WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), "Delete empty directory", source.FullName, destination.FullName, exForMoveCleanup.Message);
 					}
 				}
 			}
 			catch (Exception exGlobal)
 			{
 				MessageBox.Show($"Unable to copy existing settings to the new location due to the following error\n\n{exGlobal.Message}", Product.ShortName, MessageBoxButton.OK, MessageBoxImage.Warning);
-				ErrorLogger.Instance.WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), source.FullName, destination.FullName, exGlobal.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, nameof(ProductLicenseManager), nameof(CopyDirectoryRecursively), source.FullName, destination.FullName, exGlobal.Message);
 			}
 
 		}
@@ -255,12 +255,12 @@ namespace Core
 				catch (InvalidOperationException exBenign)
 				{
 					result = true;
-					ErrorLogger.Instance.WriteError(Guid.Empty, "ProductLicenseManager", "EnsureApplicationInstanceRunning", exBenign.Message);
+					ErrorLogger.Instance().WriteError(Guid.Empty, "ProductLicenseManager", "EnsureApplicationInstanceRunning", exBenign.Message);
 				}
 				catch (Exception exGlobal)
 				{
 					result = true;
-					ErrorLogger.Instance.WriteError(Guid.Empty, "ProductLicenseManager", "EnsureApplicationInstanceRunning", exGlobal.Message);
+					ErrorLogger.Instance().WriteError(Guid.Empty, "ProductLicenseManager", "EnsureApplicationInstanceRunning", exGlobal.Message);
 				}
 				return result;
 			}
@@ -379,7 +379,7 @@ namespace Core
 			catch (Exception ex)
 			{
 				Product.LicensedUnitsInGB = 0;
-				ErrorLogger.Instance.WriteError(Guid.Empty, "LicenseManager", "FetchLicenseInformation", "Failed upon processing license content limit", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, "LicenseManager", "FetchLicenseInformation", "Failed upon processing license content limit", ex.Message);
 			}
 
 		}
@@ -394,13 +394,13 @@ namespace Core
 					{
 						var licUnits = mgr.ApplyLicensedUnits();
 						mgr.SaveStatistics();
-						ErrorLogger.Instance.WriteLine(Guid.Empty, nameof(ProductLicenseManager), "UpdateLicensedUnits", Product.UnlimitedUnitsPurchased ? "Unlimited migration units enabled" : $"Available units in {licUnits:2} GB");
+						ErrorLogger.Instance().WriteLine(Guid.Empty, nameof(ProductLicenseManager), "UpdateLicensedUnits", Product.UnlimitedUnitsPurchased ? "Unlimited migration units enabled" : $"Available units in {licUnits:2} GB");
 					}
 				}
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.Instance.WriteError(Guid.Empty, nameof(ProductLicenseManager), "UpdateLicensedUnits", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, nameof(ProductLicenseManager), "UpdateLicensedUnits", ex.Message);
 			}
 		}
 
@@ -421,7 +421,7 @@ namespace Core
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.Instance.WriteError(Guid.Empty, nameof(ProductLicenseManager), "UpdateLicensedUnits", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, nameof(ProductLicenseManager), "UpdateLicensedUnits", ex.Message);
 			}
 		}
 	}

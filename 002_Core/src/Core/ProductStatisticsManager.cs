@@ -40,7 +40,7 @@ namespace Core
 			semaphorename = "Dockitarchiver";
 			semaphore = new Semaphore(1, 1, semaphorename, out isCreatedNew, semaphoreSecurity);
 			System.Threading.Tasks.Task.Factory.StartNew(() => {
-				ErrorLogger.Instance.WriteLine(Guid.Empty, nameof(ProductStatisticsManager), "Constructor", isCreatedNew ? "Gateway is created afresh" : "Gateway already exists");
+				ErrorLogger.Instance().WriteLine(Guid.Empty, nameof(ProductStatisticsManager), "Constructor", isCreatedNew ? "Gateway is created afresh" : "Gateway already exists");
 			});
 		}
 
@@ -85,7 +85,7 @@ namespace Core
 			catch (Exception ex)
 			{
 				result = false;
-				ErrorLogger.Instance.WriteError(Guid.Empty, nameof(ProductStatisticsManager), "Load", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, nameof(ProductStatisticsManager), "Load", ex.Message);
 			}
 			finally
 			{
@@ -113,7 +113,7 @@ namespace Core
 			catch (Exception ex)
 			{
 				result = false;
-				ErrorLogger.Instance.WriteError(Guid.Empty, nameof(ProductStatisticsManager), "Save", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, nameof(ProductStatisticsManager), "Save", ex.Message);
 			}
 			finally
 			{
@@ -188,7 +188,7 @@ namespace Core
 			{
 				if (totalBytesAllowed != Product.LicensedUnitsInBytes)
 				{
-					ErrorLogger.Instance.WriteWarning(Guid.Empty, nameof(ProductStatisticsManager), nameof(SyncBytesAllowed), "It seems that the license file would have changed due to uninstall and reinstall.", $"Total Bytes in Statistics: {totalBytesAllowed}\tTotal Bytes in License: {Product.LicensedUnitsInBytes}");
+					ErrorLogger.Instance().WriteWarning(Guid.Empty, nameof(ProductStatisticsManager), nameof(SyncBytesAllowed), "It seems that the license file would have changed due to uninstall and reinstall.", $"Total Bytes in Statistics: {totalBytesAllowed}\tTotal Bytes in License: {Product.LicensedUnitsInBytes}");
 					result = true;
 				}
 				unlimitedBytesAllowed = false;
@@ -225,7 +225,7 @@ namespace Core
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.Instance.WriteError(Guid.Empty, nameof(ProductStatisticsManager), nameof(GetStatistics), ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, nameof(ProductStatisticsManager), nameof(GetStatistics), ex.Message);
 			}
 			return result;
 		}

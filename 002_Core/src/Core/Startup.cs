@@ -30,7 +30,7 @@ namespace Core
 						}
 						catch (Exception ex)
 						{
-								ErrorLogger.Instance.WriteError(Guid.Empty, nameof(Startup), nameof(DoesRequireCredentialPrompt), ex.Message);
+								ErrorLogger.Instance().WriteError(Guid.Empty, nameof(Startup), nameof(DoesRequireCredentialPrompt), ex.Message);
 						}
 						return false;
 				}
@@ -96,7 +96,7 @@ namespace Core
 
 				var app = new App();
 				app.ShowMainWindow();
-				if (ErrorLogger.Instance != null)
+				if (ErrorLogger.Instance() != null)
 				{
 					ErrorLogger.DisposeLoggingService();
 				}
@@ -120,7 +120,7 @@ namespace Core
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.Instance.WriteError(Guid.Empty, nameof(Startup), nameof(DoesRequireCredentialPrompt), ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, nameof(Startup), nameof(DoesRequireCredentialPrompt), ex.Message);
 			}
 		}
 		static bool ConfigureApplicationWhenApplicationDataFolderIsSetToProgramData(string[] args)

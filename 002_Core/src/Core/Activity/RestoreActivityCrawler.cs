@@ -53,7 +53,7 @@ namespace Core.Activity
             }
             catch (Exception runtimeException)
             {
-                Core.Diagnostics.Logger.CreateLogger().WriteError(Guid.Empty, "RestoreActivityCrawler", "CommenceAsync", runtimeException.Message);
+                ErrorLogger.CreateLogger().WriteError(Guid.Empty, "RestoreActivityCrawler", "CommenceAsync", runtimeException.Message);
             }
         }
 
@@ -79,7 +79,7 @@ namespace Core.Activity
                 {
                     Task.Run(() =>
                     {
-                        Core.Diagnostics.Logger.CreateLogger().WriteLine(this.indexingCorrelation, "RestoreActivityCrawler", "CreateIndexDB",
+                        ErrorLogger.CreateLogger().WriteLine(this.indexingCorrelation, "RestoreActivityCrawler", "CreateIndexDB",
                             "Registry Store File already created",
                             "No further action required",
                             searchIndexFilePath);
@@ -94,7 +94,7 @@ namespace Core.Activity
                 Task.Run(() =>
                 {
 
-                    Core.Diagnostics.Logger.CreateLogger().WriteLine(this.indexingCorrelation, "RestoreActivityCrawler", "CreateIndexDB",
+                    ErrorLogger.CreateLogger().WriteLine(this.indexingCorrelation, "RestoreActivityCrawler", "CreateIndexDB",
                             "Registry Store File Created",
                             searchIndexFilePath);
                 });
@@ -102,14 +102,14 @@ namespace Core.Activity
             }
             catch (Exception runtimeException)
             {
-                Core.Diagnostics.Logger.CreateLogger().WriteError(Guid.Empty, "RestoreActivityCrawler", "CommenceAsync", runtimeException.Message);
+                ErrorLogger.CreateLogger().WriteError(Guid.Empty, "RestoreActivityCrawler", "CommenceAsync", runtimeException.Message);
             }
             return string.Empty;
         }
 
         private void LogIndexed()
         {
-            Core.Diagnostics.Logger.CreateLogger().WriteLine(this.indexingCorrelation, "RestoreActivityCrawler", "CreateIndex", "Indexed");
+            ErrorLogger.CreateLogger().WriteLine(this.indexingCorrelation, "RestoreActivityCrawler", "CreateIndex", "Indexed");
         }
 
         /// <summary>
@@ -140,7 +140,7 @@ namespace Core.Activity
             }
             catch (Exception runtimeException)
             {
-                Core.Diagnostics.Logger.CreateLogger().WriteError(this.indexingCorrelation,
+                ErrorLogger.CreateLogger().WriteError(this.indexingCorrelation,
                     "RestoreActivityCrawler", "CreateIndex", runtimeException.Message);
             }
         }
@@ -191,7 +191,7 @@ namespace Core.Activity
                                     }
                                     catch (Exception fileParseException)
                                     {
-                                        Core.Diagnostics.Logger.CreateLogger().WriteError(this.indexingCorrelation,
+                                        ErrorLogger.CreateLogger().WriteError(this.indexingCorrelation,
                                             "RestoreActivityCrawler-TextFieldParser", "CreateIndex", fileParseException.Message);
                                     }
                                 }
@@ -203,7 +203,7 @@ namespace Core.Activity
             }
             catch (Exception runtimeException)
             {
-                Core.Diagnostics.Logger.CreateLogger().WriteError(this.indexingCorrelation,
+                ErrorLogger.CreateLogger().WriteError(this.indexingCorrelation,
                     "RestoreActivityCrawler", "CreateIndex", runtimeException.Message);
             }
         }
@@ -224,7 +224,7 @@ namespace Core.Activity
             }
             catch (Exception runtimeException)
             {
-                Core.Diagnostics.Logger.CreateLogger().WriteError(this.indexingCorrelation, "RestoreActivityCrawler", "CreateTablesAsync", runtimeException.Message);
+                ErrorLogger.CreateLogger().WriteError(this.indexingCorrelation, "RestoreActivityCrawler", "CreateTablesAsync", runtimeException.Message);
             }
         }
 
@@ -254,7 +254,7 @@ namespace Core.Activity
             }
             catch (Exception runtimeException)
             {
-                Core.Diagnostics.Logger.CreateLogger().WriteError(this.indexingCorrelation,
+                ErrorLogger.CreateLogger().WriteError(this.indexingCorrelation,
                    "RestoreActivityCrawler", "InsertRecordsAsync", runtimeException.Message);
             }
         }
@@ -280,7 +280,7 @@ namespace Core.Activity
             }
             catch (Exception runtimeException)
             {
-                Core.Diagnostics.Logger.CreateLogger().WriteError(this.indexingCorrelation,
+                ErrorLogger.CreateLogger().WriteError(this.indexingCorrelation,
                     "RestoreActivityCrawler", "ReconcileIndexAsync", runtimeException.Message);
             }
         }

@@ -2,7 +2,6 @@ using Core.Archive.Models;
 using Core.Constants;
 using Core.Extensions;
 using Core.FileSystem;
-using Core.Logging;
 using Core.Models;
 using Core.Utilities;
 using System;

@@ -10,6 +10,10 @@ namespace Core
         Full,
         NFRLicense,
         MultiServer,
-        Consulting
+        Consulting,
+        // Other names callers use for the evaluation licence.
+        Evaluation = Eval,
+        SevenDaysTrial = Eval,
+        Daily = Eval
     }
 }

@@ -35,7 +35,7 @@ namespace Core
 		{
 			try
 			{
-				eval_type = license_object.Evaluation(Product.ShortName, Product.Version, 1);
+				eval_type = (EvalTypes)license_object.Evaluation(Product.ShortName, Product.Version, 1);
 				UpdateLicenseInformation();
 				if (!File.Exists(ProductStatisticsManager.StatisticsFilePath))
 				{
@@ -62,7 +62,7 @@ namespace Core
 				string program_data_folder_vsscfg = File.ReadAllText(Path.Combine(Product.CommonApplicationDataFolderPath, "Fennodex.cfg"));
 				string user_data_folder_vsscfg = File.ReadAllText(Path.Combine(Product.CommonApplicationDataFolderPath, "Fennodex.lic"));
 
-				eval_type = license_object.RegisterProduct(licenseKey, program_data_folder_vsscfg, user_data_folder_vsscfg, ref actionResultMessage);
+				eval_type = (EvalTypes)license_object.RegisterProduct(licenseKey, program_data_folder_vsscfg, user_data_folder_vsscfg, ref actionResultMessage);
 				UpdateLicenseInformation();
 				Product.EvalStartedDate = license_object.ValidFromDate;
 				RefreshStats();
@@ -86,18 +86,18 @@ namespace Core
 			try
 			{
 				license_object.ShowAboutDialog(
-					   object_ReferenceWindow: null,
-					   var_ShowUsingMainThread: false,
-					   object_ProductPreValidatedPublicKey: null,
-					   program_data_folder: Product.ProgramFilesPath,
-					   previous_user_data_folder: Product.CommonApplicationDataFolderPath,
-					   new_user_data_folder: Product.CommonUserDataFolderPath,
-					   registry_root_path: Product.ShortName,
-					   var_TestEvalExpiryDays: false,
-					   var_AppDataFolderChangeCallBack: OnAppDataFolderChange,
-					   var_LicenseActivatedCallback: activationCallback,
-					   var_UpgradeCallback: a => System.Diagnostics.Process.Start("www.pelvera.example"),
-					   ulong_LCID: 1033
+					   objOwnerForm: null,
+					   loadAtStartup: false,
+					   productLogo: null,
+					   programFilesPath: Product.ProgramFilesPath,
+					   appDataPath: Product.CommonApplicationDataFolderPath,
+					   userDataPath: Product.CommonUserDataFolderPath,
+					   appDataFolderName: Product.ShortName,
+					   showAppDataFolderChangeTooltip: false,
+					   handler: OnAppDataFolderChange,
+					   licenseActivationHandler: activationCallback,
+					   UpgradeHandler: a => System.Diagnostics.Process.Start("www.pelvera.example"),
+					   sLanguageCode: 1033
 				   );
 				this.Initialize();
 				this.CheckLicense();

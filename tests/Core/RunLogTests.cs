@@ -1,0 +1,35 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Threading.Tasks;
+using Core.Utilities;
+using Diagnostics2;
+using Xunit;
+
+namespace Tests.Core
+{
+    // The run's log: a Core call that fails on bad input writes its error line into the log folder.
+    public class RunLogTests
+    {
+        [Fact]
+        public async Task DecryptingAFileThatIsNotEncryptedLogsTheErrorInTheRunLog()
+        {
+            var folder = Path.Combine(Path.GetTempPath(), "runlog-" + Guid.NewGuid().ToString("N"));
+            var plain = Path.Combine(folder, "plain.txt");
+            Directory.CreateDirectory(folder);
+            File.WriteAllText(plain, "this file is not encrypted");
+
+            // Core's Startup.InitializeLoggingService does not compile yet; its own call is made here.
+            ErrorLogger.Initialize(folder, "Archive", new Dictionary<string, string> { { "Archive Name", "demo" } });
+            var ok = await new Cryptographer().DecryptFileAsync(plain, plain + ".out", Convert.ToBase64String(new byte[16]), new byte[32]);
+            var log = ErrorLogger.LogFilePath;
+            ErrorLogger.DisposeLoggingService();
+
+            Assert.False(ok);
+            Assert.Equal(folder, Path.GetDirectoryName(log));
+            var text = File.ReadAllText(log);
+            Assert.Contains("Archive Name: demo", text);
+            Assert.Contains("ERROR\t" + Guid.Empty.ToString("D") + "\tCryptographer\tDecryptFileAsync\t", text);
+        }
+    }
+}

@@ -39,9 +39,14 @@ namespace Pelvera.SharePoint.Core
         MicroFeed = 544,
     }
 
-    public enum SPUserQueryResultStatus { Success, Found, NotFound, Failed }
+    public enum SPUserQueryResultStatus { Success = 0, Found = 0, NotFound = 1, Failed = 2 }
 
-    public enum WebApiHandlerType { Rest, AtmosphereRest, Soap, ClientSideApi, SharePointClientObjectModel, ServerSideApi }
+    /// <summary>How the library talks to the server: over REST (the form the archive files keep) or SOAP/client object model; callers use several names for each.</summary>
+    public enum WebApiHandlerType
+    {
+        Rest = 0, AtmosphereRest = 0, ServerSideApi = 0,
+        Soap = 1, SharePointClientObjectModel = 1, ClientSideApi = 1,
+    }
 
     public enum SPPrincipalType
     {

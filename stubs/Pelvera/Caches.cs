@@ -19,6 +19,30 @@ namespace Pelvera.SharePoint.Core
         public string ServerRelativeUrl => context.Store.Site.ServerRelativeUrl;
         public string Url => context.Store.Url;
 
+        /// <summary>Makes the signed-in user an administrator of the site collection at the URL (a tenant administrator's call); false with the reason when it fails.</summary>
+        public bool GrantSiteAdminAccess(string siteUrl, ref string error) => SetSiteAdmin(siteUrl, true, ref error);
+
+        /// <summary>Takes the administrator right GrantSiteAdminAccess gave back from the signed-in user.</summary>
+        public bool RevokeSiteAdminAccess(string siteUrl, ref string error) => SetSiteAdmin(siteUrl, false, ref error);
+
+        bool SetSiteAdmin(string siteUrl, bool admin, ref string error)
+        {
+            var store = SiteStore.Open(siteUrl);
+            if (store == null) { error = "Site does not exist: " + siteUrl; return false; }
+            if (!context.IsSiteAdmin) { error = "The signed-in user is not an administrator of " + Url; return false; }
+            var user = store.Site.Users.FirstOrDefault(u => string.Equals(u.LoginName, context.UserName, StringComparison.OrdinalIgnoreCase)
+                                                            || string.Equals(u.Email, context.UserName, StringComparison.OrdinalIgnoreCase));
+            if (user == null)
+            {
+                if (!admin) return true;
+                user = new UserData { Id = store.Site.NewPrincipalId(), LoginName = context.UserName, Title = context.UserName };
+                store.Site.Users.Add(user);
+            }
+            user.IsSiteAdmin = admin;
+            store.Save();
+            return true;
+        }
+
         /// <summary>The site as the REST service answers _api/site (Site.xml of an archive).</summary>
         public string SiteSchemaXml
         {
@@ -58,7 +82,8 @@ namespace Pelvera.SharePoint.Core
 
         public Task<IEnumerable<SPListCache>> Lists => Task.FromResult<IEnumerable<SPListCache>>(Data.Lists.Select(l => new SPListCache(this, l)).ToList());
         public Task<IEnumerable<SPWebCache>> Webs => Task.FromResult<IEnumerable<SPWebCache>>(Data.Webs.Select(w => new SPWebCache(Context, w)).ToList());
-        public Task<IList<SPFieldCache>> Fields => Task.FromResult<IList<SPFieldCache>>(Data.Fields.Select(f => new SPFieldCache(Context, f)).ToList());
+        public Task<List<SPFieldCache>> Fields => Task.FromResult(Data.Fields.Select(f => new SPFieldCache(Context, f)).ToList());
+        public Task<List<SPContentTypeCache>> ContentTypes => Task.FromResult(Data.ContentTypes.Select(c => new SPContentTypeCache(c)).ToList());
 
         public Task<string> SchemaXml => Task.FromResult(Schema.Web(Context, Data).ToString());
         public Task<string> FieldsSchemaXml => Task.FromResult(Schema.Fields(Context, Url, Data.Fields).ToString());
@@ -123,6 +148,7 @@ namespace Pelvera.SharePoint.Core
         public Task<string> AbsoluteUrl => Task.FromResult(Context.Store.AbsoluteUrl(Data.RootFolderUrl));
         public Task<bool> HasUniquePermissions => Task.FromResult(Data.HasUniqueRoleAssignments);
         public Task<IList<SPFieldCache>> Fields => Task.FromResult<IList<SPFieldCache>>(Data.Fields.Select(f => new SPFieldCache(Context, f)).ToList());
+        public Task<List<SPContentTypeCache>> ContentTypes => Task.FromResult(Data.ContentTypes.Select(c => new SPContentTypeCache(c)).ToList());
 
         public Task<string> SchemaXml => Task.FromResult(Schema.List(Context, ParentWeb.Data, Data).ToString());
         public Task<string> FieldsSchemaXml => Task.FromResult(Schema.Fields(Context, ParentWeb.Url, Data.Fields).ToString());
@@ -282,6 +308,19 @@ namespace Pelvera.SharePoint.Core
         public long Size => data.Size;
         /// <summary>Absolute URL of the version's content: &lt;web&gt;/_vti_history/&lt;version id&gt;/&lt;file URL below the web&gt;.</summary>
         public string VersionUrl => item.Context.Store.AbsoluteUrl(Schema.VersionUrl(item.ContainingList.ParentWeb.Data, item.Data, data));
+    }
+
+    /// <summary>A content type of a web or list.</summary>
+    public class SPContentTypeCache
+    {
+        readonly ContentTypeData data;
+
+        internal SPContentTypeCache(ContentTypeData data) { this.data = data; }
+
+        public string Id => data.Id;
+        public string Name => data.Name;
+        public string Group => data.Group;
+        public string Description => data.Description;
     }
 
     /// <summary>A field (column) of a web or list.</summary>

@@ -128,7 +128,7 @@ namespace Pelvera.SharePoint.Core.Teams
 
         public string Id => data.Id;
 
-        public IEnumerable<AttachmentCache> Attachments => data.Attachments.Select(a => new AttachmentCache(team, a)).ToList();
+        public List<AttachmentCache> Attachments => data.Attachments.Select(a => new AttachmentCache(team, a)).ToList();
 
         /// <summary>The message as Graph answers it (chatMessage).</summary>
         public string MessageSchemaJson => new JObject

@@ -122,6 +122,8 @@ namespace SharePointStandIn
         public bool IsLocked { get; set; }
         /// <summary>Content approval: 0 approved, 1 denied, 2 pending, 3 draft.</summary>
         public int ModerationStatus { get; set; }
+        /// <summary>Folders only: content type ids offered for new items in the folder, in order (null: the list's).</summary>
+        public List<string> UniqueContentTypeOrder { get; set; }
 
         [JsonIgnore] public bool IsFolder => FileSystemObjectType == 1;
         [JsonIgnore] public bool IsFile => FileSystemObjectType == 0 && FilePath != null;

@@ -1,0 +1,190 @@
+// Stands in for the SharePoint client library's fields (columns) and content types (CSOM), bound to the site model.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Linq;
+using System.Xml;
+using System.Xml.Linq;
+using SharePointStandIn;
+
+namespace Microsoft.SharePoint.Client
+{
+    public class Field : ClientObject<FieldData>
+    {
+        internal Field(ClientContext context, Func<FieldData> find, string describe) : base(context, find)
+        {
+            Describe = describe;
+        }
+
+        protected override string Describe { get; }
+
+        public Guid Id => Data.Id;
+        public string InternalName => Data.InternalName;
+        public string StaticName => Data.StaticName ?? Data.InternalName;
+        public string Title => Data.Title;
+        public string TypeAsString => Data.TypeAsString;
+        public string Group => Data.Group;
+        public string Description => Data.Description;
+        public bool Hidden => Data.Hidden;
+        public bool ReadOnlyField => Data.ReadOnlyField;
+        public bool Required => Data.Required;
+        public bool FromBaseType => Data.FromBaseType;
+        public string SchemaXml => Data.SchemaXml ?? FieldCollection.SchemaOf(Data);
+    }
+
+    /// <summary>The fields of a web or list.</summary>
+    public class FieldCollection : ClientObject<List<FieldData>>, IEnumerable<Field>
+    {
+        readonly Func<List<ContentTypeData>> contentTypes;
+        readonly Func<ListData> list;
+
+        internal FieldCollection(ClientContext context, Func<List<FieldData>> fields, Func<List<ContentTypeData>> contentTypes, Func<ListData> list)
+            : base(context, fields)
+        {
+            this.contentTypes = contentTypes;
+            this.list = list;
+        }
+
+        protected override string Describe => "Field collection";
+
+        public Field GetById(Guid id) => new Field(Context, () => Data.FirstOrDefault(f => f.Id == id), "Field " + id);
+
+        public Field GetByInternalNameOrTitle(string name) =>
+            new Field(Context, () => FieldData.Find(Data, name), "Column '" + name + "'");
+
+        public Field GetByTitle(string title) =>
+            new Field(Context, () => Data.FirstOrDefault(f => string.Equals(f.Title, title, StringComparison.OrdinalIgnoreCase)), "Column '" + title + "'");
+
+        /// <summary>Adds a field from its schema (Field element: ID, Name, StaticName, DisplayName, Type, Group, Hidden, Required, ReadOnly).</summary>
+        public Field AddFieldAsXml(string schemaXml, bool addToDefaultView, AddFieldOptions options)
+        {
+            FieldData created = null;
+            var field = new Field(Context, () => created, "Field");
+            Context.Queue(() =>
+            {
+                XElement x;
+                try { x = XElement.Parse(schemaXml); }
+                catch (XmlException ex) { throw new ServerException("Field type or schema is not valid: " + ex.Message); }
+                string display = (string)x.Attribute("DisplayName");
+                string name = (string)x.Attribute("Name") ?? (string)x.Attribute("StaticName") ?? XmlConvert.EncodeName(display ?? "");
+                if (string.IsNullOrEmpty(name)) throw new ServerException("The field has no name.");
+                Guid id = Guid.TryParse((string)x.Attribute("ID"), out var g) ? g : Guid.NewGuid();
+                var fields = Data;
+                if (fields.Any(f => string.Equals(f.InternalName, name, StringComparison.OrdinalIgnoreCase) || f.Id == id))
+                    throw new ServerException("A duplicate field name \"" + name + "\" was found.");
+                x.SetAttributeValue("ID", "{" + id + "}");
+                created = new FieldData
+                {
+                    Id = id,
+                    InternalName = name,
+                    StaticName = (string)x.Attribute("StaticName") ?? name,
+                    Title = display ?? name,
+                    TypeAsString = (string)x.Attribute("Type") ?? "Text",
+                    Group = (string)x.Attribute("Group"),
+                    Description = (string)x.Attribute("Description"),
+                    Hidden = IsTrue(x, "Hidden"),
+                    Required = IsTrue(x, "Required"),
+                    ReadOnlyField = IsTrue(x, "ReadOnly"),
+                    SchemaXml = x.ToString(SaveOptions.DisableFormatting),
+                };
+                fields.Add(created);
+                var types = contentTypes?.Invoke() ?? new List<ContentTypeData>();
+                var linked = options.HasFlag(AddFieldOptions.AddToAllContentTypes) ? types
+                           : options.HasFlag(AddFieldOptions.AddToDefaultContentType) ? types.Take(1) : Enumerable.Empty<ContentTypeData>();
+                foreach (var ct in linked.Where(c => !c.FieldLinks.Contains(name))) ct.FieldLinks.Add(name);
+                var view = list?.Invoke()?.Views.FirstOrDefault(v => v.DefaultView);
+                if (view != null && (addToDefaultView || options.HasFlag(AddFieldOptions.AddFieldToDefaultView)) && !view.ViewFields.Contains(name))
+                    view.ViewFields.Add(name);
+            });
+            return field;
+        }
+
+        static bool IsTrue(XElement x, string attribute) =>
+            string.Equals((string)x.Attribute(attribute), "TRUE", StringComparison.OrdinalIgnoreCase);
+
+        internal static string SchemaOf(FieldData f) =>
+            new XElement("Field", new XAttribute("ID", "{" + f.Id + "}"), new XAttribute("Name", f.InternalName ?? ""),
+                         new XAttribute("StaticName", f.StaticName ?? f.InternalName ?? ""), new XAttribute("DisplayName", f.Title ?? ""),
+                         new XAttribute("Type", f.TypeAsString ?? "Text")).ToString(SaveOptions.DisableFormatting);
+
+        public int Count => Data.Count;
+
+        public IEnumerator<Field> GetEnumerator() => Data.Select(f => new Field(Context, () => f, "Field " + f.InternalName)).ToList().GetEnumerator();
+
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+
+    [Flags]
+    public enum AddFieldOptions
+    {
+        DefaultValue = 0,
+        AddToDefaultContentType = 1,
+        AddToNoContentType = 2,
+        AddToAllContentTypes = 4,
+        AddFieldInternalNameHint = 8,
+        AddFieldToDefaultView = 16,
+        AddFieldCheckDisplayName = 32,
+    }
+
+    public class ContentTypeId
+    {
+        public ContentTypeId(string id)
+        {
+            StringValue = id;
+        }
+
+        public string StringValue { get; }
+
+        public override string ToString() => StringValue;
+    }
+
+    public class ContentType : ClientObject<ContentTypeData>
+    {
+        internal ContentType(ClientContext context, Func<ContentTypeData> find, string describe) : base(context, find)
+        {
+            Describe = describe;
+        }
+
+        protected override string Describe { get; }
+
+        public ContentTypeId Id => new ContentTypeId(Data.Id);
+        public string StringId => Data.Id;
+        public string Name => Data.Name;
+        public string Description => Data.Description;
+        public string Group => Data.Group;
+        public bool Hidden => Data.Hidden;
+        public bool ReadOnly => Data.ReadOnly;
+        public bool Sealed => Data.Sealed;
+
+        public string SchemaXml => Data.SchemaXml ??
+            new XElement("ContentType", new XAttribute("ID", Data.Id ?? ""), new XAttribute("Name", Data.Name ?? ""), new XAttribute("Group", Data.Group ?? ""),
+                         new XElement("FieldRefs", Data.FieldLinks.Select(n => new XElement("FieldRef", new XAttribute("Name", n))))).ToString(SaveOptions.DisableFormatting);
+
+        /// <summary>The content type it derives from (a list's content types derive from the site's).</summary>
+        public ContentType Parent => new ContentType(Context, () =>
+        {
+            string parent = Data.ParentId ?? (Data.Id != null && Data.Id.Length > 2 ? Data.Id.Substring(0, Data.Id.Length - 2) : null);
+            if (parent == null) return null;
+            var site = Context.SiteData;
+            return site.AllWebs().SelectMany(w => w.ContentTypes.Concat(w.Lists.SelectMany(l => l.ContentTypes)))
+                       .FirstOrDefault(c => string.Equals(c.Id, parent, StringComparison.OrdinalIgnoreCase))
+                   ?? new ContentTypeData { Id = parent, Name = parent };
+        }, "Parent content type");
+    }
+
+    public class ContentTypeCollection : ClientObject<List<ContentTypeData>>, IEnumerable<ContentType>
+    {
+        internal ContentTypeCollection(ClientContext context, Func<List<ContentTypeData>> find) : base(context, find) { }
+
+        protected override string Describe => "Content type collection";
+
+        public ContentType GetById(string contentTypeId) =>
+            new ContentType(Context, () => Data.FirstOrDefault(c => string.Equals(c.Id, contentTypeId, StringComparison.OrdinalIgnoreCase)), "Content type " + contentTypeId);
+
+        public int Count => Data.Count;
+
+        public IEnumerator<ContentType> GetEnumerator() => Data.Select(c => new ContentType(Context, () => c, "Content type " + c.Name)).ToList().GetEnumerator();
+
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+}

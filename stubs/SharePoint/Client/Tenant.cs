@@ -1,0 +1,78 @@
+// Stands in for the SharePoint Online tenant administration API (Microsoft.Online.SharePoint.TenantAdministration): lists the site collections the model holds on the host.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Linq;
+using Microsoft.SharePoint.Client;
+using SharePointStandIn;
+
+namespace Microsoft.Online.SharePoint.TenantAdministration
+{
+    public class Tenant
+    {
+        readonly ClientContext context;
+
+        public Tenant(ClientContext context)
+        {
+            this.context = context;
+        }
+
+        /// <summary>The site collections on the context's host (personal sites, under /personal/, as the filter says).</summary>
+        public SPOSitePropertiesEnumerable GetSitePropertiesFromSharePointByFilters(SPOSitePropertiesEnumerableFilter speFilter) =>
+            new SPOSitePropertiesEnumerable(context, speFilter ?? new SPOSitePropertiesEnumerableFilter());
+    }
+
+    public class SPOSitePropertiesEnumerableFilter
+    {
+        public PersonalSiteFilter IncludePersonalSite { get; set; }
+        public string Filter { get; set; }
+        public string StartIndex { get; set; }
+        public string Template { get; set; }
+        public bool IncludeDetail { get; set; }
+    }
+
+    public enum PersonalSiteFilter
+    {
+        UseServerDefault = 0,
+        Include = 1,
+        Exclude = 2,
+    }
+
+    public class SPOSitePropertiesEnumerable : ClientObject<List<SiteProperties>>, IEnumerable<SiteProperties>
+    {
+        internal SPOSitePropertiesEnumerable(ClientContext context, SPOSitePropertiesEnumerableFilter filter) : base(context, () => Read(context, filter)) { }
+
+        protected override string Describe => "Site properties";
+
+        static List<SiteProperties> Read(ClientContext context, SPOSitePropertiesEnumerableFilter filter)
+        {
+            var sites = new List<SiteProperties>();
+            foreach (string url in SiteStore.SiteUrls(context.Url))
+            {
+                bool personal = url.IndexOf("/personal/", StringComparison.OrdinalIgnoreCase) >= 0;
+                if (personal && filter.IncludePersonalSite != PersonalSiteFilter.Include) continue;
+                var store = SiteStore.Open(url);
+                if (store == null) continue;
+                var web = store.Site.RootWeb;
+                if (!string.IsNullOrEmpty(filter.Template) && !string.Equals(web.WebTemplate, filter.Template, StringComparison.OrdinalIgnoreCase)) continue;
+                sites.Add(new SiteProperties { Url = url, Title = web.Title, Description = web.Description, Template = web.WebTemplate, Lcid = (uint)web.Language });
+            }
+            return sites;
+        }
+
+        public int Count => Data.Count;
+
+        public IEnumerator<SiteProperties> GetEnumerator() => Data.GetEnumerator();
+
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+
+    public class SiteProperties
+    {
+        public string Url { get; internal set; }
+        public string Title { get; internal set; }
+        public string Description { get; internal set; }
+        public string Template { get; internal set; }
+        public uint Lcid { get; internal set; }
+    }
+}

@@ -55,7 +55,7 @@ namespace Pelvera.SharePoint.Core
     }
 
     /// <summary>A web (site) of the model.</summary>
-    public class SPWebCache
+    public partial class SPWebCache
     {
         /// <summary>What a server can do; the stand-in does all of it.</summary>
         public enum FeatureSupported { GetListByUrl, MinimalResourcePermissions, OfflineAvailableFeatureSet }
@@ -115,7 +115,7 @@ namespace Pelvera.SharePoint.Core
     }
 
     /// <summary>A list or library of the model.</summary>
-    public class SPListCache
+    public partial class SPListCache
     {
         internal ListData Data;
 
@@ -191,7 +191,7 @@ namespace Pelvera.SharePoint.Core
     }
 
     /// <summary>A list item, file or folder of the model.</summary>
-    public class SPItemCache
+    public partial class SPItemCache
     {
         public enum FeatureSupported { OfflineAvailableFeatureSet }
 

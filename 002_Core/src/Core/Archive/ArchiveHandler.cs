@@ -17,12 +17,8 @@ using Core.ViewModel;
 using Diagnostics2;
 using Newtonsoft.Json;
 using Pelvera.SharePoint.Core;
-using Pelvera.SharePoint.Core.Diagnostics;
 using Pelvera.SharePoint.Core.OneDrive;
-using Pelvera.SharePoint.Core.Taxonomy;
-using Pelvera.SharePoint.Core.Taxonomy.Models;
 using Pelvera.SharePoint.Core.Teams;
-using Pelvera.SharePoint.Teams.Models;
 using PelveraTaskScheduler;
 using System.Windows;
 

@@ -123,16 +123,18 @@ namespace Microsoft.SharePoint.Client
     /// <summary>An object bound to a part of the site model, found when first needed.</summary>
     public abstract class ClientObject<TData> : ClientObject where TData : class
     {
+        readonly string describe;
         Func<TData> find;
         TData data;
 
-        protected ClientObject(ClientContext context, Func<TData> find) : base(context)
+        protected ClientObject(ClientContext context, Func<TData> find, string describe = null) : base(context)
         {
             this.find = find;
+            this.describe = describe;
         }
 
         /// <summary>What the object is, for the error message when it is missing.</summary>
-        protected abstract string Describe { get; }
+        protected virtual string Describe => describe ?? GetType().Name;
 
         internal TData Data
         {
@@ -159,6 +161,23 @@ namespace Microsoft.SharePoint.Client
         internal void SetFinder(Func<TData> value) => find = value;
 
         internal override void Resolve() { var _ = Data; }
+    }
+
+    /// <summary>The objects of a kind that a web, list or store holds.</summary>
+    public abstract class ClientObjectCollection<TData, TItem> : ClientObject<List<TData>>, IEnumerable<TItem> where TData : class
+    {
+        protected ClientObjectCollection(ClientContext context, Func<List<TData>> find) : base(context, find) { }
+
+        /// <summary>The object for a member found (or not yet found) by the given lookup.</summary>
+        internal abstract TItem Member(Func<TData> find, string describe);
+
+        internal TItem Where(Func<TData, bool> match, string describe) => Member(() => Data.FirstOrDefault(match), describe);
+
+        public int Count => Data.Count;
+
+        public IEnumerator<TItem> GetEnumerator() => Data.Select(d => Member(() => d, typeof(TItem).Name)).ToList().GetEnumerator();
+
+        System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     public class ClientResult<T>

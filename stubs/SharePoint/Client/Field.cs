@@ -1,6 +1,5 @@
 // Stands in for the SharePoint client library's fields (columns) and content types (CSOM), bound to the site model.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using System.Xml;
@@ -11,12 +10,7 @@ namespace Microsoft.SharePoint.Client
 {
     public class Field : ClientObject<FieldData>
     {
-        internal Field(ClientContext context, Func<FieldData> find, string describe) : base(context, find)
-        {
-            Describe = describe;
-        }
-
-        protected override string Describe { get; }
+        internal Field(ClientContext context, Func<FieldData> find, string describe) : base(context, find, describe) { }
 
         public Guid Id => Data.Id;
         public string InternalName => Data.InternalName;
@@ -33,7 +27,7 @@ namespace Microsoft.SharePoint.Client
     }
 
     /// <summary>The fields of a web or list.</summary>
-    public class FieldCollection : ClientObject<List<FieldData>>, IEnumerable<Field>
+    public class FieldCollection : ClientObjectCollection<FieldData, Field>
     {
         readonly Func<List<ContentTypeData>> contentTypes;
         readonly Func<ListData> list;
@@ -45,15 +39,13 @@ namespace Microsoft.SharePoint.Client
             this.list = list;
         }
 
-        protected override string Describe => "Field collection";
+        internal override Field Member(Func<FieldData> find, string describe) => new Field(Context, find, describe);
 
-        public Field GetById(Guid id) => new Field(Context, () => Data.FirstOrDefault(f => f.Id == id), "Field " + id);
+        public Field GetById(Guid id) => Where(f => f.Id == id, "Field " + id);
 
-        public Field GetByInternalNameOrTitle(string name) =>
-            new Field(Context, () => FieldData.Find(Data, name), "Column '" + name + "'");
+        public Field GetByInternalNameOrTitle(string name) => Member(() => FieldData.Find(Data, name), "Column '" + name + "'");
 
-        public Field GetByTitle(string title) =>
-            new Field(Context, () => Data.FirstOrDefault(f => string.Equals(f.Title, title, StringComparison.OrdinalIgnoreCase)), "Column '" + title + "'");
+        public Field GetByTitle(string title) => Where(f => string.Equals(f.Title, title, StringComparison.OrdinalIgnoreCase), "Column '" + title + "'");
 
         /// <summary>Adds a field from its schema (Field element: ID, Name, StaticName, DisplayName, Type, Group, Hidden, Required, ReadOnly).</summary>
         public Field AddFieldAsXml(string schemaXml, bool addToDefaultView, AddFieldOptions options)
@@ -106,12 +98,6 @@ namespace Microsoft.SharePoint.Client
             new XElement("Field", new XAttribute("ID", "{" + f.Id + "}"), new XAttribute("Name", f.InternalName ?? ""),
                          new XAttribute("StaticName", f.StaticName ?? f.InternalName ?? ""), new XAttribute("DisplayName", f.Title ?? ""),
                          new XAttribute("Type", f.TypeAsString ?? "Text")).ToString(SaveOptions.DisableFormatting);
-
-        public int Count => Data.Count;
-
-        public IEnumerator<Field> GetEnumerator() => Data.Select(f => new Field(Context, () => f, "Field " + f.InternalName)).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     [Flags]
@@ -140,12 +126,7 @@ namespace Microsoft.SharePoint.Client
 
     public class ContentType : ClientObject<ContentTypeData>
     {
-        internal ContentType(ClientContext context, Func<ContentTypeData> find, string describe) : base(context, find)
-        {
-            Describe = describe;
-        }
-
-        protected override string Describe { get; }
+        internal ContentType(ClientContext context, Func<ContentTypeData> find, string describe) : base(context, find, describe) { }
 
         public ContentTypeId Id => new ContentTypeId(Data.Id);
         public string StringId => Data.Id;
@@ -172,19 +153,13 @@ namespace Microsoft.SharePoint.Client
         }, "Parent content type");
     }
 
-    public class ContentTypeCollection : ClientObject<List<ContentTypeData>>, IEnumerable<ContentType>
+    public class ContentTypeCollection : ClientObjectCollection<ContentTypeData, ContentType>
     {
         internal ContentTypeCollection(ClientContext context, Func<List<ContentTypeData>> find) : base(context, find) { }
 
-        protected override string Describe => "Content type collection";
+        internal override ContentType Member(Func<ContentTypeData> find, string describe) => new ContentType(Context, find, describe);
 
         public ContentType GetById(string contentTypeId) =>
-            new ContentType(Context, () => Data.FirstOrDefault(c => string.Equals(c.Id, contentTypeId, StringComparison.OrdinalIgnoreCase)), "Content type " + contentTypeId);
-
-        public int Count => Data.Count;
-
-        public IEnumerator<ContentType> GetEnumerator() => Data.Select(c => new ContentType(Context, () => c, "Content type " + c.Name)).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+            Where(c => string.Equals(c.Id, contentTypeId, StringComparison.OrdinalIgnoreCase), "Content type " + contentTypeId);
     }
 }

@@ -1,6 +1,5 @@
 // Stands in for the SharePoint client library's files and folders (CSOM): upload, download, check-out/in and deletion on the site model.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -17,18 +16,13 @@ namespace Microsoft.SharePoint.Client
         internal Folder(ClientContext context, string serverRelativeUrl)
             : this(context, () => FolderAt(context, serverRelativeUrl), "Folder " + serverRelativeUrl) { }
 
-        internal Folder(ClientContext context, Func<Located> find, string describe) : base(context, find)
-        {
-            Describe = describe;
-        }
+        internal Folder(ClientContext context, Func<Located> find, string describe) : base(context, find, describe) { }
 
         static Located FolderAt(ClientContext context, string url)
         {
             var at = Located.At(context.SiteData, url);
             return at != null && (at.Item == null || at.Item.IsFolder) ? at : null;
         }
-
-        protected override string Describe { get; }
 
         public string ServerRelativeUrl => Data.ServerRelativeUrl;
         public string Name => Data.Item?.Name ?? Data.List.RootFolder.Name;
@@ -69,18 +63,13 @@ namespace Microsoft.SharePoint.Client
         internal File(ClientContext context, string serverRelativeUrl)
             : this(context, () => FileAt(context, serverRelativeUrl), "File " + serverRelativeUrl) { }
 
-        internal File(ClientContext context, Func<Located> find, string describe) : base(context, find)
-        {
-            Describe = describe;
-        }
+        internal File(ClientContext context, Func<Located> find, string describe) : base(context, find, describe) { }
 
         static Located FileAt(ClientContext context, string url)
         {
             var at = Located.At(context.SiteData, url);
             return at?.Item != null && !at.Item.IsFolder ? at : null;
         }
-
-        protected override string Describe { get; }
 
         public string Name => Data.Item.Name;
         public string ServerRelativeUrl => Data.Item.ServerRelativeUrl;
@@ -196,7 +185,7 @@ namespace Microsoft.SharePoint.Client
     }
 
     /// <summary>The files directly in a folder.</summary>
-    public class FileCollection : ClientObject<List<ItemData>>, IEnumerable<File>
+    public class FileCollection : ClientObjectCollection<ItemData, File>
     {
         readonly Folder folder;
 
@@ -205,7 +194,8 @@ namespace Microsoft.SharePoint.Client
             this.folder = folder;
         }
 
-        protected override string Describe => "File collection";
+        internal override File Member(Func<ItemData> find, string describe) =>
+            new File(Context, () => new Located { List = folder.Data.List, Item = find() }, describe);
 
         /// <summary>Uploads a file (Url: a name in the folder or a server-relative URL).</summary>
         public File Add(FileCreationInformation parameters)
@@ -237,13 +227,6 @@ namespace Microsoft.SharePoint.Client
             });
             return file;
         }
-
-        public int Count => Data.Count;
-
-        public IEnumerator<File> GetEnumerator() =>
-            Data.Select(i => new File(Context, () => new Located { List = folder.Data.List, Item = i }, "File " + i.Name)).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     public class FileCreationInformation

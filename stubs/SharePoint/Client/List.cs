@@ -1,6 +1,5 @@
 // Stands in for the SharePoint client library's lists, list items, queries and attachments (CSOM), bound to the lists of the site model.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
@@ -16,13 +15,10 @@ namespace Microsoft.SharePoint.Client
         bool? forceCheckout, enableVersioning, enableMinorVersions, enableModeration, enableAttachments, enableFolderCreation, contentTypesEnabled;
         string title, description;
 
-        internal List(ClientContext context, Func<WebData> web, Func<ListData> find, string describe) : base(context, find)
+        internal List(ClientContext context, Func<WebData> web, Func<ListData> find, string describe) : base(context, find, describe)
         {
             this.web = web;
-            Describe = describe;
         }
-
-        protected override string Describe { get; }
 
         internal WebData WebData => web();
 
@@ -100,7 +96,7 @@ namespace Microsoft.SharePoint.Client
         Issue = 5,
     }
 
-    public class ListCollection : ClientObject<List<ListData>>, IEnumerable<List>
+    public class ListCollection : ClientObjectCollection<ListData, List>
     {
         readonly Web web;
 
@@ -109,14 +105,11 @@ namespace Microsoft.SharePoint.Client
             this.web = web;
         }
 
-        protected override string Describe => "List collection";
+        internal override List Member(Func<ListData> find, string describe) => new List(Context, () => web.Data, find, describe);
 
-        public List GetByTitle(string title) =>
-            new List(Context, () => web.Data, () => web.Data.FindList(title),
-                     "List '" + title + "' at site with URL '" + Context.Url + "'");
+        public List GetByTitle(string title) => Member(() => web.Data.FindList(title), "List '" + title + "' at site with URL '" + Context.Url + "'");
 
-        public List GetById(Guid id) =>
-            new List(Context, () => web.Data, () => web.Data.FindList(id), "List '" + id + "' at site with URL '" + Context.Url + "'");
+        public List GetById(Guid id) => Member(() => web.Data.FindList(id), "List '" + id + "' at site with URL '" + Context.Url + "'");
 
         /// <summary>Creates a list from a template: 101 and the other library templates make a document library, the rest a list.</summary>
         public List Add(ListCreationInformation parameters)
@@ -177,13 +170,6 @@ namespace Microsoft.SharePoint.Client
             });
             return list;
         }
-
-        public int Count => Data.Count;
-
-        public IEnumerator<List> GetEnumerator() =>
-            Data.Select(l => new List(Context, () => web.Data, () => l, "List '" + l.Title + "'")).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     public class ListCreationInformation
@@ -220,21 +206,17 @@ namespace Microsoft.SharePoint.Client
         readonly Dictionary<string, object> pending = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
         ItemData created;
 
-        internal ListItem(ClientContext context, Func<ListData> list, Func<ItemData> find, string describe) : base(context, find)
+        internal ListItem(ClientContext context, Func<ListData> list, Func<ItemData> find, string describe) : base(context, find, describe)
         {
             this.list = list;
-            Describe = describe;
         }
 
-        internal ListItem(List parent, ListItemCreationInformation creation) : base(parent.Context, null)
+        internal ListItem(List parent, ListItemCreationInformation creation) : base(parent.Context, null, "Item")
         {
             list = () => parent.Data;
             this.creation = creation;
-            Describe = "Item";
             SetFinder(() => created);
         }
-
-        protected override string Describe { get; }
 
         internal ListData ListData => list();
 
@@ -426,7 +408,7 @@ namespace Microsoft.SharePoint.Client
     }
 
     /// <summary>Items of a list that a query selects, read when the batch that loads them runs.</summary>
-    public class ListItemCollection : ClientObject<List<ItemData>>, IEnumerable<ListItem>
+    public class ListItemCollection : ClientObjectCollection<ItemData, ListItem>
     {
         readonly List list;
 
@@ -435,17 +417,9 @@ namespace Microsoft.SharePoint.Client
             this.list = list;
         }
 
-        protected override string Describe => "List item collection";
+        internal override ListItem Member(Func<ItemData> find, string describe) => new ListItem(Context, () => list.Data, find, describe);
 
-        public int Count => Data.Count;
-
-        public ListItem this[int index] => Wrap(Data[index]);
-
-        ListItem Wrap(ItemData item) => new ListItem(Context, () => list.Data, () => item, "Item " + item.Id);
-
-        public IEnumerator<ListItem> GetEnumerator() => Data.Select(Wrap).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+        public ListItem this[int index] => Member(() => Data[index], "Item");
     }
 
     /// <summary>A CAML query: the folder to look in, the scope (Recursive, RecursiveAll, FilesOnly), a Where of Eq, Neq, Contains, BeginsWith, IsNull, IsNotNull, And, Or, and RowLimit.</summary>
@@ -522,7 +496,7 @@ namespace Microsoft.SharePoint.Client
         public string ServerRelativeUrl { get; internal set; }
     }
 
-    public class AttachmentCollection : ClientObject<List<AttachmentData>>, IEnumerable<Attachment>
+    public class AttachmentCollection : ClientObjectCollection<AttachmentData, Attachment>
     {
         readonly ListItem item;
 
@@ -531,7 +505,11 @@ namespace Microsoft.SharePoint.Client
             this.item = item;
         }
 
-        protected override string Describe => "Attachment collection";
+        internal override Attachment Member(Func<AttachmentData> find, string describe)
+        {
+            var a = find();
+            return new Attachment { FileName = a.FileName, ServerRelativeUrl = UrlUtil.Combine(item.ListData.RootFolderUrl, "Attachments/" + item.Data.Id + "/" + a.FileName) };
+        }
 
         /// <summary>Adds a file to the item's attachments; the list must allow attachments.</summary>
         public Attachment Add(AttachmentCreationInformation attachmentCreationInfo)
@@ -560,20 +538,6 @@ namespace Microsoft.SharePoint.Client
             });
             return result;
         }
-
-        public int Count => Data.Count;
-
-        public IEnumerator<Attachment> GetEnumerator()
-        {
-            var list = item.ListData;
-            return Data.Select(a => new Attachment
-            {
-                FileName = a.FileName,
-                ServerRelativeUrl = UrlUtil.Combine(list.RootFolderUrl, "Attachments/" + item.Data.Id + "/" + a.FileName),
-            }).ToList().GetEnumerator();
-        }
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     public class AttachmentCreationInformation

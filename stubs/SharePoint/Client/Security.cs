@@ -10,7 +10,7 @@ namespace Microsoft.SharePoint.Client
     /// <summary>A web, list or item: it holds its own role assignments or inherits its parent's.</summary>
     public abstract class SecurableObject<TData> : ClientObject<TData> where TData : SecurableData
     {
-        protected SecurableObject(ClientContext context, Func<TData> find) : base(context, find) { }
+        protected SecurableObject(ClientContext context, Func<TData> find, string describe = null) : base(context, find, describe) { }
 
         /// <summary>The object it inherits from (null at the root web).</summary>
         internal abstract SecurableData Parent { get; }
@@ -82,14 +82,7 @@ namespace Microsoft.SharePoint.Client
 
     public class Principal : ClientObject<PrincipalData>
     {
-        readonly string describe;
-
-        internal Principal(ClientContext context, Func<PrincipalData> find, string describe) : base(context, find)
-        {
-            this.describe = describe;
-        }
-
-        protected override string Describe => describe;
+        internal Principal(ClientContext context, Func<PrincipalData> find, string describe) : base(context, find, describe) { }
 
         public int Id => Data.Id;
         public string Title => Data.Title;
@@ -115,7 +108,7 @@ namespace Microsoft.SharePoint.Client
     }
 
     /// <summary>The site's users, or the members of a group.</summary>
-    public class UserCollection : ClientObject<List<UserData>>, IEnumerable<User>
+    public class UserCollection : ClientObjectCollection<UserData, User>
     {
         readonly Group group;
 
@@ -126,14 +119,11 @@ namespace Microsoft.SharePoint.Client
             this.group = group;
         }
 
-        protected override string Describe => "User collection";
+        internal override User Member(Func<UserData> find, string describe) => new User(Context, find, describe);
 
-        public User GetById(int id) =>
-            new User(Context, () => Context.SiteData.Users.FirstOrDefault(u => u.Id == id && (group == null || ((GroupData)group.Data).MemberIds.Contains(id))),
-                     "User cannot be found (id " + id + ")");
+        public User GetById(int id) => Where(u => u.Id == id, "User cannot be found (id " + id + ")");
 
-        public User GetByEmail(string email) =>
-            new User(Context, () => Context.SiteData.Users.FirstOrDefault(u => string.Equals(u.Email, email, StringComparison.OrdinalIgnoreCase)), "User " + email);
+        public User GetByEmail(string email) => Where(u => string.Equals(u.Email, email, StringComparison.OrdinalIgnoreCase), "User " + email);
 
         /// <summary>Adds a user of the site to the group.</summary>
         public User AddUser(User user)
@@ -147,25 +137,17 @@ namespace Microsoft.SharePoint.Client
             });
             return user;
         }
-
-        public int Count => Data.Count;
-
-        public IEnumerator<User> GetEnumerator() => Data.Select(u => new User(Context, () => u, "User")).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
-    public class GroupCollection : ClientObject<List<GroupData>>, IEnumerable<Group>
+    public class GroupCollection : ClientObjectCollection<GroupData, Group>
     {
         internal GroupCollection(ClientContext context) : base(context, () => context.SiteData.Groups) { }
 
-        protected override string Describe => "Group collection";
+        internal override Group Member(Func<GroupData> find, string describe) => new Group(Context, find, describe);
 
-        public Group GetById(int id) =>
-            new Group(Context, () => Context.SiteData.Groups.FirstOrDefault(g => g.Id == id), "Group cannot be found (id " + id + ")");
+        public Group GetById(int id) => Where(g => g.Id == id, "Group cannot be found (id " + id + ")");
 
-        public Group GetByName(string name) =>
-            new Group(Context, () => Context.SiteData.FindGroup(name), "Group cannot be found (" + name + ")");
+        public Group GetByName(string name) => Member(() => Context.SiteData.FindGroup(name), "Group cannot be found (" + name + ")");
 
         public Group Add(GroupCreationInformation parameters)
         {
@@ -188,12 +170,6 @@ namespace Microsoft.SharePoint.Client
             });
             return group;
         }
-
-        public int Count => Data.Count;
-
-        public IEnumerator<Group> GetEnumerator() => Data.Select(g => new Group(Context, () => g, "Group")).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     public class GroupCreationInformation
@@ -204,14 +180,7 @@ namespace Microsoft.SharePoint.Client
 
     public class RoleDefinition : ClientObject<RoleDefinitionData>
     {
-        readonly string describe;
-
-        internal RoleDefinition(ClientContext context, Func<RoleDefinitionData> find, string describe) : base(context, find)
-        {
-            this.describe = describe;
-        }
-
-        protected override string Describe => describe;
+        internal RoleDefinition(ClientContext context, Func<RoleDefinitionData> find, string describe) : base(context, find, describe) { }
 
         public int Id => Data.Id;
         public string Name => Data.Name;
@@ -221,24 +190,15 @@ namespace Microsoft.SharePoint.Client
         public RoleType RoleTypeKind => (RoleType)Data.RoleTypeKind;
     }
 
-    public class RoleDefinitionCollection : ClientObject<List<RoleDefinitionData>>, IEnumerable<RoleDefinition>
+    public class RoleDefinitionCollection : ClientObjectCollection<RoleDefinitionData, RoleDefinition>
     {
         internal RoleDefinitionCollection(ClientContext context) : base(context, () => context.SiteData.RoleDefinitions) { }
 
-        protected override string Describe => "Role definition collection";
+        internal override RoleDefinition Member(Func<RoleDefinitionData> find, string describe) => new RoleDefinition(Context, find, describe);
 
-        public RoleDefinition GetByName(string name) =>
-            new RoleDefinition(Context, () => Context.SiteData.FindRoleDefinition(name), "Permission level '" + name + "'");
+        public RoleDefinition GetByName(string name) => Member(() => Context.SiteData.FindRoleDefinition(name), "Permission level '" + name + "'");
 
-        public RoleDefinition GetById(int id) =>
-            new RoleDefinition(Context, () => Context.SiteData.FindRoleDefinition(id), "Permission level " + id);
-
-        public int Count => Data.Count;
-
-        public IEnumerator<RoleDefinition> GetEnumerator() =>
-            Data.Select(r => new RoleDefinition(Context, () => r, r.Name)).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+        public RoleDefinition GetById(int id) => Member(() => Context.SiteData.FindRoleDefinition(id), "Permission level " + id);
     }
 
     /// <summary>Permission levels to give a principal; filled on the client, sent with RoleAssignments.Add.</summary>
@@ -289,9 +249,7 @@ namespace Microsoft.SharePoint.Client
 
     public class RoleAssignment : ClientObject<RoleAssignmentData>
     {
-        internal RoleAssignment(ClientContext context, Func<RoleAssignmentData> find) : base(context, find) { }
-
-        protected override string Describe => "Role assignment";
+        internal RoleAssignment(ClientContext context, Func<RoleAssignmentData> find, string describe = "Role assignment") : base(context, find, describe) { }
 
         internal readonly List<RoleDefinition> Pending = new List<RoleDefinition>();
         internal bool RemoveAllPending;
@@ -324,7 +282,7 @@ namespace Microsoft.SharePoint.Client
         }
     }
 
-    public class RoleAssignmentCollection : ClientObject<List<RoleAssignmentData>>, IEnumerable<RoleAssignment>
+    public class RoleAssignmentCollection : ClientObjectCollection<RoleAssignmentData, RoleAssignment>
     {
         readonly Func<SecurableData> owner;
 
@@ -333,7 +291,7 @@ namespace Microsoft.SharePoint.Client
             this.owner = owner;
         }
 
-        protected override string Describe => "Role assignment collection";
+        internal override RoleAssignment Member(Func<RoleAssignmentData> find, string describe) => new RoleAssignment(Context, find, describe);
 
         /// <summary>Gives a principal the permission levels of the bindings; the object must hold its own permissions.</summary>
         public RoleAssignment Add(Principal principal, RoleDefinitionBindingCollection roleBindings)
@@ -355,17 +313,9 @@ namespace Microsoft.SharePoint.Client
             return new RoleAssignment(Context, () => created);
         }
 
-        public RoleAssignment GetByPrincipal(Principal principal) =>
-            new RoleAssignment(Context, () => Data.FirstOrDefault(r => r.PrincipalId == principal.Id));
+        public RoleAssignment GetByPrincipal(Principal principal) => Where(r => r.PrincipalId == principal.Id, "Role assignment of the principal");
 
-        public RoleAssignment GetByPrincipalId(int principalId) =>
-            new RoleAssignment(Context, () => Data.FirstOrDefault(r => r.PrincipalId == principalId));
-
-        public int Count => Data.Count;
-
-        public IEnumerator<RoleAssignment> GetEnumerator() => Data.Select(r => new RoleAssignment(Context, () => r)).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+        public RoleAssignment GetByPrincipalId(int principalId) => Where(r => r.PrincipalId == principalId, "Role assignment of principal " + principalId);
     }
 
     [Flags]

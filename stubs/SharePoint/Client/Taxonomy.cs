@@ -1,6 +1,5 @@
 // Stands in for the SharePoint client library's managed metadata API (Microsoft.SharePoint.Client.Taxonomy), bound to the site model's term store.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using SharePointStandIn;
@@ -9,9 +8,7 @@ namespace Microsoft.SharePoint.Client.Taxonomy
 {
     public class TaxonomySession : ClientObject<TermStoreData>
     {
-        TaxonomySession(ClientContext context) : base(context, () => context.SiteData.TermStore) { }
-
-        protected override string Describe => "Taxonomy session";
+        TaxonomySession(ClientContext context) : base(context, () => context.SiteData.TermStore, "Taxonomy session") { }
 
         public static TaxonomySession GetTaxonomySession(ClientContext context) => new TaxonomySession(context);
 
@@ -23,32 +20,22 @@ namespace Microsoft.SharePoint.Client.Taxonomy
         public TermStore GetDefaultSiteCollectionTermStore() => GetDefaultKeywordsTermStore();
     }
 
-    public class TermStoreCollection : ClientObject<List<TermStoreData>>, IEnumerable<TermStore>
+    public class TermStoreCollection : ClientObjectCollection<TermStoreData, TermStore>
     {
         internal TermStoreCollection(ClientContext context) : base(context, () => new List<TermStoreData> { context.SiteData.TermStore }) { }
 
-        protected override string Describe => "Term store collection";
+        internal override TermStore Member(Func<TermStoreData> find, string describe) => new TermStore(Context, find, describe);
 
-        public TermStore GetByName(string name) =>
-            new TermStore(Context, () => Data.FirstOrDefault(s => string.Equals(s.Name, name, StringComparison.OrdinalIgnoreCase)), "Term store '" + name + "'");
+        public TermStore GetByName(string name) => Where(s => Same(s.Name, name), "Term store '" + name + "'");
 
-        public TermStore GetById(Guid id) => new TermStore(Context, () => Data.FirstOrDefault(s => s.Id == id), "Term store " + id);
+        public TermStore GetById(Guid id) => Where(s => s.Id == id, "Term store " + id);
 
-        public int Count => Data.Count;
-
-        public IEnumerator<TermStore> GetEnumerator() => Data.Select(s => new TermStore(Context, () => s, "Term store " + s.Name)).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+        internal static bool Same(string a, string b) => string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
     }
 
     public class TermStore : ClientObject<TermStoreData>
     {
-        internal TermStore(ClientContext context, Func<TermStoreData> find, string describe) : base(context, find)
-        {
-            Describe = describe;
-        }
-
-        protected override string Describe { get; }
+        internal TermStore(ClientContext context, Func<TermStoreData> find, string describe) : base(context, find, describe) { }
 
         public Guid Id => Data.Id;
         public string Name => Data.Name;
@@ -66,39 +53,29 @@ namespace Microsoft.SharePoint.Client.Taxonomy
             Context.Queue(() =>
             {
                 var store = Data;
-                if (store.Groups.Any(g => g.Id == id || string.Equals(g.Name, name, StringComparison.OrdinalIgnoreCase)))
-                    throw new ServerException("A group with the name \"" + name + "\" or the id " + id + " already exists.", "Microsoft.SharePoint.Taxonomy.TermStoreOperationException");
+                if (store.Groups.Any(g => g.Id == id || TermStoreCollection.Same(g.Name, name))) throw Exists("A group", name, id);
                 created = new TermGroupData { Id = id, Name = name };
                 store.Groups.Add(created);
             });
             return new TermGroup(Context, () => created, "Term group " + name);
         }
+
+        internal static ServerException Exists(string what, string name, Guid id) =>
+            new ServerException(what + " with the name \"" + name + "\" or the id " + id + " already exists.", "Microsoft.SharePoint.Taxonomy.TermStoreOperationException");
     }
 
-    public class TermGroupCollection : ClientObject<List<TermGroupData>>, IEnumerable<TermGroup>
+    public class TermGroupCollection : ClientObjectCollection<TermGroupData, TermGroup>
     {
         internal TermGroupCollection(ClientContext context, Func<List<TermGroupData>> find) : base(context, find) { }
 
-        protected override string Describe => "Term group collection";
+        internal override TermGroup Member(Func<TermGroupData> find, string describe) => new TermGroup(Context, find, describe);
 
-        public TermGroup GetByName(string name) =>
-            new TermGroup(Context, () => Data.FirstOrDefault(g => string.Equals(g.Name, name, StringComparison.OrdinalIgnoreCase)), "Term group '" + name + "'");
-
-        public int Count => Data.Count;
-
-        public IEnumerator<TermGroup> GetEnumerator() => Data.Select(g => new TermGroup(Context, () => g, "Term group " + g.Name)).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+        public TermGroup GetByName(string name) => Where(g => TermStoreCollection.Same(g.Name, name), "Term group '" + name + "'");
     }
 
     public class TermGroup : ClientObject<TermGroupData>
     {
-        internal TermGroup(ClientContext context, Func<TermGroupData> find, string describe) : base(context, find)
-        {
-            Describe = describe;
-        }
-
-        protected override string Describe { get; }
+        internal TermGroup(ClientContext context, Func<TermGroupData> find, string describe) : base(context, find, describe) { }
 
         public Guid Id => Data.Id;
         public string Name => Data.Name;
@@ -112,9 +89,8 @@ namespace Microsoft.SharePoint.Client.Taxonomy
             Context.Queue(() =>
             {
                 var group = Data;
-                var store = Context.SiteData.TermStore;
-                if (store.FindTermSet(newTermSetId) != null || group.TermSets.Any(s => string.Equals(s.Name, name, StringComparison.OrdinalIgnoreCase)))
-                    throw new ServerException("A term set with the name \"" + name + "\" or the id " + newTermSetId + " already exists.", "Microsoft.SharePoint.Taxonomy.TermStoreOperationException");
+                if (Context.SiteData.TermStore.FindTermSet(newTermSetId) != null || group.TermSets.Any(s => TermStoreCollection.Same(s.Name, name)))
+                    throw TermStore.Exists("A term set", name, newTermSetId);
                 created = new TermSetData { Id = newTermSetId, Name = name };
                 group.TermSets.Add(created);
             });
@@ -122,32 +98,20 @@ namespace Microsoft.SharePoint.Client.Taxonomy
         }
     }
 
-    public class TermSetCollection : ClientObject<List<TermSetData>>, IEnumerable<TermSet>
+    public class TermSetCollection : ClientObjectCollection<TermSetData, TermSet>
     {
         internal TermSetCollection(ClientContext context, Func<List<TermSetData>> find) : base(context, find) { }
 
-        protected override string Describe => "Term set collection";
+        internal override TermSet Member(Func<TermSetData> find, string describe) => new TermSet(Context, find, describe);
 
-        public TermSet GetByName(string name) =>
-            new TermSet(Context, () => Data.FirstOrDefault(s => string.Equals(s.Name, name, StringComparison.OrdinalIgnoreCase)), "Term set '" + name + "'");
+        public TermSet GetByName(string name) => Where(s => TermStoreCollection.Same(s.Name, name), "Term set '" + name + "'");
 
-        public TermSet GetById(Guid id) => new TermSet(Context, () => Data.FirstOrDefault(s => s.Id == id), "Term set " + id);
-
-        public int Count => Data.Count;
-
-        public IEnumerator<TermSet> GetEnumerator() => Data.Select(s => new TermSet(Context, () => s, "Term set " + s.Name)).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+        public TermSet GetById(Guid id) => Where(s => s.Id == id, "Term set " + id);
     }
 
     public class TermSet : ClientObject<TermSetData>
     {
-        internal TermSet(ClientContext context, Func<TermSetData> find, string describe) : base(context, find)
-        {
-            Describe = describe;
-        }
-
-        protected override string Describe { get; }
+        internal TermSet(ClientContext context, Func<TermSetData> find, string describe) : base(context, find, describe) { }
 
         public Guid Id => Data.Id;
         public string Name => Data.Name;
@@ -164,7 +128,7 @@ namespace Microsoft.SharePoint.Client.Taxonomy
             Context.Queue(() =>
             {
                 var set = Data;
-                if (set.AllTerms().Any(t => t.Id == newTermId) || set.Terms.Any(t => string.Equals(t.Name, name, StringComparison.OrdinalIgnoreCase)))
+                if (set.AllTerms().Any(t => t.Id == newTermId) || set.Terms.Any(t => TermStoreCollection.Same(t.Name, name)))
                     throw new ServerException("There is already a term with the same default label and parent term.", "Microsoft.SharePoint.Taxonomy.TermStoreOperationException");
                 created = new TermData { Id = newTermId, Name = name };
                 set.Terms.Add(created);
@@ -173,30 +137,18 @@ namespace Microsoft.SharePoint.Client.Taxonomy
         }
     }
 
-    public class TermCollection : ClientObject<List<TermData>>, IEnumerable<Term>
+    public class TermCollection : ClientObjectCollection<TermData, Term>
     {
         internal TermCollection(ClientContext context, Func<List<TermData>> find) : base(context, find) { }
 
-        protected override string Describe => "Term collection";
+        internal override Term Member(Func<TermData> find, string describe) => new Term(Context, find, describe);
 
-        public Term GetByName(string name) =>
-            new Term(Context, () => Data.FirstOrDefault(t => string.Equals(t.Name, name, StringComparison.OrdinalIgnoreCase)), "Term '" + name + "'");
-
-        public int Count => Data.Count;
-
-        public IEnumerator<Term> GetEnumerator() => Data.Select(t => new Term(Context, () => t, "Term " + t.Name)).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+        public Term GetByName(string name) => Where(t => TermStoreCollection.Same(t.Name, name), "Term '" + name + "'");
     }
 
     public class Term : ClientObject<TermData>
     {
-        internal Term(ClientContext context, Func<TermData> find, string describe) : base(context, find)
-        {
-            Describe = describe;
-        }
-
-        protected override string Describe { get; }
+        internal Term(ClientContext context, Func<TermData> find, string describe) : base(context, find, describe) { }
 
         public Guid Id => Data.Id;
         public string Name => Data.Name;

@@ -1,6 +1,5 @@
 // Stands in for the SharePoint Online tenant administration API (Microsoft.Online.SharePoint.TenantAdministration): lists the site collections the model holds on the host.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using Microsoft.SharePoint.Client;
@@ -38,11 +37,11 @@ namespace Microsoft.Online.SharePoint.TenantAdministration
         Exclude = 2,
     }
 
-    public class SPOSitePropertiesEnumerable : ClientObject<List<SiteProperties>>, IEnumerable<SiteProperties>
+    public class SPOSitePropertiesEnumerable : ClientObjectCollection<SiteProperties, SiteProperties>
     {
         internal SPOSitePropertiesEnumerable(ClientContext context, SPOSitePropertiesEnumerableFilter filter) : base(context, () => Read(context, filter)) { }
 
-        protected override string Describe => "Site properties";
+        internal override SiteProperties Member(Func<SiteProperties> find, string describe) => find();
 
         static List<SiteProperties> Read(ClientContext context, SPOSitePropertiesEnumerableFilter filter)
         {
@@ -59,12 +58,6 @@ namespace Microsoft.Online.SharePoint.TenantAdministration
             }
             return sites;
         }
-
-        public int Count => Data.Count;
-
-        public IEnumerator<SiteProperties> GetEnumerator() => Data.GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     public class SiteProperties

@@ -1,6 +1,5 @@
 // Stands in for the SharePoint client library's Site, Web and web collection (CSOM), bound to the webs of the site model.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using SharePointStandIn;
@@ -66,16 +65,16 @@ namespace Microsoft.SharePoint.Client
             Data.Lists.SelectMany(l => new SecurableData[] { l }.Concat(l.Items)).Concat(Data.Webs.SelectMany(w => new Web(Context, () => w).Children.Prepend(w)));
     }
 
-    public class WebCollection : ClientObject<WebData>, IEnumerable<Web>
+    public class WebCollection : ClientObjectCollection<WebData, Web>
     {
         readonly Web parent;
 
-        internal WebCollection(Web parent) : base(parent.Context, () => parent.Data)
+        internal WebCollection(Web parent) : base(parent.Context, () => parent.Data.Webs)
         {
             this.parent = parent;
         }
 
-        protected override string Describe => "Web";
+        internal override Web Member(Func<WebData> find, string describe) => new Web(Context, find);
 
         /// <summary>Creates a sub-web below this web.</summary>
         public Web Add(WebCreationInformation parameters)
@@ -101,12 +100,6 @@ namespace Microsoft.SharePoint.Client
             });
             return web;
         }
-
-        public int Count => Data.Webs.Count;
-
-        public IEnumerator<Web> GetEnumerator() => Data.Webs.Select(w => new Web(Context, () => w)).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     public class WebCreationInformation

@@ -21,9 +21,6 @@ namespace Diagnostics2
 
         ErrorLogger() { }
 
-        /// <summary>Path of the open log file, or null when none is open.</summary>
-        public static string LogFilePath { get; private set; }
-
         /// <summary>When true (Manager sets it from its general settings), the actions handed to Trace run; otherwise they are skipped.</summary>
         public static bool VerboseLoggingEnabled { get; set; }
 
@@ -41,7 +38,6 @@ namespace Diagnostics2
                 var path = Path.Combine(logFolderPath, $"{taskType}_{DateTime.Now:yyyyMMdd_HHmmss_fff}.log");
                 var stream = new FileStream(path, FileMode.Append, FileAccess.Write, FileShare.ReadWrite);
                 _writer = new StreamWriter(stream) { AutoFlush = true };
-                LogFilePath = path;
                 _uiContext = SynchronizationContext.Current;
 
                 _writer.WriteLine($"Task: {taskType}");
@@ -76,7 +72,6 @@ namespace Diagnostics2
             _writer.Flush();
             _writer.Dispose();
             _writer = null;
-            LogFilePath = null;
         }
 
         // The names under which callers reach the one logger.

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Threading.Tasks;
 using Core.Utilities;
 using Diagnostics2;
@@ -22,12 +23,10 @@ namespace Tests.Core
             // Core's Startup.InitializeLoggingService does not compile yet; its own call is made here.
             ErrorLogger.Initialize(folder, "Archive", new Dictionary<string, string> { { "Archive Name", "demo" } });
             var ok = await new Cryptographer().DecryptFileAsync(plain, plain + ".out", Convert.ToBase64String(new byte[16]), new byte[32]);
-            var log = ErrorLogger.LogFilePath;
             ErrorLogger.DisposeLoggingService();
 
             Assert.False(ok);
-            Assert.Equal(folder, Path.GetDirectoryName(log));
-            var text = File.ReadAllText(log);
+            var text = File.ReadAllText(Directory.GetFiles(folder, "Archive_*.log").Single());
             Assert.Contains("Archive Name: demo", text);
             Assert.Contains("ERROR\t" + Guid.Empty.ToString("D") + "\tCryptographer\tDecryptFileAsync\t", text);
         }

@@ -1,8 +1,4 @@
-Imports ZalvaVik.Common
 Imports System.Resources
-Imports ZalvaVik.RetrieveProductInfo
-Imports ZalvaVik.StringConstants
-Imports ZalvaVik.Utility
 Imports App.Licensing
 
 Namespace ZalvaVik.Dialogs

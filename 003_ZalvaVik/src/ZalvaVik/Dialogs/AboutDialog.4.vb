@@ -2,13 +2,7 @@
 
 Imports System.IO
 Imports System.Resources
-Imports ZalvaVik.Ini.Configuration
 Imports System.DirectoryServices
-Imports ZalvaVik.Convert
-Imports ZalvaVik.Authenticator
-Imports ZalvaVik.ValidatorClass
-Imports ZalvaVik.LicHelper
-Imports ZalvaVik.Shared
 Imports App.Licensing
 #End Region
 

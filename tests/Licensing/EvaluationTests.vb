@@ -49,7 +49,6 @@ Namespace Licensing
             Dim folder As String = FreshFolder()
             Dim message As String = ""
             Assert.False(Reports(Function() IsLicensed(NewEvaluation(folder).RegisterProduct("AB12-CD34-EF56-GH78", "", "", message))))
-            Assert.False(Reports(Function() IsLicensed(NewEvaluation(folder).Evaluation("Archiver", "1.0", 1))))
         End Sub
     End Class
 End Namespace

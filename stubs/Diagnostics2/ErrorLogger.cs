@@ -21,10 +21,7 @@ namespace Diagnostics2
 
         ErrorLogger() { }
 
-        /// <summary>Path of the open log file, or null when none is open.</summary>
-        public static string LogFilePath { get; private set; }
-
-        /// <summary>When true, the actions handed to Trace run; otherwise they are skipped.</summary>
+        /// <summary>When true (Manager sets it from its general settings), the actions handed to Trace run; otherwise they are skipped.</summary>
         public static bool VerboseLoggingEnabled { get; set; }
 
         /// <summary>
@@ -41,7 +38,6 @@ namespace Diagnostics2
                 var path = Path.Combine(logFolderPath, $"{taskType}_{DateTime.Now:yyyyMMdd_HHmmss_fff}.log");
                 var stream = new FileStream(path, FileMode.Append, FileAccess.Write, FileShare.ReadWrite);
                 _writer = new StreamWriter(stream) { AutoFlush = true };
-                LogFilePath = path;
                 _uiContext = SynchronizationContext.Current;
 
                 _writer.WriteLine($"Task: {taskType}");
@@ -76,7 +72,6 @@ namespace Diagnostics2
             _writer.Flush();
             _writer.Dispose();
             _writer = null;
-            LogFilePath = null;
         }
 
         // The names under which callers reach the one logger.
@@ -92,9 +87,6 @@ namespace Diagnostics2
         public static ErrorLogger GetLog() => _logger;
         public static ErrorLogger Create() => _logger;
         public static ErrorLogger __n11f437edcd80159c3002a383() => _logger;
-
-        /// <summary>Verbose-logging switch (Manager sets it from its general settings).</summary>
-        public static void __n8ec7b088b65685efd37b75b6(bool enabled) => VerboseLoggingEnabled = enabled;
 
         public void WriteError(Guid jobId, string className, string methodName, params string[] messages)
             => Write("ERROR", jobId, className, methodName, messages);
@@ -163,6 +155,16 @@ namespace Diagnostics2
                 Try(action);
             else
                 context.Post(_ => Try(action), null);
+        }
+    }
+
+    /// <summary>Logs an exception caught by the caller: ex.Trace().</summary>
+    public static class ExceptionLogging
+    {
+        public static void Trace(this Exception ex)
+        {
+            var site = ex.TargetSite;
+            ErrorLogger.GetLogger().WriteError(Guid.Empty, site?.DeclaringType?.Name, site?.Name, ex.Message);
         }
     }
 }

@@ -188,21 +188,21 @@ namespace ContentTypeRestore
 		{
 			try
 			{
-				FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(folderTraversalType: FileSystemFolderTraversalType.RegularFolderTraversal);
-				ArchiveWebCache webCache = await ArchiveWebCache.CreateCache(directoryInfoCache: traversor.CreateDirectoryCache(path: request.Item.Source.WebConfigFolderPath));
+				FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(traversalType: FileSystemFolderTraversalType.RegularFolderTraversal);
+				ArchiveWebCache webCache = await ArchiveWebCache.CreateCache(webConfigFolder: traversor.CreateDirectoryCache(path: request.Item.Source.WebConfigFolderPath));
 				if (request.Item.Source.Type == RestoreSourceType.Web)
 				{
 					await CalculateWebStatisticsAsync(webCache);
 				}
 				else if (request.Item.Source.Type == RestoreSourceType.List)
 				{
-					ArchiveListCache listCache = await ArchiveListCache.CreateCache(listConfigFolderCache: traversor.CreateDirectoryCache(path: request.Item.Source.ListConfigFolderPath), sourceWeb: webCache);
+					ArchiveListCache listCache = await ArchiveListCache.CreateCache(listConfigFolder: traversor.CreateDirectoryCache(path: request.Item.Source.ListConfigFolderPath), parentWeb: webCache);
 					await CalculateListStatisticsAsync(listCache);
 				}
 				else if (request.Item.Source.Type == RestoreSourceType.Folder)
 				{
 					FileSystemInfoCache sourceInfo = traversor.CreateDirectoryCache(path: request.Item.Source.AbsolutePath);
-					ArchiveListCache listCache = await ArchiveListCache.CreateCache(listConfigFolderCache: traversor.CreateDirectoryCache(path: request.Item.Source.ListConfigFolderPath), sourceWeb: webCache);
+					ArchiveListCache listCache = await ArchiveListCache.CreateCache(listConfigFolder: traversor.CreateDirectoryCache(path: request.Item.Source.ListConfigFolderPath), parentWeb: webCache);
 					// The requested folder counts itself before its contents are walked, and
 					// always as a library folder. Folders found under it are then split by base
 					// type.
@@ -226,7 +226,7 @@ namespace ContentTypeRestore
 					// Size and versions come from the metadata entry, not from the versioned file
 					// the request names.
 					FileSystemInfoCache sourceInfo = traversor.CreateFileCache(path: sourceFilePathWithoutVersion + ".metadata");
-					ArchiveListCache listCache = await ArchiveListCache.CreateCache(listConfigFolderCache: traversor.CreateDirectoryCache(path: request.Item.Source.ListConfigFolderPath), sourceWeb: webCache);
+					ArchiveListCache listCache = await ArchiveListCache.CreateCache(listConfigFolder: traversor.CreateDirectoryCache(path: request.Item.Source.ListConfigFolderPath), parentWeb: webCache);
 					if (listCache.BaseType == SPBaseType.DocumentLibrary)
 					{
 						await CalculateLibraryFileVersionsSizeAsync(sourceInfo);
@@ -292,7 +292,7 @@ namespace ContentTypeRestore
 			{
 				// The callback runs for every file and folder under the list, recursively. It
 				// always returns Continue, so one entry never stops the walk.
-				await FileSystemTraversorFactory.CreateTraversor(folderTraversalType: FileSystemFolderTraversalType.ArchiveFolderTraversal).TraverseAsync(folder: (ArchiveElementBase)list, fileSystemTraversalOption: FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders | FileSystemTraversalOption.Recursive, fileSystemTraversalCallback: async (FileSystemInfoCache source, string path, NameLiteral name) =>
+				await FileSystemTraversorFactory.CreateTraversor(traversalType: FileSystemFolderTraversalType.ArchiveFolderTraversal).TraverseAsync(element: (ArchiveElementBase)list, traversalOption: FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders | FileSystemTraversalOption.Recursive, traversor: async (FileSystemInfoCache source, string path, NameLiteral name) =>
 				{
 					if (list.BaseType == SPBaseType.DocumentLibrary)
 					{
@@ -317,7 +317,7 @@ namespace ContentTypeRestore
 						await CalculateListItemFileVersionsSizeAsync(source);
 					}
 					return FileSystemTraversalCallbackResult.Continue;
-				}, fileSearchPattern: "*.*");
+				}, searchPattern: "*.*");
 			}
 			catch (Exception ex)
 			{
@@ -330,7 +330,7 @@ namespace ContentTypeRestore
 			try
 			{
 				List<string> attachments = await source.Attachments;
-				FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(folderTraversalType: FileSystemFolderTraversalType.RegularFolderTraversal);
+				FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(traversalType: FileSystemFolderTraversalType.RegularFolderTraversal);
 				// All attachments are counted before any are sized, so a failure while reading a
 				// length keeps the count but drops the rest of the size.
 				Interlocked.Add(ref totalListItemAttachmentFiles, attachments.Count);
@@ -379,7 +379,7 @@ namespace ContentTypeRestore
 		{
 			try
 			{
-				await FileSystemTraversorFactory.CreateTraversor(folderTraversalType: FileSystemFolderTraversalType.ArchiveFolderTraversal).TraverseAsync(path: sourceInfo.FullName, fileSystemTraversalOption: FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders | FileSystemTraversalOption.Recursive, fileSystemTraversalCallback: async (FileSystemInfoCache source, string path, NameLiteral name) =>
+				await FileSystemTraversorFactory.CreateTraversor(traversalType: FileSystemFolderTraversalType.ArchiveFolderTraversal).TraverseAsync(path: sourceInfo.FullName, traversalOption: FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders | FileSystemTraversalOption.Recursive, traversor: async (FileSystemInfoCache source, string path, NameLiteral name) =>
 				{
 					// The base type comes from the list cache, not from each entry, so every entry
 					// under one folder is counted the same way.
@@ -404,7 +404,7 @@ namespace ContentTypeRestore
 						await CalculateListItemFileVersionsSizeAsync(source);
 					}
 					return FileSystemTraversalCallbackResult.Continue;
-				}, fileSearchPattern: "*.*");
+				}, searchPattern: "*.*");
 			}
 			catch (Exception ex)
 			{

@@ -46,7 +46,7 @@ namespace ContentTypeRestore
                 // and is only logged.
                 foreach (var contentType in await preparedItem.Value.ContentTypes)
                 {
-                    if (await IsContentTypeAvailableAsync( contentType, preparedItem))
+                    if (!await IsContentTypeAvailableAsync( contentType, preparedItem))
                     {
                         await CreateListContentTypeAsync( contentType, preparedItem);
                     }

@@ -692,7 +692,7 @@ namespace ContentTypeRestore
                         // lists by its archived id. Its title then gives the target list's URL,
                         // the site URL plus "/" plus the title. When no archived list matches,
                         // pair.Value is null, which throws and yields an empty string.
-                        if (_restoreItem.Source.Type == ItemType.Web)
+                        if (_restoreItem.Source.Type == RestoreSourceType.Web)
                         {
                             XElement wssFieldEle = XElement.Parse(fieldNewSchema);
                             if (wssFieldEle.Attribute("List").Value != null)

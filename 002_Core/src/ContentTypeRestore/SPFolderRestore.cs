@@ -602,7 +602,7 @@ namespace ContentTypeRestore
                         // Moderation status is applied in a second round trip, after the item
                         // exists. The loop deliberately skips _ModerationStatus and
                         // _ModerationComments. -1 means no usable status was parsed.
-                        moderationStatus = this.ParseModerationStatus(this.FieldNameMap["_ModerationStatus"]);
+                        moderationStatus = this.GetModerationStatusCode(this.FieldNameMap["_ModerationStatus"]);
 
                         if ((isMajorVersion || enableModeration) && moderationStatus != -1)
                         {

@@ -119,7 +119,7 @@ namespace ContentTypeRestore {
         bool continueShift = false;
         try
         {
-            if (currentItem.Target.SiteOptionType == SPSiteOptionType.CreateAsNeeded)
+            if (currentItem.Target.SiteOptionType == SiteOptionsType.AsChild)
             {
                 continueShift = await CreateWebAsync(sourceWeb);
             }

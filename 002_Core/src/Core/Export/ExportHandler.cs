@@ -45,6 +45,12 @@ namespace Core.Export
             }
         }
 
+        internal Task UpdateStatusAsync(string message, long size)
+        {
+            this.statusMessage = message;
+            return this.statusCallback != null ? this.statusCallback(message, size) : Task.CompletedTask;
+        }
+
         public string StatusMessage
         {
             get

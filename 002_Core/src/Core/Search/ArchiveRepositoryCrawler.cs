@@ -124,7 +124,7 @@ namespace Core.Search
                             }
                             catch (Exception ex)
                             {
-                                AppService.AppLogger.WriteError(_guid, nameof(ArchiveRepositoryCrawler), nameof(CreateIndex), snap.SnapName, ex.Message);
+                                Diagnostics2.ErrorLogger.GetInstance().WriteError(_guid, nameof(ArchiveRepositoryCrawler), nameof(CreateIndex), snap.SnapName, ex.Message);
                             }
                             finally
                             {
@@ -143,7 +143,7 @@ namespace Core.Search
             }
             catch (Exception ex)
             {
-                AppService.AppLogger.WriteError(_guid, nameof(ArchiveRepositoryCrawler), nameof(CreateIndex), snap.SnapName, ex.Message);
+                Diagnostics2.ErrorLogger.GetInstance().WriteError(_guid, nameof(ArchiveRepositoryCrawler), nameof(CreateIndex), snap.SnapName, ex.Message);
             }
         }
 
@@ -180,7 +180,7 @@ namespace Core.Search
             }
             catch (Exception ex)
             {
-                AppService.AppLogger.WriteError(_guid, nameof(ArchiveRepositoryCrawler), nameof(CreateTablesAsync), ex.Message);
+                Diagnostics2.ErrorLogger.GetInstance().WriteError(_guid, nameof(ArchiveRepositoryCrawler), nameof(CreateTablesAsync), ex.Message);
             }
         }
 
@@ -200,7 +200,7 @@ namespace Core.Search
             }
             catch (Exception ex)
             {
-                AppService.AppLogger.WriteError(_guid, nameof(ArchiveRepositoryCrawler), nameof(ReconcileIndexAsync), ex.Message);
+                Diagnostics2.ErrorLogger.GetInstance().WriteError(_guid, nameof(ArchiveRepositoryCrawler), nameof(ReconcileIndexAsync), ex.Message);
             }
         }
 
@@ -218,20 +218,20 @@ namespace Core.Search
                 // the snapshot. Indexes that already exist are never rebuilt or updated.
                 if (traversor.IsFile(searchIndexFilePath))
                 {
-                    AppService.AppLogger.WriteLine(_guid, "SQLiteRegistryService", "CreateIndexDB", "Registry Store File already created", "No further action required", searchIndexFilePath);
+                    Diagnostics2.ErrorLogger.GetInstance().WriteLine(_guid, "SQLiteRegistryService", "CreateIndexDB", "Registry Store File already created", "No further action required", searchIndexFilePath);
                     return string.Empty;
                 }
 
                 // CreateFile creates an empty database file. The schema is added later by
                 // CreateTablesAsync.
                 SQLiteConnection.CreateFile(searchIndexFilePath);
-                AppService.AppLogger.WriteLine(_guid, "SQLiteRegistryService", "CreateIndexDB", "Registry Store File Created", searchIndexFilePath);
+                Diagnostics2.ErrorLogger.GetInstance().WriteLine(_guid, "SQLiteRegistryService", "CreateIndexDB", "Registry Store File Created", searchIndexFilePath);
 
                 return searchIndexFilePath;
             }
             catch (Exception ex)
             {
-                AppService.AppLogger.WriteError(_guid, "ArchiveRepositoryCrawler", "CreateOrOpenIndexDBAsync", ex.Message);
+                Diagnostics2.ErrorLogger.GetInstance().WriteError(_guid, "ArchiveRepositoryCrawler", "CreateOrOpenIndexDBAsync", ex.Message);
             }
 
             return string.Empty;
@@ -257,7 +257,7 @@ namespace Core.Search
             }
             catch (Exception ex)
             {
-                AppService.AppLogger.WriteError(_guid, "ArchiveRepositoryCrawler", "CommenceAsync", ex.Message);
+                Diagnostics2.ErrorLogger.GetInstance().WriteError(_guid, "ArchiveRepositoryCrawler", "CommenceAsync", ex.Message);
             }
         }
 
@@ -288,11 +288,11 @@ namespace Core.Search
                     connection.Close();
                 }
 
-                AppService.AppLogger.WriteLine(_guid, "ArchiveRepositoryCrawler", "CommenceAsync", snap.SnapName, "Indexed");
+                Diagnostics2.ErrorLogger.GetInstance().WriteLine(_guid, "ArchiveRepositoryCrawler", "CommenceAsync", snap.SnapName, "Indexed");
             }
             catch (Exception ex)
             {
-                AppService.AppLogger.WriteError(_guid, "ArchiveRepositoryCrawler", "CreateIndex", snap.SnapName, ex.Message);
+                Diagnostics2.ErrorLogger.GetInstance().WriteError(_guid, "ArchiveRepositoryCrawler", "CreateIndex", snap.SnapName, ex.Message);
             }
         }
 
@@ -316,7 +316,7 @@ namespace Core.Search
             {
                 // A failed insert is logged and swallowed. The entry is left out of the index, but
                 // the transaction goes on.
-                AppService.AppLogger.WriteError(_guid, nameof(ArchiveRepositoryCrawler), "InsertRecordAsync", ex.Message);
+                Diagnostics2.ErrorLogger.GetInstance().WriteError(_guid, nameof(ArchiveRepositoryCrawler), "InsertRecordAsync", ex.Message);
             }
         }
     }

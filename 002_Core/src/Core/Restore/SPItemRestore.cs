@@ -417,6 +417,42 @@ namespace Core.Restore
         }
 
         /// <summary>
+        /// True when the target site holds a folder at the server-relative url.
+        /// </summary>
+        internal Task<bool> FolderExistsAsync(string folderUrl)
+        {
+            return ExistsAsync(folderUrl, async c => { Folder folder = c.Web.GetFolderByServerRelativeUrl(folderUrl); c.Load(folder); await c.ExecuteQueryAsync(); return folder.Exists; });
+        }
+
+        /// <summary>
+        /// True when the target site holds a file at the server-relative url, so it is there to
+        /// be replaced.
+        /// </summary>
+        internal Task<bool> CheckFileLockAsync(string fileUrl)
+        {
+            return ExistsAsync(fileUrl, async c => { File file = c.Web.GetFileByServerRelativeUrl(fileUrl); c.Load(file); await c.ExecuteQueryAsync(); return file.Exists; });
+        }
+
+        private async Task<bool> ExistsAsync(string url, Func<ClientContext, Task<bool>> query)
+        {
+            try
+            {
+                using (ClientContext clientContext = this.CreateSiteClientContext())
+                {
+                    return await query(clientContext);
+                }
+            }
+            catch (ServerException)
+            {
+            }
+            catch (Exception ex)
+            {
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemRestore", "ExistsAsync", url, ex.Message);
+            }
+            return false;
+        }
+
+        /// <summary>
         /// Returns null when key needs no XML decoding and carries no "OData_" text, when nothing
         /// matches, or on any error; errors are swallowed without logging.
         /// </summary>

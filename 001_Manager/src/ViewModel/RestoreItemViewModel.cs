@@ -8,7 +8,7 @@ namespace Manager.ViewModel
     using CSOM.SharePoint;
     using System;
     using System.Windows.Input;
-    using Vyapin.SharePoint.Core;
+    using Pelvera.SharePoint.Core;
 
     /// <summary>
     /// View model for one restore job row; copies the job's source, target, profile and snapshot
@@ -61,7 +61,7 @@ namespace Manager.ViewModel
             if (!Guid.TryParse(item.Target.ID, out this.uniqueId))
             {
                 this.uniqueId = Guid.NewGuid();
-                ServiceIoc.Default.LoggingService().WriteError(Guid.Empty, "RestoreItemViewModel", "Constructor", "Unable to parse the unique ID to Guid structure", item.Target.ID);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "RestoreItemViewModel", "Constructor", "Unable to parse the unique ID to Guid structure", item.Target.ID);
             }
 
             // The null-conditional here does not protect the constructor, since item.Source is

@@ -23,7 +23,7 @@ namespace ContentTypeRestore
                 using (ClientContext context = _restoreClient.CreateClientContext())
                 {
                     List list = context.Web.Lists.GetById(preparedItem.Key);
-                    ContentTypeCollection siteContentTypes = context.Web.AvailableContentTypes;
+                    ContentTypeCollection siteContentTypes = context.Web.ContentTypes;
                     context.Load(siteContentTypes);
                     await context.ExecuteQueryAsync();
                     ContentType parent = parentCT == null ? null : siteContentTypes.FirstOrDefault(d => string.Equals(d.Name, parentCT.Name, StringComparison.InvariantCultureIgnoreCase));

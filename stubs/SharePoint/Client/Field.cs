@@ -107,6 +107,17 @@ namespace Microsoft.SharePoint.Client
                          new XAttribute("StaticName", f.StaticName ?? f.InternalName ?? ""), new XAttribute("DisplayName", f.Title ?? ""),
                          new XAttribute("Type", f.TypeAsString ?? "Text")).ToString(SaveOptions.DisableFormatting);
 
+        /// <summary>Adds an existing (site) column to this collection.</summary>
+        public Field Add(Field field)
+        {
+            Context.Queue(() =>
+            {
+                var f = field.Data;
+                if (!Data.Any(d => d.Id == f.Id || string.Equals(d.InternalName, f.InternalName, StringComparison.OrdinalIgnoreCase))) Data.Add(f);
+            });
+            return field;
+        }
+
         public int Count => Data.Count;
 
         public IEnumerator<Field> GetEnumerator() => Data.Select(f => new Field(Context, () => f, "Field " + f.InternalName)).ToList().GetEnumerator();
@@ -160,6 +171,11 @@ namespace Microsoft.SharePoint.Client
             new XElement("ContentType", new XAttribute("ID", Data.Id ?? ""), new XAttribute("Name", Data.Name ?? ""), new XAttribute("Group", Data.Group ?? ""),
                          new XElement("FieldRefs", Data.FieldLinks.Select(n => new XElement("FieldRef", new XAttribute("Name", n))))).ToString(SaveOptions.DisableFormatting);
 
+        public FieldLinkCollection FieldLinks => new FieldLinkCollection(Context, () => Data.FieldLinks);
+
+        /// <summary>Field link changes are written as they run; nothing is left to push to child types.</summary>
+        public void Update(bool updateChildren) { }
+
         /// <summary>The content type it derives from (a list's content types derive from the site's).</summary>
         public ContentType Parent => new ContentType(Context, () =>
         {
@@ -181,9 +197,68 @@ namespace Microsoft.SharePoint.Client
         public ContentType GetById(string contentTypeId) =>
             new ContentType(Context, () => Data.FirstOrDefault(c => string.Equals(c.Id, contentTypeId, StringComparison.OrdinalIgnoreCase)), "Content type " + contentTypeId);
 
+        /// <summary>Creates a content type; without an id it derives one from its parent's (default Item, 0x01).</summary>
+        public ContentType Add(ContentTypeCreationInformation info)
+        {
+            ContentTypeData created = null;
+            Context.Queue(() =>
+            {
+                if (Data.Any(c => string.Equals(c.Name, info.Name, StringComparison.OrdinalIgnoreCase)))
+                    throw new ServerException("A duplicate content type name \"" + info.Name + "\" was found.");
+                var parent = info.ParentContentType?.Data;
+                created = new ContentTypeData
+                {
+                    Id = info.Id ?? (parent?.Id ?? "0x01") + "00" + Guid.NewGuid().ToString("N").ToUpperInvariant(),
+                    Name = info.Name,
+                    Description = info.Description,
+                    Group = info.Group,
+                    ParentId = parent?.Id,
+                    FieldLinks = new List<string>(parent?.FieldLinks ?? new List<string>()),
+                };
+                Data.Add(created);
+            });
+            return new ContentType(Context, () => created, "Content type " + info.Name);
+        }
+
         public int Count => Data.Count;
 
         public IEnumerator<ContentType> GetEnumerator() => Data.Select(c => new ContentType(Context, () => c, "Content type " + c.Name)).ToList().GetEnumerator();
+
+        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+
+    public class ContentTypeCreationInformation
+    {
+        public string Id { get; set; }
+        public string Name { get; set; }
+        public string Description { get; set; }
+        public string Group { get; set; }
+        public ContentType ParentContentType { get; set; }
+    }
+
+    public class FieldLink
+    {
+        internal FieldLink(string name) { Name = name; }
+
+        public string Name { get; }
+    }
+
+    public class FieldLinkCreationInformation
+    {
+        public Field Field { get; set; }
+    }
+
+    /// <summary>The columns a content type uses, by internal name.</summary>
+    public class FieldLinkCollection : ClientObject<List<string>>, IEnumerable<FieldLink>
+    {
+        internal FieldLinkCollection(ClientContext context, Func<List<string>> find) : base(context, find) { }
+
+        protected override string Describe => "Field link collection";
+
+        public void Add(FieldLinkCreationInformation info) =>
+            Context.Queue(() => { string name = info.Field.InternalName; if (!Data.Contains(name)) Data.Add(name); });
+
+        public IEnumerator<FieldLink> GetEnumerator() => Data.Select(n => new FieldLink(n)).ToList().GetEnumerator();
 
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }

@@ -417,11 +417,12 @@ namespace Core.Restore
         }
 
         /// <summary>
-        /// True when the target site holds a folder at the server-relative url.
+        /// True when the target site holds a folder at the server-relative url; loading one that
+        /// is not there fails with a ServerException.
         /// </summary>
         internal Task<bool> FolderExistsAsync(string folderUrl)
         {
-            return ExistsAsync(folderUrl, async c => { Folder folder = c.Web.GetFolderByServerRelativeUrl(folderUrl); c.Load(folder); await c.ExecuteQueryAsync(); return folder.Exists; });
+            return ExistsAsync(folderUrl, async c => { Folder folder = c.Web.GetFolderByServerRelativeUrl(folderUrl); c.Load(folder); await c.ExecuteQueryAsync(); return true; });
         }
 
         /// <summary>
@@ -430,7 +431,7 @@ namespace Core.Restore
         /// </summary>
         internal Task<bool> CheckFileLockAsync(string fileUrl)
         {
-            return ExistsAsync(fileUrl, async c => { File file = c.Web.GetFileByServerRelativeUrl(fileUrl); c.Load(file); await c.ExecuteQueryAsync(); return file.Exists; });
+            return ExistsAsync(fileUrl, async c => { File file = c.Web.GetFileByServerRelativeUrl(fileUrl); c.Load(file); await c.ExecuteQueryAsync(); return true; });
         }
 
         private async Task<bool> ExistsAsync(string url, Func<ClientContext, Task<bool>> query)

@@ -32,8 +32,9 @@ namespace Pelvera.SharePoint.Core
             this.cacheFilePath = cacheFilePath;
         }
 
-        /// <summary>The window that owns the sign-in dialogs.</summary>
-        public static Window ParentWindowXaml { get; set; }
+        /// <summary>The window that owns the sign-in dialogs (kept as an object, so the class loads where WPF does not run).</summary>
+        public static Window ParentWindowXaml { get => (Window)parentWindow; set => parentWindow = value; }
+        static object parentWindow;
 
         public string ClientId { get; }
 

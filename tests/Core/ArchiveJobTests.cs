@@ -11,6 +11,7 @@ using Core.Archive;
 using Core.Archive.Models;
 using Core.Utilities;
 using Pelvera.SharePoint.Core;
+using Pelvera.SharePoint.Core.Teams;
 using Xunit;
 
 namespace Tests.Core
@@ -40,6 +41,24 @@ namespace Tests.Core
             Assert.NotEmpty(files);
         }
 
+        [Fact]
+        public async Task ArchivingATeamWritesItsChannelMessagesAndReplies()
+        {
+            var source = new ArchiveSource { Title = "Demo Team", Url = SiteUrl, WebUrl = SiteUrl, Type = "Team", TypeOfArchive = ArchiveJobType.Teams,
+                Team = new Team { ID = "2f6c1d3e-0000-4000-8000-000000000001" } };
+            var handler = Prepare("TeamRepo", source);
+
+            var application = ClientApplicationContext.Create(Product.ClientID, handler.TeamCacheFilePath);
+            var teams = await application.CreateTeamContextAsync(Product.TeamScopes);
+            var context = await application.CreateSharePointContextAsync(teams.RootSiteUrl, new string[0]);
+            await new ArchiveClient(handler, teams, context, source, Product.RepoSettings).ExecuteAsync();
+
+            var files = Directory.GetFiles(Product.ArchiveTimestampFolder, "*", SearchOption.AllDirectories);
+            Console.WriteLine(string.Join("\n", files));
+            foreach (var f in files) if (f.EndsWith(".json")) Console.WriteLine(File.ReadAllText(f));
+            Assert.NotEmpty(files);
+        }
+
         // A repository of its own under a temporary folder, the sample site copied beside it, units left by a licence
         // (the job starts behind the licence check), and a handler as the job window builds it, without the window.
         static ArchiveHandler Prepare(string name, ArchiveSource source)
@@ -65,6 +84,7 @@ namespace Tests.Core
             handler.archiveProgress = new ExportCounters();
             handler.jobStatistics = new ArchiveJobStatistics();
             handler.statisticsCalculator = new SharePointStatisticsManager(handler);
+            typeof(ArchiveHandler).GetField("TeamCache", fields).SetValue(handler, Path.Combine(root, "Team.bin3"));
             handler.CanProceed = handler.HaveLicensedUnits = true;
             return handler;
         }

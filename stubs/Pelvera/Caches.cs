@@ -234,7 +234,8 @@ namespace Pelvera.SharePoint.Core
         public Task<IList<SPItemVersionCache>> Versions => Task.FromResult<IList<SPItemVersionCache>>(
             Data.Versions.Select(v => new SPItemVersionCache(this, v)).ToList());
 
-        public bool HasSupport(FeatureSupported feature) => true;
+        /// <summary>The stand-in's server offers no offline feature set: files and versions are downloaded by their URLs.</summary>
+        public bool HasSupport(FeatureSupported feature) => false;
 
         public Task MountAsync()
         {
@@ -284,7 +285,8 @@ namespace Pelvera.SharePoint.Core
         public string Url => Schema.AttachmentUrl(item.ContainingList.Data, item.Data, data);
         public Task<long> Size => Task.FromResult(new FileInfo(item.Context.Store.FullPath(data.FilePath)).Length);
 
-        public bool HasSupport(FeatureSupported feature) => true;
+        /// <summary>No offline feature set (see SPItemCache.HasSupport): attachments are downloaded by their URLs.</summary>
+        public bool HasSupport(FeatureSupported feature) => false;
 
         public async Task<bool> CopyToAsync(Stream output)
         {

@@ -215,10 +215,10 @@ namespace Pelvera.SharePoint.Core
             return response;
         }
 
-        /// <summary>The content of a file, file version or attachment; the URL may be server-relative or absolute (the second is used when the first does not resolve).</summary>
+        /// <summary>The content at url (a file, file version or attachment, server-relative or absolute); the file at serverRelativeUrl when url names none.</summary>
         public Task<HttpResponseMessage> DownloadFileContentAsync(string serverRelativeUrl, string url, HttpCompletionOption option, CancellationToken cancellationToken) => Task.Run(() =>
         {
-            var path = ContentPath(serverRelativeUrl) ?? ContentPath(url);
+            var path = ContentPath(url) ?? ContentPath(serverRelativeUrl);
             if (path == null) return new HttpResponseMessage(HttpStatusCode.NotFound) { Content = new StringContent(string.Empty) };
             return new HttpResponseMessage(HttpStatusCode.OK) { Content = new StreamContent(Store.OpenContent(path)) };
         }, cancellationToken);

@@ -10,35 +10,40 @@ using Core;
 using Core.Archive;
 using Core.Archive.Models;
 using Core.Utilities;
+using Newtonsoft.Json.Linq;
 using Pelvera.SharePoint.Core;
-using Pelvera.SharePoint.Core.Teams;
 using Xunit;
 
 namespace Tests.Core
 {
-    // The archive job (J6, J7, J15) against the sample site. The job window's handler is a WPF class (its timer runs on
-    // the window's dispatcher and it reports to a WPF view model), so the test starts where the handler hands over:
-    // a handler without its window, the connection the handler makes, and ArchiveClient.ExecuteAsync.
+    // The archive job (J6, J7, J15) against the sample site. The job window's ArchiveHandler is a WPF class (its timer
+    // runs on the window's dispatcher, it reports to a WPF view model), so the tests start where it hands over: a
+    // handler without its window, the connection its ExecuteAsync makes, ArchiveClient.ExecuteAsync and the statistics.
     public class ArchiveJobTests
     {
-        const string SiteUrl = "http://localhost/sites/demo";
+        const string SiteUrl = "http://localhost/sites/demo", WebId = "8a3e6f20-55b1-4b0e-9d7c-0c4f1e2d3a01";
+        const string Library = "b1c2d3e4-0000-4000-8000-000000000001", Tasks = "b1c2d3e4-0000-4000-8000-000000000002";
+        static readonly BindingFlags Hidden = BindingFlags.Instance | BindingFlags.NonPublic;
 
         [Fact]
         public async Task ArchivingASiteWritesItsTreeMetadataAndCsvRows()
         {
-            var source = new ArchiveSource { Title = "Demo", Url = SiteUrl, WebUrl = SiteUrl, ID = "8a3e6f20-55b1-4b0e-9d7c-0c4f1e2d3a01", Type = "Web", TypeOfArchive = ArchiveJobType.SPOnPremises,
-                Profile = new Profile { Name = "owner@contoso.test", AuthenticationMode = SPAuthenticationMode.Windows } };
-            var handler = Prepare("SiteRepo", source);
+            var web = await ArchiveSiteAsync("SiteRepo", site => { });
 
-            var context = await SPClaimsContext.CreateContextAsync(SiteUrl, SPAuthenticationMode.Windows, CredentialProvider.GetCredentials(source.Profile.Name));
-            var statistics = handler.statisticsCalculator.PostRequestAsync(StatisticsRequest.Create(context, source), CancellationToken.None);
-            await new ArchiveClient(handler, context, source, Product.RepoSettings).ExecuteAsync();
-            await handler.ListArchiveService.WhenAllCompleted();
-            await statistics;
+            Assert.True(File.Exists(Path.Combine(web + ".config", "Web.xml")));
+            var report = Path.Combine(web, Library, "Reports", "Report.txt");
+            Assert.Equal(File.ReadAllText(Sample("report-v1.txt")), File.ReadAllText(report + ".v1.0.content"));
+            Assert.Equal(File.ReadAllText(Sample("report-v2.txt")), File.ReadAllText(report + ".v2.0.content"));
+            Assert.Contains("Quarterly report", File.ReadAllText(report + ".metadata"));
+            Assert.Contains("Plan kickoff", File.ReadAllText(Path.Combine(web, Tasks, "00000001.metadata")));
+            Assert.Equal(File.ReadAllText(Sample("notes.txt")), File.ReadAllText(Path.Combine(web, Tasks, "00000001", "notes.txt")));
+            Assert.True(File.Exists(Path.Combine(web, Tasks, "00000002.metadata")));
 
-            var files = Directory.GetFiles(Product.ArchiveTimestampFolder, "*", SearchOption.AllDirectories);
-            Console.WriteLine(string.Join("\n", files));
-            Assert.NotEmpty(files);
+            // An archived row per item, file version and attachment; a scanned row per item of the source.
+            Assert.Equal(new[] { "1", "2", "2" }, Ids(Path.Combine(web, Library + ".config", "ArchivedItems.csv")));
+            Assert.Equal(new[] { "1", "1", "2" }, Ids(Path.Combine(web, Tasks + ".config", "ArchivedItems.csv")));
+            Assert.Equal(new[] { "1", "2" }, Ids(Path.Combine(web, Library + ".config", "ListItems.csv")));
+            Assert.Equal(new[] { "1", "2" }, Ids(Path.Combine(web, Tasks + ".config", "ListItems.csv")));
         }
 
         [Fact]
@@ -46,48 +51,100 @@ namespace Tests.Core
         {
             var source = new ArchiveSource { Title = "Demo Team", Url = SiteUrl, WebUrl = SiteUrl, Type = "Team", TypeOfArchive = ArchiveJobType.Teams,
                 Team = new Team { ID = "2f6c1d3e-0000-4000-8000-000000000001" } };
-            var handler = Prepare("TeamRepo", source);
+            var handler = Prepare("TeamRepo", source, site => { });
 
             var application = ClientApplicationContext.Create(Product.ClientID, handler.TeamCacheFilePath);
             var teams = await application.CreateTeamContextAsync(Product.TeamScopes);
             var context = await application.CreateSharePointContextAsync(teams.RootSiteUrl, new string[0]);
             await new ArchiveClient(handler, teams, context, source, Product.RepoSettings).ExecuteAsync();
 
-            var files = Directory.GetFiles(Product.ArchiveTimestampFolder, "*", SearchOption.AllDirectories);
-            Console.WriteLine(string.Join("\n", files));
-            foreach (var f in files) if (f.EndsWith(".json")) Console.WriteLine(File.ReadAllText(f));
-            Assert.NotEmpty(files);
+            var team = Path.Combine(Product.ArchiveTimestampFolder, source.Team.ID);
+            Assert.Contains("Demo Team", File.ReadAllText(Path.Combine(team + ".config", "Team.json")));
+            var channel = Path.Combine(team, "19_general0001@thread.tacv2");
+            Assert.Contains("Welcome to the team", File.ReadAllText(Path.Combine(channel, "1707120000001.json")));
+            Assert.Contains("Thanks!", File.ReadAllText(Path.Combine(channel, "1707120000002.json")));
+            Assert.Contains("1707120000002", File.ReadAllText(Path.Combine(channel, "1707120000001", "1707120000001_Replies.json")));
         }
 
-        // A repository of its own under a temporary folder, the sample site copied beside it, units left by a licence
-        // (the job starts behind the licence check), and a handler as the job window builds it, without the window.
-        static ArchiveHandler Prepare(string name, ArchiveSource source)
+        [Fact]
+        public async Task UniquePermissionsCheckedOutFilesAndEmptyListsAreArchived()
+        {
+            var web = await ArchiveSiteAsync("RulesRepo", site =>
+            {
+                var lists = (JArray)site["RootWeb"]["Lists"];
+                var file = (JObject)lists[0]["Items"][1];
+                file["CheckedOutById"] = 9;
+                file["IsLocked"] = true;
+                var empty = (JObject)lists[1].DeepClone();
+                empty["Id"] = "b1c2d3e4-0000-4000-8000-000000000003";
+                empty["Title"] = "Empty";
+                empty["RootFolder"] = new JObject { ["Name"] = "Empty", ["ServerRelativeUrl"] = "/sites/demo/Lists/Empty" };
+                empty["Items"] = new JArray();
+                lists.Add(empty);
+            });
+
+            var report = Path.Combine(web, Library, "Reports", "Report.txt");
+            Assert.Equal(File.ReadAllText(Sample("report-v2.txt")), File.ReadAllText(report + ".v2.0.content"));
+            Assert.True(File.Exists(report + ".permissions"));
+            Assert.Empty(Directory.GetFiles(Path.Combine(web, Tasks), "*.permissions"));
+            var emptyConfig = Path.Combine(web, "b1c2d3e4-0000-4000-8000-000000000003.config");
+            Assert.True(File.Exists(Path.Combine(emptyConfig, "List.xml")));
+            Assert.Empty(Directory.GetFiles(Path.Combine(web, "b1c2d3e4-0000-4000-8000-000000000003"), "*", SearchOption.AllDirectories));
+        }
+
+        // Connects as the handler does for a site source, counts the source alongside and archives it; returns the web's folder.
+        static async Task<string> ArchiveSiteAsync(string name, Action<JObject> changeSite)
+        {
+            var source = new ArchiveSource { Title = "Demo", Url = SiteUrl, WebUrl = SiteUrl, ID = WebId, Type = "Web", TypeOfArchive = ArchiveJobType.SPOnPremises,
+                Profile = new Profile { Name = "owner@contoso.test", AuthenticationMode = SPAuthenticationMode.Windows } };
+            var handler = Prepare(name, source, changeSite);
+            var context = await SPClaimsContext.CreateContextAsync(SiteUrl, source.Profile.AuthenticationMode, CredentialProvider.GetCredentials(source.Profile.Name));
+            await handler.statisticsCalculator.PostRequestAsync(StatisticsRequest.Create(context, source), CancellationToken.None);
+            await new ArchiveClient(handler, context, source, Product.RepoSettings).ExecuteAsync();
+            await handler.ListArchiveService.WhenAllCompleted();
+            await (Task)typeof(SharePointStatisticsManager).GetMethod("CompleteAsync", Hidden).Invoke(handler.statisticsCalculator, null);
+            return Path.Combine(Product.ArchiveTimestampFolder, WebId);
+        }
+
+        // A repository of its own under a temporary folder with a changed copy of the sample site, the units a licence
+        // leaves (the job starts behind the licence check), and the handler's parts the archive client uses.
+        static ArchiveHandler Prepare(string name, ArchiveSource source, Action<JObject> changeSite)
         {
             var root = Path.Combine(Path.GetTempPath(), "archive-" + Guid.NewGuid().ToString("N"));
-            CopyFolder(Path.Combine(Path.GetDirectoryName(typeof(ArchiveJobTests).Assembly.Location), "data", "sharepoint"), Path.Combine(root, "sharepoint"));
+            CopyFolder(Data(), Path.Combine(root, "sharepoint"));
+            var siteFile = Path.Combine(root, "sharepoint", "localhost", "sites", "demo", "site.json");
+            var site = JObject.Parse(File.ReadAllText(siteFile));
+            changeSite(site);
+            File.WriteAllText(siteFile, site.ToString());
             Environment.SetEnvironmentVariable("SHAREPOINT_STANDIN_ROOT", Path.Combine(root, "sharepoint"));
             Product.CommonUserDataFolderPath = Path.Combine(root, "data");
             Product.CommonArchiveRepositoryFolderPath = Path.Combine(root, "Archives");
             Product.ArchiveName = name;
             Product.RepoSettings = new ArchiveSettings { Name = name, UseNativeFileSystemApi = false };
             Product.RepoSettings.ContentSources.Add(source);
-
             Directory.CreateDirectory(Path.GetDirectoryName(ProductStatisticsManager.StatisticsFilePath));
             XmlSerializationManager<ProductStatistics>.SerializeSecured(new ProductStatistics { TotalBytesAllowed = 1L << 30 }, ProductStatisticsManager.StatisticsFilePath);
 
             var handler = (ArchiveHandler)FormatterServices.GetUninitializedObject(typeof(ArchiveHandler));
-            var fields = BindingFlags.Instance | BindingFlags.NonPublic;
-            typeof(ArchiveHandler).GetField("cancellation", fields).SetValue(handler, new CancellationTokenSource());
-            typeof(ArchiveHandler).GetField("jobType", fields).SetValue(handler, source.TypeOfArchive);
-            typeof(ArchiveHandler).GetField("_listArchiveService", fields).SetValue(handler,
-                Activator.CreateInstance(typeof(ArchiveHandler).GetNestedType("ArchiveItemQueue", BindingFlags.NonPublic), fields, null, new object[] { handler }, null));
+            Set(handler, "cancellation", new CancellationTokenSource());
+            Set(handler, "jobType", source.TypeOfArchive);
+            Set(handler, "TeamCache", Path.Combine(root, "Team.bin3"));
+            Set(handler, "_listArchiveService", Activator.CreateInstance(typeof(ArchiveHandler).GetNestedType("ArchiveItemQueue", BindingFlags.NonPublic), Hidden, null, new object[] { handler }, null));
             handler.archiveProgress = new ExportCounters();
             handler.jobStatistics = new ArchiveJobStatistics();
             handler.statisticsCalculator = new SharePointStatisticsManager(handler);
-            typeof(ArchiveHandler).GetField("TeamCache", fields).SetValue(handler, Path.Combine(root, "Team.bin3"));
             handler.CanProceed = handler.HaveLicensedUnits = true;
             return handler;
         }
+
+        static void Set(object target, string field, object value) => target.GetType().GetField(field, Hidden).SetValue(target, value);
+
+        static string Data(params string[] path) =>
+            Path.Combine(new[] { Path.GetDirectoryName(typeof(ArchiveJobTests).Assembly.Location), "data", "sharepoint" }.Concat(path).ToArray());
+
+        static string Sample(string file) => Data("localhost", "sites", "demo", "files", file);
+
+        static string[] Ids(string csv) => File.ReadAllLines(csv).Skip(1).Select(l => l.Split(',')[0].Trim('"')).OrderBy(i => i).ToArray();
 
         static void CopyFolder(string from, string to)
         {

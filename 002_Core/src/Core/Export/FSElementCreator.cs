@@ -154,7 +154,7 @@ namespace Core.Export
             {
                 await ProcessListAsync(sourceWeb, traversor);
             }
-            else if (this.client.Handler.ExportSettings.Type == ExportType.Site)
+            else if (this.client.Handler.ExportSettings.Type == ExportType.Web)
             {
                 string targetpath = this.client.Handler.ExportSettings.TargetPath;
 

@@ -13,7 +13,7 @@ using System.Threading.Tasks;
 using System.Threading.Tasks.Dataflow;
 using System.Windows;
 using System.Windows.Threading;
-using TaskScheduler = VyapinTaskScheduler.ScheduleTaskSettings;
+using TaskScheduler = PelveraTaskScheduler.ScheduleTaskSettings;
 using Core.Utilities;
 using Vyapin.SharePoint.Core;
 

@@ -953,10 +953,10 @@ namespace Manager.ViewModel
             SchedulePasswordWindow schedulePasswordDialog = new SchedulePasswordWindow();
             schedulePasswordDialog.Owner = mainWindow;
             schedulePasswordDialog.ShowDialog();
-            _scheduleSettings.Password = SchedulePasswordStore.Key;
+            _scheduleSettings.Password = c.qmhIfZ.Key;
             // The store is cleared right after reading, so the same password is not picked up by a
             // later dialog.
-            SchedulePasswordStore.Key = null;
+            c.qmhIfZ.Key = null;
         }
         /// <summary>
         /// Check whether task is available or not.

@@ -28,6 +28,14 @@ namespace Core.ViewModel
                 handler(this, new PropertyChangedEventArgs(propertyName));
         }
 
+        protected void OnPropertyChanged([CallerMemberName] String propertyName = null) => RaisePropertyChanged(propertyName);
+
+        protected void NotifyPropertyChanged([CallerMemberName] String propertyName = null) => RaisePropertyChanged(propertyName);
+
+        protected Dictionary<string, ICollection<string>> Errors => errorsByProperty;
+
+        protected void OnErrorsChanged(string propertyName) => RaiseErrorsChanged(propertyName);
+
         protected void RaiseErrorsChanged([CallerMemberName] string propertyName = null)
         {
             var handler = ErrorsChanged;

@@ -57,7 +57,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "EnumerateSPStructureAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "EnumerateSPStructureAsync", new[] { ex.Message });
         }
     }
 
@@ -86,7 +86,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "EnumerateWebAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "EnumerateWebAsync", new[] { ex.Message });
         }
     }
 
@@ -108,7 +108,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "ProcessAndEnumerateWebAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "ProcessAndEnumerateWebAsync", new[] { ex.Message });
         }
     }
 
@@ -174,7 +174,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "CreateSiteAndListsAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "CreateSiteAndListsAsync", new[] { ex.Message });
         }
         return continueShift;
     }
@@ -188,7 +188,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "CreateWebElementsAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "CreateWebElementsAsync", new[] { ex.Message });
         }
     }
 
@@ -196,7 +196,7 @@ namespace ContentTypeRestore {
     {
         // archiveList is read outside the try, so a null list escapes to the caller instead of
         // being logged as failed.
-        restoreClient.Handler.RestoreStats.abn = $"Restoring '{archiveList.Title}' list...";
+        restoreClient.Handler.RestoreStats.StatusMessage = $"Restoring '{archiveList.Title}' list...";
 
         Guid listGuid = Guid.Empty;
         try
@@ -256,7 +256,7 @@ namespace ContentTypeRestore {
                 {
                     restoreClient.archiveListCaches.Add(listGuid, archiveList);
                 }
-                restoreClient.Handler.RestoreStats.abn = $"Restoring '{archiveList.Title}' permissions...";
+                restoreClient.Handler.RestoreStats.StatusMessage = $"Restoring '{archiveList.Title}' permissions...";
                 // Permissions are applied even to lists that already existed. If the list lookup
                 // and creation both failed, listGuid is empty here.
                 await ApplyListElementsAsync(archiveList, listGuid);
@@ -264,7 +264,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "CreateListAsync", new[] { archiveList.Title, ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "CreateListAsync", new[] { archiveList.Title, ex.Message });
             UpdateRestoreStatus(archiveList, RestoreStatus.Failed);
         }
 
@@ -300,10 +300,10 @@ namespace ContentTypeRestore {
                     break;
                 }
 
-                restoreClient.Handler.RestoreStats.abn = $"Restoring '{p.Value.Title}' fields...";
+                restoreClient.Handler.RestoreStats.StatusMessage = $"Restoring '{p.Value.Title}' fields...";
                 await new FieldRestorer(restoreClient, currentItem, this).RestoreFieldsAsync(p);
 
-                restoreClient.Handler.RestoreStats.abn = $"Restoring '{p.Value.Title}' content types...";
+                restoreClient.Handler.RestoreStats.StatusMessage = $"Restoring '{p.Value.Title}' content types...";
                 await new ContentTypeRestorer(restoreClient, this).RestoreContentTypesAsync(p);
             }
 
@@ -313,7 +313,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "CreateListElementsAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "CreateListElementsAsync", new[] { ex.Message });
         }
     }
 
@@ -361,7 +361,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "ProcessListOnlyAsync", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "ProcessListOnlyAsync", new[] { ex.Message });
         }
     }
 
@@ -393,7 +393,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "ProceedRestore", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "ProceedRestore", new[] { ex.Message });
         }
     }
 
@@ -409,7 +409,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "IsListCreationNeeded", new[] { ex.Message });
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "IsListCreationNeeded", new[] { ex.Message });
         }
         // If the target ID cannot be compared, for example because it does not parse as a GUID,
         // the method falls back to creating the list.
@@ -418,7 +418,7 @@ namespace ContentTypeRestore {
 
     private async Task<bool> CreateWebAsync(ArchiveWebCache archiveWeb)
     {
-        restoreClient.Handler.RestoreStats.abn = $"Restoring '{archiveWeb.Title}' site...";
+        restoreClient.Handler.RestoreStats.StatusMessage = $"Restoring '{archiveWeb.Title}' site...";
 
         bool resultFlag = true;
         string webAbsoluteUrl = string.Empty;
@@ -469,7 +469,7 @@ namespace ContentTypeRestore {
                     }
                     catch (Exception ex)
                     {
-                        ErrorLogger.Instance.WriteWarning(Guid.Empty, "SPElementCreator", "Web Created", "Error ocurred while retrieving Url", ex.Message);
+                        ErrorLogger.Instance().WriteWarning(Guid.Empty, "SPElementCreator", "Web Created", "Error ocurred while retrieving Url", ex.Message);
                     }
 
                     // If reading the returned URL fails, the URL is built from the context
@@ -487,7 +487,7 @@ namespace ContentTypeRestore {
             catch (Exception ex)
             {
                 resultFlag = false;
-                ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "CreateWebAync", new[] { ex.Message });
+                ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "CreateWebAync", new[] { ex.Message });
             }
         }
 
@@ -568,11 +568,11 @@ namespace ContentTypeRestore {
 
                 if (list.BaseType == SPBaseType.DocumentLibrary)
                 {
-                    System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.abg);
+                    System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.LibrariesRestoredCount);
                 }
                 else
                 {
-                    System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.abh);
+                    System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.ListsRestoredCount);
                 }
             }
             else if (status == RestoreStatus.Failed)
@@ -587,13 +587,13 @@ namespace ContentTypeRestore {
                 restoreItem.Remarks = "List already exists";
                 // Ignored lists add to the same counter as restored document libraries whatever
                 // their base type; ignored webs add to no counter.
-                System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.abg);
+                System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.LibrariesRestoredCount);
                 await restoreClient.WriteItemLogAsync(restoreItem);
             }
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "UpdateRestoreStatus", "List",
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "UpdateRestoreStatus", "List",
             ex.Message, list.Title, status.ToString());
         }
     }
@@ -617,7 +617,7 @@ namespace ContentTypeRestore {
             if (status == RestoreStatus.Done)
             {
                 await restoreClient.WriteItemLogAsync(restoreItem);
-                System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.fR8BKZ);
+                System.Threading.Interlocked.Increment(ref restoreClient.Handler.RestoreStats.SitesRestoredCount);
             }
             else if (status == RestoreStatus.Failed)
             {
@@ -634,7 +634,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "UpdateRestoreStatus", "Web",
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "UpdateRestoreStatus", "Web",
             ex.Message, web.Title, status.ToString());
         }
     }
@@ -675,7 +675,7 @@ namespace ContentTypeRestore {
         }
         catch (Exception ex)
         {
-            ErrorLogger.Instance.WriteError(Guid.Empty, "SPElementCreator", "UpdateRestoreStatus", "Field",
+            ErrorLogger.Instance().WriteError(Guid.Empty, "SPElementCreator", "UpdateRestoreStatus", "Field",
             ex.Message, field.DisplayName, status.ToString());
         }
     }

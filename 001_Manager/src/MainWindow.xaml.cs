@@ -194,7 +194,7 @@ namespace Manager
                         // The settings view model is told whether the archive folder is reachable;
                         // a missing folder shows the credential link instead of running
                         // validation.
-                        var settingsView = AutofacConfig.Container.Resolve<SettingsPage, SettingsPageViewModel>();
+                        var settingsView = ContentPageHelper.GetViewModel<SettingsPage, SettingsPageViewModel>();
 
                         if (!Directory.Exists(Product.CommonArchiveRepositoryFolderPath))
                         {
@@ -211,7 +211,7 @@ namespace Manager
                         RestoreSettings settings = Product.RestoreSettings;
 
                         RestoreHomePageViewModel restoreHomeViewModel = null;
-                        var restoreHomeView = AutofacConfig.Container.Resolve<RestoreHomePage, RestoreHomePageViewModel>();
+                        var restoreHomeView = ContentPageHelper.GetViewModel<RestoreHomePage, RestoreHomePageViewModel>();
                         // A fresh view model is built from the current restore settings only when
                         // the resolved one has no queued items view model.
                         if (restoreHomeView.ItemsToRestoreViewModel == null)
@@ -275,7 +275,7 @@ namespace Manager
                         {
                             Product.CommonArchiveRepositoryFolderPath = Product.GeneralSettings.CommonArchiveFolderPath;
 
-                            await AutofacConfig.Container.Resolve<HomePage, HomePageViewModel>().GenerateDockitArchiverJobConfig();
+                            await ContentPageHelper.GetViewModel<HomePage, HomePageViewModel>().GenerateDockitArchiverJobConfig();
                         }
                         
                         this.mainFrame.Navigate(page);
@@ -296,19 +296,19 @@ namespace Manager
             switch (itemName)
             {
                 case nameof(NavigationPage.Home):
-                    return AutofacConfig.Container.Resolve<HomePage>();
+                    return ContentPageHelper.GetOrCreatePage<HomePage>();
                 case nameof(NavigationPage.Settings):
-                    return AutofacConfig.Container.Resolve<SettingsPage>();
+                    return ContentPageHelper.GetOrCreatePage<SettingsPage>();
                 case nameof(NavigationPage.Restore):
-                    return AutofacConfig.Container.Resolve<RestoreHomePage>();
+                    return ContentPageHelper.GetOrCreatePage<RestoreHomePage>();
                 case nameof(NavigationPage.Search):
-                    return AutofacConfig.Container.Resolve<SearchPage>();
+                    return ContentPageHelper.GetOrCreatePage<SearchPage>();
                 case nameof(NavigationPage.Help):
-                    return AutofacConfig.Container.Resolve<HelpPage>();               
+                    return ContentPageHelper.GetOrCreatePage<HelpPage>();               
                 case nameof(NavigationPage.Developer):
-                    return AutofacConfig.Container.Resolve<DeveloperDashboard>();                    
+                    return ContentPageHelper.GetOrCreatePage<DeveloperDashboard>();                    
                 default:
-                    return AutofacConfig.Container.Resolve<HomePage>();
+                    return ContentPageHelper.GetOrCreatePage<HomePage>();
             }
         }
 
@@ -417,7 +417,7 @@ namespace Manager
         {
 
             var restoreItemsView = new RestoreItemsPage();
-            var restoreItemsViewModel = new RestoreItemsPageViewModel(AutofacConfig.Container.Resolve<RestoreHomePage, RestoreHomePageViewModel>());
+            var restoreItemsViewModel = new RestoreItemsPageViewModel(ContentPageHelper.GetViewModel<RestoreHomePage, RestoreHomePageViewModel>());
 
             restoreItemsView.DataContext = restoreItemsViewModel;
 
@@ -459,7 +459,7 @@ namespace Manager
             try
             {
                 MainWindow parentWindow = Application.Current.MainWindow as MainWindow;
-                SettingsPageViewModel spViewWModel = AutofacConfig.Container.Resolve<SettingsPage, SettingsPageViewModel>();
+                SettingsPageViewModel spViewWModel = ContentPageHelper.GetViewModel<SettingsPage, SettingsPageViewModel>();
 
                 var credentialWindow = new Manager.Dialogs.NetworkCredentialDialog();
                 var networkCredentialViewWModel = new NetworkCredentialDialogViewModel();

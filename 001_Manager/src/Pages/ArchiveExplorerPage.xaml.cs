@@ -2,7 +2,6 @@ using System;
 using System.Windows;
 using Manager.ViewModel;
 using System.Windows.Controls;
-using Core.SharePoint;
 using Manager.View;
 using Manager.Helpers;
 using System.Windows.Navigation;
@@ -55,7 +54,7 @@ namespace Manager.Pages
         private void OnBackButtonMouseDown(object sender, System.Windows.Input.MouseButtonEventArgs e)
         {
             // Get main window instance and navigation service
-            NavigationService ns = (Application.Current.MainWindow as MainWindow).frame.NavigationService;
+            NavigationService ns = (Application.Current.MainWindow as MainWindow).mainFrame.NavigationService;
 
             if (ns.CanGoBack)
             {

@@ -33,12 +33,12 @@ namespace Manager.Pages
         {
             // An already open explorer is reused only when its job type is on-premises. An
             // explorer for any other source falls through to a fresh sign-in and a new explorer.
-            if (FeaturesManager.HasFeature<SharePointExplorerPage>())
+            if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
             {
-                var viewModel = FeaturesManager.GetPageViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
+                var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
                 if (viewModel.ArchiveJobType == ArchiveJobType.SPOnpremise)
                 {
-                    var p = FeaturesManager.GetPage<SharePointExplorerPage>();
+                    var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                     ShowInsideFlyout(p);
                 }
                 else
@@ -63,14 +63,14 @@ namespace Manager.Pages
         {
             try
             {
-                if (FeaturesManager.HasFeature<SharePointExplorerPage>())
+                if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
                 {
-                    var viewModel = FeaturesManager.GetPageViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
+                    var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
                     // Both OneDrive job types count as a match here. ProceedOnedriveInfo always
                     // creates its selection page as RepositoryMicrosoftDrive.
                     if (viewModel.ArchiveJobType == ArchiveJobType.RepositoryOneDrive || viewModel.ArchiveJobType == ArchiveJobType.RepositoryMicrosoftDrive)
                     {
-                        var p = FeaturesManager.GetPage<SharePointExplorerPage>();
+                        var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                         ShowInsideFlyout(p);
                     }
                     else
@@ -117,12 +117,12 @@ namespace Manager.Pages
 
         private async void btnSPOnlineArchiveRepo_Click(object sender, RoutedEventArgs e)
         {
-            if (FeaturesManager.HasFeature<SharePointExplorerPage>())
+            if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
             {
-                var viewModel = FeaturesManager.GetPageViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
+                var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
                 if (viewModel.ArchiveJobType == ArchiveJobType.SPOnline)
                 {
-                    var p = FeaturesManager.GetPage<SharePointExplorerPage>();
+                    var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                     ShowInsideFlyout(p);
                 }
                 else
@@ -140,12 +140,12 @@ namespace Manager.Pages
         {
             try
             {
-                if (FeaturesManager.HasFeature<SharePointExplorerPage>())
+                if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
                 {
-                    var viewModel = FeaturesManager.GetPageViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
+                    var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
                     if(viewModel.ArchiveJobType == ArchiveJobType.RepositoryTeams)
                     {
-                        var p = FeaturesManager.GetPage<SharePointExplorerPage>();
+                        var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                         ShowInsideFlyout(p);
                     }
                     else

@@ -200,7 +200,7 @@ namespace Manager.Pages
         {
             // Assumes the main window is a MainWindow with a frame; otherwise the cast gives null
             // and this throws.
-            NavigationService ns = (Application.Current.MainWindow as MainWindow).frame.NavigationService;
+            NavigationService ns = (Application.Current.MainWindow as MainWindow).mainFrame.NavigationService;
 
             if (ns.CanGoBack)
             {

@@ -1,5 +1,4 @@
 using Core.ViewModel;
-using Manager.Logging;
 using System;
 using System.Collections.Generic;
 using System.Linq;

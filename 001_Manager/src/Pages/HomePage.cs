@@ -23,7 +23,7 @@ namespace Manager.Pages
         }
         private void btnNewArchiveRepo_Click(object sender, RoutedEventArgs e)
         {
-            ShowInsideFlyout(Singleton.Instance.GetPage<NewRepositoryPage>());
+            ShowInsideFlyout(ContentPageHelper.GetOrCreatePage<NewRepositoryPage>());
         }
 
         protected override async void OnPageLoaded()
@@ -35,8 +35,6 @@ namespace Manager.Pages
         protected override void OnPageRendered()
         {
             base.OnPageRendered();
-            Singleton.Instance.ShowHeader();
-            Singleton.Instance.ShowFooter();
         }
 
         /// <summary>
@@ -58,10 +56,7 @@ namespace Manager.Pages
                 // The repository view model keeps a reference back to the home view model.
                 repovm.HomePageViewModel = vm;
 
-                Singleton.Instance.ShowHeader();
-                Singleton.Instance.ShowFooter();
-
-                Manager.Pages.RepositoryPage ContentPage = Singleton.Instance.GetPage<RepositoryPage>();
+                Manager.Pages.RepositoryPage ContentPage = ContentPageHelper.GetOrCreatePage<RepositoryPage>();
                 ContentPage.DataContext = repovm;
                 // Product.RepoSettings is set before navigating, so the repository page sees this
                 // repository's settings.

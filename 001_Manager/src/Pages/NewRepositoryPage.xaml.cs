@@ -58,12 +58,12 @@ namespace Manager.Pages
                     this.CreateBtn.IsEnabled = false;
                     if (repository != null)
                     {
-                        RepositoryPage box = RegistryFactory.Container.Resolve<RepositoryPage>();
+                        RepositoryPage box = ContentPageHelper.GetOrCreatePage<RepositoryPage>();
                         box.DataContext = new RepositoryPageViewModel(repository);
                         NavigationHelper.Current.Navigate(box);
                         // After navigating, the matching entry on the home page is selected and
                         // focused so the list shows the new repository.
-                        HomePageViewModel homeViewModel = RegistryFactory.Container.Resolve<HomePage,HomePageViewModel>();
+                        HomePageViewModel homeViewModel = ContentPageHelper.GetViewModel<HomePage,HomePageViewModel>();
                         RepoViewModel repoViewModel = homeViewModel.GetRepoViewModel(repository);
                         homeViewModel.SelectedRepoItem = repoViewModel;
                         homeViewModel.IsFocused = true;

@@ -6,7 +6,6 @@ using System.Windows.Navigation;
 using Core;
 using Manager.View;
 using System.Data.SQLite;
-using Manager.Core;
 using System.Web;
 using System.Web.Configuration;
 using Manager.Jobs;
@@ -53,7 +52,7 @@ namespace Manager.Pages
         {
             // nd is the main window's navigation frame; back navigation happens only when its
             // journal has an entry.
-            Frame mainFrame = (Application.Current.MainWindow as MainWindow).nd;
+            Frame mainFrame = (Application.Current.MainWindow as MainWindow).mainFrame;
             if (mainFrame.NavigationService.CanGoBack)
             {
                 mainFrame.NavigationService.GoBack();

@@ -114,10 +114,10 @@ namespace Manager.Pages
         private async void btnAdd_Click(object sender, RoutedEventArgs e)
         {
             //Check: Is a SharePoint explorer page already open
-            if (RegistryFactory.Container.IsRegistered<SharePointExplorerPage>())
+            if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
             {
                 //Navigate back to the SP item picker page when SP items are already retrieved
-                SharePointExplorerPage explorerPage = RegistryFactory.Container.GetInstance<SharePointExplorerPage>();
+                SharePointExplorerPage explorerPage = ContentPageHelper.GetPage<SharePointExplorerPage>();
                 // If an explorer page is registered, it is shown again instead of asking for
                 // credentials and loading SharePoint items a second time.
                 this.ShowInsideFlyout(explorerPage);
@@ -165,7 +165,7 @@ namespace Manager.Pages
 
                 vm.MasterListViewModel.ArchiveMenuButtonVisibility = Visibility.Visible;
                 archiveItemsPage.ExplorerViewModel = vm;
-                SharePointExplorerPage page = RegistryFactory.Container.Resolve<SharePointExplorerPage>();
+                SharePointExplorerPage page = ContentPageHelper.GetOrCreatePage<SharePointExplorerPage>();
                 page.DataContext = vm;
 
                 this.ShowInsideFlyout(page);

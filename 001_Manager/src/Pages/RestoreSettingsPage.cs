@@ -125,7 +125,7 @@ namespace Manager.Pages
         {
             // Going back uses the main window's product presenter, so this assumes MainWindow is
             // the app's MainWindow.
-            var productdCXClicked = (Application.Current.MainWindow as MainWindow).ProductContentPresenter.NavigationService;
+            var productdCXClicked = (Application.Current.MainWindow as MainWindow).mainFrame.NavigationService;
 
             if (productdCXClicked.CanGoBack)
             {

@@ -105,7 +105,7 @@ namespace Manager.Pages
         {
             // Going back is skipped when there is no journal entry, so the first page in the frame
             // stays where it is.
-            NavigationService navService = (System.Windows.Application.Current.MainWindow as MainWindow).CommonContentArea.NavigationService;
+            NavigationService navService = (System.Windows.Application.Current.MainWindow as MainWindow).mainFrame.NavigationService;
             if (navService.CanGoBack)
             {
                 navService.GoBack();

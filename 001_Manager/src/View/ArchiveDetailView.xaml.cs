@@ -39,7 +39,7 @@ namespace Manager.View
                 // Falls back to default restore settings when the product has none configured.
                 var restoreSettings = Core.Product.RestoreSettings ?? new RestoreSettings();
 
-                var page = MainWindow.GetPage<RestoreHomePage>();
+                var page = ContentPageHelper.GetOrCreatePage<RestoreHomePage>();
 
                 var restoreHomePage = page.DataContext as RestoreHomePageViewModel;
                 // If the restore page has no items view model, a new page view model replaces its

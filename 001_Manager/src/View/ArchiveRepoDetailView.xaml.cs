@@ -34,13 +34,13 @@ namespace Manager.View
                     return;
                 }
                 var repoPageViewModel = new RepositoryPageViewModel(archiveRepo);
-                var homepage = PageManager.Current.GetViewModel<HomePage, HomePageViewModel>();
+                var homepage = ContentPageHelper.GetViewModel<HomePage, HomePageViewModel>();
                 repoPageViewModel.HomePageViewModel = homepage;
                 // History and cached pages are reset before navigating so back navigation cannot
                 // return to a page bound to the previous repository.
-                PageManager.Current.ClearHistory();
-                PageManager.Current.ResetPages();
-                var repositoryPage = PageManager.Current.GetPage<RepositoryPage>();
+                ContentPageHelper.CloseSession();
+                ContentPageHelper.StartSession();
+                var repositoryPage = ContentPageHelper.GetOrCreatePage<RepositoryPage>();
                 repositoryPage.DataContext = repoPageViewModel;
                 // The global repo settings are switched to this repository before the page is
                 // shown.

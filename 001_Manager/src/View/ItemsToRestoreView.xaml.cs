@@ -32,10 +32,10 @@ namespace Manager.View
 
             // An already open target page is brought forward as it is, with no credential prompt
             // and no refresh of its source or target text.
-            if (MyTabVM.PageVM.IsOpen<RestoreTargetPage>())
+            if (ContentPageHelper.IsPageCached<RestoreTargetPage>())
             {
-                var page = MyTabVM.PageVM.GetViewModelInstance<RestoreTargetPage>();
-                parentWindow.MyPageVM.OpenPage(page);
+                var page = ContentPageHelper.GetPage<RestoreTargetPage>();
+                parentWindow.flyoutControl.OpenPage(page);
                 return;
             }
 
@@ -58,14 +58,14 @@ namespace Manager.View
             // cancelling leaves nothing open.
             if (dataContext.Context != null && dlgViewModel.DialogResult)
             {
-                var targetPage = MyTabVM.PageVM.CreateVM<RestoreTargetPage>();
+                var targetPage = ContentPageHelper.GetOrCreatePage<RestoreTargetPage>();
                 RestoreTargetPageViewModel targetPageViewmodel = new RestoreTargetPageViewModel(dlgViewModel);
                 targetPageViewmodel.OriginalSourceText = dataContext.SelectedRestoreItem.Url;
                 // Web may be null, in which case the suggested target text is null.
                 targetPageViewmodel.NewTargetUrlText = dataContext.Context.Web?.Url;
                 targetPage.DataContext = targetPageViewmodel;
 
-                parentWindow.MyPageVM.OpenPage(targetPage);
+                parentWindow.flyoutControl.OpenPage(targetPage);
             }
             dialog = null;
             dlgViewModel = null;

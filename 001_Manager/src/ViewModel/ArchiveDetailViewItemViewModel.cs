@@ -15,7 +15,6 @@ using System.Windows.Forms;
 using System.Windows.Input;
 using Pelvera.SharePoint.Core;
 using Pelvera.Windows.Controls;
-using Manager.Core;
 using Manager.View;
 using System.Collections;
 

@@ -11,7 +11,6 @@ using System.Collections.Generic;
 using static Core.FileSystem.FennodexProxyFileHandler;
 using static Core.Extensions.ProxyExtensions;
 using System.Windows.Forms;
-using SuiteConstants = Manager.Constants.Constants;
 using AppConstants = Core.Constants;
 using static Manager.Utils.Utilities;
 

@@ -9,7 +9,7 @@ namespace Manager.ViewModel
     using System.Threading.Tasks;
     using Core.Archive;
     using Core.Archive.Models;
-    using Core.Product;
+    using static Core.Product;
     using Pelvera.Common.Logging;
 
     #endregion Namespaces

@@ -126,15 +126,15 @@ namespace Manager.Dialogs
                 {
                     // The Tag is set to STORED_PROFILE_PASSWORD in OnDialogLoaded together with
                     // the placeholder text. The lookup happens only while both are unchanged.
-                    ICredentials userCredentials = CredentialStorage.GetCredentials(this.cbUserName.Text);
+                    ICredentials userCredentials = Core.Utilities.CredentialProvider.GetCredentials(this.cbUserName.Text);
                     // This is a reference comparison with the shared default-credentials instance.
                     // In that case a NetworkCredential is built from the typed name and the
                     // current box contents.
                     if (userCredentials == CredentialCache.DefaultCredentials)
                     {
-                        if (Utils.ParseUserName(this.cbUserName.Text.Trim(), true, out domainName, out userName))
+                        if (Core.Utilities.CredentialProvider.TryParseUserName(this.cbUserName.Text.Trim(), ref userName, ref domainName))
                         {
-                            return new NetworkCredential(domainName, pwd, userName);
+                            return new NetworkCredential(userName, pwd, domainName);
                         }
                         else
                         {
@@ -147,11 +147,11 @@ namespace Manager.Dialogs
                 }
 
 
-                // For a typed name the domain and user parts come from Utils.ParseUserName. If
+                // For a typed name the domain and user parts come from TryParseUserName. If
                 // parsing fails, the code falls back to the process identity and logs a warning.
-                if (Utils.ParseUserName(this.cbUserName.Text.Trim(), true, out domainName, out userName))
+                if (Core.Utilities.CredentialProvider.TryParseUserName(this.cbUserName.Text.Trim(), ref userName, ref domainName))
                 {
-                    return new NetworkCredential(domainName, pwd, userName);
+                    return new NetworkCredential(userName, pwd, domainName);
                 }
 
                 Logger.Instance().WriteWarning(Guid.Empty, "CredentialDialog", "Credentials", "Error parsing username - default credentials");
@@ -278,7 +278,7 @@ namespace Manager.Dialogs
                 string currentProfile = this.cbUserName.Text;
                 this.profiles.Clear();
 
-                CredentialStorage.GetProfiles().
+                Core.Utilities.CredentialProvider.GetProfiles().
                     ToList().ForEach((string profile) => 
                     {
                         this.profiles.Add(profile);
@@ -343,7 +343,7 @@ namespace Manager.Dialogs
                         {
                             // Credentials are remembered and the site is added to the recent list
                             // only when the context's web has a title and a URL.
-                            JobSettings.GetJobSettings().AddCredentials(UserName, _password);
+                            Core.Utilities.CredentialProvider.SaveCredentials(UserName, _password);
 
                             /// Adds to recent urls
                             await AddToRecentUrl(context.Web.Url, context.Web.Title, type);
@@ -573,7 +573,7 @@ namespace Manager.Dialogs
             // A stored profile or the current Windows user gets the placeholder password and the
             // STORED_PROFILE_PASSWORD tag. UserCredentials uses this pair to pick stored or
             // default credentials.
-            if (CredentialStorage.GetCredentials(this.cbUserName.Text) != null || string.Equals(domainUserName, this.cbUserName.Text, StringComparison.InvariantCultureIgnoreCase))
+            if (Core.Utilities.CredentialProvider.GetCredentials(this.cbUserName.Text) != null || string.Equals(domainUserName, this.cbUserName.Text, StringComparison.InvariantCultureIgnoreCase))
             {
                 this.passBoxKey.Password = "Stored Credential";
                 this.passBoxKey.Tag = "STORED_PROFILE_PASSWORD";

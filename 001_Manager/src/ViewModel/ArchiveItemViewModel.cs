@@ -325,7 +325,7 @@ namespace Manager.ViewModel
                         // a container for the context.
                         if (_archiveSource.Profile.AuthenticationMode == SPAuthenticationMode.FormsBased)
                         {
-                            credentials = Encryption.ReadSavedProfileCredential(_archiveSource.Profile.Name);
+                            credentials = Core.Utilities.CredentialProvider.GetCredentials(_archiveSource.Profile.Name);
                             var cookie = SPClaimsContext.GetCookie(_archiveSource.Url, _archiveSource.Profile.AuthenticationMode, credentials);
                             CookieContainer cookieSaved = new CookieContainer();
                             cookieSaved.Add(cookie);
@@ -336,7 +336,7 @@ namespace Manager.ViewModel
                         {
                             // The saved credential is cast to NetworkCredential here, so it must
                             // be one or the cast throws into the catch below.
-                            credentials = Encryption.ReadSavedProfileCredential(_archiveSource.Profile.Name);
+                            credentials = Core.Utilities.CredentialProvider.GetCredentials(_archiveSource.Profile.Name);
                             var nCredentials = (NetworkCredential)credentials;
                             var cookieContainer = new MsOnlineClaimsHelper(_archiveSource.Url, nCredentials.UserName, nCredentials.Password).CookieContainer;
 
@@ -344,7 +344,7 @@ namespace Manager.ViewModel
                         }
                         else
                         {
-                            credentials = Encryption.ReadSavedProfileCredential(_archiveSource.Profile.Name);
+                            credentials = Core.Utilities.CredentialProvider.GetCredentials(_archiveSource.Profile.Name);
 
                             claimsContext = await SPClaimsContext.CreateContextAsync(_archiveSource.Url, _archiveSource.Profile.AuthenticationMode, credentials);
                         }

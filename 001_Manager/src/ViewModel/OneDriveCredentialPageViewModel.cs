@@ -105,7 +105,7 @@ namespace Manager.ViewModel
                 // collection can reset the selection.
                 string text = this.ProfileText;
                 this._profiles.Clear();
-                Profiles.GetProfileNames(false).ToList<string>().ForEach(delegate (string profile)
+                CredentialProvider.GetProfiles().ToList<string>().ForEach(delegate (string profile)
                 {
                     this._profiles.Add(profile);
                 });
@@ -125,7 +125,7 @@ namespace Manager.ViewModel
                 this.ProfileText = a2;
                 // The second condition always holds here, so the password box always shows the
                 // stored-credential placeholder after loading.
-                if (Profiles.GetProfileCredential(this.ProfileText) != null || a2.Equals(this.ProfileText, StringComparison.InvariantCultureIgnoreCase))
+                if (CredentialProvider.GetCredentials(this.ProfileText) != null || a2.Equals(this.ProfileText, StringComparison.InvariantCultureIgnoreCase))
                 {
                     // This placeholder text, together with the tag below, is what the
                     // UserCredentials getter checks to use a stored or default credential instead
@@ -250,12 +250,12 @@ namespace Manager.ViewModel
                 if (string.Compare(this.PasswordBoxTag, "STORED_PROFILE_PASSWORD", StringComparison.InvariantCultureIgnoreCase) == 0
                     && string.Compare("Stored Credential", PasswordBoxText, StringComparison.InvariantCultureIgnoreCase) == 0)
                 {
-                    ICredentials profileCredential = Profiles.GetProfileCredential(this.ProfileText);
+                    ICredentials profileCredential = CredentialProvider.GetCredentials(this.ProfileText);
                     // A profile that resolves to default credentials is turned back into an
                     // explicit name and domain, and the password box text is used as the password.
                     if (profileCredential == CredentialCache.DefaultCredentials)
                     {
-                        if (Profiles.TryParseUserName(this.ProfileText.Trim(), ref username, ref domain))
+                        if (CredentialProvider.TryParseUserName(this.ProfileText.Trim(), ref username, ref domain))
                         {
                             return new NetworkCredential(username, securePassword, domain);
                         }
@@ -276,7 +276,7 @@ namespace Manager.ViewModel
                     // parse fall back to default credentials, which are not NetworkCredential
                     // values, so the casts in ConnectToSourceSharePoint depend on parsing
                     // succeeding.
-                    if (Profiles.TryParseUserName(this.ProfileText.Trim(), ref username, ref domain))
+                    if (CredentialProvider.TryParseUserName(this.ProfileText.Trim(), ref username, ref domain))
                     {
                         return new NetworkCredential(username, securePassword, domain);
                     }
@@ -661,7 +661,7 @@ namespace Manager.ViewModel
                         // could be read. Without them the attempt counts as a failed sign-in.
                         if (this._context != null && this._context.Web != null && this._context.Web.Title != null && this._context.Web.Url != null)
                         {
-                            Profiles.AddProfile(this._userName, this._userPassword);
+                            CredentialProvider.SaveCredentials(this._userName, this._userPassword);
                             await this.AddToRecentUrl(this._context.Web.Url, this._context.Web.Title);
                         }
                         else

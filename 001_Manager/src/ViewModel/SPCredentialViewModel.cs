@@ -117,7 +117,7 @@ namespace Manager.ViewModel
       {
         string oldProfile = this.ProfileText;
         this.profiles.Clear();
-        var list = CredentialsDialog.GetProfiles(false).ToList();
+        var list = CredentialProvider.GetProfiles().ToList();
         list.ForEach((profile) => this.profiles.Add(profile));
 
         // The current Windows account is always offered. It is added at the top only if no saved
@@ -135,7 +135,7 @@ namespace Manager.ViewModel
         this.ProfileText = winUserName;
         // The current Windows user always gets the stored marker, even without saved credentials.
         // UserCredentials then maps that marker to the default credentials.
-        if ((CredentialsDialog.GetCredentials(ProfileText) != null)
+        if ((CredentialProvider.GetCredentials(ProfileText) != null)
            || string.Equals(winUserName, this.ProfileText, StringComparison.InvariantCultureIgnoreCase))
         {
           this.PasswordBoxText = "Stored Credential";
@@ -224,7 +224,7 @@ namespace Manager.ViewModel
           // loaded. Otherwise the generic failure message is shown.
           if (this.eclSource != null && this.eclSource.Web != null && this.eclSource.Web.Title != null && this.eclSource.Web.Url != null)
           {
-            CredentialsDialog.SaveCredentials(this.userName, this.password); //Save the profile
+            CredentialProvider.SaveCredentials(this.userName, this.password); //Save the profile
             await this.AddToRecentUrl(this.eclSource.Web.Url, this.eclSource.Web.Title);
           }
           else
@@ -300,7 +300,7 @@ namespace Manager.ViewModel
 
           if (this.eclSource != null && this.eclSource.Web != null && this.eclSource.Web.Title != null && this.eclSource.Web.Url != null)
           {
-            CredentialsDialog.SaveCredentials(this.userName, this.password); //Save the profile
+            CredentialProvider.SaveCredentials(this.userName, this.password); //Save the profile
             await this.AddToRecentUrl(this.eclSource.Web.Url, this.eclSource.Web.Title);
           }
 
@@ -646,13 +646,13 @@ namespace Manager.ViewModel
         else if (string.Compare(PasswordBoxTag, "STORED_PROFILE_PASSWORD", StringComparison.InvariantCultureIgnoreCase) == 0 &&
             string.Compare("Stored Credential", this.PasswordBoxText, StringComparison.InvariantCultureIgnoreCase) == 0)
         {
-          var credentials = CredentialsDialog.GetCredentials(ProfileText);
+          var credentials = CredentialProvider.GetCredentials(ProfileText);
 
           if (credentials == CredentialCache.DefaultCredentials)
           {
-            // SplitPrincipal separates the profile text into user and domain. If that fails, the
+            // TryParseUserName separates the profile text into user and domain. If that fails, the
             // default credentials are used and a warning is logged.
-            if (CredentialsDialog.SplitPrincipal(ProfileText.Trim(), ref profileName, ref domain))
+            if (CredentialProvider.TryParseUserName(ProfileText.Trim(), ref profileName, ref domain))
             {
               credentials = new NetworkCredential(profileName, securePassword, domain);
             }
@@ -667,7 +667,7 @@ namespace Manager.ViewModel
         }
         else
         {
-          if (CredentialsDialog.SplitPrincipal(ProfileText.Trim(), ref profileName, ref domain))
+          if (CredentialProvider.TryParseUserName(ProfileText.Trim(), ref profileName, ref domain))
           {
             return new NetworkCredential(profileName, securePassword, domain);
           }

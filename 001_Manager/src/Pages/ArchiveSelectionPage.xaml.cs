@@ -36,7 +36,7 @@ namespace Manager.Pages
             if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
             {
                 var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
-                if (viewModel.ArchiveJobType == ArchiveJobType.SPOnpremise)
+                if (viewModel.ArchiveJobType == ArchiveJobType.SPOnPremises)
                 {
                     var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                     ShowInsideFlyout(p);
@@ -68,7 +68,7 @@ namespace Manager.Pages
                     var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
                     // Both OneDrive job types count as a match here. ProceedOnedriveInfo always
                     // creates its selection page as RepositoryMicrosoftDrive.
-                    if (viewModel.ArchiveJobType == ArchiveJobType.RepositoryOneDrive || viewModel.ArchiveJobType == ArchiveJobType.RepositoryMicrosoftDrive)
+                    if (viewModel.ArchiveJobType == ArchiveJobType.OneDrive)
                     {
                         var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                         ShowInsideFlyout(p);
@@ -105,7 +105,7 @@ namespace Manager.Pages
 
                 var p = new UrlSelectionPage
                 {
-                    DataContext = new UrlSelectionPageViewModel((ArchiveSelectionPageViewModel)DataContext, ArchiveJobType.RepositoryMicrosoftDrive)
+                    DataContext = new UrlSelectionPageViewModel((ArchiveSelectionPageViewModel)DataContext, ArchiveJobType.OneDrive)
                 };
                 ShowInsideFlyout(p);
             }
@@ -120,7 +120,7 @@ namespace Manager.Pages
             if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
             {
                 var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
-                if (viewModel.ArchiveJobType == ArchiveJobType.SPOnline)
+                if (viewModel.ArchiveJobType == ArchiveJobType.Office365)
                 {
                     var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                     ShowInsideFlyout(p);
@@ -143,7 +143,7 @@ namespace Manager.Pages
                 if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
                 {
                     var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
-                    if(viewModel.ArchiveJobType == ArchiveJobType.RepositoryTeams)
+                    if(viewModel.ArchiveJobType == ArchiveJobType.Teams)
                     {
                         var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                         ShowInsideFlyout(p);
@@ -183,9 +183,9 @@ namespace Manager.Pages
                     vm.NewArchiveRepoVisibility = Visibility.Collapsed;
                     
                     var p = new SharePointExplorerPage();
-                    var viewModel = new SharePointExplorerPageViewModel(archiveSelectionPageViewModel, archiveSelectionPageViewModel.CacheFilePath, ArchiveJobType.RepositoryTeams);
+                    var viewModel = new SharePointExplorerPageViewModel(archiveSelectionPageViewModel, archiveSelectionPageViewModel.CacheFilePath, ArchiveJobType.Teams);
                     viewModel.MasterListViewModel.ArchiveMenuButtonVisibility = Visibility.Visible;
-                    viewModel.MasterListViewModel.IsArchiveJobType = ArchiveJobType.RepositoryTeams;
+                    viewModel.MasterListViewModel.IsArchiveJobType = ArchiveJobType.Teams;
                     // Stores the explorer view model on the repository's items view model,
                     // alongside the page's own DataContext.
                     vm.ExplorerViewModel = viewModel;
@@ -210,7 +210,7 @@ namespace Manager.Pages
                 
                 var p = new UrlSelectionPage
                 {
-                    DataContext = new UrlSelectionPageViewModel((ArchiveSelectionPageViewModel)DataContext, ArchiveJobType.SPOnline)
+                    DataContext = new UrlSelectionPageViewModel((ArchiveSelectionPageViewModel)DataContext, ArchiveJobType.Office365)
                 };
                 ShowInsideFlyout(p);
             }

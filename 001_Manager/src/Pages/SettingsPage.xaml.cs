@@ -41,7 +41,7 @@ namespace Manager.Pages
                 if (network.CloseWindow == true)
                 {
                     viewModel.ShowHyperLink = false;
-                    viewModel.SetValue("CommonArchiveFolderPath");
+                    viewModel.IsFormPathValid("CommonArchiveFolderPath");
                 }
             }
             catch (Exception)

@@ -62,7 +62,7 @@ namespace Manager.Pages
                     SharePointListViewModel.LoadInput input = new SharePointListViewModel.LoadInput(rootWeb, true, Interlocked.Increment(ref ListVM.viewModelId));
                     await ListVM.LoadContentAsync(input);
 			    }
-			    else if(vm.ArchiveJobType == ArchiveJobType.Team)
+			    else if(vm.ArchiveJobType == ArchiveJobType.Teams)
 			    {
 			        await bcVm.GetSiteLibrariesAsync("Teams", SharePointItemCategory.Team);
                     await ListVM.LoadTeamSitesAsync();
@@ -148,15 +148,15 @@ namespace Manager.Pages
                 var vm = this.DataContext as SharePointExplorerPageViewModel;
                 // Each online job type keeps its own cache file name. Switching accounts for one
                 // job type therefore leaves the others' caches untouched.
-                if (vm.ArchiveJobType == ArchiveJobType.SharePointOnline || vm.ArchiveJobType == ArchiveJobType.Office365)
+                if (vm.ArchiveJobType == ArchiveJobType.Office365)
                 {
                     await this.ConnectOffice365ViaOnDriveForbusiness("Online_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.OnlineScopes, false);
                 }
-                else if (vm.ArchiveJobType == ArchiveJobType.OneDrive || vm.ArchiveJobType == ArchiveJobType.OneDriveForBusiness)
+                else if (vm.ArchiveJobType == ArchiveJobType.OneDrive || vm.ArchiveJobType == ArchiveJobType.PersonalSite)
                 {
                     await this.ConnectOffice365ViaOnDriveForbusiness("OneDrive_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.OneDriveScopes, true);
                 }
-                else if (vm.ArchiveJobType == ArchiveJobType.Team)
+                else if (vm.ArchiveJobType == ArchiveJobType.Teams)
                 {
                     await this.ConnectOffice365ViaTeams("Team_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.TeamScopes);
                 }
@@ -270,9 +270,9 @@ namespace Manager.Pages
                         // The new explorer view model is built from the refreshed selector and the
                         // moved cache path, so it reads the new tenant's session.
                         SharePointExplorerPageViewModel vm1 = 
-                            new SharePointExplorerPageViewModel(archiveSelector, cacheFilePath, ArchiveJobType.Team);
+                            new SharePointExplorerPageViewModel(archiveSelector, cacheFilePath, ArchiveJobType.Teams);
                         vm1.MasterListViewModel.ArchiveMenuButtonVisibility = Visibility.Visible;
-                        vm1.MasterListViewModel.IsArchiveJobType = ArchiveJobType.Team;
+                        vm1.MasterListViewModel.IsArchiveJobType = ArchiveJobType.Teams;
                         vm.ArchiveItemsViewModel.ExplorerViewModel = vm1;
                         explorerpage.DataContext = vm1;
                         this.ShowInsideFlyout(explorerpage);
@@ -306,16 +306,17 @@ namespace Manager.Pages
                     if (!string.Equals(vm.ArchiveSelectionPageVM.M365Context.AdminUrl, m365Context.AdminUrl, StringComparison.InvariantCultureIgnoreCase) || !string.Equals(vm.ArchiveSelectionPageVM.M365Context.PersonalUrl, m365Context.PersonalUrl, StringComparison.InvariantCultureIgnoreCase))
                     {
                         vm.ArchiveSelectionPageVM.M365Context = m365Context;
-                        // This is overwritten in both branches below. The administrator flag
-                        // chooses between the tenant-wide job type and the single-user one.
-                        ArchiveJobType archiveType = ArchiveJobType.NotDefined;
+                        // This is overwritten in both branches below. For OneDrive the
+                        // administrator flag chooses between the tenant-wide job type and the
+                        // single-user one.
+                        ArchiveJobType archiveType = ArchiveJobType.None;
                         if (isOneDrive)
                         {
-                            archiveType = m365Context.IsAdmin ? ArchiveJobType.OneDrive : ArchiveJobType.OneDriveForBusiness;
+                            archiveType = m365Context.IsAdmin ? ArchiveJobType.OneDrive : ArchiveJobType.PersonalSite;
                         }
                         else
                         {
-                            archiveType = m365Context.IsAdmin ? ArchiveJobType.Office365 : ArchiveJobType.SharePointOnline;
+                            archiveType = ArchiveJobType.Office365;
                         }
                         string cacheFilePath = Path.Combine(Product.CommonArchiveRepositoryFolderPath, vm.ArchiveSelectionPageVM.RepoViewModel.Name, "Settings", fileName);
                         // The existing cache is deleted first because File.Move will not overwrite

@@ -51,9 +51,9 @@ namespace Manager.Pages
                     urlSelectionPageViewModel!.ArchiveSelectionVM!.SPClaimsContext = sPClaimsContext;
                     // Tenant root archiving opens the explorer with isSiteCollectionAdmin set to
                     // true. The child-site path below passes false.
-                    NavigateToSharePointExplorerPage(sPClaimsContext, urlSelectionPageViewModel!, true, ArchiveJobType.ArchiveTenantRootSite);
+                    NavigateToSharePointExplorerPage(sPClaimsContext, urlSelectionPageViewModel!, true, ArchiveJobType.Office365);
                 }
-                else if (urlSelectionPageViewModel!.IsChildChecked())
+                else if (urlSelectionPageViewModel!.LoadRootSiteUrl())
                 {
                     string[] cookies = urlSelectionPageViewModel!.ArchiveSelectionVM!.GetCookies(urlSelectionPageViewModel!.RootSiteUrl!);
                     ClientApplicationContext.ParentWindowXaml = System.Windows.Application.Current.MainWindow as MainWindow;
@@ -63,7 +63,7 @@ namespace Manager.Pages
                     // shows the message and returns before the repository context is replaced.
                     if (sPClaimsContext!.Web.ID != Guid.Empty)
                     {
-                        NavigateToSharePointExplorerPage(sPClaimsContext, urlSelectionPageViewModel!, false, ArchiveJobType.ArchiveChildSites);
+                        NavigateToSharePointExplorerPage(sPClaimsContext, urlSelectionPageViewModel!, false, ArchiveJobType.SiteCollections);
                     }
                     else
                     {
@@ -139,7 +139,7 @@ namespace Manager.Pages
                     ClientApplicationContext.ParentWindowXaml = System.Windows.Application.Current.MainWindow as MainWindow;
                     sPClaimsContext = await ClientApplicationContext.Create(AadClientId, claimsSettings).CreateSharePointContextAsync(urlSelectionPageViewModel!.AdminUrl!, cookies);
                     urlSelectionPageViewModel!.ArchiveSelectionVM!.SPClaimsContext = sPClaimsContext;
-                    NavigateToSharePointExplorerPage(sPClaimsContext, urlSelectionPageViewModel!, true, ArchiveJobType.ArchiveOneDriveRootSite);
+                    NavigateToSharePointExplorerPage(sPClaimsContext, urlSelectionPageViewModel!, true, ArchiveJobType.OneDrive);
                 }
                 else
                 {
@@ -147,7 +147,7 @@ namespace Manager.Pages
                     ClientApplicationContext.ParentWindowXaml = System.Windows.Application.Current.MainWindow as MainWindow;
                     sPClaimsContext = await ClientApplicationContext.Create(AadClientId, claimsSettings).CreateSharePointContextAsync(urlSelectionPageViewModel!.PersonalUrl!, cookies);
                     urlSelectionPageViewModel!.ArchiveSelectionVM!.SPClaimsContext = sPClaimsContext;
-                    NavigateToSharePointExplorerPage(sPClaimsContext, urlSelectionPageViewModel!, false, ArchiveJobType.ArchiveOneDriveChildSites);
+                    NavigateToSharePointExplorerPage(sPClaimsContext, urlSelectionPageViewModel!, false, ArchiveJobType.PersonalSite);
                 }
                 urlSelectionPageViewModel!.ArchiveSelectionVM!.RepoViewModel!.Context = sPClaimsContext;
                 urlSelectionPageViewModel!.ArchiveSelectionVM!.RepoViewModel!.ConnectionChangedCommand();

@@ -46,7 +46,7 @@ namespace Manager.ViewModel
 
             if (model.TypeOfArchive == ArchiveJobType.ListItems
                 || model.TypeOfArchive == ArchiveJobType.Lists
-                || model.TypeOfArchive == ArchiveJobType.Team)
+                || model.TypeOfArchive == ArchiveJobType.Teams)
             {
                 StatsTextVisibility = false;
             }
@@ -57,16 +57,16 @@ namespace Manager.ViewModel
             if (model.Type == "Team")
             {
                 _teamId = model.Team.ID;
-                _type = ArchiveSourceType.TeamGroup;
+                _type = ArchiveSourceType.Team;
             }
             else if (model.Type == "Channel")
             {
                 _teamId = model.Team.ID;
-                _type = ArchiveSourceType.TeamChannel;
+                _type = ArchiveSourceType.Channel;
             }
             else
             {
-                _type = (model.Type == "List") ? ArchiveSourceType.List : ArchiveSourceType.SharePointSite;
+                _type = (model.Type == "List") ? ArchiveSourceType.List : ArchiveSourceType.Web;
             }
 
             _siteId = model.SiteId;
@@ -86,7 +86,7 @@ namespace Manager.ViewModel
 
             // Only site sources show web and list counts; every other type shows just the item
             // count, for example "42 Items".
-            if (_type == ArchiveSourceType.SharePointSite)
+            if (_type == ArchiveSourceType.Web)
             {
                 _statsText = $"{model.Stats.TotalWebs} Webs, {model.Stats.TotalLists} Lists, {model.Stats.TotalItems} Items";
             }
@@ -382,7 +382,7 @@ namespace Manager.ViewModel
                     return;
                 }
 
-                if (_type == ArchiveSourceType.SharePointSite)
+                if (_type == ArchiveSourceType.Web)
                 {
                     // Site totals arrive through this callback rather than as a return value, so
                     // StatsText is updated when the count completes.

@@ -83,26 +83,26 @@ namespace Manager.ViewModel
         {
             if (string.IsNullOrWhiteSpace(_commonArchiveFolderPath))
             {
-                errors[name] = new[] { "Folder Path cannot be empty" };
+                Errors[name] = new[] { "Folder Path cannot be empty" };
             }
             else if (!string.Equals(
                 Path.GetFullPath(_commonArchiveFolderPath), _commonArchiveFolderPath, StringComparison.InvariantCultureIgnoreCase))
             {
-                errors[name] = new[] { "Invalid folder path or unable to access the folder" };
+                Errors[name] = new[] { "Invalid folder path or unable to access the folder" };
             }
             else if (!Directory.Exists(_commonArchiveFolderPath))
             {
-                errors[name] = new[] { "The folder is unavailable or inaccessible" };
+                Errors[name] = new[] { "The folder is unavailable or inaccessible" };
                 // The link is shown only for a well-formed path that does not exist.
                 ShowHyperLink = true;
             }
             else
             {
-                errors.Remove(name);
+                Errors.Remove(name);
                 ShowHyperLink = false;
             }
             // Submission is allowed only when no property has an error.
-            CanSubmitForm = errors.Count == 0;
+            CanSubmitForm = Errors.Count == 0;
 
             OnErrorsChanged(name);
         }

@@ -238,7 +238,7 @@ namespace Manager.ViewModel
                                     // The job type is set to Migration before the tree is handled.
                                     // This lets the tree handler see the new job type while it
                                     // processes the sites.
-                                    parentViewModel.MasterListViewModel.IsArchiveJobType = ArchiveJobType.Migration;
+                                    parentViewModel.MasterListViewModel.IsArchiveJobType = ArchiveJobType.SiteCollections;
                                     await parentViewModel.MasterListViewModel.HandleArchiveSiteTreeAsync(sites);
                                 }                                
                             }

@@ -89,13 +89,13 @@ namespace Manager.ViewModel
 				case ArchiveJobType.OneDrive:
 					_headerText = "Add OneDrive content to archive";
 					break;
-				case ArchiveJobType.SharePointOnline:
+				case ArchiveJobType.Office365:
 					_headerText = "Add SharePoint Online content to archive";
 					break;
 				case ArchiveJobType.PersonalSite:
 					_headerText = "Add Personal Site content to archive";
 					break;
-				case ArchiveJobType.SiteCollection:
+				case ArchiveJobType.SiteCollections:
 					_headerText = "Add SiteCollection content to archive";
 					break;
 			}
@@ -367,17 +367,17 @@ namespace Manager.ViewModel
 
 
 						}
-						else if (_typeOfArchive == ArchiveJobType.Team)
+						else if (_typeOfArchive == ArchiveJobType.Teams)
 						{
 							// Teams are limited by team ID rather than site ID, because the source
 							// is built from the current context and not from a new one.
-							if (!await CheckIfTeamsEval(obj as SharePointListViewItemModel, ArchiveJobType.Team))
+							if (!await CheckIfTeamsEval(obj as SharePointListViewItemModel, ArchiveJobType.Teams))
 							{
 								return;
 							}
 							source = new ArchiveSource()
 							{
-								TypeOfArchive = ArchiveJobType.Team,
+								TypeOfArchive = ArchiveJobType.Teams,
 								Url = _contextContainer.CurrentSPContext?.Web.Url.TrimEnd('/'),
 								WebUrl = _contextContainer.CurrentSPContext?.Web.Url.TrimEnd('/'),
 								ID = _contextContainer.CurrentSPContext?.Web.ID.ToString(),
@@ -406,7 +406,7 @@ namespace Manager.ViewModel
 							};
 
 						}
-						else if (_masterListViewModel.IsArchiveJobType == ArchiveJobType.SiteCollection)
+						else if (_masterListViewModel.IsArchiveJobType == ArchiveJobType.SiteCollections)
 						{
 							string licensePath = System.IO.Path.Combine(Core.Product.CommonArchiveRepositoryFolderPath, RepoName, "Settings", "Online_57AC30D4-242A-4407-A462-BCFB176783B2.bin3");
 							var appContext = ClientApplicationContext.Create("YOUR_CLIENT_ID", licensePath);
@@ -417,7 +417,7 @@ namespace Manager.ViewModel
 								Manager.Utilities.NotificationBoxHelper.OpenNotification($"Unable to create SharePoint context", 3, "Alert");
 								return;
 							}
-							if (!await CheckIfEval(context, ArchiveJobType.SiteCollection))
+							if (!await CheckIfEval(context, ArchiveJobType.SiteCollections))
 							{
 								return;
 							}
@@ -507,7 +507,7 @@ namespace Manager.ViewModel
 						if (ArchiveItemsViewModel?.ArchiveItems?.Count > 0)
 						{
 							ArchiveItemViewModel matchedItem = null;
-							if (_typeOfArchive == ArchiveJobType.Team)
+							if (_typeOfArchive == ArchiveJobType.Teams)
 							{
 								// A team entry matches only when both the team ID and the channel
 								// ID are equal, ignoring case.

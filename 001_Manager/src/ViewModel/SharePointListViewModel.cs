@@ -53,7 +53,7 @@ namespace Manager.ViewModel
     /// </summary>
     internal long pageCounter;
     private Visibility archiveMenuButtonVisibility = Visibility.Collapsed;
-    private ArchiveJobType archiveJobType = ArchiveJobType.Backup;
+    private ArchiveJobType archiveJobType = ArchiveJobType.None;
     /// <summary>
     /// This tags the current page for the counter view model. Web-count results that carry any
     /// other id are ignored, so late totals from a page the user has left are not added to the new
@@ -1180,7 +1180,7 @@ namespace Manager.ViewModel
                                                                                       appScopes);
           // Opening a site collection switches the job type to Archive before its root web is
           // loaded.
-          this.IsArchiveJobType = ArchiveJobType.Archive;
+          this.IsArchiveJobType = ArchiveJobType.SiteCollections;
 
           await LoadAsync(spContext.Web, true);
         }

@@ -56,12 +56,12 @@ namespace Manager.ViewModel
             // SharePoint Online and OneDrive for Business jobs use the online mode and IsChecked.
             // The two mailbox job types use the drive mode and IsOneDriveChecked. Any other type
             // sets neither mode.
-            if (type == ArchiveJobType.SharePointOnline || type == ArchiveJobType.OneDriveForBusiness)
+            if (type == ArchiveJobType.Office365 || type == ArchiveJobType.PersonalSite)
             {
                 _isChecked = _isAdmin;
                 _isOnline = true;
             }
-            else if (type == ArchiveJobType.ExchangeMailbox || type == ArchiveJobType.OneDrivePublicMailbox)
+            else if (type == ArchiveJobType.OneDrive)
             {
                 _isOneDriveChecked = _isAdmin;
                 _isOneDrive = true;

@@ -11,6 +11,8 @@ namespace Core.Archive.Models
         OneDrive,
         PersonalSite,
         SPOnPremises,
-        Teams
+        Teams,
+        Lists,
+        ListItems
     }
 }

@@ -9,6 +9,7 @@ namespace Core.Archive.Models
         Office365,
         OneDrive,
         PersonalSite,
-        SPOnPremises
+        SPOnPremises,
+        AuditSiteInventory
     }
 }

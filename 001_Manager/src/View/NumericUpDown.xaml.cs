@@ -27,6 +27,14 @@ namespace Manager.View
             }
         }
 
+        /// <summary>
+        /// Typed text reaches the view model's value through its text-changed command.
+        /// </summary>
+        private void TxtNumber_TextChanged(object sender, TextChangedEventArgs e)
+        {
+            (DataContext as Manager.ViewModel.NumericUpDownViewModel)?.TextBoxTextChangedCommand.Execute(null);
+        }
+
         internal bool PreviewTextInput(string str)
         {
             // Rejects any typed input holding a character other than a digit, '.' or '-'. Each

@@ -6,12 +6,9 @@ using System.Windows;
 using System.Windows.Navigation;
 using Core;
 using Core.Restore.Models;
-using Manager.Extensions;
 using Manager.Pages;
 using Manager.Utilities;
 using Manager.ViewModel;
-using static Core.Consts;
-using static Manager.Extensions.Contracts;
 
 namespace Manager
 {

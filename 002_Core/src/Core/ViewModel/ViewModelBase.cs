@@ -32,6 +32,12 @@ namespace Core.ViewModel
 
         protected void NotifyPropertyChanged([CallerMemberName] String propertyName = null) => RaisePropertyChanged(propertyName);
 
+        protected void Set<T>(string propertyName, ref T field, T value)
+        {
+            field = value;
+            RaisePropertyChanged(propertyName);
+        }
+
         protected Dictionary<string, ICollection<string>> Errors => errorsByProperty;
 
         protected void OnErrorsChanged(string propertyName) => RaiseErrorsChanged(propertyName);

@@ -164,7 +164,7 @@ namespace Manager
             }
             catch (Exception ex)
             {
-                Core.Log.Trace.Listener().WriteError(Guid.Empty, nameof(MainWindow), nameof(Window_Loaded), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(MainWindow), nameof(Window_Loaded), ex.Message);
             }
 
                 
@@ -234,7 +234,7 @@ namespace Manager
                         }
                         catch (Exception ex)
                         {                            
-                            Core.Log.Trace.Listener().WriteError(Guid.Empty, nameof(MainWindow), nameof(AppSideBar_SideBarItemClicked), "IsRestoreJobRun", ex.Message);
+                            ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(MainWindow), nameof(AppSideBar_SideBarItemClicked), "IsRestoreJobRun", ex.Message);
                         }
                         // History is rebuilt on every visit to the restore page.
                         restoreHomeViewModel.RestoreHistoryViewModel = new RestoreHistoryViewModel();
@@ -281,7 +281,7 @@ namespace Manager
             }
             catch (Exception ex)
             {
-                Core.Log.Trace.Listener().WriteError(Guid.Empty, nameof(MainWindow), nameof(AppSideBar_SideBarItemClicked), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(MainWindow), nameof(AppSideBar_SideBarItemClicked), ex.Message);
             }
         }
 
@@ -350,7 +350,7 @@ namespace Manager
         {
             var ex = e.GetException();
             NotificationBoxHelper.OpenNotification(ex.Message, "Error");
-            Core.Log.Trace.Listener().WriteError(Guid.Empty, nameof(MainWindow), nameof(OnErrorRaised), ex.Message);
+            ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(MainWindow), nameof(OnErrorRaised), ex.Message);
         }
 
         /// <summary>
@@ -438,7 +438,7 @@ namespace Manager
             }
             catch (Exception ex)
             {
-                Core.Log.Trace.Listener().WriteError(Guid.Empty, nameof(MainWindow), nameof(mainFrame_ContentRendered), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(MainWindow), nameof(mainFrame_ContentRendered), ex.Message);
             }
         }
 
@@ -472,7 +472,7 @@ namespace Manager
             }
             catch (Exception ex)
             {
-                Core.Log.Trace.Listener().WriteError(Guid.Empty, nameof(MainWindow), nameof(OpenPermissionItems_Click), ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(MainWindow), nameof(OpenPermissionItems_Click), ex.Message);
             }
         }       
     }

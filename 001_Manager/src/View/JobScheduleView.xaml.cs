@@ -191,7 +191,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                Manager.DataLogger.GetInstance(false).WriteError(Guid.NewGuid(), "TaskScheduleView", "LoadScheduleSettings", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.NewGuid(), "TaskScheduleView", "LoadScheduleSettings", ex.Message);
             }
         }
 
@@ -246,7 +246,7 @@ namespace Manager.View
             }
             catch (Exception ex)
             {
-                Manager.DataLogger.GetInstance(false).WriteError(Guid.Empty, "TaskScheduleView", "cmbSchedule_SelectionChanged", ex.Message);
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "TaskScheduleView", "cmbSchedule_SelectionChanged", ex.Message);
             }
         }
 

@@ -1,5 +1,4 @@
 using Core;
-using Core.ModelLayer;
 using Manager.Dialogs;
 using Manager.ViewModel;
 using System;

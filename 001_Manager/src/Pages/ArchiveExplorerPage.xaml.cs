@@ -3,7 +3,6 @@ using System.Windows;
 using Manager.ViewModel;
 using System.Windows.Controls;
 using Manager.View;
-using Manager.Helpers;
 using System.Windows.Navigation;
 
 namespace Manager.Pages

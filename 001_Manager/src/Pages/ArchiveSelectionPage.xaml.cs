@@ -7,7 +7,6 @@ using System.Windows.Controls;
 using System.Windows.Shapes;
 using System.IO;
 using Manager.ViewModel;
-using Manager.LicenseValidator;
 using Core.Archive.Models;
 using Core;
 

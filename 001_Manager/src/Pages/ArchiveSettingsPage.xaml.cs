@@ -1,5 +1,4 @@
 using Core.Archive.Models;
-using Manager.Helpers;
 using Manager.Model;
 using Manager.ViewModel;
 using System;

@@ -2,12 +2,9 @@
 
 using Core;
 using Core.Archive;
-using Core.Localization;
-using Core.NavigationService;
 using Core.Restore;
 using Core.Restore.Models;
 using Core.Settings;
-using Core.Sharepoint;
 using Manager.Dialogs;
 using Manager.ViewModel;
 using Microsoft.SharePoint.Client;

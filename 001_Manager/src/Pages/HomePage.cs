@@ -1,7 +1,5 @@
 using Core;
 using Core.Archive;
-using Core.Schedule;
-using Manager.Localization;
 using Manager.View;
 using System;
 using System.IO;

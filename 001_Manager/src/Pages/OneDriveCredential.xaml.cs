@@ -8,10 +8,8 @@ using Manager.View;
 using System.Data.SQLite;
 using System.Web;
 using System.Web.Configuration;
-using Manager.Jobs;
 using System.Windows.Interactivity;
 using Pelvera.Windows;
-using Manager.Controls;
 using Manager.ViewModel;
 
 namespace Manager.Pages

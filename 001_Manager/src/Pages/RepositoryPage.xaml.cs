@@ -1,6 +1,5 @@
 using Core.Archive;
 using Core.Archive.Models;
-using Core.Auditing;
 using Core.Utilities;
 using Manager.Dialogs;
 using Manager.Utilities;

@@ -1,5 +1,4 @@
 using Core.Restore;
-using Manager.Utilities.Lib;
 using Manager.ViewModel;
 using System;
 using System.Windows;

@@ -1,5 +1,4 @@
 using Core.Restore;
-using Manager.Utilities.Lib;
 using Manager.View;
 using Manager.ViewModel;
 using System.Windows;

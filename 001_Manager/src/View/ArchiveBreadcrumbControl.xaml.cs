@@ -2,10 +2,7 @@ using System.Security.Policy;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
-using Core.Interface;
-using Core.Database;
 using Core.Utilities;
-using Core.Elements;
 
 namespace Manager.View
 {

@@ -4,15 +4,11 @@ using System.Windows;
 using System.Windows.Controls;
 using System.IO;
 using Manager.ViewModel;
-using Core.Database;
 using System.Web.SessionState;
-using Core.Interface;
 using Core.Restore.Models;
 using Core.Restore;
-using Core.Restore.Interface;
 using Manager.Pages;
 using Manager.Utilities;
-using Core.Configuration;
 namespace Manager.View
 {
     /// <summary>

@@ -1,7 +1,5 @@
 using System.Windows;
 using System.Windows.Controls;
-using Core.Interface;
-using Core.Database;
 using Manager.ViewModel;
 using Manager.Utilities;
 namespace Manager.View

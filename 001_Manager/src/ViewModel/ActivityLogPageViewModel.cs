@@ -4,9 +4,7 @@ namespace Manager.ViewModel
     using Core.Activity;
     using Core.Archive;
     using Core.Archive.Models;
-    using Core.Config;
     using Core.FileSystem;
-    using Core.Resources;
     using Core.Restore;
     using Core.Utilities;
     using Core.ViewModel;

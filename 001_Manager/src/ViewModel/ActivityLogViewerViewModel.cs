@@ -9,10 +9,8 @@ using System.Threading.Tasks;
 using System.Timers;
 using System.Windows.Data;
 
-using Manager.Utility;
 using Core.FileSystem;
 using Core.ViewModel;
-using Core.FileSystem.FileSystemHandlers;
 
 namespace Manager.ViewModel
 {

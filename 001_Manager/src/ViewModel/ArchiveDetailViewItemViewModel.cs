@@ -1,7 +1,6 @@
 using Core.Archive;
 using Core.Archive.Teams;
 using Core.FileSystem;
-using Core.Jobs;
 using Core.ViewModel;
 using System;
 using System.Collections.Generic;

@@ -1,7 +1,6 @@
 using Core.Archive;
 using Core.Archive.Models;
 using Core.FileSystem;
-using Core.Sharepoint;
 using Core.ViewModel;
 using Manager.Pages;
 using Microsoft.SharePoint.Client;

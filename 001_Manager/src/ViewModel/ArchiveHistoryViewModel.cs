@@ -14,16 +14,10 @@ using System.Data.Common;
 using System.Timers;
 using System.Windows.Data;
 
-using Manager.GuiHandlers;
-using Manager.Utility;
-using Core.Utility;
-using Core.Json;
 using Core.FileSystem;
-using Core.Job;
 using Core.ViewModel;
 using Core.Archive;
 using Core;
-using Core.FileSystem.FileSystemHandlers;
 
 namespace Manager.ViewModel
 {

@@ -1,7 +1,5 @@
 using Core.Archive;
 using Core.FileSystem;
-using Core.Trace.Logger.Models;
-using Manager.Helpers;
 using Manager.ViewModel;
 using Newtonsoft.Json;
 using Pelvera.SharePoint.Core;

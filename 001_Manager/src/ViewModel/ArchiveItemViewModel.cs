@@ -4,7 +4,6 @@ using System.Diagnostics;
 using System.Net;
 using System.Windows.Input;
 using Core.Archive.Models;
-using Core.Model;
 using Core.ViewModel;
 using Manager.Utilities;
 using Pelvera.SharePoint.Core;

@@ -7,7 +7,6 @@ using Core.FileSystem;
 using Core.Utilities;
 using Core.ViewModel;
 using Manager.Pages;
-using Manager.Services;
 using Manager.Utilities;
 using Microsoft.SharePoint.Client;
 using Newtonsoft.Json;

@@ -12,16 +12,10 @@ using System.Xml;
 using System.Windows.Data;
 using System.Xml.XPath;
 
-using Manager.GuiHandlers;
-using Manager.Utility;
-using Core.Utility;
-using Core.Json;
 using Core.FileSystem;
-using Core.Job;
 using Core.ViewModel;
 using Core.Archive;
 using Core;
-using Core.FileSystem.FileSystemHandlers;
 
 using Pelvera.SharePoint.Core;
 

@@ -1,5 +1,4 @@
 using Core.ViewModel;
-using Manager.View.WizardPage;
 using System;
 using System.Collections.ObjectModel;
 using System.Runtime.InteropServices;

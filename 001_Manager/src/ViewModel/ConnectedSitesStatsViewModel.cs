@@ -1,4 +1,3 @@
-using DockitArchiver.Model;
 using System.Collections.ObjectModel;
 using Pelvera.SharePoint.Core;
 using Pelvera.SharePoint.Core.CSOM;

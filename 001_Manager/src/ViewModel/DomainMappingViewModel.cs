@@ -7,7 +7,6 @@ using System.Collections.ObjectModel;
 using System.Windows.Input;
 using Core.Restore.Models;
 using Manager.Model;
-using Core.Serialization;
 
 namespace Manager.ViewModel
 {

@@ -1,7 +1,6 @@
 using Core.Archive.Models;
 using Core.Export;
 using Core.Export.Model;
-using Core.Serialization;
 using Core.ViewModel;
 using System;
 using System.Collections.Generic;

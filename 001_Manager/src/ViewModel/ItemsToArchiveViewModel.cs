@@ -7,7 +7,6 @@ namespace Manager.ViewModel
     using System.Linq;
     using System.Windows;
     using System.Windows.Input;
-    using Core.Archive.Job;
     using Core.Archive.Models;
     using Core.ViewModel;
 

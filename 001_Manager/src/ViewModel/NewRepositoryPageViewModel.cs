@@ -4,9 +4,7 @@ using System.Linq;
 using System.Runtime.CompilerServices;
 using Core.Archive;
 using Core.Archive.Models;
-using Core.Archive.Utilities;
 using Core.ViewModel;
-using Core.Web.Authentication;
 using Manager.Utilities;
 
 namespace Manager.ViewModel

@@ -1,7 +1,6 @@
 using Core;
 using Core.Archive;
 using Core.Archive.Models;
-using Core.Security;
 using Core.Settings;
 using Core.Utilities;
 using Core.ViewModel;

@@ -5,7 +5,6 @@ using System.Windows.Input;
 using Core.Archive;
 using Core.Archive.Models;
 using Core.ViewModel;
-using Core.Web.Authentication;
 using Manager.Utilities;
 using Pelvera.SharePoint.Core;
 

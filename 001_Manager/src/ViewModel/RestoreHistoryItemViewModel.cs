@@ -8,14 +8,10 @@ using System.IO;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Controls;
-using Manager.DataAccess;
 using Manager.Utilities;
-using Core.CustomError;
 using System.Windows.Threading;
-using Core.Config;
 using Core.Restore.Models;
 using static Core.Restore.RestoreJobStatistics;
-using Manager.Events;
 
 namespace Manager.ViewModel
 {

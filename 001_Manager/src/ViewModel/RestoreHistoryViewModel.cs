@@ -3,7 +3,6 @@ using Core.ViewModel;
 using Core.Restore;
 using System.Collections.ObjectModel;
 using Manager.ViewModel;
-using Manager.DataAccess;
 using System.Data.Sql;
 using Core.Restore.Models;
 using Core.Utilities;

@@ -1,7 +1,6 @@
 namespace Manager.ViewModel
 {
     using Core.Extensions;
-    using Core.Helper;
     using Core.Restore.Models;
     using Core.Utilities;
     using Core.ViewModel;

@@ -1,6 +1,5 @@
 using Core.Restore.Models;
 using Core.ViewModel;
-using Manager.DataAccess;
 using Manager.Utilities;
 using System.Data.SqlTypes;
 using System.Windows;

@@ -1,6 +1,5 @@
 using Core.Restore.Models;
 using Core.ViewModel;
-using Manager.DataAccess;
 using Manager.Utilities;
 using Microsoft.SharePoint.Client;
 using System;

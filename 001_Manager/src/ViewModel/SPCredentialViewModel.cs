@@ -13,7 +13,6 @@ using Core.Settings;
 using Core.Utilities;
 using Core.ViewModel;
 using Pelvera.SharePoint.Core;
-using Manager.Common;
 
 namespace Manager.ViewModel
 {

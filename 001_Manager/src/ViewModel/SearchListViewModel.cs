@@ -3,7 +3,6 @@ using Core.Archive;
 using Core.Archive.Models;
 using Core.Archive.Teams;
 using Core.FileSystem;
-using Core.Models;
 using Core.Properties;
 using Core.Search;
 using Core.Utilities;

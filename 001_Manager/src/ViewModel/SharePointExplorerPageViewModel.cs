@@ -1,10 +1,6 @@
 using Archiver.Helper;
 using Core.Archive.Models;
 using DockitArchiverJob.Utilities;
-using Manager.Helpers;
-using Manager.Nino;
-using Manager.PopupWindow;
-using Manager.Reports;
 using Manager.Utilities;
 using System;
 using System.Collections.Generic;

@@ -8,7 +8,6 @@ using Manager.Operation;
 using Core.Archive.Models;
 using System.Linq;
 using Manager.Utilities;
-using Core.Override;
 
 namespace Manager.ViewModel
 {

@@ -1,4 +1,3 @@
-using Core.Messages;
 using Core.ViewModel;
 using Core.Archive.Models;
 using System;

@@ -272,7 +272,7 @@ namespace Manager
                         {
                             Product.CommonArchiveRepositoryFolderPath = Product.GeneralSettings.CommonArchiveFolderPath;
 
-                            await ContentPageHelper.GetViewModel<HomePage, HomePageViewModel>().GenerateDockitArchiverJobConfig();
+                            await ContentPageHelper.GetViewModel<HomePage, HomePageViewModel>().LoadReposAsync();
                         }
                         
                         this.mainFrame.Navigate(page);

@@ -26,7 +26,7 @@ namespace Manager.Pages
         protected override async void OnPageLoaded()
         {
             base.OnPageLoaded();
-            await (this.DataContext as Manager.ViewModel.HomePageViewModel).LoadRepositories(); 
+            await (this.DataContext as Manager.ViewModel.HomePageViewModel).LoadReposAsync(); 
         }
 
         protected override void OnPageRendered()

@@ -150,6 +150,15 @@ namespace Manager.ViewModel
             return rvm;
         }
 
+        /// <summary>
+        ///     The listed view model of the repository, added to the list when it is not there yet
+        ///     (a repository just created).
+        /// </summary>
+        internal RepoViewModel GetRepoViewModel(ArchiveRepository repo)
+        {
+            return _vmRepos.FirstOrDefault(r => string.Equals(r.Name, repo.ArchiveSettings.Name, StringComparison.OrdinalIgnoreCase)) ?? NewRepo(repo);
+        }
+
         private async Task DoLoadCommand()
         {
             await _selectedRepoItem.LoadStatsAsync();

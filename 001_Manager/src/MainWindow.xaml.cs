@@ -140,7 +140,7 @@ namespace Manager
             try
             {
                 Pelvera.SharePoint.Core.ClientApplicationContext.ParentWindowXaml = this;
-                if (Product.EvalType == EvalTypes.Evaluation)
+                if (Product.EvalType == EvalTypes.Eval)
                 {
                     Title = "Dockit Archiver (Evaluation Version)";
                 }

@@ -6,12 +6,9 @@ using System.Windows;
 using System.Windows.Navigation;
 using Core;
 using Core.Restore.Models;
-using Manager.Extensions;
 using Manager.Pages;
 using Manager.Utilities;
 using Manager.ViewModel;
-using static Core.Consts;
-using static Manager.Extensions.Contracts;
 
 namespace Manager
 {
@@ -143,7 +140,7 @@ namespace Manager
             try
             {
                 Pelvera.SharePoint.Core.ClientApplicationContext.ParentWindowXaml = this;
-                if (Product.EvalType == EvalTypes.Evaluation)
+                if (Product.EvalType == EvalTypes.Eval)
                 {
                     Title = "Dockit Archiver (Evaluation Version)";
                 }
@@ -275,7 +272,7 @@ namespace Manager
                         {
                             Product.CommonArchiveRepositoryFolderPath = Product.GeneralSettings.CommonArchiveFolderPath;
 
-                            await ContentPageHelper.GetViewModel<HomePage, HomePageViewModel>().GenerateDockitArchiverJobConfig();
+                            await ContentPageHelper.GetViewModel<HomePage, HomePageViewModel>().LoadReposAsync();
                         }
                         
                         this.mainFrame.Navigate(page);

@@ -1,7 +1,5 @@
 using Core;
 using Core.Archive;
-using Core.Schedule;
-using Manager.Localization;
 using Manager.View;
 using System;
 using System.IO;
@@ -28,7 +26,7 @@ namespace Manager.Pages
         protected override async void OnPageLoaded()
         {
             base.OnPageLoaded();
-            await (this.DataContext as Manager.ViewModel.HomePageViewModel).LoadRepositories(); 
+            await (this.DataContext as Manager.ViewModel.HomePageViewModel).LoadReposAsync(); 
         }
 
         protected override void OnPageRendered()

@@ -1,4 +1,3 @@
-using DockitArchiverJob;
 using Manager.Dialogs;
 using System;
 using System.Threading.Tasks;

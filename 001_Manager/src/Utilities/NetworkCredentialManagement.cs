@@ -1,4 +1,3 @@
-using DockitArchiver;
 using System;
 using System.ComponentModel;
 using System.Runtime.InteropServices;

@@ -1,6 +1,4 @@
-using Archiver.Helper;
 using Core.Archive.Models;
-using DockitArchiverJob.Utilities;
 using Manager.Utilities;
 using System;
 using System.Collections.Generic;

@@ -2,7 +2,6 @@ using Core.ViewModel;
 using Core.Archive.Models;
 using System;
 using System.Windows;
-using Infrastructure;
 using Microsoft.SharePoint.Client;
 
 namespace Manager.ViewModel

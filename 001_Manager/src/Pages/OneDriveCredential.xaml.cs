@@ -9,7 +9,6 @@ using System.Data.SQLite;
 using System.Web;
 using System.Web.Configuration;
 using System.Windows.Interactivity;
-using Pelvera.Windows;
 using Manager.ViewModel;
 
 namespace Manager.Pages

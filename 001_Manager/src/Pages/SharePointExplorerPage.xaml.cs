@@ -20,7 +20,6 @@ using Pelvera.SharePoint.Core.OneDrive;
 using Pelvera.SharePoint.Core.Teams;
 using Manager.ViewModel;
 using Newtonsoft.Json.Linq;
-using Vyapin.Windows;
 using Manager.Dialogs;
 
 namespace Manager.Pages

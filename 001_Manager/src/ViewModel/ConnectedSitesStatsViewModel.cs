@@ -1,6 +1,5 @@
 using System.Collections.ObjectModel;
 using Pelvera.SharePoint.Core;
-using Pelvera.SharePoint.Core.CSOM;
 
 namespace Manager.ViewModel
 {

@@ -9,7 +9,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Input;
-using Pelvera.Windows;
 using Pelvera.SharePoint.Core.Extensions;
 using PelveraTaskScheduler;
 

@@ -55,27 +55,27 @@ namespace Manager.Pages
 			    // gets the root site and its folders.
 			    if (vm.ArchiveJobType == ArchiveJobType.OneDrive)
 			    {
-			        await bcVm.GetSiteLibrariesAsync(rootWeb);
+			        await bcVm.AddToCollection(rootWeb);
                     // Incrementing the shared id tags this load as the newest. Interlocked keeps
                     // the increment atomic if another load runs at the same time.
-                    SharePointListViewModel.LoadInput input = new SharePointListViewModel.LoadInput(rootWeb, true, Interlocked.Increment(ref ListVM.viewModelId));
-                    await ListVM.LoadContentAsync(input);
+                    SharePointListViewModel.LoadInfo input = new SharePointListViewModel.LoadInfo(rootWeb, true, Interlocked.Increment(ref ListVM.pageCounter));
+                    await ListVM.SendOneDriveUsers(input);
 			    }
 			    else if(vm.ArchiveJobType == ArchiveJobType.Teams)
 			    {
-			        await bcVm.GetSiteLibrariesAsync("Teams", SharePointItemCategory.Team);
-                    await ListVM.LoadTeamSitesAsync();
+			        await bcVm.AddToCollection("Teams", SharePointItemCategory.Team);
+                    await ListVM.LoadTeamsAsync();
 			    }
 			    else if(vm.IsSiteCollectionAdmin)
 				{
-				    await bcVm.GetSiteLibrariesAsync(rootWeb);
-				    var sitesInfo = await ListVM.GetSiteCollections(rootWeb.Context);
-                    await ListVM.LoadSiteCollection(sitesInfo);
+				    await bcVm.AddToCollection(rootWeb);
+				    var sitesInfo = await ListVM.LoadSiteCollectionPropertiesAsync(rootWeb.Context);
+                    await ListVM.LoadSiteCollectionAsync(sitesInfo);
 				}
 				else
 				{
-				    await bcVm.GetSiteLibrariesAsync(rootWeb);
-                    await ListVM.LoadSiteAndFoldersAsync(rootWeb, false);
+				    await bcVm.AddToCollection(rootWeb);
+                    await ListVM.LoadAsync(rootWeb, false);
 				}
             }
             catch (Exception ex)

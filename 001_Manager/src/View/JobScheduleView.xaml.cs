@@ -33,15 +33,15 @@ namespace Manager.View
             this.dpStartDate.SelectedDate = DateTime.Now;
             this.Txtusr.Text = Environment.UserDomainName + "\\" + Environment.UserName;
             var dataContext = this.DataContext as Manager.ViewModel.JobScheduleViewModel;
-            if (dataContext.ts.IsTaskExists(dataContext.Name))
+            if (dataContext._scheduleSettings.IsTaskExists(dataContext.Name))
             {
                 // The start date is cleared before loading so that a failed load leaves it empty
                 // rather than showing today.
                 this.dpStartDate.SelectedDate = default;
                 // A fresh settings object is created before the saved settings are read back by
                 // name.
-                dataContext.ts = new PelveraTaskScheduler.ScheduleTaskSettings();
-                var st = dataContext.ts.LoadScheduleSettings(dataContext.Name);
+                dataContext._scheduleSettings = new PelveraTaskScheduler.ScheduleTaskSettings();
+                var st = dataContext._scheduleSettings.LoadScheduleSettings(dataContext.Name);
                 this.exSchSource.IsExpanded = true;
                 this.cbSchEnable.IsChecked = true;
                 LoadScheduleSettings(st);
@@ -148,8 +148,8 @@ namespace Manager.View
                             this.tbMnApp.Text = tmpstr.ToLower();
                             // The multi-select box is refreshed from its Text so that its display
                             // and check boxes match the loaded months.
-                            this.tbMnApp.FixUpTextDisplay();
-                            this.tbMnApp.SetCheckBoxes();
+                            this.tbMnApp.UpdateText();
+                            this.tbMnApp.SelectNodesFromText();
                             this.Monthly1.IsChecked = true;
                             this.Monthly2.IsChecked = false;
                             // DaysOfMonth must convert to a single integer; a value that does not

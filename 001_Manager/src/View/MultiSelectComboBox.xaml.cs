@@ -267,7 +267,7 @@ namespace Manager.View
         /// <summary>
         /// When SelectedItems has been changed this method will update the text field
         /// </summary>
-        private void UpdateText()
+        internal void UpdateText()
         {
             if (SelectedItems != null)
             {

@@ -228,37 +228,37 @@ namespace Manager.ViewModel
                                     // set on the parent view model before this path is built.
                                     var clientBinContextPath = Path.Combine(Path.Combine(Product.CommonArchiveRepositoryFolderPath, parentViewModel.RepoName, "Settings"), "Online_57AC30D4-242A-4407-A462-BCFB176783B2.bin3");
                                     var clientContext = ClientApplicationContext.Create("<app-id>", clientBinContextPath);
-                                    string[] credentials = parentViewModel.MasterListViewModel.GetSavedCredentials(rootUrl);
+                                    string[] credentials = parentViewModel.MasterListViewModel.GetSiteCollectionScopes(rootUrl);
                                     // A fresh SharePoint context is created with the credentials
                                     // saved for the root URL. The full site list is fetched
                                     // through that context before the tree is rebuilt.
                                     var context = await clientContext.CreateSharePointContextAsync(rootUrl, credentials);                                    
-                                    var sites = await parentViewModel.MasterListViewModel.GetAllSitesAsync(context);
-                                    // The job type is set to Migration before the tree is handled.
+                                    var sites = await parentViewModel.MasterListViewModel.LoadSiteCollectionPropertiesAsync(context);
+                                    // The job type is set to SiteCollections before the tree is handled.
                                     // This lets the tree handler see the new job type while it
                                     // processes the sites.
                                     parentViewModel.MasterListViewModel.IsArchiveJobType = ArchiveJobType.SiteCollections;
-                                    await parentViewModel.MasterListViewModel.HandleArchiveSiteTreeAsync(sites);
+                                    await parentViewModel.MasterListViewModel.LoadSiteCollectionAsync(sites);
                                 }                                
                             }
                             else
                             {
-                                await parentViewModel.MasterListViewModel.HandleArchiveSiteTreeAsync(item.AssociatedWeb, false);
+                                await parentViewModel.MasterListViewModel.LoadAsync(item.AssociatedWeb, false);
                             }
                         }
                         else if (item.ItemCategory == SharePointItemCategory.List)
                         {
-                            await parentViewModel.MasterListViewModel.HandleArchiveSiteTreeAsync(item.AssociatedList, false);
+                            await parentViewModel.MasterListViewModel.LoadAsync(item.AssociatedList, false);
                         }
                         else if (item.ItemCategory == SharePointItemCategory.Folder)
                         {
-                            await parentViewModel.MasterListViewModel.HandleArchiveSiteTreeAsync(item.AssociatedFolder, false);
+                            await parentViewModel.MasterListViewModel.LoadAsync(item.AssociatedFolder, false);
                         }
                         else if (item.ItemCategory == SharePointItemCategory.Team)
                         {
                             // Team entries carry no associated web, list or folder. They reload
                             // the whole teams view.
-                            await parentViewModel.MasterListViewModel.ArchiveTeams();
+                            await parentViewModel.MasterListViewModel.LoadTeamsAsync();
                         }
                     }
                 }));

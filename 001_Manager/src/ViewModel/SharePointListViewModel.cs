@@ -728,11 +728,11 @@ namespace Manager.ViewModel
 
           if (info.ItemCategory == SharePointItemCategory.List)
           {
-            await explorerViewModel.BreadcrumbViewModel.AddAsync(list);
+            await explorerViewModel.BreadcrumbViewModel.AddToCollection(list);
           }
           else if (info.ItemCategory == SharePointItemCategory.Folder)
           {
-            await explorerViewModel.BreadcrumbViewModel.AddAsync(folder);
+            await explorerViewModel.BreadcrumbViewModel.AddToCollection(folder);
           }
         }
         catch (Exception exception)
@@ -805,7 +805,7 @@ namespace Manager.ViewModel
             {
               if (info.AddBreadcrumbItem && Interlocked.Read(ref pageCounter) == info.PageIndex)
               {
-                await explorerViewModel.BreadcrumbViewModel.AddAsync(web);
+                await explorerViewModel.BreadcrumbViewModel.AddToCollection(web);
               }
             }
           }
@@ -1193,7 +1193,7 @@ namespace Manager.ViewModel
 
           // The team's breadcrumb entry is added after its channels are shown, and it is tagged as
           // Channel.
-          await this.explorerViewModel.BreadcrumbViewModel.AddAsync(team.DisplayName, SharePointItemCategory.Channel);
+          await this.explorerViewModel.BreadcrumbViewModel.AddToCollection(team.DisplayName, SharePointItemCategory.Channel);
         }
         else if (canOpenLists)
         {

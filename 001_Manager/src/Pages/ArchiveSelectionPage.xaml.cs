@@ -99,7 +99,7 @@ namespace Manager.Pages
                 // The sign-in has to finish before the URL selection page is built, because that
                 // page reads its state from the same view model. The OneDrive call passes true as
                 // the last flag, where the SharePoint Online call passes false.
-                await archiveSelectionPageViewModel.GetUrlSelectionForOnedriveAsync("OneDrive_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.OneDriveScopes, true);
+                await archiveSelectionPageViewModel.GetM365ContextAsync("OneDrive_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.OneDriveScopes, true);
 
                 var p = new UrlSelectionPage
                 {
@@ -167,7 +167,7 @@ namespace Manager.Pages
             try
             {
                 var archiveSelectionPageViewModel = DataContext as ArchiveSelectionPageViewModel;
-                await archiveSelectionPageViewModel.GetInfoForTeamsDriveAsync();
+                await archiveSelectionPageViewModel.GetTeamContextAsync();
                 // The explorer opens only when both contexts were obtained. If sign-in leaves
                 // either one null, nothing is shown and nothing is logged.
                 if (archiveSelectionPageViewModel.TeamContext != null && archiveSelectionPageViewModel.SPClaimsContext != null)
@@ -204,7 +204,7 @@ namespace Manager.Pages
                 var archiveSelectionPageViewModel = DataContext as ArchiveSelectionPageViewModel;
                 // The SharePoint Online call passes false as the last flag, where the OneDrive
                 // call passes true.
-                await archiveSelectionPageViewModel.GetUrlSelectionForSPOnlineAsync("Online_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.OnlineScopes, false);
+                await archiveSelectionPageViewModel.GetM365ContextAsync("Online_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.OnlineScopes, false);
                 
                 var p = new UrlSelectionPage
                 {
@@ -230,7 +230,7 @@ namespace Manager.Pages
                 var settings = await ArchiveSettings.LoadProjectAsync(System.IO.Path.Combine(Product.CommonArchiveRepositoryFolderPath, repoViewModel.Name, "Settings"));
                 SPCredentialViewModel spCredential = new SPCredentialViewModel(repoViewModel);
 
-                await spCredential.GetInfoForSPOnpremiseAsync();
+                await spCredential.LoadRecentSiteUrl();
                 foreach (ArchiveSource url in settings.ContentSources)
                 {
                     if (!string.IsNullOrWhiteSpace(url.Url))

@@ -129,7 +129,7 @@ namespace Manager.Pages
             ArchiveSettings settings = await ArchiveSettings.LoadProjectAsync(System.IO.Path.Combine(Core.Product.CommonArchiveRepositoryFolderPath, viewModel.Name, "Settings"));
 
             SPCredentialViewModel spCredentialViewModel = new SPCredentialViewModel(viewModel);
-            await spCredentialViewModel.RetriveProfileAsync();
+            await spCredentialViewModel.LoadRecentSiteUrl();
 
             //Recently connected sites
             foreach (ArchiveSource source in settings.ContentSources)

@@ -181,7 +181,7 @@ namespace Manager.Pages
             	SPClaimsContext spClaimsContextOld = repoPageViewModel.Context;
             	ArchiveSettings archiveSettings = await ArchiveSettings.LoadProjectAsync(Path.Combine(Product.CommonArchiveRepositoryFolderPath, repoPageViewModel.Name, "Settings"));
             	SPCredentialViewModel vm = new SPCredentialViewModel(repoPageViewModel);
-                await vm.CreateNewContext();
+                await vm.LoadRecentSiteUrl();
                 // ShowRecentlyConnectedSites ends up reflecting only the last source, so one
                 // source without a URL at the end hides the list.
                 foreach(ArchiveSource newSource in archiveSettings.ContentSources)
@@ -241,7 +241,7 @@ namespace Manager.Pages
 
                 TeamContext teamContext = await clientApplicationContext.CreateTeamContextAsync(Product.TeamScopes);
                 // teamContext is dereferenced here, before the null check below.
-                string[] arrSiteUrlInput = vm.ArchiveSelectionPageVM.getURLInput(teamContext.RootSiteUrl);
+                string[] arrSiteUrlInput = vm.ArchiveSelectionPageVM.CalculateHubSitePath(teamContext.RootSiteUrl);
 
                 if (teamContext != null)
                 {

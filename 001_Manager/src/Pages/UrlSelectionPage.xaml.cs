@@ -43,7 +43,7 @@ namespace Manager.Pages
                 SPClaimsContext? sPClaimsContext = null;
                 if (urlSelectionPageViewModel!.IsChecked)
                 {
-                    String[] cookies = urlSelectionPageViewModel!.ArchiveSelectionVM!.GetCookies(urlSelectionPageViewModel!.AdminUrl!);
+                    String[] cookies = urlSelectionPageViewModel!.ArchiveSelectionVM!.CalculateHubSitePath(urlSelectionPageViewModel!.AdminUrl!);
                     // The parent window is assigned before every Create call, so each sign-in uses
                     // the current main window.
                     ClientApplicationContext.ParentWindowXaml = System.Windows.Application.Current.MainWindow as MainWindow;
@@ -55,7 +55,7 @@ namespace Manager.Pages
                 }
                 else if (urlSelectionPageViewModel!.LoadRootSiteUrl())
                 {
-                    string[] cookies = urlSelectionPageViewModel!.ArchiveSelectionVM!.GetCookies(urlSelectionPageViewModel!.RootSiteUrl!);
+                    string[] cookies = urlSelectionPageViewModel!.ArchiveSelectionVM!.CalculateHubSitePath(urlSelectionPageViewModel!.RootSiteUrl!);
                     ClientApplicationContext.ParentWindowXaml = System.Windows.Application.Current.MainWindow as MainWindow;
                     sPClaimsContext = await ClientApplicationContext.Create(AadClientId, claimsSettings).CreateSharePointContextAsync( urlSelectionPageViewModel!.RootSiteUrl!, cookies);
                     urlSelectionPageViewModel!.ArchiveSelectionVM!.SPClaimsContext = sPClaimsContext;
@@ -80,10 +80,10 @@ namespace Manager.Pages
                     urlSelectionPageViewModel!.LoadingProgressBar = false;
                     Utilities.NotificationBoxHelper.OpenNotification("Enter a valid SharePoint site URL.", "Notification");
                 }
-                // The repository context is updated after navigation. ConnectionChangedCommand
+                // The repository context is updated after navigation. ManipulateUi
                 // then runs with whatever context was created, including null.
                 urlSelectionPageViewModel!.ArchiveSelectionVM!.RepoViewModel!.Context = sPClaimsContext;
-                urlSelectionPageViewModel!.ArchiveSelectionVM!.RepoViewModel!.ConnectionChangedCommand();
+                urlSelectionPageViewModel!.ArchiveSelectionVM!.RepoViewModel!.ManipulateUi();
                 urlSelectionPageViewModel = null;
             }
             catch (System.Exception ex)
@@ -135,7 +135,7 @@ namespace Manager.Pages
                 // Otherwise the user's personal URL is used for a child-site job.
                 if (urlSelectionPageViewModel!.IsOneDriveChecked)
                 {
-                    String[] cookies = urlSelectionPageViewModel!.ArchiveSelectionVM!.GetCookies(urlSelectionPageViewModel!.AdminUrl!);
+                    String[] cookies = urlSelectionPageViewModel!.ArchiveSelectionVM!.CalculateHubSitePath(urlSelectionPageViewModel!.AdminUrl!);
                     ClientApplicationContext.ParentWindowXaml = System.Windows.Application.Current.MainWindow as MainWindow;
                     sPClaimsContext = await ClientApplicationContext.Create(AadClientId, claimsSettings).CreateSharePointContextAsync(urlSelectionPageViewModel!.AdminUrl!, cookies);
                     urlSelectionPageViewModel!.ArchiveSelectionVM!.SPClaimsContext = sPClaimsContext;
@@ -143,14 +143,14 @@ namespace Manager.Pages
                 }
                 else
                 {
-                    String[] cookies = urlSelectionPageViewModel!.ArchiveSelectionVM!.GetCookies(urlSelectionPageViewModel!.PersonalUrl!);
+                    String[] cookies = urlSelectionPageViewModel!.ArchiveSelectionVM!.CalculateHubSitePath(urlSelectionPageViewModel!.PersonalUrl!);
                     ClientApplicationContext.ParentWindowXaml = System.Windows.Application.Current.MainWindow as MainWindow;
                     sPClaimsContext = await ClientApplicationContext.Create(AadClientId, claimsSettings).CreateSharePointContextAsync(urlSelectionPageViewModel!.PersonalUrl!, cookies);
                     urlSelectionPageViewModel!.ArchiveSelectionVM!.SPClaimsContext = sPClaimsContext;
                     NavigateToSharePointExplorerPage(sPClaimsContext, urlSelectionPageViewModel!, false, ArchiveJobType.PersonalSite);
                 }
                 urlSelectionPageViewModel!.ArchiveSelectionVM!.RepoViewModel!.Context = sPClaimsContext;
-                urlSelectionPageViewModel!.ArchiveSelectionVM!.RepoViewModel!.ConnectionChangedCommand();
+                urlSelectionPageViewModel!.ArchiveSelectionVM!.RepoViewModel!.ManipulateUi();
                 urlSelectionPageViewModel = null;
             }
             catch (System.Exception ex)

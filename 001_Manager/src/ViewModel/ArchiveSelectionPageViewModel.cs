@@ -78,11 +78,11 @@ namespace Manager.ViewModel
 
                 this.mContext = await clientApplication.CreateSharePointContextAsync(this.mTeamContext.RootSiteUrl, scopes);
 
-                // The repository view model receives the SharePoint context before GetTeams runs,
+                // The repository view model receives the SharePoint context before ManipulateUi runs,
                 // which uses it.
                 this.mRepoViewModel.Context = this.mContext;
 
-                this.mRepoViewModel.GetTeams();
+                this.mRepoViewModel.ManipulateUi();
             }
             catch (Exception ex) { ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveSelectionPageViewModel", "btnNewTeamsArchiveRepo_Click", new string[] { ex.Message }); }
         }

@@ -717,7 +717,7 @@ namespace Manager.ViewModel
                             if (this.RepoViewModel != null)
                             {
                                 this.RepoViewModel.Context = this._context;
-                                this.RepoViewModel.ConnectViewModel();
+                                this.RepoViewModel.ManipulateUi();
                             }
                             else if (this.ItemsToRestoreViewModel != null)
                             {

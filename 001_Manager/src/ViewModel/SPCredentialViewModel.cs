@@ -308,7 +308,7 @@ namespace Manager.ViewModel
           if (this.RepoViewModel != null)
           {
             this.RepoViewModel.Context = this.eclSource;
-            this.RepoViewModel.LoadLicenseRegistrationText();
+            this.RepoViewModel.ManipulateUi();
           }
           else if (this.ItemsToRestoreViewModel != null)
           {

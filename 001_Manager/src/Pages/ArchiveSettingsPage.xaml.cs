@@ -54,6 +54,7 @@ namespace Manager.Pages
             // Get the current application
             await Application.Current.Dispatcher.BeginInvoke((Action)(() =>
             {
+                (DataContext as ArchiveSettingsPageViewModel).LoadSettingsCommand.Execute(this);
                 tabListView.Focus();
                 RenderGeneralSettings();
             }), new object[] { });

@@ -82,8 +82,8 @@ namespace Manager.Pages
         }
 
         /// <summary>
-        /// An empty message returned by Register means the key was accepted; any text is shown as
-        /// the failure reason. The key box is cleared in every case.
+        /// A key counts as accepted when Register succeeds with an empty message; otherwise its text
+        /// is shown as the failure reason. The key box is cleared in every case.
         /// </summary>
         private void btActivation_Click(object sender, RoutedEventArgs e)
         {
@@ -94,8 +94,8 @@ namespace Manager.Pages
             else
             {
                 string message = "";
-                new ProductLicenseManager().Register(this.tb_ActivationKey.Text, ref message);
-                if (string.IsNullOrEmpty(message))
+                bool registered = new ProductLicenseManager().Register(this.tb_ActivationKey.Text, ref message);
+                if (registered && string.IsNullOrEmpty(message))
                 {
                     try
                     {

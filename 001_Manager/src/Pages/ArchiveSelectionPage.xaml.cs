@@ -1,4 +1,3 @@
-using DockitArchiverJob;
 using Manager.Dialogs;
 using System;
 using System.Threading.Tasks;
@@ -7,7 +6,6 @@ using System.Windows.Controls;
 using System.Windows.Shapes;
 using System.IO;
 using Manager.ViewModel;
-using Manager.LicenseValidator;
 using Core.Archive.Models;
 using Core;
 
@@ -33,12 +31,12 @@ namespace Manager.Pages
         {
             // An already open explorer is reused only when its job type is on-premises. An
             // explorer for any other source falls through to a fresh sign-in and a new explorer.
-            if (FeaturesManager.HasFeature<SharePointExplorerPage>())
+            if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
             {
-                var viewModel = FeaturesManager.GetPageViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
-                if (viewModel.ArchiveJobType == ArchiveJobType.SPOnpremise)
+                var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
+                if (viewModel.ArchiveJobType == ArchiveJobType.SPOnPremises)
                 {
-                    var p = FeaturesManager.GetPage<SharePointExplorerPage>();
+                    var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                     ShowInsideFlyout(p);
                 }
                 else
@@ -63,14 +61,14 @@ namespace Manager.Pages
         {
             try
             {
-                if (FeaturesManager.HasFeature<SharePointExplorerPage>())
+                if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
                 {
-                    var viewModel = FeaturesManager.GetPageViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
+                    var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
                     // Both OneDrive job types count as a match here. ProceedOnedriveInfo always
                     // creates its selection page as RepositoryMicrosoftDrive.
-                    if (viewModel.ArchiveJobType == ArchiveJobType.RepositoryOneDrive || viewModel.ArchiveJobType == ArchiveJobType.RepositoryMicrosoftDrive)
+                    if (viewModel.ArchiveJobType == ArchiveJobType.OneDrive)
                     {
-                        var p = FeaturesManager.GetPage<SharePointExplorerPage>();
+                        var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                         ShowInsideFlyout(p);
                     }
                     else
@@ -101,11 +99,11 @@ namespace Manager.Pages
                 // The sign-in has to finish before the URL selection page is built, because that
                 // page reads its state from the same view model. The OneDrive call passes true as
                 // the last flag, where the SharePoint Online call passes false.
-                await archiveSelectionPageViewModel.GetUrlSelectionForOnedriveAsync("OneDrive_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.OneDriveScopes, true);
+                await archiveSelectionPageViewModel.GetM365ContextAsync("OneDrive_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.OneDriveScopes, true);
 
                 var p = new UrlSelectionPage
                 {
-                    DataContext = new UrlSelectionPageViewModel((ArchiveSelectionPageViewModel)DataContext, ArchiveJobType.RepositoryMicrosoftDrive)
+                    DataContext = new UrlSelectionPageViewModel((ArchiveSelectionPageViewModel)DataContext, ArchiveJobType.OneDrive)
                 };
                 ShowInsideFlyout(p);
             }
@@ -117,12 +115,12 @@ namespace Manager.Pages
 
         private async void btnSPOnlineArchiveRepo_Click(object sender, RoutedEventArgs e)
         {
-            if (FeaturesManager.HasFeature<SharePointExplorerPage>())
+            if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
             {
-                var viewModel = FeaturesManager.GetPageViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
-                if (viewModel.ArchiveJobType == ArchiveJobType.SPOnline)
+                var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
+                if (viewModel.ArchiveJobType == ArchiveJobType.Office365)
                 {
-                    var p = FeaturesManager.GetPage<SharePointExplorerPage>();
+                    var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                     ShowInsideFlyout(p);
                 }
                 else
@@ -140,12 +138,12 @@ namespace Manager.Pages
         {
             try
             {
-                if (FeaturesManager.HasFeature<SharePointExplorerPage>())
+                if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
                 {
-                    var viewModel = FeaturesManager.GetPageViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
-                    if(viewModel.ArchiveJobType == ArchiveJobType.RepositoryTeams)
+                    var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
+                    if(viewModel.ArchiveJobType == ArchiveJobType.Teams)
                     {
-                        var p = FeaturesManager.GetPage<SharePointExplorerPage>();
+                        var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                         ShowInsideFlyout(p);
                     }
                     else
@@ -169,7 +167,7 @@ namespace Manager.Pages
             try
             {
                 var archiveSelectionPageViewModel = DataContext as ArchiveSelectionPageViewModel;
-                await archiveSelectionPageViewModel.GetInfoForTeamsDriveAsync();
+                await archiveSelectionPageViewModel.GetTeamContextAsync();
                 // The explorer opens only when both contexts were obtained. If sign-in leaves
                 // either one null, nothing is shown and nothing is logged.
                 if (archiveSelectionPageViewModel.TeamContext != null && archiveSelectionPageViewModel.SPClaimsContext != null)
@@ -183,9 +181,9 @@ namespace Manager.Pages
                     vm.NewArchiveRepoVisibility = Visibility.Collapsed;
                     
                     var p = new SharePointExplorerPage();
-                    var viewModel = new SharePointExplorerPageViewModel(archiveSelectionPageViewModel, archiveSelectionPageViewModel.CacheFilePath, ArchiveJobType.RepositoryTeams);
+                    var viewModel = new SharePointExplorerPageViewModel(archiveSelectionPageViewModel, archiveSelectionPageViewModel.CacheFilePath, ArchiveJobType.Teams);
                     viewModel.MasterListViewModel.ArchiveMenuButtonVisibility = Visibility.Visible;
-                    viewModel.MasterListViewModel.IsArchiveJobType = ArchiveJobType.RepositoryTeams;
+                    viewModel.MasterListViewModel.IsArchiveJobType = ArchiveJobType.Teams;
                     // Stores the explorer view model on the repository's items view model,
                     // alongside the page's own DataContext.
                     vm.ExplorerViewModel = viewModel;
@@ -206,11 +204,11 @@ namespace Manager.Pages
                 var archiveSelectionPageViewModel = DataContext as ArchiveSelectionPageViewModel;
                 // The SharePoint Online call passes false as the last flag, where the OneDrive
                 // call passes true.
-                await archiveSelectionPageViewModel.GetUrlSelectionForSPOnlineAsync("Online_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.OnlineScopes, false);
+                await archiveSelectionPageViewModel.GetM365ContextAsync("Online_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.OnlineScopes, false);
                 
                 var p = new UrlSelectionPage
                 {
-                    DataContext = new UrlSelectionPageViewModel((ArchiveSelectionPageViewModel)DataContext, ArchiveJobType.SPOnline)
+                    DataContext = new UrlSelectionPageViewModel((ArchiveSelectionPageViewModel)DataContext, ArchiveJobType.Office365)
                 };
                 ShowInsideFlyout(p);
             }
@@ -232,7 +230,7 @@ namespace Manager.Pages
                 var settings = await ArchiveSettings.LoadProjectAsync(System.IO.Path.Combine(Product.CommonArchiveRepositoryFolderPath, repoViewModel.Name, "Settings"));
                 SPCredentialViewModel spCredential = new SPCredentialViewModel(repoViewModel);
 
-                await spCredential.GetInfoForSPOnpremiseAsync();
+                await spCredential.LoadRecentSiteUrl();
                 foreach (ArchiveSource url in settings.ContentSources)
                 {
                     if (!string.IsNullOrWhiteSpace(url.Url))

@@ -1,5 +1,4 @@
 using Core.Archive.Models;
-using Manager.Helpers;
 using Manager.Model;
 using Manager.ViewModel;
 using System;
@@ -55,6 +54,7 @@ namespace Manager.Pages
             // Get the current application
             await Application.Current.Dispatcher.BeginInvoke((Action)(() =>
             {
+                (DataContext as ArchiveSettingsPageViewModel).LoadSettingsCommand.Execute(this);
                 tabListView.Focus();
                 RenderGeneralSettings();
             }), new object[] { });
@@ -200,7 +200,7 @@ namespace Manager.Pages
         {
             // Assumes the main window is a MainWindow with a frame; otherwise the cast gives null
             // and this throws.
-            NavigationService ns = (Application.Current.MainWindow as MainWindow).frame.NavigationService;
+            NavigationService ns = (Application.Current.MainWindow as MainWindow).mainFrame.NavigationService;
 
             if (ns.CanGoBack)
             {

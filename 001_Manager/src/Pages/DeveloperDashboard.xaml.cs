@@ -2,12 +2,9 @@
 
 using Core;
 using Core.Archive;
-using Core.Localization;
-using Core.NavigationService;
 using Core.Restore;
 using Core.Restore.Models;
 using Core.Settings;
-using Core.Sharepoint;
 using Manager.Dialogs;
 using Manager.ViewModel;
 using Microsoft.SharePoint.Client;
@@ -109,7 +106,7 @@ namespace Manager.Pages
                source.WebConfigFolderPath = @"C:\Users\Public\Documents\Archiver\Repos\D\20181015-122158";
 
                RestoreTarget target = new RestoreTarget();
-               target.Type = RestoreTargetType.Library;
+               target.Type = RestoreTargetType.List;
                target.Url = "https://sharepoint.example/Dockit/Dockit1/";
                target.Title = "Lib2";
                target.ID = "A6966BA9-4E51-414E-B442-4885046E0F5F";

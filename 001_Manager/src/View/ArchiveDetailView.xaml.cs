@@ -4,15 +4,11 @@ using System.Windows;
 using System.Windows.Controls;
 using System.IO;
 using Manager.ViewModel;
-using Core.Database;
 using System.Web.SessionState;
-using Core.Interface;
 using Core.Restore.Models;
 using Core.Restore;
-using Core.Restore.Interface;
 using Manager.Pages;
 using Manager.Utilities;
-using Core.Configuration;
 namespace Manager.View
 {
     /// <summary>
@@ -38,7 +34,7 @@ namespace Manager.View
                 // Falls back to default restore settings when the product has none configured.
                 var restoreSettings = Core.Product.RestoreSettings ?? new RestoreSettings();
 
-                var page = MainWindow.GetPage<RestoreHomePage>();
+                var page = ContentPageHelper.GetOrCreatePage<RestoreHomePage>();
 
                 var restoreHomePage = page.DataContext as RestoreHomePageViewModel;
                 // If the restore page has no items view model, a new page view model replaces its

@@ -33,15 +33,15 @@ namespace Manager.View
             this.dpStartDate.SelectedDate = DateTime.Now;
             this.Txtusr.Text = Environment.UserDomainName + "\\" + Environment.UserName;
             var dataContext = this.DataContext as Manager.ViewModel.JobScheduleViewModel;
-            if (dataContext.ts.IsTaskExists(dataContext.Name))
+            if (dataContext._scheduleSettings.IsTaskExists(dataContext.Name))
             {
                 // The start date is cleared before loading so that a failed load leaves it empty
                 // rather than showing today.
                 this.dpStartDate.SelectedDate = default;
                 // A fresh settings object is created before the saved settings are read back by
                 // name.
-                dataContext.ts = new PelveraTaskScheduler.ScheduleTaskSettings();
-                var st = dataContext.ts.LoadScheduleSettings(dataContext.Name);
+                dataContext._scheduleSettings = new PelveraTaskScheduler.ScheduleTaskSettings();
+                var st = dataContext._scheduleSettings.LoadScheduleSettings(dataContext.Name);
                 this.exSchSource.IsExpanded = true;
                 this.cbSchEnable.IsChecked = true;
                 LoadScheduleSettings(st);
@@ -90,8 +90,7 @@ namespace Manager.View
                     }
 
                     // SelectedIndex follows the combo order Daily, Weekly, Monthly, One time.
-                    // Daily and Once both map to Daily, Boot maps to Weekly, and AtLogon selects
-                    // nothing.
+                    // Daily and Once both map to Daily, and AtLogon selects nothing.
                     switch (schT.ScheduleRunType)
                     {
                         case ScheduleTaskRunType.Daily:
@@ -102,7 +101,6 @@ namespace Manager.View
                             this.cmbSchedule.SelectedIndex = 0;
                             break;
                         case ScheduleTaskRunType.Weekly:
-                        case ScheduleTaskRunType.Boot:
                             this.cmbSchedule.SelectedIndex = 1;
                             dataContext.NumericUpDownVM.NumValue = schT.WeeksInterval;
                             // Day names are matched as upper-case substrings, so order and
@@ -150,8 +148,8 @@ namespace Manager.View
                             this.tbMnApp.Text = tmpstr.ToLower();
                             // The multi-select box is refreshed from its Text so that its display
                             // and check boxes match the loaded months.
-                            this.tbMnApp.FixUpTextDisplay();
-                            this.tbMnApp.SetCheckBoxes();
+                            this.tbMnApp.UpdateText();
+                            this.tbMnApp.SelectNodesFromText();
                             this.Monthly1.IsChecked = true;
                             this.Monthly2.IsChecked = false;
                             // DaysOfMonth must convert to a single integer; a value that does not

@@ -1,7 +1,6 @@
 using Core.Archive;
 using Core.Archive.Teams;
 using Core.FileSystem;
-using Core.Jobs;
 using Core.ViewModel;
 using System;
 using System.Collections.Generic;
@@ -15,7 +14,6 @@ using System.Windows.Forms;
 using System.Windows.Input;
 using Pelvera.SharePoint.Core;
 using Pelvera.Windows.Controls;
-using Manager.Core;
 using Manager.View;
 using System.Collections;
 

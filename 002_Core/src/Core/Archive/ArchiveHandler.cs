@@ -19,6 +19,7 @@ using Pelvera.SharePoint.Core.OneDrive;
 using Pelvera.SharePoint.Core.Teams;
 using PelveraTaskScheduler;
 using System.Windows;
+using CredentialProvider = Core.Utilities.CredentialProvider;
 
 namespace Core.Archive
 {

@@ -14,6 +14,7 @@ using System.Threading.Tasks.Dataflow;
 using System.Windows;
 using System.Windows.Threading;
 using TaskScheduler = PelveraTaskScheduler.ScheduleTaskSettings;
+using CredentialProvider = Core.Utilities.CredentialProvider;
 using Core.Utilities;
 using Pelvera.SharePoint.Core;
 

@@ -419,7 +419,7 @@ namespace Core.Restore
 				this.jobStats.ArchiveStatistics.TotalFiles = this.statisticsCollector.TotalFiles;
 				// The archive state is marked Completed on every save, including the periodic
 				// saves made while the restore is still running.
-				this.jobStats.ArchiveStatistics.CurrentState = State.Completed;
+				this.jobStats.ArchiveStatistics.CurrentState = Core.Archive.State.Completed;
 				this.jobStats.RestoreStatistics.TotalSitesRestored = this.restoreStats.TotalSitesRestored;
 				this.jobStats.RestoreStatistics.TotalLibraryItemsRestored = this.restoreStats.TotalLibraryItemsRestored;
 				this.jobStats.RestoreStatistics.TotalListItemsRestored = this.restoreStats.TotalListItemsRestored;
@@ -437,8 +437,8 @@ namespace Core.Restore
 				// A failure while copying marks both sections faulted. A later successful save
 				// sets the archive state back to Completed, but it does not reset the restore
 				// state.
-				this.jobStats.ArchiveStatistics.CurrentState = State.faulted;
-				this.jobStats.RestoreStatistics.CurrentState = State.faulted;
+				this.jobStats.ArchiveStatistics.CurrentState = Core.Archive.State.faulted;
+				this.jobStats.RestoreStatistics.CurrentState = Core.Archive.State.faulted;
 				ErrorLogger.GetInstance().WriteError(Guid.Empty, "RestoreHandler", "OnUpdateStatistics", new string[]
 				{
 					ex.Message

@@ -1,7 +1,5 @@
 using Core;
 using Core.Archive;
-using Core.Schedule;
-using Manager.Localization;
 using Manager.View;
 using System;
 using System.IO;
@@ -22,20 +20,18 @@ namespace Manager.Pages
         }
         private void btnNewArchiveRepo_Click(object sender, RoutedEventArgs e)
         {
-            ShowInsideFlyout(Singleton.Instance.GetPage<NewRepositoryPage>());
+            ShowInsideFlyout(ContentPageHelper.GetOrCreatePage<NewRepositoryPage>());
         }
 
         protected override async void OnPageLoaded()
         {
             base.OnPageLoaded();
-            await (this.DataContext as Manager.ViewModel.HomePageViewModel).LoadRepositories(); 
+            await (this.DataContext as Manager.ViewModel.HomePageViewModel).LoadReposAsync(); 
         }
 
         protected override void OnPageRendered()
         {
             base.OnPageRendered();
-            Singleton.Instance.ShowHeader();
-            Singleton.Instance.ShowFooter();
         }
 
         /// <summary>
@@ -57,10 +53,7 @@ namespace Manager.Pages
                 // The repository view model keeps a reference back to the home view model.
                 repovm.HomePageViewModel = vm;
 
-                Singleton.Instance.ShowHeader();
-                Singleton.Instance.ShowFooter();
-
-                Manager.Pages.RepositoryPage ContentPage = Singleton.Instance.GetPage<RepositoryPage>();
+                Manager.Pages.RepositoryPage ContentPage = ContentPageHelper.GetOrCreatePage<RepositoryPage>();
                 ContentPage.DataContext = repovm;
                 // Product.RepoSettings is set before navigating, so the repository page sees this
                 // repository's settings.

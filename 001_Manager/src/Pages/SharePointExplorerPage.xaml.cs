@@ -20,7 +20,6 @@ using Pelvera.SharePoint.Core.OneDrive;
 using Pelvera.SharePoint.Core.Teams;
 using Manager.ViewModel;
 using Newtonsoft.Json.Linq;
-using Vyapin.Windows;
 using Manager.Dialogs;
 
 namespace Manager.Pages
@@ -56,27 +55,27 @@ namespace Manager.Pages
 			    // gets the root site and its folders.
 			    if (vm.ArchiveJobType == ArchiveJobType.OneDrive)
 			    {
-			        await bcVm.GetSiteLibrariesAsync(rootWeb);
+			        await bcVm.AddToCollection(rootWeb);
                     // Incrementing the shared id tags this load as the newest. Interlocked keeps
                     // the increment atomic if another load runs at the same time.
-                    SharePointListViewModel.LoadInput input = new SharePointListViewModel.LoadInput(rootWeb, true, Interlocked.Increment(ref ListVM.viewModelId));
-                    await ListVM.LoadContentAsync(input);
+                    SharePointListViewModel.LoadInfo input = new SharePointListViewModel.LoadInfo(rootWeb, true, Interlocked.Increment(ref ListVM.pageCounter));
+                    await ListVM.SendOneDriveUsers(input);
 			    }
-			    else if(vm.ArchiveJobType == ArchiveJobType.Team)
+			    else if(vm.ArchiveJobType == ArchiveJobType.Teams)
 			    {
-			        await bcVm.GetSiteLibrariesAsync("Teams", SharePointItemCategory.Team);
-                    await ListVM.LoadTeamSitesAsync();
+			        await bcVm.AddToCollection("Teams", SharePointItemCategory.Team);
+                    await ListVM.LoadTeamsAsync();
 			    }
 			    else if(vm.IsSiteCollectionAdmin)
 				{
-				    await bcVm.GetSiteLibrariesAsync(rootWeb);
-				    var sitesInfo = await ListVM.GetSiteCollections(rootWeb.Context);
-                    await ListVM.LoadSiteCollection(sitesInfo);
+				    await bcVm.AddToCollection(rootWeb);
+				    var sitesInfo = await ListVM.LoadSiteCollectionPropertiesAsync(rootWeb.Context);
+                    await ListVM.LoadSiteCollectionAsync(sitesInfo);
 				}
 				else
 				{
-				    await bcVm.GetSiteLibrariesAsync(rootWeb);
-                    await ListVM.LoadSiteAndFoldersAsync(rootWeb, false);
+				    await bcVm.AddToCollection(rootWeb);
+                    await ListVM.LoadAsync(rootWeb, false);
 				}
             }
             catch (Exception ex)
@@ -105,7 +104,7 @@ namespace Manager.Pages
         {
             // Going back is skipped when there is no journal entry, so the first page in the frame
             // stays where it is.
-            NavigationService navService = (System.Windows.Application.Current.MainWindow as MainWindow).CommonContentArea.NavigationService;
+            NavigationService navService = (System.Windows.Application.Current.MainWindow as MainWindow).mainFrame.NavigationService;
             if (navService.CanGoBack)
             {
                 navService.GoBack();
@@ -148,15 +147,15 @@ namespace Manager.Pages
                 var vm = this.DataContext as SharePointExplorerPageViewModel;
                 // Each online job type keeps its own cache file name. Switching accounts for one
                 // job type therefore leaves the others' caches untouched.
-                if (vm.ArchiveJobType == ArchiveJobType.SharePointOnline || vm.ArchiveJobType == ArchiveJobType.Office365)
+                if (vm.ArchiveJobType == ArchiveJobType.Office365)
                 {
                     await this.ConnectOffice365ViaOnDriveForbusiness("Online_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.OnlineScopes, false);
                 }
-                else if (vm.ArchiveJobType == ArchiveJobType.OneDrive || vm.ArchiveJobType == ArchiveJobType.OneDriveForBusiness)
+                else if (vm.ArchiveJobType == ArchiveJobType.OneDrive || vm.ArchiveJobType == ArchiveJobType.PersonalSite)
                 {
                     await this.ConnectOffice365ViaOnDriveForbusiness("OneDrive_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.OneDriveScopes, true);
                 }
-                else if (vm.ArchiveJobType == ArchiveJobType.Team)
+                else if (vm.ArchiveJobType == ArchiveJobType.Teams)
                 {
                     await this.ConnectOffice365ViaTeams("Team_57AC30D4-242A-4407-A462-BCFB176783B2.bin3", Product.TeamScopes);
                 }
@@ -182,7 +181,7 @@ namespace Manager.Pages
             	SPClaimsContext spClaimsContextOld = repoPageViewModel.Context;
             	ArchiveSettings archiveSettings = await ArchiveSettings.LoadProjectAsync(Path.Combine(Product.CommonArchiveRepositoryFolderPath, repoPageViewModel.Name, "Settings"));
             	SPCredentialViewModel vm = new SPCredentialViewModel(repoPageViewModel);
-                await vm.CreateNewContext();
+                await vm.LoadRecentSiteUrl();
                 // ShowRecentlyConnectedSites ends up reflecting only the last source, so one
                 // source without a URL at the end hides the list.
                 foreach(ArchiveSource newSource in archiveSettings.ContentSources)
@@ -242,7 +241,7 @@ namespace Manager.Pages
 
                 TeamContext teamContext = await clientApplicationContext.CreateTeamContextAsync(Product.TeamScopes);
                 // teamContext is dereferenced here, before the null check below.
-                string[] arrSiteUrlInput = vm.ArchiveSelectionPageVM.getURLInput(teamContext.RootSiteUrl);
+                string[] arrSiteUrlInput = vm.ArchiveSelectionPageVM.CalculateHubSitePath(teamContext.RootSiteUrl);
 
                 if (teamContext != null)
                 {
@@ -270,9 +269,9 @@ namespace Manager.Pages
                         // The new explorer view model is built from the refreshed selector and the
                         // moved cache path, so it reads the new tenant's session.
                         SharePointExplorerPageViewModel vm1 = 
-                            new SharePointExplorerPageViewModel(archiveSelector, cacheFilePath, ArchiveJobType.Team);
+                            new SharePointExplorerPageViewModel(archiveSelector, cacheFilePath, ArchiveJobType.Teams);
                         vm1.MasterListViewModel.ArchiveMenuButtonVisibility = Visibility.Visible;
-                        vm1.MasterListViewModel.IsArchiveJobType = ArchiveJobType.Team;
+                        vm1.MasterListViewModel.IsArchiveJobType = ArchiveJobType.Teams;
                         vm.ArchiveItemsViewModel.ExplorerViewModel = vm1;
                         explorerpage.DataContext = vm1;
                         this.ShowInsideFlyout(explorerpage);
@@ -306,16 +305,17 @@ namespace Manager.Pages
                     if (!string.Equals(vm.ArchiveSelectionPageVM.M365Context.AdminUrl, m365Context.AdminUrl, StringComparison.InvariantCultureIgnoreCase) || !string.Equals(vm.ArchiveSelectionPageVM.M365Context.PersonalUrl, m365Context.PersonalUrl, StringComparison.InvariantCultureIgnoreCase))
                     {
                         vm.ArchiveSelectionPageVM.M365Context = m365Context;
-                        // This is overwritten in both branches below. The administrator flag
-                        // chooses between the tenant-wide job type and the single-user one.
-                        ArchiveJobType archiveType = ArchiveJobType.NotDefined;
+                        // This is overwritten in both branches below. For OneDrive the
+                        // administrator flag chooses between the tenant-wide job type and the
+                        // single-user one.
+                        ArchiveJobType archiveType = ArchiveJobType.None;
                         if (isOneDrive)
                         {
-                            archiveType = m365Context.IsAdmin ? ArchiveJobType.OneDrive : ArchiveJobType.OneDriveForBusiness;
+                            archiveType = m365Context.IsAdmin ? ArchiveJobType.OneDrive : ArchiveJobType.PersonalSite;
                         }
                         else
                         {
-                            archiveType = m365Context.IsAdmin ? ArchiveJobType.Office365 : ArchiveJobType.SharePointOnline;
+                            archiveType = ArchiveJobType.Office365;
                         }
                         string cacheFilePath = Path.Combine(Product.CommonArchiveRepositoryFolderPath, vm.ArchiveSelectionPageVM.RepoViewModel.Name, "Settings", fileName);
                         // The existing cache is deleted first because File.Move will not overwrite

@@ -9,7 +9,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Input;
-using Pelvera.Windows;
 using Pelvera.SharePoint.Core.Extensions;
 using PelveraTaskScheduler;
 
@@ -953,10 +952,10 @@ namespace Manager.ViewModel
             SchedulePasswordWindow schedulePasswordDialog = new SchedulePasswordWindow();
             schedulePasswordDialog.Owner = mainWindow;
             schedulePasswordDialog.ShowDialog();
-            _scheduleSettings.Password = SchedulePasswordStore.Key;
+            _scheduleSettings.Password = c.qmhIfZ.Key;
             // The store is cleared right after reading, so the same password is not picked up by a
             // later dialog.
-            SchedulePasswordStore.Key = null;
+            c.qmhIfZ.Key = null;
         }
         /// <summary>
         /// Check whether task is available or not.

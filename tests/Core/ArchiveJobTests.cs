@@ -96,9 +96,9 @@ namespace Tests.Core
         static async Task<string> ArchiveSiteAsync(string name, Action<JObject> changeSite)
         {
             var source = new ArchiveSource { Title = "Demo", Url = SiteUrl, WebUrl = SiteUrl, ID = WebId, Type = "Web", TypeOfArchive = ArchiveJobType.SPOnPremises,
-                Profile = new Profile { Name = "owner@contoso.test", AuthenticationMode = SPAuthenticationMode.Windows } };
+                Profile = new Profile { Name = Environment.UserDomainName + "\\" + Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } };
             var handler = Prepare(name, source, changeSite);
-            var context = await SPClaimsContext.CreateContextAsync(SiteUrl, source.Profile.AuthenticationMode, CredentialProvider.GetCredentials(source.Profile.Name));
+            var context = await SPClaimsContext.CreateContextAsync(SiteUrl, source.Profile.AuthenticationMode, global::Core.Utilities.CredentialProvider.GetCredentials(source.Profile.Name));
             await handler.statisticsCalculator.PostRequestAsync(StatisticsRequest.Create(context, source), CancellationToken.None);
             await new ArchiveClient(handler, context, source, Product.RepoSettings).ExecuteAsync();
             await handler.ListArchiveService.WhenAllCompleted();

@@ -54,7 +54,7 @@ namespace Core.Utilities
         public static T Deserialize(string absoluteFilePath)
         {
             T result = default;
-            if (FileSystemHelper.Exists(absoluteFilePath))
+            if (FileSystemHandler.CreateHandler().CheckFileExists(absoluteFilePath))
             {
                 FileStream fileStream = null;
                 try

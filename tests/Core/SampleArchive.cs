@@ -17,6 +17,7 @@ namespace Tests.Core
             Name = Product.ArchiveName;
             Root = Path.GetDirectoryName(Product.CommonArchiveRepositoryFolderPath);
             Repository = new ArchiveRepository(Name);
+            Directory.CreateDirectory(Repository.RepoSettingsFolderPath);
             XmlSerializationManager<ArchiveSettings>.Serialize(Product.RepoSettings, Path.Combine(Repository.RepoSettingsFolderPath, "Detail.xml"));
             Snap = Repository.Snaps.Result.Single();
         }

@@ -1,0 +1,72 @@
+using System.Collections.Generic;
+using System.Data.SQLite;
+using System.IO;
+using System.Linq;
+using System.Threading.Tasks;
+using Core;
+using Core.Activity;
+using Core.Archive;
+using Core.Archive.Models;
+using Core.Search;
+using Xunit;
+
+namespace Tests.Core
+{
+    // Repositories (J2), search (J9) and the archive activity log (J12) over an archive the archive job made.
+    public class RepositoryTests : IClassFixture<SampleArchive>
+    {
+        readonly SampleArchive archive;
+
+        public RepositoryTests(SampleArchive archive) { this.archive = archive; }
+
+        [Fact]
+        public async Task ACreatedRepositoryIsListedWithTheArchivedOneAndANameInUseIsRefused()
+        {
+            var created = new ArchiveRepository("Sales").CreateRepo(new ArchiveSettings { Name = "Sales" });
+            var repos = new List<ArchiveRepository>();
+            await ArchiveRepository.EnumerateReposAsync(repos.Add);
+
+            Assert.True(created.IsSuccessStatusCode);
+            Assert.Equal("Sales", repos.Single(r => r.Name == "Sales").ArchiveSettings.Name);
+            Assert.Empty(await repos.Single(r => r.Name == "Sales").Snaps);
+            Assert.Equal(archive.Snap.SnapName, (await repos.Single(r => r.Name == archive.Name).Snaps).Single().SnapName);
+            Assert.False(new ArchiveRepository(archive.Name).CreateRepo(new ArchiveSettings { Name = archive.Name }).IsSuccessStatusCode);
+        }
+
+        [Fact]
+        public async Task TheSearchIndexFindsAnItemByAWordOfItsTitleAndNothingForAnUnknownWord()
+        {
+            await new ArchiveRepositoryCrawler(archive.Repository).StartAsync();
+            var index = Path.Combine(Product.SearchIndexFolder, archive.Name, archive.Snap.SnapName, ArchiveRepositoryCrawler.INDEXDB_FILE_NAME);
+
+            Assert.Equal(new[] { "Report.txt" }, Query(index, "SELECT title FROM repo WHERE metadata match @searchText", "Quarterly"));
+            Assert.Empty(Query(index, "SELECT title FROM repo WHERE metadata match @searchText", "zeppelin"));
+        }
+
+        [Fact]
+        public async Task TheActivityIndexHoldsARowPerArchivedItem()
+        {
+            await new ArchiveActivityCrawler(archive.Snap, archive.Name).StartAsync();
+            var index = Path.Combine(Product.ArchiveActivityIndexFolder, archive.Name, archive.Snap.SnapName, ArchiveActivityCrawler.INDEXDB_FILE_NAME);
+
+            var rows = Query(index, "SELECT Remarks FROM archive_activity WHERE Status match @searchText", "Done");
+            Assert.Equal(6, rows.Count);
+            Assert.Contains("File version archived successfully", rows);
+            Assert.Empty(Query(index, "SELECT Remarks FROM archive_activity WHERE Status match @searchText", "Failed"));
+        }
+
+        static List<string> Query(string index, string sql, string text)
+        {
+            using (var connection = new SQLiteConnection("Data Source=" + index))
+            using (var command = new SQLiteCommand(sql, connection))
+            {
+                connection.Open();
+                command.Parameters.AddWithValue("@searchText", text);
+                var values = new List<string>();
+                using (var reader = command.ExecuteReader())
+                    while (reader.Read()) values.Add(reader.GetString(0));
+                return values;
+            }
+        }
+    }
+}

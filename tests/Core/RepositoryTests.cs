@@ -7,12 +7,13 @@ using Core;
 using Core.Activity;
 using Core.Archive;
 using Core.Archive.Models;
+using Core.FileSystem;
 using Core.Search;
 using Xunit;
 
 namespace Tests.Core
 {
-    // Repositories (J2), search (J9) and the archive activity log (J12) over an archive the archive job made.
+    // Repositories (J2), browsing (J8), search (J9) and the archive activity log (J12) over an archive the archive job made.
     public class RepositoryTests : IClassFixture<SampleArchive>
     {
         readonly SampleArchive archive;
@@ -33,6 +34,26 @@ namespace Tests.Core
             Assert.False(new ArchiveRepository(archive.Name).CreateRepo(new ArchiveSettings { Name = archive.Name }).IsSuccessStatusCode);
         }
 
+        [Fact]
+        public async Task TraversingALibraryGivesItsFilesWithPropertiesAndVersions()
+        {
+            var traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.ArchiveFolderTraversal);
+            var webConfig = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
+            var web = await ArchiveWebCache.CreateCache(traversor.CreateDirectoryCache(webConfig));
+            var library = (await web.AllLists).Single(l => l.Title == "Documents");
+
+            var found = new List<FileSystemInfoCache>();
+            await traversor.TraverseAsync(library, FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders | FileSystemTraversalOption.Recursive,
+                (info, path, name) => { found.Add(info); return Task.FromResult(FileSystemTraversalCallbackResult.Continue); });
+
+            Assert.Equal("Reports", found.Single(f => f.IsDirectory).Name);
+            var report = found.Single(f => !f.IsDirectory);
+            Assert.Equal("Report.txt", report.ArchiveEntity.Name);
+            Assert.Equal("Quarterly report", (await report.Properties)["Title"]);
+            Assert.Equal("2.0", (await report.Properties)["_UIVersionString"]);
+            Assert.Equal("1.0", report.FileVersions.Single().VersionLabel);
+            Assert.NotEqual(File.ReadAllText(report.FullName), File.ReadAllText(report.FileVersions.Single().File.FullName));
+        }
         [Fact]
         public async Task TheSearchIndexFindsAnItemByAWordOfItsTitleAndNothingForAnUnknownWord()
         {

@@ -32,12 +32,10 @@ namespace Core.Export
         {
             try
             {
-                // The target path must contain a backslash; without one LastIndexOf gives -1 and
-                // Substring throws, which ends in the catch below. For "C:\out\a.docx", fName is
-                // "a.docx" and initPath is "C:\out".
-                var fName = _targetPath.Substring(_targetPath.LastIndexOf("\\")).TrimStart('\\');
+                // For "C:\out\a.docx", fName is "a.docx" and initPath is "C:\out".
+                var fName = Path.GetFileName(_targetPath);
 
-                var initPath = _targetPath.Substring(0, _targetPath.LastIndexOf("\\"));
+                var initPath = Path.GetDirectoryName(_targetPath);
                 var revisionFilePath = Path.Combine(initPath, fName);
 
                 var properties = await _fileSystemInfoCache.Properties;

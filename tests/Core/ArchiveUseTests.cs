@@ -7,18 +7,23 @@ using Core;
 using Core.Activity;
 using Core.Archive;
 using Core.Archive.Models;
+using Core.Export;
+using Core.Export.Model;
+using DocumentFormat.OpenXml.Packaging;
+using DocumentFormat.OpenXml.Spreadsheet;
 using Core.FileSystem;
 using Core.Search;
 using Xunit;
 
 namespace Tests.Core
 {
-    // Repositories (J2), browsing (J8), search (J9) and the archive activity log (J12) over an archive the archive job made.
-    public class RepositoryTests : IClassFixture<SampleArchive>
+    // Repositories (J2), browsing (J8), search (J9), export (J11) and the archive activity log (J12) over an archive the
+    // archive job made.
+    public class ArchiveUseTests : IClassFixture<SampleArchive>
     {
         readonly SampleArchive archive;
 
-        public RepositoryTests(SampleArchive archive) { this.archive = archive; }
+        public ArchiveUseTests(SampleArchive archive) { this.archive = archive; }
 
         [Fact]
         public async Task ACreatedRepositoryIsListedWithTheArchivedOneAndANameInUseIsRefused()
@@ -76,6 +81,35 @@ namespace Tests.Core
             Assert.Empty(Query(index, "SELECT Remarks FROM archive_activity WHERE Status match @searchText", "Failed"));
         }
 
+        [Fact]
+        public async Task ExportingALibraryWritesItsFilesAndVersionsAndReplacesAnEarlierMetadataSheet()
+        {
+            var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
+            var library = Directory.GetDirectories(web.Substring(0, web.Length - ".config".Length), "*.config")
+                .Single(d => File.ReadAllText(Path.Combine(d, "List.xml")).Contains("Documents"));
+            var target = Path.Combine(archive.Root, "export");
+            Directory.CreateDirectory(target);
+            File.WriteAllText(Path.Combine(target, "Documents.xlsx"), "an earlier export");
+
+            var settings = new ExportSettings { Type = ExportType.List, WebConfigPath = web, ListConfigPath = library,
+                AbsolutePath = library.Substring(0, library.Length - ".config".Length), TargetPath = target };
+            var sizes = new List<long>();
+            await new ExportHandler(settings, (message, size) => { sizes.Add(size); return Task.CompletedTask; }).ExecuteAsync();
+
+            var sample = Path.Combine(Path.GetDirectoryName(typeof(ArchiveUseTests).Assembly.Location), "data", "sharepoint", "localhost", "sites", "demo", "files");
+            Assert.Equal(File.ReadAllText(Path.Combine(sample, "report-v2.txt")), File.ReadAllText(Path.Combine(target, "Documents", "Reports", "Report.txt")));
+            Assert.Equal(File.ReadAllText(Path.Combine(sample, "report-v1.txt")), File.ReadAllText(Path.Combine(target, "Documents", "Reports", "v1.0", "Report.txt")));
+            Assert.Equal(2, sizes.Count(s => s > 0));
+            using (var sheet = SpreadsheetDocument.Open(Path.Combine(target, "Documents.xlsx"), false))
+            {
+                var strings = sheet.WorkbookPart.SharedStringTablePart?.SharedStringTable.Elements<SharedStringItem>().Select(i => i.InnerText).ToList();
+                var cells = sheet.WorkbookPart.WorksheetParts.Single().Worksheet.Descendants<Cell>()
+                    .Select(c => c.DataType?.Value == CellValues.SharedString ? strings[int.Parse(c.CellValue.Text)] : c.InnerText).ToList();
+                Assert.Contains("Source Path", cells);
+                Assert.Contains("Quarterly report", cells);
+                Assert.Contains("Report draft", cells);
+            }
+        }
         static List<string> Query(string index, string sql, string text)
         {
             using (var connection = new SQLiteConnection("Data Source=" + index))

@@ -52,7 +52,7 @@ namespace ContentTypeRestore
 				fileSystemHandler.CreateDirectoryIfNotExists(logsFolder);
 				// Append is false, so each preparation truncates an existing log in the same
 				// folder and starts with a fresh header.
-				logWriter = fileSystemHandler.StreamWriter(string.Format("{0}\\{1}", logsFolder, RESTORE_LOG_FILE_NAME), false, Encoding.UTF8);
+				logWriter = fileSystemHandler.StreamWriter(Path.Combine(logsFolder, RESTORE_LOG_FILE_NAME), false, Encoding.UTF8);
 
 				var headers = string.Format("{0},{1},{2},{3},{4},{5},{6},{7}",
 					"Source".DoubleQuoted(),

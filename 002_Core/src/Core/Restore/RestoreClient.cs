@@ -5,6 +5,7 @@ using Core.Restore.Models;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Threading.Tasks.Dataflow;
@@ -258,7 +259,7 @@ namespace Core.Restore
                 if (item.Source.Type == RestoreSourceType.File)
                 {
                     // Create Source.Parent cache
-                    targetFilename = item.Source.AbsolutePath.Substring(0, item.Source.AbsolutePath.LastIndexOf('\\'));
+                    targetFilename = Path.GetDirectoryName(item.Source.AbsolutePath);
                     var _targetFolder = traversor.CreateDirectoryCache(targetFilename);
 
                     // Create file cache
@@ -269,7 +270,7 @@ namespace Core.Restore
                 else if (item.Source.Type == RestoreSourceType.Folder)
                 {
                     // Create Source.Parent cache
-                    targetFilename = item.Source.AbsolutePath.Substring(0, item.Source.AbsolutePath.LastIndexOf('\\'));
+                    targetFilename = Path.GetDirectoryName(item.Source.AbsolutePath);
                     var _targetFolder = traversor.CreateDirectoryCache(targetFilename);
 
                     // Create file cache
@@ -280,7 +281,7 @@ namespace Core.Restore
                 else if (item.Source.Type == RestoreSourceType.ListItem)
                 {
                     // Create Source.Parent cache
-                    targetFilename = item.Source.AbsolutePath.Substring(0, item.Source.AbsolutePath.LastIndexOf('\\'));
+                    targetFilename = Path.GetDirectoryName(item.Source.AbsolutePath);
                     var _targetFolder = this.traversor.CreateDirectoryCache(targetFilename);
 
                     // Create file cache

@@ -1,0 +1,92 @@
+using System;
+using System.Collections.Concurrent;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Runtime.Serialization;
+using System.Threading;
+using System.Threading.Tasks;
+using ContentTypeRestore;
+using Core;
+using Core.Restore;
+using Core.Restore.Models;
+using Pelvera.SharePoint.Core;
+using SharePointStandIn;
+using Xunit;
+using File = System.IO.File;
+
+namespace Tests.Core
+{
+    // The restore job (J10) from an archive the archive job made into another stand-in site. The job window's
+    // RestoreHandler is a WPF class (its timer runs on the window's dispatcher), so the tests start where it hands over:
+    // a handler without its window, the settings and log it prepares, the connection it makes, RestoreClient.RunRestoreAsync.
+    public class RestoreJobTests : IClassFixture<SampleArchive>
+    {
+        const string TargetUrl = "http://localhost/sites/target", Library = "b1c2d3e4-0000-4000-8000-000000000001";
+        readonly SampleArchive archive;
+
+        public RestoreJobTests(SampleArchive archive) { this.archive = archive; }
+
+        [Fact]
+        public async Task RestoringAFileIntoAnExistingLibraryBringsItsContentAndWritesARow()
+        {
+            CopySampleSiteTo("target", site => site.Replace("\"Report.txt\"", "\"Old.txt\""));
+            var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
+            var content = web.Substring(0, web.Length - ".config".Length);
+            var source = new RestoreSource { Type = RestoreSourceType.File, WebConfigFolderPath = web,
+                ListConfigFolderPath = Path.Combine(content, Library + ".config"),
+                AbsolutePath = Path.Combine(content, Library, "Reports", "Report.txt.v2.0.content") };
+            var target = new RestoreTarget { ID = Library, Url = TargetUrl + "/Shared Documents/Reports",
+                Profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } };
+
+            var rows = await RestoreAsync(new RestoreItem(source, target));
+
+            var library = SiteStore.Open(TargetUrl).Site.RootWeb.FindList(Guid.Parse(Library));
+            var report = library.FindItemByUrl("/sites/target/Shared Documents/Reports/Report.txt");
+            Assert.Equal("Quarterly report", report.Values["Title"]);
+            Assert.Equal(File.ReadAllText(Sample("report-v2.txt")), File.ReadAllText(Path.Combine(SiteStore.Open(TargetUrl).Folder, report.FilePath)));
+            Assert.Equal("Report draft", report.Versions.Single().Values["Title"]);
+            Assert.Equal(2, rows.Count(r => r.EndsWith("\"File restored successfully.\",\"Done\"")));
+        }
+
+        // Runs one restore item as the handler's ExecuteAsync does for it; returns the rows of RestoredItems.csv.
+        static async Task<string[]> RestoreAsync(RestoreItem item)
+        {
+            var handler = (RestoreHandler)FormatterServices.GetUninitializedObject(typeof(RestoreHandler));
+            var hidden = BindingFlags.Instance | BindingFlags.NonPublic;
+            handler.settings = new RestoreSettings();
+            handler.settings.RestoreItems.Add(item);
+            handler._allTargetLists = new ConcurrentDictionary<Guid, SPListCache>();
+            typeof(RestoreHandler).GetField("restoreStats", hidden).SetValue(handler, new RestoreStatistics());
+            typeof(RestoreHandler).GetField("licenseManager", hidden).SetValue(handler, new ProductStatisticsManager());
+            typeof(RestoreHandler).GetField("cancelSource", hidden).SetValue(handler, new CancellationTokenSource());
+            typeof(RestoreHandler).GetField("MigrationLogWriter", hidden).SetValue(handler, new RestoreLogWriterService(handler));
+            Assert.True(handler.licenseManager.LoadStatistics() && handler.Prepare());
+
+            handler.authMode = item.Target.Profile.AuthenticationMode;
+            handler.credentials = global::Core.Utilities.CredentialProvider.GetCredentials(item.Target.Profile.Name);
+            handler.claimsContext = await SPClaimsContext.CreateContextAsync(item.Target.Url, handler.authMode, handler.credentials);
+            await new RestoreClient(handler, handler.claimsContext).RunRestoreAsync(item);
+            await handler.LogWriterService.WhenAllCompleted();
+            handler.LogWriterService.Dispose();
+            return File.ReadAllLines(Path.Combine(Product.RestoreTimestampLogsFolder, RestoreLogWriterService.RESTORE_LOG_FILE_NAME)).Skip(1).ToArray();
+        }
+
+        // A copy of the sample site at another URL of the stand-in, changed as the test needs.
+        static void CopySampleSiteTo(string name, Func<string, string> change)
+        {
+            var sites = Path.Combine(Environment.GetEnvironmentVariable("SHAREPOINT_STANDIN_ROOT"), "localhost", "sites");
+            foreach (var file in Directory.GetFiles(Path.Combine(sites, "demo"), "*", SearchOption.AllDirectories))
+            {
+                var copy = Path.Combine(sites, name, file.Substring(Path.Combine(sites, "demo").Length + 1));
+                Directory.CreateDirectory(Path.GetDirectoryName(copy));
+                File.Copy(file, copy, true);
+            }
+            var json = Path.Combine(sites, name, "site.json");
+            File.WriteAllText(json, change(File.ReadAllText(json).Replace("/sites/demo", "/sites/" + name)));
+        }
+
+        static string Sample(string file) =>
+            Path.Combine(Path.GetDirectoryName(typeof(RestoreJobTests).Assembly.Location), "data", "sharepoint", "localhost", "sites", "demo", "files", file);
+    }
+}

@@ -12,6 +12,7 @@ using Core.Restore;
 using Core.Restore.Models;
 using Pelvera.SharePoint.Core;
 using SharePointStandIn;
+using Newtonsoft.Json.Linq;
 using Xunit;
 using File = System.IO.File;
 
@@ -22,7 +23,7 @@ namespace Tests.Core
     // a handler without its window, the settings and log it prepares, the connection it makes, RestoreClient.RunRestoreAsync.
     public class RestoreJobTests : IClassFixture<SampleArchive>
     {
-        const string TargetUrl = "http://localhost/sites/target", Library = "b1c2d3e4-0000-4000-8000-000000000001";
+        const string TargetUrl = "http://localhost/sites/target", Library = "b1c2d3e4-0000-4000-8000-000000000001", Tasks = "b1c2d3e4-0000-4000-8000-000000000002";
         readonly SampleArchive archive;
 
         public RestoreJobTests(SampleArchive archive) { this.archive = archive; }
@@ -46,7 +47,32 @@ namespace Tests.Core
             Assert.Equal("Quarterly report", report.Values["Title"]);
             Assert.Equal(File.ReadAllText(Sample("report-v2.txt")), File.ReadAllText(Path.Combine(SiteStore.Open(TargetUrl).Folder, report.FilePath)));
             Assert.Equal("Report draft", report.Versions.Single().Values["Title"]);
+            Assert.True(report.HasUniqueRoleAssignments);
+            Assert.Equal(new[] { 7, 9 }, report.RoleAssignments.Select(r => r.PrincipalId).OrderBy(i => i));
             Assert.Equal(2, rows.Count(r => r.EndsWith("\"File restored successfully.\",\"Done\"")));
+        }
+
+        [Fact]
+        public async Task RestoringAListIntoASiteWithoutItCreatesItWithItsFieldsItemsAndAttachment()
+        {
+            CopySampleSiteTo("lists", site => { var json = JObject.Parse(site); ((JArray)json["RootWeb"]["Lists"]).RemoveAt(1); return json.ToString(); });
+            var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
+            var content = web.Substring(0, web.Length - ".config".Length);
+            var source = new RestoreSource { Type = RestoreSourceType.List, SiteID = "5d1b2c7e-1a0f-4c43-9a55-2f0d3b6e7a01", WebConfigFolderPath = web, ListConfigFolderPath = Path.Combine(content, Tasks + ".config"),
+                AbsolutePath = Path.Combine(content, Tasks) };
+            var target = new RestoreTarget { Url = "http://localhost/sites/lists", Type = RestoreTargetType.Web,
+                Profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } };
+
+            var rows = await RestoreAsync(new RestoreItem(source, target));
+
+            var store = SiteStore.Open("http://localhost/sites/lists");
+            var tasks = store.Site.RootWeb.Lists.Single(l => l.Title == "Tasks");
+            Assert.Equal("Choice", tasks.FindField("Priority").TypeAsString);
+            Assert.Contains("Priority", tasks.ContentTypes.Single(c => c.Name == "Item").FieldLinks);
+            Assert.Equal(new[] { "Plan kickoff:High", "Book room:Normal" }, tasks.Items.Select(i => i.Values["Title"] + ":" + i.Values["Priority"]));
+            var attachment = tasks.Items[0].Attachments.Single();
+            Assert.Equal(File.ReadAllText(Sample("notes.txt")), File.ReadAllText(Path.Combine(store.Folder, attachment.FilePath)));
+            Assert.Equal(4, rows.Count(r => r.EndsWith(",\"Done\"")));
         }
 
         // Runs one restore item as the handler's ExecuteAsync does for it; returns the rows of RestoredItems.csv.

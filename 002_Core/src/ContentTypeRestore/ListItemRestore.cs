@@ -877,13 +877,7 @@ namespace ContentTypeRestore
                 {
                     try
                     {
-                        // The file name is the text after the last backslash. A path without a
-                        // backslash makes LastIndexOf return -1, Substring throw, and the outer
-                        // catch log it without a status entry.
-                        string fileName = sourcePath.Substring(sourcePath.LastIndexOf('\\')).TrimStart(new char[]
-                        {
-                            '\\'
-                        });
+                        string fileName = Path.GetFileName(sourcePath);
                         this.Client.Handler.RestoreStats.StatusMessage = "Restoring '" + fileName + "' attachment...";
                         List list = clientContext.Web.Lists.GetByTitle(this.TargetList.Title);
                         clientContext.Load(list);

@@ -189,7 +189,7 @@ namespace ContentTypeRestore
                
                 // Keeps everything before the last backslash. For example, "D:\arc\list\doc1.xml"
                 // gives the folder "D:\arc\list".
-                string itemFolder = m_archiveItem.FileInfoCache.FullName.Substring(0, m_archiveItem.FileInfoCache.FullName.LastIndexOf("\\"));
+                string itemFolder = Path.GetDirectoryName(m_archiveItem.FileInfoCache.FullName);
                 string restoreFile = System.IO.Path.Combine(itemFolder, m_archiveItem.FileInfoCache.ArchiveEntity.Name + ".permissions");
                 if (FileSystemHandler.CreateHandler().CheckFileExists(restoreFile))
                 {
@@ -662,7 +662,7 @@ namespace ContentTypeRestore
             try
             {
                 // Same folder rule as RestoreItemPermissionsAsync, so both read the same file.
-                string itemFolder = infoCache.FullName.Substring(0, infoCache.FullName.LastIndexOf("\\"));
+                string itemFolder = Path.GetDirectoryName(infoCache.FullName);
                 string permissionsFilePath = System.IO.Path.Combine(itemFolder, infoCache.ArchiveEntity.Name + ".permissions");
                 FileSystemTraversor oTraverser = FileSystemTraversorFactory
                     .CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);

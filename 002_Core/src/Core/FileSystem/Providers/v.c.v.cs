@@ -1,5 +1,7 @@
+using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 
 using Core.FileSystem;
 
@@ -31,7 +33,8 @@ namespace Core.FileSystem.Providers
         {
             // Lazy enumeration: directory errors surface while the caller iterates, not when this
             // method is called.
-            foreach (var folder in Directory.EnumerateDirectories(path, searchPattern))
+            // Name order, as NTFS lists entries, so archived items come back in the order they were written.
+            foreach (var folder in Directory.EnumerateDirectories(path, searchPattern).OrderBy(d => d, StringComparer.OrdinalIgnoreCase))
             {
                 yield return new FileSystemInfoCache(this, new DirectoryInfo(folder));
             }
@@ -40,7 +43,7 @@ namespace Core.FileSystem.Providers
         public override IEnumerable<FileSystemInfoCache> EnumerateFiles(string path, string searchPattern = "*.*")
         {
             // Only the top level of path is listed; recursion is left to the caller.
-            foreach (var file in Directory.EnumerateFiles(path, searchPattern))
+            foreach (var file in Directory.EnumerateFiles(path, searchPattern).OrderBy(f => f, StringComparer.OrdinalIgnoreCase))
             {
                 yield return new FileSystemInfoCache(this, new FileInfo(file));
             }

@@ -11,14 +11,13 @@ using Core.Archive;
 using Core.Archive.Models;
 using Core.Utilities;
 using Newtonsoft.Json.Linq;
-using Pelvera.SharePoint.Core;
 using Xunit;
 
 namespace Tests.Core
 {
-    // The archive job (J6, J7, J15) against the sample site. The job window's ArchiveHandler is a WPF class (its timer
-    // runs on the window's dispatcher, it reports to a WPF view model), so the tests start where it hands over: a
-    // handler without its window, the connection its ExecuteAsync makes, ArchiveClient.ExecuteAsync and the statistics.
+    // The archive job (J6, J7, J15) against the sample site. ArchiveHandler is built by the job window with WPF parts
+    // (a timer on the window's dispatcher, a WPF view model), which don't load here, so the tests build the handler's
+    // other parts as its constructor does and start at the connect step its ExecuteAsync takes for each source.
     public class ArchiveJobTests
     {
         const string SiteUrl = "http://localhost/sites/demo", WebId = "8a3e6f20-55b1-4b0e-9d7c-0c4f1e2d3a01";
@@ -28,7 +27,7 @@ namespace Tests.Core
         [Fact]
         public async Task ArchivingASiteWritesItsTreeMetadataAndCsvRows()
         {
-            var web = await ArchiveSiteAsync("SiteRepo", site => { });
+            var web = await ArchiveSiteAsync("SiteRepo", 1L << 30, site => { });
 
             Assert.True(File.Exists(Path.Combine(web + ".config", "Web.xml")));
             var report = Path.Combine(web, Library, "Reports", "Report.txt");
@@ -51,12 +50,7 @@ namespace Tests.Core
         {
             var source = new ArchiveSource { Title = "Demo Team", Url = SiteUrl, WebUrl = SiteUrl, Type = "Team", TypeOfArchive = ArchiveJobType.Teams,
                 Team = new Team { ID = "2f6c1d3e-0000-4000-8000-000000000001" } };
-            var handler = Prepare("TeamRepo", source, site => { });
-
-            var application = ClientApplicationContext.Create(Product.ClientID, handler.TeamCacheFilePath);
-            var teams = await application.CreateTeamContextAsync(Product.TeamScopes);
-            var context = await application.CreateSharePointContextAsync(teams.RootSiteUrl, new string[0]);
-            await new ArchiveClient(handler, teams, context, source, Product.RepoSettings).ExecuteAsync();
+            await RunAsync(Prepare("TeamRepo", source, 1L << 30, site => { }), "ConnectTeamAsync", source);
 
             var team = Path.Combine(Product.ArchiveTimestampFolder, source.Team.ID);
             Assert.Contains("Demo Team", File.ReadAllText(Path.Combine(team + ".config", "Team.json")));
@@ -69,7 +63,7 @@ namespace Tests.Core
         [Fact]
         public async Task UniquePermissionsCheckedOutFilesAndEmptyListsAreArchived()
         {
-            var web = await ArchiveSiteAsync("RulesRepo", site =>
+            var web = await ArchiveSiteAsync("RulesRepo", 1L << 30, site =>
             {
                 var lists = (JArray)site["RootWeb"]["Lists"];
                 var file = (JObject)lists[0]["Items"][1];
@@ -92,23 +86,34 @@ namespace Tests.Core
             Assert.Empty(Directory.GetFiles(Path.Combine(web, "b1c2d3e4-0000-4000-8000-000000000003"), "*", SearchOption.AllDirectories));
         }
 
-        // Connects as the handler does for a site source, counts the source alongside and archives it; returns the web's folder.
-        static async Task<string> ArchiveSiteAsync(string name, Action<JObject> changeSite)
+        [Fact]
+        public async Task WithoutLicensedUnitsNothingIsArchived()
         {
-            var source = new ArchiveSource { Title = "Demo", Url = SiteUrl, WebUrl = SiteUrl, ID = WebId, Type = "Web", TypeOfArchive = ArchiveJobType.SPOnPremises,
-                Profile = new Profile { Name = Environment.UserDomainName + "\\" + Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } };
-            var handler = Prepare(name, source, changeSite);
-            var context = await SPClaimsContext.CreateContextAsync(SiteUrl, source.Profile.AuthenticationMode, global::Core.Utilities.CredentialProvider.GetCredentials(source.Profile.Name));
-            await handler.statisticsCalculator.PostRequestAsync(StatisticsRequest.Create(context, source), CancellationToken.None);
-            await new ArchiveClient(handler, context, source, Product.RepoSettings).ExecuteAsync();
-            await handler.ListArchiveService.WhenAllCompleted();
-            await (Task)typeof(SharePointStatisticsManager).GetMethod("CompleteAsync", Hidden).Invoke(handler.statisticsCalculator, null);
+            var web = await ArchiveSiteAsync("UnlicensedRepo", 0, site => { });
+
+            Assert.False(Directory.Exists(web));
+        }
+
+        // Archives the site as an online source; returns the web's folder.
+        static async Task<string> ArchiveSiteAsync(string name, long licensedBytes, Action<JObject> changeSite)
+        {
+            var source = new ArchiveSource { Title = "Demo", Url = SiteUrl, WebUrl = SiteUrl, ID = WebId, Type = "Web", TypeOfArchive = ArchiveJobType.Office365 };
+            var handler = Prepare(name, source, licensedBytes, changeSite);
+            await RunAsync(handler, "ConnectSharePointAsync", source, handler.GetType().GetField("online", Hidden).GetValue(handler), false);
             return Path.Combine(Product.ArchiveTimestampFolder, WebId);
         }
 
+        // The handler's connect step for the source, then what ExecuteAsync awaits after it; the statistics are let finish.
+        static async Task RunAsync(ArchiveHandler handler, string connect, params object[] arguments)
+        {
+            await (Task)typeof(ArchiveHandler).GetMethod(connect, Hidden).Invoke(handler, arguments);
+            await handler.ListArchiveService.WhenAllCompleted();
+            await (Task)typeof(SharePointStatisticsManager).GetMethod("CompleteAsync", Hidden).Invoke(handler.statisticsCalculator, null);
+        }
+
         // A repository of its own under a temporary folder with a changed copy of the sample site, the units a licence
-        // leaves (the job starts behind the licence check), and the handler's parts the archive client uses.
-        static ArchiveHandler Prepare(string name, ArchiveSource source, Action<JObject> changeSite)
+        // leaves in the usage statistics (the job starts behind the licence check), and the handler's non-WPF parts.
+        static ArchiveHandler Prepare(string name, ArchiveSource source, long licensedBytes, Action<JObject> changeSite)
         {
             var root = Path.Combine(Path.GetTempPath(), "archive-" + Guid.NewGuid().ToString("N"));
             CopyFolder(Data(), Path.Combine(root, "sharepoint"));
@@ -123,12 +128,13 @@ namespace Tests.Core
             Product.RepoSettings = new ArchiveSettings { Name = name, UseNativeFileSystemApi = false };
             Product.RepoSettings.ContentSources.Add(source);
             Directory.CreateDirectory(Path.GetDirectoryName(ProductStatisticsManager.StatisticsFilePath));
-            XmlSerializationManager<ProductStatistics>.SerializeSecured(new ProductStatistics { TotalBytesAllowed = 1L << 30 }, ProductStatisticsManager.StatisticsFilePath);
+            XmlSerializationManager<ProductStatistics>.SerializeSecured(new ProductStatistics { TotalBytesAllowed = licensedBytes }, ProductStatisticsManager.StatisticsFilePath);
 
             var handler = (ArchiveHandler)FormatterServices.GetUninitializedObject(typeof(ArchiveHandler));
             Set(handler, "cancellation", new CancellationTokenSource());
-            Set(handler, "jobType", source.TypeOfArchive);
+            Set(handler, "_statisticsManager", new ProductStatisticsManager());
             Set(handler, "TeamCache", Path.Combine(root, "Team.bin3"));
+            Set(handler, "online", Path.Combine(root, "Online.bin3"));
             Set(handler, "_listArchiveService", Activator.CreateInstance(typeof(ArchiveHandler).GetNestedType("ArchiveItemQueue", BindingFlags.NonPublic), Hidden, null, new object[] { handler }, null));
             handler.archiveProgress = new ExportCounters();
             handler.jobStatistics = new ArchiveJobStatistics();

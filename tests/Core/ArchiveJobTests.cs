@@ -43,6 +43,11 @@ namespace Tests.Core
             Assert.Equal(new[] { "1", "1", "2" }, Ids(Path.Combine(web, Tasks + ".config", "ArchivedItems.csv")));
             Assert.Equal(new[] { "1", "2" }, Ids(Path.Combine(web, Library + ".config", "ListItems.csv")));
             Assert.Equal(new[] { "1", "2" }, Ids(Path.Combine(web, Tasks + ".config", "ListItems.csv")));
+            // The job statistics: the source as counted alongside, and what was archived.
+            var statistics = File.ReadAllText(Path.Combine(Product.ArchiveTimestampLogsFolder, ArchiveJobStatistics.FILE_NAME));
+            Assert.Contains("<TotalListItemsCount>2</TotalListItemsCount>", statistics);
+            Assert.Contains("<TotalLibraryFileVersionsExported>1</TotalLibraryFileVersionsExported>", statistics);
+            Assert.Contains("<TotalListAttachmentFilesExported>1</TotalListAttachmentFilesExported>", statistics);
         }
 
         [Fact]
@@ -103,12 +108,15 @@ namespace Tests.Core
             return Path.Combine(Product.ArchiveTimestampFolder, WebId);
         }
 
-        // The handler's connect step for the source, then what ExecuteAsync awaits after it; the statistics are let finish.
+        // The handler's connect step for the source, then what ExecuteAsync does after it (the statistics let finish first).
         static async Task RunAsync(ArchiveHandler handler, string connect, params object[] arguments)
         {
             await (Task)typeof(ArchiveHandler).GetMethod(connect, Hidden).Invoke(handler, arguments);
             await handler.ListArchiveService.WhenAllCompleted();
             await (Task)typeof(SharePointStatisticsManager).GetMethod("CompleteAsync", Hidden).Invoke(handler.statisticsCalculator, null);
+            var timer = (BufferedExecutionService<long>)Activator.CreateInstance(typeof(ArchiveHandler).GetNestedType("TimerService", BindingFlags.NonPublic), Hidden, null, new object[] { handler }, null);
+            await timer.ExecuteAsync(0L);
+            await timer.WhenAllCompleted();
         }
 
         // A repository of its own under a temporary folder with a changed copy of the sample site, the units a licence
@@ -127,6 +135,7 @@ namespace Tests.Core
             Product.ArchiveName = name;
             Product.RepoSettings = new ArchiveSettings { Name = name, UseNativeFileSystemApi = false };
             Product.RepoSettings.ContentSources.Add(source);
+            Directory.CreateDirectory(Product.ArchiveTimestampLogsFolder); // as Startup.Main does
             Directory.CreateDirectory(Path.GetDirectoryName(ProductStatisticsManager.StatisticsFilePath));
             XmlSerializationManager<ProductStatistics>.SerializeSecured(new ProductStatistics { TotalBytesAllowed = licensedBytes }, ProductStatisticsManager.StatisticsFilePath);
 

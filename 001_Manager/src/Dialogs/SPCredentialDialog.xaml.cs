@@ -5,8 +5,6 @@ using System.Web.UI;
 using System.Windows.Controls;
 
 using Pelvera.SharePoint.Core;
-using Pelvera.SharePoint.Core.ResourceConstraints.Throttling;
-using Pelvera.SharePoint.Core.Events;
 using Manager.ViewModel;
 
 namespace Manager.Dialogs

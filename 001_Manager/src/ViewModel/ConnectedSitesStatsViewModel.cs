@@ -1,7 +1,6 @@
 using DockitArchiver.Model;
 using System.Collections.ObjectModel;
 using Pelvera.SharePoint.Core;
-using Pelvera.SharePoint.Core.CSOM;
 
 namespace Manager.ViewModel
 {

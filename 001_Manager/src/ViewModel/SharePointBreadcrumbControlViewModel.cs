@@ -11,7 +11,6 @@ using Core;
 using Core.Archive.Models;
 using Core.ViewModel;
 using Pelvera.SharePoint.Core;
-using Vyapin.SharePoint.DataStructures;
 
 namespace Manager.ViewModel
 {

@@ -13,7 +13,6 @@ using System.Windows.Controls;
 using System.Windows.Input;
 using Pelvera.SharePoint.Core;
 using System.Web;
-using Pelvera.SharePoint.Core.SharePoint;
 using System.Threading.Tasks;
 using Core;
 using Core.Archive;

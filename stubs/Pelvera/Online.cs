@@ -8,7 +8,6 @@ using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
 using System.Threading.Tasks;
-using System.Windows;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Pelvera.SharePoint.Core.OneDrive;
@@ -32,8 +31,8 @@ namespace Pelvera.SharePoint.Core
             this.cacheFilePath = cacheFilePath;
         }
 
-        /// <summary>The window that owns the sign-in dialogs.</summary>
-        public static Window ParentWindowXaml { get; set; }
+        /// <summary>The window that owns the sign-in dialogs (kept untyped, so code that never shows a dialog needs no WPF).</summary>
+        public static object ParentWindowXaml { get; set; }
 
         public string ClientId { get; }
 

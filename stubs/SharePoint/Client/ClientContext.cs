@@ -55,13 +55,16 @@ namespace Microsoft.SharePoint.Client
             if (Store == null && !SiteStore.SiteUrls(Url).Any()) throw NotFound();
             bool write = wrote;
             wrote = false;
-            try
+            lock ((object)Store ?? pending)
             {
-                foreach (var action in batch) action();
-            }
-            finally
-            {
-                if (write) Store?.Save();
+                try
+                {
+                    foreach (var action in batch) action();
+                }
+                finally
+                {
+                    if (write) Store?.Save();
+                }
             }
         }
 

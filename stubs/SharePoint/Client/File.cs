@@ -135,15 +135,18 @@ namespace Microsoft.SharePoint.Client
                 stream.CopyTo(copy);
                 bytes = copy.ToArray();
             }
-            try
+            lock (context.Store)
             {
-                SiteWrites.UploadFile(context.Store, serverRelativeUrl, bytes, overwriteIfExists, context.CurrentUserId);
+                try
+                {
+                    SiteWrites.UploadFile(context.Store, serverRelativeUrl, bytes, overwriteIfExists, context.CurrentUserId);
+                }
+                catch (InvalidOperationException ex)
+                {
+                    throw new WebException("The remote server returned an error: (409) Conflict. " + ex.Message);
+                }
+                context.Store.Save();
             }
-            catch (InvalidOperationException ex)
-            {
-                throw new WebException("The remote server returned an error: (409) Conflict. " + ex.Message);
-            }
-            context.Store.Save();
         }
 
         /// <summary>Downloads content outside the batch, at once (the stand-in of the direct HTTP GET).</summary>

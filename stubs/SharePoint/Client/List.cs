@@ -5,6 +5,7 @@ using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Xml.Linq;
+using Newtonsoft.Json.Linq;
 using SharePointStandIn;
 
 namespace Microsoft.SharePoint.Client
@@ -338,9 +339,13 @@ namespace Microsoft.SharePoint.Client
                 case "file_x0020_size": return item.IsFile ? (object)item.Size : null;
                 case "checkoutuser": return item.CheckedOutById == 0 ? null : (object)item.CheckedOutById;
                 case "attachments": return item.Attachments.Count > 0;
-                default: return item.Values.TryGetValue(name, out var v) ? v : null;
+                default: return item.Values.TryGetValue(name, out var v) ? Read(v) : null;
             }
         }
+
+        /// <summary>A value as the client library hands it out (a URL value read back from site.json becomes a FieldUrlValue again).</summary>
+        static object Read(object v) =>
+            v is JObject o && o["Url"] != null ? new FieldUrlValue { Url = (string)o["Url"], Description = (string)o["Description"] } : v;
 
         public static Dictionary<string, object> All(ItemData item)
         {

@@ -310,7 +310,8 @@ namespace Microsoft.SharePoint.Client
             Context.Queue(() => SiteWrites.DeleteItem(list(), Data));
         }
 
-        internal override SecurableData Parent => list();
+        /// <summary>The folder that holds the item, else its list.</summary>
+        internal override SecurableData Parent => (SecurableData)list().FindItemByUrl(Data.FolderUrl) ?? list();
 
         internal override IEnumerable<SecurableData> Children =>
             Data.IsFolder ? list().Items.Where(i => i != Data && UrlUtil.IsUnder(i.ServerRelativeUrl, Data.ServerRelativeUrl)) : Enumerable.Empty<SecurableData>();

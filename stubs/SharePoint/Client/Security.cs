@@ -73,7 +73,7 @@ namespace Microsoft.SharePoint.Client
                 foreach (var list in web.Lists)
                 {
                     if (list == child) return web;
-                    if (child is ItemData item && list.Items.Contains(item)) return list;
+                    if (child is ItemData item && list.Items.Contains(item)) return (SecurableData)list.FindItemByUrl(item.FolderUrl) ?? list;
                 }
             }
             return null;

@@ -245,7 +245,7 @@ namespace Microsoft.SharePoint.Client
             }
         }
 
-        public File File => new File(Context, () => new Located { List = list(), Item = Data.IsFolder ? null : Data }, "File");
+        public File File => new File(Context, () => Data.IsFile ? new Located { List = list(), Item = Data } : null, "File of " + Describe);
 
         public Folder Folder => new Folder(Context, () => Data.IsFolder ? new Located { List = list(), Item = Data } : null, "Folder");
 

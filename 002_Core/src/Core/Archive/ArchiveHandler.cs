@@ -10,8 +10,6 @@ using System.Threading.Tasks;
 using System.Windows.Threading;
 using ArchiveLogging;
 using Core.Archive.Models;
-using Core.Constants;
-using Core.Helpers;
 using Core.Utilities;
 using Core.ViewModel;
 using Diagnostics2;
@@ -34,7 +32,7 @@ namespace Core.Archive
         private readonly ArchiveItemQueue _listArchiveService;
         private readonly TimerService _timerService;
         internal readonly DispatcherTimer elapsedTimer;
-        internal SourceStatisticsCalculator statisticsCalculator;
+        internal SharePointStatisticsManager statisticsCalculator;
         internal ExportCounters archiveProgress;
         internal readonly DateTime startTimeUtc;
         private readonly string oneRepoLockFilePath;
@@ -63,7 +61,7 @@ namespace Core.Archive
             jobStatistics = new ArchiveJobStatistics();
             jobStatistics.StartTime = DateTime.Now.ToString();
             cancellation = new CancellationTokenSource();
-            statisticsCalculator = new SourceStatisticsCalculator(this);
+            statisticsCalculator = new SharePointStatisticsManager(this);
             archiveProgress = new ExportCounters();
             _timerService = new TimerService(this);
             _listArchiveService = new ArchiveItemQueue(this);

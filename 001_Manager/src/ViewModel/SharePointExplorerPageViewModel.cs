@@ -183,7 +183,7 @@ namespace Manager.ViewModel
 			}
 			catch (Exception ex)
 			{
-				Logger.Instance.WriteError(Guid.Empty, "SPCredentialViewModel", "GetAllRepoArchiveSettings", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, "SPCredentialViewModel", "GetAllRepoArchiveSettings", ex.Message);
 			}
 			return allRepoSetings;
 		}
@@ -614,7 +614,7 @@ namespace Manager.ViewModel
 			}
 			catch (Exception ex)
 			{
-				Logger.Instance.WriteError(Guid.Empty, "SharePointExplorerPageViewModel", "CheckIfEval", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, "SharePointExplorerPageViewModel", "CheckIfEval", ex.Message);
 
 			}
 			return true;
@@ -657,7 +657,7 @@ namespace Manager.ViewModel
 			}
 			catch (Exception ex)
 			{
-				Logger.Instance.WriteError(Guid.Empty, "SharePointExplorerPageViewModel", "CheckIfTeamsEval", ex.Message);
+				ErrorLogger.Instance().WriteError(Guid.Empty, "SharePointExplorerPageViewModel", "CheckIfTeamsEval", ex.Message);
 
 			}
 			return true;

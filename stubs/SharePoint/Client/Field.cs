@@ -1,6 +1,5 @@
 // Stands in for the SharePoint client library's fields (columns) and content types (CSOM), bound to the site model.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using System.Xml;
@@ -11,12 +10,7 @@ namespace Microsoft.SharePoint.Client
 {
     public class Field : ClientObject<FieldData>
     {
-        internal Field(ClientContext context, Func<FieldData> find, string describe) : base(context, find)
-        {
-            Describe = describe;
-        }
-
-        protected override string Describe { get; }
+        internal Field(ClientContext context, Func<FieldData> find, string describe) : base(context, find, describe) { }
 
         public Guid Id => Data.Id;
         public string InternalName => Data.InternalName;
@@ -33,7 +27,7 @@ namespace Microsoft.SharePoint.Client
     }
 
     /// <summary>The fields of a web or list.</summary>
-    public class FieldCollection : ClientObject<List<FieldData>>, IEnumerable<Field>
+    public class FieldCollection : ClientObjectCollection<FieldData, Field>
     {
         readonly Func<List<ContentTypeData>> contentTypes;
         readonly Func<ListData> list;
@@ -45,15 +39,13 @@ namespace Microsoft.SharePoint.Client
             this.list = list;
         }
 
-        protected override string Describe => "Field collection";
+        internal override Field Member(Func<FieldData> find, string describe) => new Field(Context, find, describe);
 
-        public Field GetById(Guid id) => new Field(Context, () => Data.FirstOrDefault(f => f.Id == id), "Field " + id);
+        public Field GetById(Guid id) => Where(f => f.Id == id, "Field " + id);
 
-        public Field GetByInternalNameOrTitle(string name) =>
-            new Field(Context, () => FieldData.Find(Data, name), "Column '" + name + "'");
+        public Field GetByInternalNameOrTitle(string name) => Member(() => FieldData.Find(Data, name), "Column '" + name + "'");
 
-        public Field GetByTitle(string title) =>
-            new Field(Context, () => Data.FirstOrDefault(f => string.Equals(f.Title, title, StringComparison.OrdinalIgnoreCase)), "Column '" + title + "'");
+        public Field GetByTitle(string title) => Where(f => string.Equals(f.Title, title, StringComparison.OrdinalIgnoreCase), "Column '" + title + "'");
 
         /// <summary>Adds a field from its schema (Field element: ID, Name, StaticName, DisplayName, Type, Group, Hidden, Required, ReadOnly).</summary>
         public Field AddFieldAsXml(string schemaXml, bool addToDefaultView, AddFieldOptions options)
@@ -107,11 +99,16 @@ namespace Microsoft.SharePoint.Client
                          new XAttribute("StaticName", f.StaticName ?? f.InternalName ?? ""), new XAttribute("DisplayName", f.Title ?? ""),
                          new XAttribute("Type", f.TypeAsString ?? "Text")).ToString(SaveOptions.DisableFormatting);
 
-        public int Count => Data.Count;
-
-        public IEnumerator<Field> GetEnumerator() => Data.Select(f => new Field(Context, () => f, "Field " + f.InternalName)).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+        /// <summary>Adds an existing (site) column to this collection.</summary>
+        public Field Add(Field field)
+        {
+            Context.Queue(() =>
+            {
+                var f = field.Data;
+                if (!Data.Any(d => d.Id == f.Id || string.Equals(d.InternalName, f.InternalName, StringComparison.OrdinalIgnoreCase))) Data.Add(f);
+            });
+            return field;
+        }
     }
 
     [Flags]
@@ -140,12 +137,7 @@ namespace Microsoft.SharePoint.Client
 
     public class ContentType : ClientObject<ContentTypeData>
     {
-        internal ContentType(ClientContext context, Func<ContentTypeData> find, string describe) : base(context, find)
-        {
-            Describe = describe;
-        }
-
-        protected override string Describe { get; }
+        internal ContentType(ClientContext context, Func<ContentTypeData> find, string describe) : base(context, find, describe) { }
 
         public ContentTypeId Id => new ContentTypeId(Data.Id);
         public string StringId => Data.Id;
@@ -160,6 +152,11 @@ namespace Microsoft.SharePoint.Client
             new XElement("ContentType", new XAttribute("ID", Data.Id ?? ""), new XAttribute("Name", Data.Name ?? ""), new XAttribute("Group", Data.Group ?? ""),
                          new XElement("FieldRefs", Data.FieldLinks.Select(n => new XElement("FieldRef", new XAttribute("Name", n))))).ToString(SaveOptions.DisableFormatting);
 
+        public FieldLinkCollection FieldLinks => new FieldLinkCollection(Context, () => Data.FieldLinks);
+
+        /// <summary>Field link changes are written as they run; nothing is left to push to child types.</summary>
+        public void Update(bool updateChildren) { }
+
         /// <summary>The content type it derives from (a list's content types derive from the site's).</summary>
         public ContentType Parent => new ContentType(Context, () =>
         {
@@ -172,19 +169,68 @@ namespace Microsoft.SharePoint.Client
         }, "Parent content type");
     }
 
-    public class ContentTypeCollection : ClientObject<List<ContentTypeData>>, IEnumerable<ContentType>
+    public class ContentTypeCollection : ClientObjectCollection<ContentTypeData, ContentType>
     {
         internal ContentTypeCollection(ClientContext context, Func<List<ContentTypeData>> find) : base(context, find) { }
 
-        protected override string Describe => "Content type collection";
+        internal override ContentType Member(Func<ContentTypeData> find, string describe) => new ContentType(Context, find, describe);
 
         public ContentType GetById(string contentTypeId) =>
-            new ContentType(Context, () => Data.FirstOrDefault(c => string.Equals(c.Id, contentTypeId, StringComparison.OrdinalIgnoreCase)), "Content type " + contentTypeId);
+            Where(c => string.Equals(c.Id, contentTypeId, StringComparison.OrdinalIgnoreCase), "Content type " + contentTypeId);
 
-        public int Count => Data.Count;
+        /// <summary>Creates a content type; without an id it derives one from its parent's (default Item, 0x01).</summary>
+        public ContentType Add(ContentTypeCreationInformation info)
+        {
+            ContentTypeData created = null;
+            Context.Queue(() =>
+            {
+                if (Data.Any(c => string.Equals(c.Name, info.Name, StringComparison.OrdinalIgnoreCase)))
+                    throw new ServerException("A duplicate content type name \"" + info.Name + "\" was found.");
+                var parent = info.ParentContentType?.Data;
+                created = new ContentTypeData
+                {
+                    Id = info.Id ?? (parent?.Id ?? "0x01") + "00" + Guid.NewGuid().ToString("N").ToUpperInvariant(),
+                    Name = info.Name,
+                    Description = info.Description,
+                    Group = info.Group,
+                    ParentId = parent?.Id,
+                    FieldLinks = new List<string>(parent?.FieldLinks ?? new List<string>()),
+                };
+                Data.Add(created);
+            });
+            return Member(() => created, "Content type " + info.Name);
+        }
+    }
 
-        public IEnumerator<ContentType> GetEnumerator() => Data.Select(c => new ContentType(Context, () => c, "Content type " + c.Name)).ToList().GetEnumerator();
+    public class ContentTypeCreationInformation
+    {
+        public string Id { get; set; }
+        public string Name { get; set; }
+        public string Description { get; set; }
+        public string Group { get; set; }
+        public ContentType ParentContentType { get; set; }
+    }
 
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    public class FieldLink
+    {
+        internal FieldLink(string name) { Name = name; }
+
+        public string Name { get; }
+    }
+
+    public class FieldLinkCreationInformation
+    {
+        public Field Field { get; set; }
+    }
+
+    /// <summary>The columns a content type uses, by internal name.</summary>
+    public class FieldLinkCollection : ClientObjectCollection<string, FieldLink>
+    {
+        internal FieldLinkCollection(ClientContext context, Func<List<string>> find) : base(context, find) { }
+
+        internal override FieldLink Member(Func<string> find, string describe) => new FieldLink(find());
+
+        public void Add(FieldLinkCreationInformation info) =>
+            Context.Queue(() => { string name = info.Field.InternalName; if (!Data.Contains(name)) Data.Add(name); });
     }
 }

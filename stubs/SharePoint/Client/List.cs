@@ -1,11 +1,11 @@
 // Stands in for the SharePoint client library's lists, list items, queries and attachments (CSOM), bound to the lists of the site model.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Xml.Linq;
+using Newtonsoft.Json.Linq;
 using SharePointStandIn;
 
 namespace Microsoft.SharePoint.Client
@@ -16,13 +16,10 @@ namespace Microsoft.SharePoint.Client
         bool? forceCheckout, enableVersioning, enableMinorVersions, enableModeration, enableAttachments, enableFolderCreation, contentTypesEnabled;
         string title, description;
 
-        internal List(ClientContext context, Func<WebData> web, Func<ListData> find, string describe) : base(context, find)
+        internal List(ClientContext context, Func<WebData> web, Func<ListData> find, string describe) : base(context, find, describe)
         {
             this.web = web;
-            Describe = describe;
         }
-
-        protected override string Describe { get; }
 
         internal WebData WebData => web();
 
@@ -100,7 +97,7 @@ namespace Microsoft.SharePoint.Client
         Issue = 5,
     }
 
-    public class ListCollection : ClientObject<List<ListData>>, IEnumerable<List>
+    public class ListCollection : ClientObjectCollection<ListData, List>
     {
         readonly Web web;
 
@@ -109,14 +106,11 @@ namespace Microsoft.SharePoint.Client
             this.web = web;
         }
 
-        protected override string Describe => "List collection";
+        internal override List Member(Func<ListData> find, string describe) => new List(Context, () => web.Data, find, describe);
 
-        public List GetByTitle(string title) =>
-            new List(Context, () => web.Data, () => web.Data.FindList(title),
-                     "List '" + title + "' at site with URL '" + Context.Url + "'");
+        public List GetByTitle(string title) => Member(() => web.Data.FindList(title), "List '" + title + "' at site with URL '" + Context.Url + "'");
 
-        public List GetById(Guid id) =>
-            new List(Context, () => web.Data, () => web.Data.FindList(id), "List '" + id + "' at site with URL '" + Context.Url + "'");
+        public List GetById(Guid id) => Member(() => web.Data.FindList(id), "List '" + id + "' at site with URL '" + Context.Url + "'");
 
         /// <summary>Creates a list from a template: 101 and the other library templates make a document library, the rest a list.</summary>
         public List Add(ListCreationInformation parameters)
@@ -177,13 +171,6 @@ namespace Microsoft.SharePoint.Client
             });
             return list;
         }
-
-        public int Count => Data.Count;
-
-        public IEnumerator<List> GetEnumerator() =>
-            Data.Select(l => new List(Context, () => web.Data, () => l, "List '" + l.Title + "'")).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     public class ListCreationInformation
@@ -220,21 +207,17 @@ namespace Microsoft.SharePoint.Client
         readonly Dictionary<string, object> pending = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
         ItemData created;
 
-        internal ListItem(ClientContext context, Func<ListData> list, Func<ItemData> find, string describe) : base(context, find)
+        internal ListItem(ClientContext context, Func<ListData> list, Func<ItemData> find, string describe) : base(context, find, describe)
         {
             this.list = list;
-            Describe = describe;
         }
 
-        internal ListItem(List parent, ListItemCreationInformation creation) : base(parent.Context, null)
+        internal ListItem(List parent, ListItemCreationInformation creation) : base(parent.Context, null, "Item")
         {
             list = () => parent.Data;
             this.creation = creation;
-            Describe = "Item";
             SetFinder(() => created);
         }
-
-        protected override string Describe { get; }
 
         internal ListData ListData => list();
 
@@ -262,7 +245,7 @@ namespace Microsoft.SharePoint.Client
             }
         }
 
-        public File File => new File(Context, () => new Located { List = list(), Item = Data.IsFolder ? null : Data }, "File");
+        public File File => new File(Context, () => Data.IsFile ? new Located { List = list(), Item = Data } : null, "File of " + Describe);
 
         public Folder Folder => new Folder(Context, () => Data.IsFolder ? new Located { List = list(), Item = Data } : null, "Folder");
 
@@ -327,7 +310,8 @@ namespace Microsoft.SharePoint.Client
             Context.Queue(() => SiteWrites.DeleteItem(list(), Data));
         }
 
-        internal override SecurableData Parent => list();
+        /// <summary>The folder that holds the item, else its list.</summary>
+        internal override SecurableData Parent => (SecurableData)list().FindItemByUrl(Data.FolderUrl) ?? list();
 
         internal override IEnumerable<SecurableData> Children =>
             Data.IsFolder ? list().Items.Where(i => i != Data && UrlUtil.IsUnder(i.ServerRelativeUrl, Data.ServerRelativeUrl)) : Enumerable.Empty<SecurableData>();
@@ -356,9 +340,13 @@ namespace Microsoft.SharePoint.Client
                 case "file_x0020_size": return item.IsFile ? (object)item.Size : null;
                 case "checkoutuser": return item.CheckedOutById == 0 ? null : (object)item.CheckedOutById;
                 case "attachments": return item.Attachments.Count > 0;
-                default: return item.Values.TryGetValue(name, out var v) ? v : null;
+                default: return item.Values.TryGetValue(name, out var v) ? Read(v) : null;
             }
         }
+
+        /// <summary>A value as the client library hands it out (a URL value read back from site.json becomes a FieldUrlValue again).</summary>
+        static object Read(object v) =>
+            v is JObject o && o["Url"] != null ? new FieldUrlValue { Url = (string)o["Url"], Description = (string)o["Description"] } : v;
 
         public static Dictionary<string, object> All(ItemData item)
         {
@@ -426,7 +414,7 @@ namespace Microsoft.SharePoint.Client
     }
 
     /// <summary>Items of a list that a query selects, read when the batch that loads them runs.</summary>
-    public class ListItemCollection : ClientObject<List<ItemData>>, IEnumerable<ListItem>
+    public class ListItemCollection : ClientObjectCollection<ItemData, ListItem>
     {
         readonly List list;
 
@@ -435,17 +423,9 @@ namespace Microsoft.SharePoint.Client
             this.list = list;
         }
 
-        protected override string Describe => "List item collection";
+        internal override ListItem Member(Func<ItemData> find, string describe) => new ListItem(Context, () => list.Data, find, describe);
 
-        public int Count => Data.Count;
-
-        public ListItem this[int index] => Wrap(Data[index]);
-
-        ListItem Wrap(ItemData item) => new ListItem(Context, () => list.Data, () => item, "Item " + item.Id);
-
-        public IEnumerator<ListItem> GetEnumerator() => Data.Select(Wrap).ToList().GetEnumerator();
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+        public ListItem this[int index] => Member(() => Data[index], "Item");
     }
 
     /// <summary>A CAML query: the folder to look in, the scope (Recursive, RecursiveAll, FilesOnly), a Where of Eq, Neq, Contains, BeginsWith, IsNull, IsNotNull, And, Or, and RowLimit.</summary>
@@ -522,7 +502,7 @@ namespace Microsoft.SharePoint.Client
         public string ServerRelativeUrl { get; internal set; }
     }
 
-    public class AttachmentCollection : ClientObject<List<AttachmentData>>, IEnumerable<Attachment>
+    public class AttachmentCollection : ClientObjectCollection<AttachmentData, Attachment>
     {
         readonly ListItem item;
 
@@ -531,7 +511,11 @@ namespace Microsoft.SharePoint.Client
             this.item = item;
         }
 
-        protected override string Describe => "Attachment collection";
+        internal override Attachment Member(Func<AttachmentData> find, string describe)
+        {
+            var a = find();
+            return new Attachment { FileName = a.FileName, ServerRelativeUrl = UrlUtil.Combine(item.ListData.RootFolderUrl, "Attachments/" + item.Data.Id + "/" + a.FileName) };
+        }
 
         /// <summary>Adds a file to the item's attachments; the list must allow attachments.</summary>
         public Attachment Add(AttachmentCreationInformation attachmentCreationInfo)
@@ -560,20 +544,6 @@ namespace Microsoft.SharePoint.Client
             });
             return result;
         }
-
-        public int Count => Data.Count;
-
-        public IEnumerator<Attachment> GetEnumerator()
-        {
-            var list = item.ListData;
-            return Data.Select(a => new Attachment
-            {
-                FileName = a.FileName,
-                ServerRelativeUrl = UrlUtil.Combine(list.RootFolderUrl, "Attachments/" + item.Data.Id + "/" + a.FileName),
-            }).ToList().GetEnumerator();
-        }
-
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
     public class AttachmentCreationInformation

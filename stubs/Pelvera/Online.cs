@@ -113,10 +113,9 @@ namespace Pelvera.SharePoint.Core.OneDrive
             AdminUrl = admin?.Url ?? account.RootSiteUrl;
             var user = admin == null ? null : SPClaimsContext.Create(admin.Url, account.UserName);
             IsAdmin = user == null || user.IsSiteAdmin;
-            string personalName = account.UserName.Contains("@") ? account.UserName.Replace('@', '_').Replace('.', '_') : account.UserName;
-            PersonalUrl = sites.FirstOrDefault(s => s.Site.ServerRelativeUrl.StartsWith("/personal/", StringComparison.OrdinalIgnoreCase)
-                                                    && s.Site.ServerRelativeUrl.EndsWith("/" + personalName, StringComparison.OrdinalIgnoreCase))?.Url
-                          ?? account.RootSiteUrl + "/personal/" + personalName;
+            string personalPath = SPClaimsContext.PersonalSitePath(account.UserName);
+            PersonalUrl = sites.FirstOrDefault(s => string.Equals(s.Site.ServerRelativeUrl, personalPath, StringComparison.OrdinalIgnoreCase))?.Url
+                          ?? account.RootSiteUrl + personalPath;
         }
 
         internal TenantAccount Account { get; }

@@ -8,6 +8,7 @@ using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
 using System.Threading.Tasks;
+using System.Windows;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Pelvera.SharePoint.Core.OneDrive;
@@ -31,8 +32,9 @@ namespace Pelvera.SharePoint.Core
             this.cacheFilePath = cacheFilePath;
         }
 
-        /// <summary>The window that owns the sign-in dialogs (kept untyped, so code that never shows a dialog needs no WPF).</summary>
-        public static object ParentWindowXaml { get; set; }
+        /// <summary>The window that owns the sign-in dialogs (kept as an object, so the class loads where WPF does not run).</summary>
+        public static Window ParentWindowXaml { get => (Window)parentWindow; set => parentWindow = value; }
+        static object parentWindow;
 
         public string ClientId { get; }
 

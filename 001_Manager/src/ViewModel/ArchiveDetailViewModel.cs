@@ -205,7 +205,7 @@ namespace Manager.ViewModel
                 // Only the profile name and authentication mode are copied. The target has no
                 // profile when no source matches.
                 if (source != null)
-                    target.Profile = new Core.Restore.Models.Profile
+                    target.Profile = new Core.Archive.Models.Profile
                     {
                         Name = source.Profile.Name,
                         AuthenticationMode = source.Profile.AuthenticationMode

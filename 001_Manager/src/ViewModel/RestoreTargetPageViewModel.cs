@@ -145,7 +145,7 @@ namespace Manager.ViewModel
                 }
 
                 // The current profile name and authentication mode are copied into the target.
-                restoreItem.Target.Profile = new Core.Restore.Models.Profile() { Name = this.SPCredentialViewModel.ProfileText, AuthenticationMode = SPCredentialViewModel.AuthenticationMode };
+                restoreItem.Target.Profile = new Core.Archive.Models.Profile() { Name = this.SPCredentialViewModel.ProfileText, AuthenticationMode = SPCredentialViewModel.AuthenticationMode };
 
                 return restoreItem;
             }

@@ -80,7 +80,7 @@ namespace Manager.Pages
             await RestoreSettings();
             // The job runner is looked up next to the running executable, so this only works when
             // both binaries sit in the same folder.
-            String archivUIPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Process.GetCurrentProcess().MainModule.FileName), "DockitArchiverJob.exe");
+            String archivUIPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Process.GetCurrentProcess().MainModule.FileName), "Core.exe");
             Process proc = new Process();
             proc.StartInfo.FileName = archivUIPath;
             // The config path is quoted so that a path containing spaces reaches the runner as one

@@ -729,7 +729,7 @@ namespace Manager.ViewModel
                     // working directory.
                     string taskRunnerPath = System.IO.Path.Combine(
                         System.IO.Path.GetDirectoryName(Process.GetCurrentProcess().MainModule.FileName),
-                        "DockitArchiverJob.exe");
+                        "Core.exe");
 
                     // The job name is passed quoted so that a name with spaces arrives as one
                     // argument.

@@ -249,7 +249,7 @@ namespace Core
 				try
 				{
 
-					var currentProcesses = System.Diagnostics.Process.GetProcessesByName("DockitArchiverJob");
+					var currentProcesses = System.Diagnostics.Process.GetProcessesByName("Core");
 					result = currentProcesses != null && currentProcesses.Length != 0;
 				}
 				catch (InvalidOperationException exBenign)

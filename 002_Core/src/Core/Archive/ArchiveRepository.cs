@@ -229,7 +229,7 @@ namespace Core.Archive
         public static void CommenceJob(string argument)
         {
             // The job executable is expected to sit beside the running executable.
-            string MainPath = Path.Combine(Path.GetDirectoryName(System.Diagnostics.Process.GetCurrentProcess().MainModule.FileName), "DockitArchiverJob.exe");
+            string MainPath = Path.Combine(Path.GetDirectoryName(System.Diagnostics.Process.GetCurrentProcess().MainModule.FileName), "Core.exe");
             System.Diagnostics.ProcessStartInfo startInfo = new System.Diagnostics.ProcessStartInfo()
             {
                 FileName = MainPath,

@@ -10,6 +10,7 @@ using ContentTypeRestore;
 using Core;
 using Core.Restore;
 using Core.Restore.Models;
+using Profile = Core.Archive.Models.Profile;
 using Pelvera.SharePoint.Core;
 using SharePointStandIn;
 using Xunit;

@@ -6,13 +6,10 @@ using System.Windows.Navigation;
 using Core;
 using Manager.View;
 using System.Data.SQLite;
-using Manager.Core;
 using System.Web;
 using System.Web.Configuration;
-using Manager.Jobs;
 using System.Windows.Interactivity;
 using Pelvera.Windows;
-using Manager.Controls;
 using Manager.ViewModel;
 
 namespace Manager.Pages
@@ -52,7 +49,7 @@ namespace Manager.Pages
         {
             // nd is the main window's navigation frame; back navigation happens only when its
             // journal has an entry.
-            Frame mainFrame = (Application.Current.MainWindow as MainWindow).nd;
+            Frame mainFrame = (Application.Current.MainWindow as MainWindow).mainFrame;
             if (mainFrame.NavigationService.CanGoBack)
             {
                 mainFrame.NavigationService.GoBack();

@@ -35,7 +35,7 @@ namespace Manager.Pages
             if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
             {
                 var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
-                if (viewModel.ArchiveJobType == ArchiveJobType.SPOnpremise)
+                if (viewModel.ArchiveJobType == ArchiveJobType.SPOnPremises)
                 {
                     var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                     ShowInsideFlyout(p);
@@ -67,7 +67,7 @@ namespace Manager.Pages
                     var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
                     // Both OneDrive job types count as a match here. ProceedOnedriveInfo always
                     // creates its selection page as RepositoryMicrosoftDrive.
-                    if (viewModel.ArchiveJobType == ArchiveJobType.RepositoryOneDrive || viewModel.ArchiveJobType == ArchiveJobType.RepositoryMicrosoftDrive)
+                    if (viewModel.ArchiveJobType == ArchiveJobType.OneDrive)
                     {
                         var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                         ShowInsideFlyout(p);
@@ -104,7 +104,7 @@ namespace Manager.Pages
 
                 var p = new UrlSelectionPage
                 {
-                    DataContext = new UrlSelectionPageViewModel((ArchiveSelectionPageViewModel)DataContext, ArchiveJobType.RepositoryMicrosoftDrive)
+                    DataContext = new UrlSelectionPageViewModel((ArchiveSelectionPageViewModel)DataContext, ArchiveJobType.OneDrive)
                 };
                 ShowInsideFlyout(p);
             }
@@ -119,7 +119,7 @@ namespace Manager.Pages
             if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
             {
                 var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
-                if (viewModel.ArchiveJobType == ArchiveJobType.SPOnline)
+                if (viewModel.ArchiveJobType == ArchiveJobType.Office365)
                 {
                     var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                     ShowInsideFlyout(p);
@@ -142,7 +142,7 @@ namespace Manager.Pages
                 if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
                 {
                     var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
-                    if(viewModel.ArchiveJobType == ArchiveJobType.RepositoryTeams)
+                    if(viewModel.ArchiveJobType == ArchiveJobType.Teams)
                     {
                         var p = ContentPageHelper.GetPage<SharePointExplorerPage>();
                         ShowInsideFlyout(p);
@@ -182,9 +182,9 @@ namespace Manager.Pages
                     vm.NewArchiveRepoVisibility = Visibility.Collapsed;
                     
                     var p = new SharePointExplorerPage();
-                    var viewModel = new SharePointExplorerPageViewModel(archiveSelectionPageViewModel, archiveSelectionPageViewModel.CacheFilePath, ArchiveJobType.RepositoryTeams);
+                    var viewModel = new SharePointExplorerPageViewModel(archiveSelectionPageViewModel, archiveSelectionPageViewModel.CacheFilePath, ArchiveJobType.Teams);
                     viewModel.MasterListViewModel.ArchiveMenuButtonVisibility = Visibility.Visible;
-                    viewModel.MasterListViewModel.IsArchiveJobType = ArchiveJobType.RepositoryTeams;
+                    viewModel.MasterListViewModel.IsArchiveJobType = ArchiveJobType.Teams;
                     // Stores the explorer view model on the repository's items view model,
                     // alongside the page's own DataContext.
                     vm.ExplorerViewModel = viewModel;
@@ -209,7 +209,7 @@ namespace Manager.Pages
                 
                 var p = new UrlSelectionPage
                 {
-                    DataContext = new UrlSelectionPageViewModel((ArchiveSelectionPageViewModel)DataContext, ArchiveJobType.SPOnline)
+                    DataContext = new UrlSelectionPageViewModel((ArchiveSelectionPageViewModel)DataContext, ArchiveJobType.Office365)
                 };
                 ShowInsideFlyout(p);
             }

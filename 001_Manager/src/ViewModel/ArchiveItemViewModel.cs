@@ -45,7 +45,7 @@ namespace Manager.ViewModel
 
             if (model.TypeOfArchive == ArchiveJobType.ListItems
                 || model.TypeOfArchive == ArchiveJobType.Lists
-                || model.TypeOfArchive == ArchiveJobType.Team)
+                || model.TypeOfArchive == ArchiveJobType.Teams)
             {
                 StatsTextVisibility = false;
             }
@@ -56,16 +56,16 @@ namespace Manager.ViewModel
             if (model.Type == "Team")
             {
                 _teamId = model.Team.ID;
-                _type = ArchiveSourceType.TeamGroup;
+                _type = ArchiveSourceType.Team;
             }
             else if (model.Type == "Channel")
             {
                 _teamId = model.Team.ID;
-                _type = ArchiveSourceType.TeamChannel;
+                _type = ArchiveSourceType.Channel;
             }
             else
             {
-                _type = (model.Type == "List") ? ArchiveSourceType.List : ArchiveSourceType.SharePointSite;
+                _type = (model.Type == "List") ? ArchiveSourceType.List : ArchiveSourceType.Web;
             }
 
             _siteId = model.SiteId;
@@ -85,7 +85,7 @@ namespace Manager.ViewModel
 
             // Only site sources show web and list counts; every other type shows just the item
             // count, for example "42 Items".
-            if (_type == ArchiveSourceType.SharePointSite)
+            if (_type == ArchiveSourceType.Web)
             {
                 _statsText = $"{model.Stats.TotalWebs} Webs, {model.Stats.TotalLists} Lists, {model.Stats.TotalItems} Items";
             }
@@ -324,7 +324,7 @@ namespace Manager.ViewModel
                         // a container for the context.
                         if (_archiveSource.Profile.AuthenticationMode == SPAuthenticationMode.FormsBased)
                         {
-                            credentials = Encryption.ReadSavedProfileCredential(_archiveSource.Profile.Name);
+                            credentials = Core.Utilities.CredentialProvider.GetCredentials(_archiveSource.Profile.Name);
                             var cookie = SPClaimsContext.GetCookie(_archiveSource.Url, _archiveSource.Profile.AuthenticationMode, credentials);
                             CookieContainer cookieSaved = new CookieContainer();
                             cookieSaved.Add(cookie);
@@ -335,7 +335,7 @@ namespace Manager.ViewModel
                         {
                             // The saved credential is cast to NetworkCredential here, so it must
                             // be one or the cast throws into the catch below.
-                            credentials = Encryption.ReadSavedProfileCredential(_archiveSource.Profile.Name);
+                            credentials = Core.Utilities.CredentialProvider.GetCredentials(_archiveSource.Profile.Name);
                             var nCredentials = (NetworkCredential)credentials;
                             var cookieContainer = new MsOnlineClaimsHelper(_archiveSource.Url, nCredentials.UserName, nCredentials.Password).CookieContainer;
 
@@ -343,7 +343,7 @@ namespace Manager.ViewModel
                         }
                         else
                         {
-                            credentials = Encryption.ReadSavedProfileCredential(_archiveSource.Profile.Name);
+                            credentials = Core.Utilities.CredentialProvider.GetCredentials(_archiveSource.Profile.Name);
 
                             claimsContext = await SPClaimsContext.CreateContextAsync(_archiveSource.Url, _archiveSource.Profile.AuthenticationMode, credentials);
                         }
@@ -381,7 +381,7 @@ namespace Manager.ViewModel
                     return;
                 }
 
-                if (_type == ArchiveSourceType.SharePointSite)
+                if (_type == ArchiveSourceType.Web)
                 {
                     // Site totals arrive through this callback rather than as a return value, so
                     // StatsText is updated when the count completes.

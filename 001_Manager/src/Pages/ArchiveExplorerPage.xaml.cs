@@ -76,7 +76,7 @@ namespace Manager.Pages
         /// </summary>
         public void PrepareListView(ListViewColumnGroupType groupType)
         {
-            this.archiveexplReportList.SelectGroupType(groupType);
+            this.archiveexplReportList.SetColumnsViewAs(groupType);
         }
         public IArchiveExplorerPageViewService PageViewService { get { return this; } }
 

@@ -45,7 +45,7 @@ namespace Manager.View
                     page.DataContext = restoreHomePage;
                 }
 
-                var source = await viewModel.GetSource();
+                var source = await viewModel.LoadSourceDetails();
                 // Duplicates are matched by source URL, ignoring case, and the target is fetched
                 // only once this check passes.
                 if ((from restoreItem in restoreHomePage.ItemsToRestoreViewModel.RestoreItems
@@ -57,7 +57,7 @@ namespace Manager.View
                     return;
                 }
 
-                var target = await viewModel.GetTarget();
+                var target = await viewModel.LoadTargetDetails();
 
                 RestoreItem restoreItem1 = new RestoreItem(source, target);
 

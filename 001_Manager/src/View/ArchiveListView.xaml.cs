@@ -35,7 +35,7 @@ namespace Manager.View
                 var selectedItem = currentView.SelectedItem;
                 var detailViewModel = currentView.ExplorerViewModel.DetailViewModel;
                 var restoreSettings = Core.Product.RestoreSettings ?? new Core.Restore.Models.RestoreSettings();
-                var restorePage = ButtonHost.FindChild<RestoreHomePage>();
+                var restorePage = ContentPageHelper.GetOrCreatePage<RestoreHomePage>();
                 var restoreViewModel = restorePage.DataContext as RestoreHomePageViewModel;
                 // A restore page whose view model has no ItemsToRestoreViewModel gets a fresh view
                 // model built from the current restore settings, or from defaults when none are
@@ -48,7 +48,7 @@ namespace Manager.View
 
                 // The source is built before the target so a duplicate can be rejected without
                 // generating a target at all.
-                var source = await detailViewModel.GenerateRestoreSource();
+                var source = await detailViewModel.LoadSourceDetails();
 
                 // Duplicates are matched on the archive source URL, ignoring case, so the same
                 // item cannot be queued twice.
@@ -58,7 +58,7 @@ namespace Manager.View
                     return;
                 }
 
-                var target = await detailViewModel.GenerateRestoreTarget();
+                var target = await detailViewModel.LoadTargetDetails();
 
                 var restoreItem = new Core.Restore.Models.RestoreItem(source, target);
 
@@ -281,7 +281,7 @@ namespace Manager.View
                     else if (selectedItem == "Open Source Location")
                     {
                         currentView.SelectedItem.FilterSelectedIndex = -1;
-                        var cacheItem = await currentView.ExplorerViewModel.DetailViewModel.GetCurrentDesingedCacheItem();
+                        var cacheItem = await currentView.ExplorerViewModel.DetailViewModel.GetTypeAndUrl();
                         if (!currentView.ExplorerViewModel.DetailViewModel.CurrentItem.ItemCache.IsDirectory)
                         {
                             var props = await currentView.ExplorerViewModel.DetailViewModel.CurrentItem.ItemCache.Properties;

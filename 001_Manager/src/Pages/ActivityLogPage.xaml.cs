@@ -36,7 +36,7 @@ namespace Manager.Pages
                 // Every step is awaited in turn, so counts and lists load only after
                 // CommenceActivityIndexAsync completes.
                 await viewModel.CommenceActivityIndexAsync();
-                viewModel.RefreshDataGrid(false, false, true, true);
+                viewModel.ChangeUIButtonsEnabled(false, false, true, true);
 
                 if (viewModel.IsArchiveJob)
                 {
@@ -53,8 +53,8 @@ namespace Manager.Pages
 
                     // Task.Run keeps the loading off the UI thread. Awaiting it makes the counts
                     // finish before the list loads.
-                    await Task.Run(() => viewModel.LoadActivityCountsAsync(doneQuery, failedQuery, archiveActivityIndexFilePath));
-                    await Task.Run(() => viewModel.LoadArchiveActivitiesAsync(archiveDoneQuery));
+                    await Task.Run(() => viewModel.GetRecordCount(doneQuery, failedQuery, archiveActivityIndexFilePath));
+                    await Task.Run(() => viewModel.LoadArchiveActivityLogAsync(archiveDoneQuery));
                 }
                 else
                 {
@@ -68,8 +68,8 @@ namespace Manager.Pages
                     string failedQuery = "SELECT Count(*) as Count FROM restore_activity where Remarks match 'Failed'";
                     string restoreDoneQuery = "SELECT rowid, Source, Target, Version, Size, Modified, Remarks, Status FROM restore_activity WHERE Remarks match 'Done' Limit 50000";
 
-                    await Task.Run(() => viewModel.LoadActivityCountsAsync(doneQuery, failedQuery, restoreActivityIndexFilePath));
-                    await Task.Run(() => viewModel.LoadRestoreActivitiesAsync(restoreDoneQuery));
+                    await Task.Run(() => viewModel.GetRecordCount(doneQuery, failedQuery, restoreActivityIndexFilePath));
+                    await Task.Run(() => viewModel.LoadRestoreActivityLogAsync(restoreDoneQuery));
                 }
             }
             catch (Exception ex)

@@ -40,8 +40,8 @@ namespace Manager.Pages
             // Call base ooad
             base.OnPageLoaded();
 
-            // Connect asynchronously to SharePoint
-            await this.MainViewModel.ConnectToSharePoint();
+            // Load the breadcrumb and list for the archives, repository or snapshot shown
+            await this.MainViewModel.OnFlyoutCollapsed();
         }
 
        

@@ -106,7 +106,7 @@ namespace Manager.Pages
                source.WebConfigFolderPath = @"C:\Users\Public\Documents\Archiver\Repos\D\20181015-122158";
 
                RestoreTarget target = new RestoreTarget();
-               target.Type = RestoreTargetType.Library;
+               target.Type = RestoreTargetType.List;
                target.Url = "https://sharepoint.example/Dockit/Dockit1/";
                target.Title = "Lib2";
                target.ID = "A6966BA9-4E51-414E-B442-4885046E0F5F";

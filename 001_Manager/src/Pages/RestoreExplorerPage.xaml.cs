@@ -40,7 +40,7 @@ namespace Manager.Pages
 
                 // Archive items load only after both SharePoint panes, and any exception stops the
                 // remaining steps.
-                await restoreExplorerPageViewModel.ArchiveExplorerViewModel.LoadItemsAsync();
+                await restoreExplorerPageViewModel.ArchiveExplorerViewModel.OnFlyoutCollapsed();
 
                 // Reassigns the same view model instance the page already had.
                 DataContext = restoreExplorerPageViewModel;

@@ -86,8 +86,8 @@ namespace Manager.Pages
                 }
                 viewModel.SPCredentialViewModel.ItemsToRestoreViewModel.RemoveItem(currentTargetItem, itemViewModel);
 
-                //Restore mixed style files and folder into a folder.
-                currentTargetItem = viewModel.SetFilesFromMixedStyleFilesAndFolders(currentTargetItem);
+                // The target is filled from the selected location; null means it failed.
+                currentTargetItem = viewModel.LoadTargetDetails(currentTargetItem);
                 // A target whose chosen location is a folder is marked as a folder restore.
                 if (currentTargetItem != null && viewModel.SharepointMasterListViewModel.SelectedItem.AssociatedFolder != null && viewModel.SharepointMasterListViewModel.SelectedItem.AssociatedFolder.Item.IsFolder)
                 {

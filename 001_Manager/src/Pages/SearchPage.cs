@@ -43,9 +43,9 @@ namespace Manager.Pages
         protected async override void OnPageRendered()
         {
             SearchPageViewModel viewModel = DataContext as SearchPageViewModel;
-            // Search starts automatically only when the page shows its loading state and a
+            // Search starts automatically only once the page has loaded and a
             // repository scope name is already set.
-            if (this.ShowPageLoading && !string.IsNullOrWhiteSpace(viewModel.RepoScopeName))
+            if (this.isPageLoaded && !string.IsNullOrWhiteSpace(viewModel.RepoScopeName))
             {
                 await viewModel.CommenceSearchIndexAsync();
                 viewModel.SelectRepoScope();

@@ -110,14 +110,14 @@ namespace Manager.View
                 if (viewModel.ExplorerViewModel != null)
                 {
                     // A selected single file turns off the list option in the export dialog.
-                    if (viewModel.ExplorerViewModel.MasterListViewModel.SelectedItem.ItemType == Core.Archive.Models.ArchiveTypes.File)
+                    if (viewModel.ExplorerViewModel.MasterListViewModel.SelectedItem.ItemType == ArchiveListViewItemType.File)
                     {
                         exportWindowViewModel.IsListEnable = false;
                     }
                 }
                 else
                 {
-                    if (viewModel.SearchViewModel.MasterListViewModel.SelectedItem.ItemType == Core.Archive.Models.ArchiveTypes.File)
+                    if (viewModel.SearchViewModel.MasterListViewModel.SelectedItem.ItemType == ArchiveListViewItemType.File)
                     {
                         exportWindowViewModel.IsListEnable = false;
                     }

@@ -907,7 +907,7 @@ namespace Manager.ViewModel
 
                     // A missing index file skips loading, but pagination properties are still
                     // recomputed from whatever rows remain.
-                    if (FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.CurrentFolderOnly).IsFile(archiveActivityDatabaseFilePath))
+                    if (FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal).IsFile(archiveActivityDatabaseFilePath))
                     {
                         var connectionString = String.Format("Data Source={0}", archiveActivityDatabaseFilePath);
 
@@ -920,15 +920,15 @@ namespace Manager.ViewModel
                                 {
                                     if (this.SelectedTabIndex == 0)
                                     {
-                                        this.ActivityViewerViewModel.DisableButtonWhileNavigation(true, false, false);
-                                        // LoadActivityLogItems returns the next LowerLimit, which
+                                        this.ActivityViewerViewModel.ToggleTabItemFlags(true, false, false);
+                                        // ReadLogItemsFromReaderAsync returns the next LowerLimit, which
                                         // is kept for the following load.
-                                        this.LowerLimit = await Task.Run(() => this.ActivityViewerViewModel.LoadActivityLogItems(reader, this.ActivityViewerViewModel.ActivityDoneLogItems, this.LowerLimit, this.SearchText));
+                                        this.LowerLimit = await Task.Run(() => this.ActivityViewerViewModel.ReadLogItemsFromReaderAsync(reader, this.ActivityViewerViewModel.ActivityDoneLogItems, this.LowerLimit, this.SearchText));
                                     }
                                     else
                                     {
-                                        this.ActivityViewerViewModel.DisableButtonWhileNavigation(false, true, false);
-                                        this.LowerLimit = await Task.Run(() => this.ActivityViewerViewModel.LoadActivityLogItems(reader, this.ActivityViewerViewModel.ActivityFailedLogItems, this.LowerLimit, this.SearchText));
+                                        this.ActivityViewerViewModel.ToggleTabItemFlags(false, true, false);
+                                        this.LowerLimit = await Task.Run(() => this.ActivityViewerViewModel.ReadLogItemsFromReaderAsync(reader, this.ActivityViewerViewModel.ActivityFailedLogItems, this.LowerLimit, this.SearchText));
                                     }
                                 }
                             }
@@ -969,7 +969,7 @@ namespace Manager.ViewModel
                     var snapName = this.SnapPath.Substring(this.SnapPath.LastIndexOf(@"\")).TrimStart(new char[] { '\\' });
                     var restoreFolderPath = Path.Combine(Product.RestoreActivityIndexFolder, snapName);
                     var databaseFilePath = Path.Combine(restoreFolderPath, RestoreActivityCrawler.INDEXDB_FILE_NAME);
-                    var traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.CurrentFolderOnly);
+                    var traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
 
                     await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                     {
@@ -989,13 +989,13 @@ namespace Manager.ViewModel
                                 {
                                     if (this.SelectedTabIndex == 0)
                                     {
-                                        this.ActivityViewerViewModel.DisableButtonWhileNavigation(true, false, false);
-                                        this.LowerLimit = await Task.Run(() => this.ActivityViewerViewModel.LoadActivityLogItems(reader, this.ActivityViewerViewModel.ActivityDoneLogItems, this.LowerLimit, this.SearchText));
+                                        this.ActivityViewerViewModel.ToggleTabItemFlags(true, false, false);
+                                        this.LowerLimit = await Task.Run(() => this.ActivityViewerViewModel.ReadLogItemsFromReaderAsync(reader, this.ActivityViewerViewModel.ActivityDoneLogItems, this.LowerLimit, this.SearchText));
                                     }
                                     else
                                     {
-                                        this.ActivityViewerViewModel.DisableButtonWhileNavigation(false, true, false);
-                                        this.LowerLimit = await Task.Run(() => this.ActivityViewerViewModel.LoadActivityLogItems(reader, this.ActivityViewerViewModel.ActivityFailedLogItems, this.LowerLimit, this.SearchText));
+                                        this.ActivityViewerViewModel.ToggleTabItemFlags(false, true, false);
+                                        this.LowerLimit = await Task.Run(() => this.ActivityViewerViewModel.ReadLogItemsFromReaderAsync(reader, this.ActivityViewerViewModel.ActivityFailedLogItems, this.LowerLimit, this.SearchText));
                                     }
                                 }
                             }
@@ -1027,7 +1027,7 @@ namespace Manager.ViewModel
         {
             try
             {
-                if (FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.CurrentFolderOnly).IsFile(dbFilePath))
+                if (FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal).IsFile(dbFilePath))
                 {
                     var connectionString = String.Format("Data Source={0}", dbFilePath);
 
@@ -1087,7 +1087,7 @@ namespace Manager.ViewModel
         {
             try
             {
-                if (FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.CurrentFolderOnly).IsFile(searchIndexFilePath))
+                if (FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal).IsFile(searchIndexFilePath))
                 {
                     var connectionString = String.Format("Data Source={0}", searchIndexFilePath);
 
@@ -1100,8 +1100,8 @@ namespace Manager.ViewModel
                             using (var reader = await cmd.ExecuteReaderAsync())
                             {
                                 // Only the search tab's buttons stay active while results load.
-                                this.ActivityViewerViewModel.DisableButtonWhileNavigation(false, false, true);
-                                this.LowerLimit = await Task.Run(() => this.ActivityViewerViewModel.LoadActivityLogItems(reader, this.ActivityViewerViewModel.ActivitySearchLogItems, this.LowerLimit, this.SearchText));
+                                this.ActivityViewerViewModel.ToggleTabItemFlags(false, false, true);
+                                this.LowerLimit = await Task.Run(() => this.ActivityViewerViewModel.ReadLogItemsFromReaderAsync(reader, this.ActivityViewerViewModel.ActivitySearchLogItems, this.LowerLimit, this.SearchText));
                             }
                         }
                         conn.Close();

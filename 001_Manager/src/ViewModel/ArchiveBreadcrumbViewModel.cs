@@ -141,7 +141,7 @@ namespace Manager.ViewModel
                     {
                         // Empty or whitespace paths, and parameters that are not strings, are
                         // ignored.
-                        MasterListViewModel.BrowseTo(path);
+                        MasterListViewModel.ExecuteItemSelectChange(path);
                     }
                 }));
             }
@@ -314,7 +314,7 @@ namespace Manager.ViewModel
             {
                 // Parameters of any other type are logged and ignored, leaving
                 // ShowBreadcrumbVisuals and UpCommandEnabled as they were.
-                Log.FEN.ArchiveBreadcrumb.ItemOpenCommand.NonDataGridItemOpenCommand.ParameterNotInExpectedFormat();
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ArchiveBreadcrumbViewModel), nameof(ItemOpenCommand), "Parameter is not in the expected format");
                 return;
             }
 

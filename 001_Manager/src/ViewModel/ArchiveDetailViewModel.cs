@@ -179,7 +179,7 @@ namespace Manager.ViewModel
                     target.ID = CurrentItem.ArchiveList.ID.ToString();
                     target.Url = await GetConfigFolderPath(".metadata");
                     target.Url = target.Url.Substring(0, target.Url.LastIndexOf("/"));
-                    target.Type = RestoreTargetType.File;
+                    target.Type = RestoreTargetType.Item;
                 }
 
                 //Get the RestoreSource mapping for the source web from the archive source settings
@@ -258,7 +258,7 @@ namespace Manager.ViewModel
                 else
                 {
                     tempModel.Url = await GetConfigFolderPath(".metadata");
-                    tempModel.Type = RestoreSourceType.Item;
+                    tempModel.Type = RestoreSourceType.ListItem;
                 }
 
                 return tempModel;

@@ -186,18 +186,18 @@ namespace Manager.ViewModel
                 // Written to the field, so no change notification is raised and bindings keep
                 // showing the old title until refreshed.
                 _title = "All Archives";
-                await _breadcrumbViewModel.UpdateBreadcrumbOnArchiveView();
-                await _masterListViewModel.LoadLazily();
+                await _breadcrumbViewModel.AddCommonArchiveRepositoryItem();
+                await _masterListViewModel.LoadRepositoriesAsync();
             }
             else if (Snap == null)
             {
-                await this._breadcrumbViewModel.UpdateBreadcrumbOnArchiveView(Repo);
-                await this._masterListViewModel.LoadLazily(Repo.Name);
+                await this._breadcrumbViewModel.AddArchiveRepository(Repo);
+                await this._masterListViewModel.LoadRepositorySnapshotsAsync(Repo.Name);
             }
             else
             {
-                await this._breadcrumbViewModel.UpdateBreadcrumbOnFolderView(_snapFolderPath, _snapName);
-                await this._masterListViewModel.LoadLazily(_snapFolderPath, null, null, null, null);
+                await this._breadcrumbViewModel.AddItem(_snapFolderPath, _snapName);
+                await this._masterListViewModel.ExecuteItemSelectChange(_snapFolderPath, null, null, null, null);
             }
 
             // Runs after the list has loaded so focus goes to the newly filled list.
@@ -277,7 +277,7 @@ namespace Manager.ViewModel
         {
             return Task.Run(async () =>
             {
-                var fileSystemTraversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.FileSystemFolderTraversalTypeRecursive);
+                var fileSystemTraversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.ArchiveFolderTraversal);
                 var contentDirectory = path;
 
                 if (fileSystemTraversor.IsDirectory(path))
@@ -286,14 +286,14 @@ namespace Manager.ViewModel
                     // _selectedFieldCache may be filled after the returned task completes.
                     async void ArchiveFileFoundHandler(object sender, ArchiveFileFoundEventArgs e)
                     {
-                        // Finding a list means its parent web is the element; finding an item
-                        // means its parent list is the element.
-                        if (e.ElementType == ArchiveElementType.List)
+                        // The element is the parent of what was found: a web for its lists, a
+                        // list for its items.
+                        if (e.ElementType == ArchiveElementType.Web)
                         {
                             contentDirectory = e.ContentDirectory.FullName;
                             _archiveWeb = e.Element as ArchiveWebCache;
                         }
-                        else if (e.ElementType == ArchiveElementType.Item)
+                        else if (e.ElementType == ArchiveElementType.List)
                         {
                             contentDirectory = e.ContentDirectory.FullName;
                             _archiveList = e.Element as ArchiveListCache;
@@ -313,7 +313,7 @@ namespace Manager.ViewModel
 
                     fileSystemTraversor.ArchiveFileFound += ArchiveFileFoundHandler;
 
-                    await fileSystemTraversor.TraverseAsync(cleanupRootDirectory, FileSystemFolderTraversalOption.FileSystemFolderTraversalOptionMaterialize, (fileSystemInfoCache, key, nameLiteral) =>
+                    await fileSystemTraversor.TraverseAsync(cleanupRootDirectory, FileSystemTraversalOption.Recursive, (fileSystemInfoCache, key, nameLiteral) =>
                     {
                         return callBackResultTask;
                     }, "*.*");

@@ -60,14 +60,14 @@ namespace Manager.ViewModel
         public ArchiveListViewModel(ArchiveExplorerPageViewModel explorerViewModel) : this()
         {
             m_explorerViewModel = explorerViewModel;
-            m_fileSystemTraversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.Archive);
-            m_teamsTraversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.Teams);
+            m_fileSystemTraversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.ArchiveFolderTraversal);
+            m_teamsTraversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.TeamsFolderTraversal);
             m_fileSystemTraversor.ArchiveFileFound += (sender, e) =>
             {
                 // Whichever list or web cache the traversal meets last is the one new items are
                 // built with.
-                if (e.ElementType == ArchiveElementType.ArchiveList) m_listCache = e.Element as ArchiveListCache;
-                else if (e.ElementType == ArchiveElementType.ArchiveWeb) m_webCache = e.Element as ArchiveWebCache;
+                if (e.ElementType == ArchiveElementType.List) m_listCache = e.Element as ArchiveListCache;
+                else if (e.ElementType == ArchiveElementType.Web) m_webCache = e.Element as ArchiveWebCache;
             };
             m_fileSystemTraversor.TeamArchiveFileFound += (sender, e) =>
             {
@@ -77,8 +77,8 @@ namespace Manager.ViewModel
             };
             m_teamsTraversor.TeamArchiveFileFound += (sender, e) =>
             {
-                if (e.ElementType == ArchiveElementType.ArchiveTeam) m_teamCache = e.Element as ArchiveTeamCache;
-                else if (e.ElementType == ArchiveElementType.ArchiveChannel) m_channelCache = e.Element as ArchiveChannelCache;
+                if (e.ElementType == ArchiveElementType.Team) m_teamCache = e.Element as ArchiveTeamCache;
+                else if (e.ElementType == ArchiveElementType.Channel) m_channelCache = e.Element as ArchiveChannelCache;
             };
         }
 
@@ -120,11 +120,11 @@ namespace Manager.ViewModel
                     || m_selectedItem.ItemType == ArchiveListViewItemType.ArchiveRepository) IsRestoreMenuButton = false;
                     else IsRestoreMenuButton = true;
 
-                    ExplorerViewModel.ArchiveChange(m_selectedItem.Repo, m_selectedItem.Snap);
+                    ExplorerViewModel.Initialize(m_selectedItem.Repo, m_selectedItem.Snap);
                     var currentItem = new ArchiveDetailViewItemViewModel(ExplorerViewModel.DetailViewModel, m_selectedItem);
                     // CurrentItem is assigned only after initialization finishes, so the detail
                     // view never shows a half-built item.
-                    await currentItem.InitializeAsync(ExplorerViewModel.SelectedFields);
+                    await currentItem.LoadItemProperties(ExplorerViewModel.SelectedFields);
                     ExplorerViewModel.DetailViewModel.CurrentItem = currentItem;
                 });
             }
@@ -218,7 +218,7 @@ namespace Manager.ViewModel
                     {
                         await m_fileSystemTraversor.TraverseAsync(
                             m_currentPath,
-                            FileSystemTraversalOption.DirectoriesAndFiles,
+                            FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders,
                             callback: async (a, e, m) => await LoadArchiveExplorerItemsAsync(a),
                             "*.*");
                     }
@@ -227,7 +227,7 @@ namespace Manager.ViewModel
                     {
                         await m_teamsTraversor.TraverseAsync(
                             m_currentPath,
-                            FileSystemTraversalOption.DirectoriesAndFiles,
+                            FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders,
                             callback: async (a, e, m) => await LoadTeamsContentAsync(a, e, m),
                             "*.*");
                     }
@@ -244,7 +244,7 @@ namespace Manager.ViewModel
             try
             {
                 // With no web cache, entries are silently left out and traversal continues.
-                if (m_webCache == null) return FileSystemTraversalCallbackResult.Success;
+                if (m_webCache == null) return FileSystemTraversalCallbackResult.Continue;
 
                 // SiteId is awaited, and an empty string stands in when it yields null.
                 var archiveWebUrl = await m_webCache?.SiteId ?? string.Empty;
@@ -268,7 +268,7 @@ namespace Manager.ViewModel
                 // returned as a failure.
                 ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ArchiveListViewModel), nameof(LoadTeamsContentAsync), ex.Message);
             }
-            return FileSystemTraversalCallbackResult.Success;
+            return FileSystemTraversalCallbackResult.Continue;
         }
 
         private async Task<FileSystemTraversalCallbackResult> LoadTeamsContentAsync(FileSystemInfoCache sourceInfo, string filter, NameLiteral nameLiteral)
@@ -280,14 +280,14 @@ namespace Manager.ViewModel
                 // Folders are recognised by their displayed type text and are not listed in team
                 // mode.
                 if (string.Equals(item.Extension, "File Folder", StringComparison.InvariantCultureIgnoreCase))
-                    return FileSystemTraversalCallbackResult.Success;
+                    return FileSystemTraversalCallbackResult.Continue;
                 if (!sourceInfo.IsDirectory)
                 {
                     dynamic jsonObject = await GetJsonObjectAsync(sourceInfo);
                     var messageInfo = new MessageInfo(jsonObject, false);
                     // A message already recorded as a reply is skipped, so each reply appears only
                     // under its parent message.
-                    if (m_loadedMessages.Contains(messageInfo.Id)) return FileSystemTraversalCallbackResult.Success;
+                    if (m_loadedMessages.Contains(messageInfo.Id)) return FileSystemTraversalCallbackResult.Continue;
 
                     item.TimeStamp = jsonObject?.lastModifiedDateTime ?? string.Empty;
                     item.From = jsonObject?.from?.user?.displayName;
@@ -339,14 +339,14 @@ namespace Manager.ViewModel
                 ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ArchiveListViewModel), nameof(LoadTeamsContentAsync), ex.Message);
             }
 
-            return FileSystemTraversalCallbackResult.Success;
+            return FileSystemTraversalCallbackResult.Continue;
         }
 
         internal async Task ExecuteAsyncFunction(ArchiveListViewItemModel item)
         {
             try
             {
-                var file = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.Normal).CreateFileCache(item.AbsolutePath);
+                var file = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal).CreateFileCache(item.AbsolutePath);
 
                 dynamic jsonObject = await GetJsonObjectAsync(file);
                 var messageInfo = new MessageInfo(jsonObject, false);
@@ -386,7 +386,7 @@ namespace Manager.ViewModel
                         // The id is recorded before the file check, so a reply whose file is
                         // missing is still kept out of the top-level list.
                         m_loadedMessages.Add(replyMessageId);
-                        var fsTraversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.Normal);
+                        var fsTraversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
                         var messageFilePath = Path.Combine(m_teamsTraversor.ContainingChannel.ElementContentFolderPath, $"{replyMessageId}.json");
                         var replyMessageFile = fsTraversor.CreateFileCache(messageFilePath);
                         // Missing reply files are skipped without logging.
@@ -493,7 +493,7 @@ namespace Manager.ViewModel
             // Switching to the repository list drops the web and list caches and the breadcrumb
             // trail.
             lock (m_padlock) m_archiveItems.Clear();
-            m_explorerViewModel.ResetBreadcrumb();
+            _ = m_explorerViewModel.BreadcrumbViewModel.AddCommonArchiveRepositoryItem();
             m_explorerViewModel.Title = "All Archives";
 
             m_explorerViewModel.PageViewService.PrepareListView(ListViewColumnGroupType.Standard);
@@ -557,8 +557,8 @@ namespace Manager.ViewModel
                 {
                     // The web crumb call is not awaited. Only the list crumb is awaited before the
                     // folder loads.
-                    m_explorerViewModel.InternalCreateBreadcrumbItemForward(item.ArchiveWeb);
-                    await m_explorerViewModel.InternalCreateBreadcrumbItemForward(item.ArchiveList);
+                    m_explorerViewModel.UpdateViewTitleWithArchiveWeb(item.ArchiveWeb);
+                    await m_explorerViewModel.UpdateViewTitleWithArchiveList(item.ArchiveList);
                     await ExecuteItemSelectChange(item.AbsolutePath, item.ArchiveWeb, item.ArchiveList, item.ArchiveTeam, item.ArchiveChannel);
                 }
                 // The breadcrumb is moved to the opened item only after its contents have started
@@ -568,8 +568,8 @@ namespace Manager.ViewModel
             else if (obj is ArchiveBreadcrumbItemViewModel)
             {
                 var item = obj as ArchiveBreadcrumbItemViewModel;
-                m_explorerViewModel.InternalCreateBreadcrumbItemForward(item.ArchiveWeb);
-                await m_explorerViewModel.InternalCreateBreadcrumbItemForward(item.ArchiveList);
+                m_explorerViewModel.UpdateViewTitleWithArchiveWeb(item.ArchiveWeb);
+                await m_explorerViewModel.UpdateViewTitleWithArchiveList(item.ArchiveList);
                 // A breadcrumb can lead back to the repository list, to one repository's
                 // snapshots, or to an archive folder.
                 if (item.ItemCategory == ItemCategory.CommonArchiveFolderPath)

@@ -102,7 +102,7 @@ namespace Manager.ViewModel
                         ArchiveItemPermissions.Clear();
                     }
 
-                    FileSystemTraversor FileSystemTraversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.All);
+                    FileSystemTraversor FileSystemTraversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
                     // Permissions are read from a "permissions.xml" file inside a sibling folder
                     // named after the item plus ".config". For example, "a.docx" is read from
                     // "a.docx.config\permissions.xml".

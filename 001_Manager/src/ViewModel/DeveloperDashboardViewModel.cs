@@ -57,12 +57,12 @@ namespace Manager.ViewModel
         {
             // One traversor drives both passes. Files are removed first, then folders, so each
             // folder is empty before its own delete.
-            var fst = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.FoldersAndFiles);
+            var fst = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
             //folder traversal callback
-            Task<FileSystemTraversalCallbackResult> callBackResultTask = Task.FromResult(FileSystemTraversalCallbackResult.NormalStatus);
+            Task<FileSystemTraversalCallbackResult> callBackResultTask = Task.FromResult(FileSystemTraversalCallbackResult.Continue);
 
             //this is inline callback implementation to delete only files and not folder
-            var folderFilesDeleteTask = fst.TraverseAsync(folderPath, FileSystemTraversalOption.DepthFirst,
+            var folderFilesDeleteTask = fst.TraverseAsync(folderPath, FileSystemTraversalOption.Files,
                 delegate (FileSystemInfoCache cache, string relativePath, NameLiteral nameLiteral)
                 {
                     FileSystemHelper.Delete(cache.FullName);
@@ -79,7 +79,7 @@ namespace Manager.ViewModel
             await folderFilesDeleteTask;
 
             //inline callback that deletes only directory and it's contained files and sub-folders.
-            var folderDeleteTask = fst.TraverseAsync(folderPath, FileSystemTraversalOption.DepthLast,
+            var folderDeleteTask = fst.TraverseAsync(folderPath, FileSystemTraversalOption.Folders,
                 async (cache, path, nameLiteral) =>
                 {
                     //handle any sub-folders
@@ -92,7 +92,7 @@ namespace Manager.ViewModel
                     // level.
                     this.DeletedFolderCount += 1;
                     ErrorLogger.GetLogger().WriteLine(Guid.Empty, "DeveloperDashboardViewModel", nameof(DeleteFolderAsync), new string[] { cache.FullName });
-                    return FileSystemTraversalCallbackResult.NormalStatus;
+                    return FileSystemTraversalCallbackResult.Continue;
                 }, "*.*");
 
             // The root folder is removed last, after both passes have emptied it.

@@ -187,11 +187,11 @@ namespace Manager.ViewModel
                     // whole channel. Any other folder leaves Type at its default.
                     if (string.Equals(target.ItemCache.Name, target.ArchiveTeam?.ID.ToString(), StringComparison.InvariantCultureIgnoreCase))
                     {
-                        settings.Type = ExportType.AllTeam;
+                        settings.Type = ExportType.Team;
                     }
                     else if (string.Equals(target.ItemCache.Name.Replace('_', ':'), target.ArchiveChannel?.Id.ToString(), StringComparison.InvariantCultureIgnoreCase))
                     {
-                        settings.Type = ExportType.AllChannel;
+                        settings.Type = ExportType.Channel;
                     }
                 }
                 else
@@ -235,11 +235,11 @@ namespace Manager.ViewModel
                     {
                         if (itemId.Equals(target.ArchiveWeb?.ID))
                         {
-                            settings.Type = ExportType.AllWeb;
+                            settings.Type = ExportType.Web;
                         }
                         else if (itemId.Equals(target.ArchiveList?.ID))
                         {
-                            settings.Type = ExportType.AllList;
+                            settings.Type = ExportType.List;
                         }
                     }
                     else
@@ -279,7 +279,7 @@ namespace Manager.ViewModel
             {
                 // Every file under the snapshot folder is exported through OnTraverseFiles, one
                 // export per file.
-                var traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.DepthFirst);
+                var traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.ArchiveFolderTraversal);
 
                 await traversor.TraverseAsync(archiveEvent.SnapFolderPath,
                        FileSystemTraversalOption.Files,
@@ -440,7 +440,7 @@ namespace Manager.ViewModel
                 TargetPath = this.TargetExportFolderPath,
                 AbsolutePath = SourceInfo.FullName,
                 CreateMetadataForEachFile = this.CreateMetadataForEachFile,
-                Type = ExportType.AllWeb
+                Type = ExportType.Web
             };
 
             // Same behaviour as UpdateExportStatusAsync; the parameter name hides the

@@ -115,7 +115,7 @@ namespace Manager.ViewModel
                                 ID = selectedSPItem.UniqueID,
                                 ParentWebUrl = selectedSPItem.AssociatedWeb?.Url,
                                 Url = await selectedSPItem.Url,
-                                Type = RestoreTargetType.Library,
+                                Type = RestoreTargetType.List,
                                 Title = selectedSPItem.DisplayName,
                                 Description = selectedSPItem.Description
                             };
@@ -125,7 +125,7 @@ namespace Manager.ViewModel
                             // it List. Other categories keep the parsed archive type.
                             switch (selectedSPItem.ItemCategory)
                             {
-                                case SharePointItemCategory.SiteCollection:
+                                case SharePointItemCategory.SiteCollections:
                                 case SharePointItemCategory.Web:
                                     restoreSource.Type = RestoreSourceType.Web;
                                     break;

@@ -48,9 +48,9 @@ namespace Manager.ViewModel
             }
 
             this.url = item.Source.Url;
-            // Any source type other than List is shown as Day, so File sources never reach the
+            // Any source type other than List is shown as Web, so File sources never reach the
             // File branch of the refresh command.
-            this.type = item.Source.Type == RestoreSourceType.List ? RestoreSourceType.List : RestoreSourceType.Day;
+            this.type = item.Source.Type == RestoreSourceType.List ? RestoreSourceType.List : RestoreSourceType.Web;
             this.snapTime = item.Source.SnapTime;
             this.snapDisplayName = item.Source.SnapTime.GetLocalDateString();
 
@@ -178,7 +178,7 @@ namespace Manager.ViewModel
                                 SPListCache list = await web.GetListByIdAsync(this.uniqueId);
                                 this.StatsText = string.Format("{0} Items", list.ItemCount);
                             }
-                            else if (this.type == RestoreSourceType.Day)
+                            else if (this.type == RestoreSourceType.Web)
                             {
                                 var webCounter = new MigrationCounters();
                                 // The counter results arrive through OnWebCountCompleted, which

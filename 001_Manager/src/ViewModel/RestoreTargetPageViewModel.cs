@@ -132,8 +132,8 @@ namespace Manager.ViewModel
 
                 // Webs and sites take the web ID as the target; any other category takes the list
                 // ID and list type.
-                if (listViewModel.ItemCategory == Core.SharePointItemCategory.Web
-                    || listViewModel.ItemCategory == Core.SharePointItemCategory.Site)
+                if (listViewModel.ItemCategory == SharePointItemCategory.Web
+                    || listViewModel.ItemCategory == SharePointItemCategory.Site)
                 {
                     restoreItem.Target.ID = listViewModel.AssociatedWeb.ID.ToString();
                     restoreItem.Target.Type = RestoreTargetType.Web;

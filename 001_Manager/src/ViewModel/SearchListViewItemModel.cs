@@ -124,6 +124,10 @@ namespace Manager.ViewModel
 
 		public Core.Archive.ArchiveListCache ArchiveList => this._fileSystemInfo.ContainingList;
 
+		public Core.Archive.Teams.ArchiveTeamCache Team => this._fileSystemInfo.ParentTeam;
+
+		public Core.Archive.Teams.ArchiveChannelCache TeamChannel => this._fileSystemInfo.ContainingChannel;
+
 		public string Name
 		{
 			get => this._name;

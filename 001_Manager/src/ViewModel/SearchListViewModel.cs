@@ -102,7 +102,7 @@ namespace Manager.ViewModel
                             // be added to an export. Webs, teams and channels load without fields
                             // and hide the export command.
                             List<ArchiveFieldCache> fields = await this._selectedItem.ArchiveList?.Fields;
-                            await currentItem.LoadViewModel(fields);
+                            await currentItem.LoadItemProperties(fields);
 
                             currentItem.AddToExportCommandVisible = true;
 
@@ -111,7 +111,7 @@ namespace Manager.ViewModel
                         else
                         {
                             currentItem.AddToExportCommandVisible = false;
-                            await currentItem.LoadViewModel();
+                            await currentItem.LoadItemPropertiesAsync();
                             this._parentViewModel.DetailViewModel.CurrentItem = currentItem;
                         }
                     });
@@ -190,13 +190,13 @@ namespace Manager.ViewModel
                             // Files open through their own element info. Containers open through a
                             // cached traversor, which tries the most specific container first:
                             // list, then web, then channel, then team.
-                            if (string.Equals(item.ElementType, CrawledObjectType.File.ToString(), StringComparison.OrdinalIgnoreCase) == true)
+                            if (item.ItemType == ArchiveListViewItemType.File)
                             {
-                                await item.ElementInfo?.OpenAsync();
+                                await item.FileSystemObject?.OpenAsync();
                             }
                             else
                             {
-                                FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.CachedTraversal);
+                                FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.ArchiveFolderTraversal);
 
                                 if (item.ArchiveList != null)
                                 {
@@ -259,11 +259,11 @@ namespace Manager.ViewModel
         {
             try
             {
-                FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.DirectTraversal);
+                FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
 
                 if (traversor.IsDirectory(Product.SearchIndexFolder) == true)
                 {
-                    await traversor.TraverseAsync(Product.SearchIndexFolder, FileSystemTraversalOption.TraverseDirectoriesRecursively, async (info, baseFolder, root) =>
+                    await traversor.TraverseAsync(Product.SearchIndexFolder, FileSystemTraversalOption.Folders, async (info, baseFolder, root) =>
                     {
                         await SearchAsync(searchText, info.Name);
 
@@ -285,12 +285,12 @@ namespace Manager.ViewModel
         {
             try
             {
-                FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.DirectTraversal);
+                FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
                 string directory = Path.Combine(Product.SearchIndexFolder, repoName);
 
                 if (traversor.IsDirectory(directory) == true)
                 {
-                    await traversor.TraverseAsync(directory, FileSystemTraversalOption.TraverseDirectoriesRecursively, async (info, baseFolder, root) =>
+                    await traversor.TraverseAsync(directory, FileSystemTraversalOption.Folders, async (info, baseFolder, root) =>
                     {
                         await SearchAsync(searchText, repoName, info.Name);
 
@@ -331,7 +331,7 @@ namespace Manager.ViewModel
                         // snapshot names exactly.
                         string dbFile = Path.Combine(Path.Combine(Path.Combine(Product.SearchIndexFolder, repoName), snapName), ArchiveRepositoryCrawler.INDEXDB_FILE_NAME);
 
-                        FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.DirectTraversal);
+                        FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
 
                         if (traversor.IsFile(dbFile))
                         {

@@ -221,7 +221,7 @@ namespace Manager.ViewModel
                     this.IsSearchButtonEnabled = false;
                     // Results are cleared before the query starts so old hits never mix with the
                     // new ones.
-                    this.MasterListViewModel.ResetSearch();
+                    this.MasterListViewModel.ClearItems();
 
                     try
                     {
@@ -229,20 +229,20 @@ namespace Manager.ViewModel
                         // archive, then to one snapshot, by passing more arguments.
                         if (this.SelectedRepoIndex == 0)
                         {
-                            await Task.Run(() => this.MasterListViewModel.QueryArchiveAsync(this.SearchText));
+                            await Task.Run(() => this.MasterListViewModel.SearchAsync(this.SearchText));
                         }
                         else
                         {
                             if (this.SelectedSnapIndex == 0)
                             {
-                                await Task.Run(() => this.MasterListViewModel.QueryArchiveAsync(this.SearchText, this.selectedRepoName));
+                                await Task.Run(() => this.MasterListViewModel.SearchAsync(this.SearchText, this.selectedRepoName));
                             }
                             else
                             {
                                 // Reaching here needs a snapshot index above 0, which LoadAllSnaps
                                 // only allows once real snapshots exist, so selectedSnapName is
                                 // set.
-                                await Task.Run(() => this.MasterListViewModel.QueryArchiveAsync(this.SearchText, this.selectedRepoName, this.selectedSnapName.InternalName));
+                                await Task.Run(() => this.MasterListViewModel.SearchAsync(this.SearchText, this.selectedRepoName, this.selectedSnapName.InternalName));
                             }
                         }                        
                     }
@@ -323,7 +323,7 @@ namespace Manager.ViewModel
                 this.isLoading = true;
                 this.StatusMessage = "Preparing search index";
 
-                this.MasterListViewModel.ResetSearch();
+                this.MasterListViewModel.ClearItems();
 
                 var allCrawlerTasks = new List<Task>();
 
@@ -498,14 +498,14 @@ namespace Manager.ViewModel
                 // one subfolder per snapshot.
                 string idxroot = System.IO.Path.Combine(Core.Product.SearchIndexFolder, repo.ArchiveSettings.Name);
 
-                FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.Filesystem);
+                FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
 
                 if (traversor.IsDirectory(idxroot))
                 {
                     // One completed Continue task is reused for every entry instead of allocating
                     // a new one per callback.
                     Task<FileSystemTraversalCallbackResult> result = Task.FromResult(FileSystemTraversalCallbackResult.Continue);
-                    await traversor.TraverseAsync(idxroot, FileSystemTraversalOption.SkipRoot, (entry, path, literal) => {
+                    await traversor.TraverseAsync(idxroot, FileSystemTraversalOption.Folders, (entry, path, literal) => {
                         string indexRoot = entry.FullName + "\\" + ArchiveRepositoryCrawler.INDEXDB_FILE_NAME;
                         // Only subfolders that contain the index database count as snapshots, so
                         // folders still being built or left empty are skipped.

@@ -32,6 +32,8 @@ namespace Core.ViewModel
 
         protected void NotifyPropertyChanged([CallerMemberName] String propertyName = null) => RaisePropertyChanged(propertyName);
 
+        protected void HandlePropertyChange([CallerMemberName] String propertyName = null) => RaisePropertyChanged(propertyName);
+
         protected void Set<T>(string propertyName, ref T field, T value)
         {
             field = value;

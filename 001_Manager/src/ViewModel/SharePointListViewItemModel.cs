@@ -67,7 +67,7 @@ namespace Manager.ViewModel
             this.uniqueID = web.ID.ToString();
             this.containingWebUrl = web.Url;
             this.description = web.Description;
-            // The root web of a site collection is marked TopWeb; every other web is Web.
+            // The root web of a site collection is marked Site; every other web is Web.
             this.itemCategory = web.IsRootWeb ? SharePointItemCategory.Site : SharePointItemCategory.Web;
             this.lastModifiedOn = web.LastItemModifiedDate;
             // PublicationOnly lets concurrent first reads each run the factory, keeping the first

@@ -1,6 +1,4 @@
-using Archiver.Helper;
 using Core.Archive.Models;
-using DockitArchiverJob.Utilities;
 using Manager.Utilities;
 using System;
 using System.Collections.Generic;
@@ -9,7 +7,6 @@ using System.Windows.Controls;
 using System.Windows.Input;
 using Pelvera.SharePoint.Core;
 using System.Web;
-using Pelvera.SharePoint.Core.SharePoint;
 using System.Threading.Tasks;
 using Core;
 using Core.Archive;

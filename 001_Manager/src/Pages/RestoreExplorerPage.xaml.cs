@@ -34,9 +34,9 @@ namespace Manager.Pages
 
                 // The breadcrumb and the master list both load from the same current SharePoint
                 // web, so the context must already be open.
-                await restoreExplorerPageViewModel.SharepointBreadcrumbViewModel.LoadContextAsync(restoreExplorerPageViewModel.ContextContainer.CurrentSPContext.Web);
+                await restoreExplorerPageViewModel.SharepointBreadcrumbViewModel.AddToCollection(restoreExplorerPageViewModel.ContextContainer.CurrentSPContext.Web);
 
-                await sharepointMasterListViewModel.LoadContextAsync(restoreExplorerPageViewModel.ContextContainer.CurrentSPContext.Web, false);
+                await sharepointMasterListViewModel.LoadAsync(restoreExplorerPageViewModel.ContextContainer.CurrentSPContext.Web, false);
 
                 // Archive items load only after both SharePoint panes, and any exception stops the
                 // remaining steps.

@@ -36,8 +36,8 @@ namespace Manager.Pages
                 spListViewModel.IsSPListViewBusy = true;
                 // Breadcrumb and list are built from the current context's web in order, before
                 // the first location is chosen.
-                await sPBreadcrumbViewModel.BuildBreadCrumbItemsAsync(web);
-                await spListViewModel.BuildContainerAsync(web, false);
+                await sPBreadcrumbViewModel.AddToCollection(web);
+                await spListViewModel.LoadAsync(web, false);
 
                 // With an empty container nothing is preselected, and OK will then ask the user to
                 // choose a location.
@@ -122,7 +122,7 @@ namespace Manager.Pages
                 var recentsites = settings.RestoreItems.Select(w => w.Target.ParentWebUrl).Distinct();
                 var viewModel = DataContext as RestoreTargetPageViewModel;
                 var credentialViewModel = new SPCredentialViewModel(viewModel.SharepointBreadcrumbViewModel.ExplorerViewModel.RestoreItemsViewModel);
-                await credentialViewModel.LoadEditionsAsync();
+                await credentialViewModel.LoadRecentSiteUrl();
 
                 if (recentsites.Count() > 0)
                 {
@@ -159,10 +159,10 @@ namespace Manager.Pages
                     credentialViewModel.ItemsToRestoreViewModel.SelectedRestoreItem.ProfileName = credentialViewModel.AuthText;
                     // The breadcrumb is reset and rebuilt against the new web before the list, and
                     // the new credential view model replaces the page's only after both are built.
-                    viewModel.SharepointBreadcrumbViewModel.ResetBreadCurmbAsync();
+                    viewModel.SharepointBreadcrumbViewModel.ClearCollection();
 
-                    await viewModel.SharepointBreadcrumbViewModel.BuildBreadCrumbItemsAsync(credentialViewModel.Context.Web);
-                    await viewModel.SharepointMasterListViewModel.BuildContainerAsync(credentialViewModel.Context.Web, false);
+                    await viewModel.SharepointBreadcrumbViewModel.AddToCollection(credentialViewModel.Context.Web);
+                    await viewModel.SharepointMasterListViewModel.LoadAsync(credentialViewModel.Context.Web, false);
                     viewModel.SPCredentialViewModel = credentialViewModel;
                 }
             }

@@ -43,9 +43,9 @@ namespace Manager.View
             SPCredentialDialog dialog = new SPCredentialDialog();
 
             SPCredentialViewModel dlgViewModel = new SPCredentialViewModel(dataContext);
-            // Author setup is awaited before the dialog is bound and shown, so the dialog opens
+            // Recent sites are loaded before the dialog is bound and shown, so the dialog opens
             // with that data already in place.
-            await dlgViewModel.SetupAuthor();
+            await dlgViewModel.LoadRecentSiteUrl();
             dialog.DataContext = dlgViewModel;
 
             dialog.Owner = Application.Current.MainWindow;

@@ -15,12 +15,8 @@ using Core.ViewModel;
 using Diagnostics2;
 using Newtonsoft.Json;
 using Pelvera.SharePoint.Core;
-using Pelvera.SharePoint.Core.Diagnostics;
 using Pelvera.SharePoint.Core.OneDrive;
-using Pelvera.SharePoint.Core.Taxonomy;
-using Pelvera.SharePoint.Core.Taxonomy.Models;
 using Pelvera.SharePoint.Core.Teams;
-using Pelvera.SharePoint.Teams.Models;
 using PelveraTaskScheduler;
 using System.Windows;
 
@@ -36,7 +32,7 @@ namespace Core.Archive
         private readonly ArchiveItemQueue _listArchiveService;
         private readonly TimerService _timerService;
         internal readonly DispatcherTimer elapsedTimer;
-        internal SourceStatisticsCalculator statisticsCalculator;
+        internal SharePointStatisticsManager statisticsCalculator;
         internal ExportCounters archiveProgress;
         internal readonly DateTime startTimeUtc;
         private readonly string oneRepoLockFilePath;
@@ -65,7 +61,7 @@ namespace Core.Archive
             jobStatistics = new ArchiveJobStatistics();
             jobStatistics.StartTime = DateTime.Now.ToString();
             cancellation = new CancellationTokenSource();
-            statisticsCalculator = new SourceStatisticsCalculator(this);
+            statisticsCalculator = new SharePointStatisticsManager(this);
             archiveProgress = new ExportCounters();
             _timerService = new TimerService(this);
             _listArchiveService = new ArchiveItemQueue(this);

@@ -53,7 +53,7 @@ namespace Manager.ViewModel
     /// </summary>
     internal long pageCounter;
     private Visibility archiveMenuButtonVisibility = Visibility.Collapsed;
-    private ArchiveJobType archiveJobType = ArchiveJobType.Backup;
+    private ArchiveJobType archiveJobType = ArchiveJobType.None;
     /// <summary>
     /// This tags the current page for the counter view model. Web-count results that carry any
     /// other id are ignored, so late totals from a page the user has left are not added to the new
@@ -728,11 +728,11 @@ namespace Manager.ViewModel
 
           if (info.ItemCategory == SharePointItemCategory.List)
           {
-            await explorerViewModel.BreadcrumbViewModel.AddAsync(list);
+            await explorerViewModel.BreadcrumbViewModel.AddToCollection(list);
           }
           else if (info.ItemCategory == SharePointItemCategory.Folder)
           {
-            await explorerViewModel.BreadcrumbViewModel.AddAsync(folder);
+            await explorerViewModel.BreadcrumbViewModel.AddToCollection(folder);
           }
         }
         catch (Exception exception)
@@ -805,7 +805,7 @@ namespace Manager.ViewModel
             {
               if (info.AddBreadcrumbItem && Interlocked.Read(ref pageCounter) == info.PageIndex)
               {
-                await explorerViewModel.BreadcrumbViewModel.AddAsync(web);
+                await explorerViewModel.BreadcrumbViewModel.AddToCollection(web);
               }
             }
           }
@@ -1180,7 +1180,7 @@ namespace Manager.ViewModel
                                                                                       appScopes);
           // Opening a site collection switches the job type to Archive before its root web is
           // loaded.
-          this.IsArchiveJobType = ArchiveJobType.Archive;
+          this.IsArchiveJobType = ArchiveJobType.SiteCollections;
 
           await LoadAsync(spContext.Web, true);
         }
@@ -1193,7 +1193,7 @@ namespace Manager.ViewModel
 
           // The team's breadcrumb entry is added after its channels are shown, and it is tagged as
           // Channel.
-          await this.explorerViewModel.BreadcrumbViewModel.AddAsync(team.DisplayName, SharePointItemCategory.Channel);
+          await this.explorerViewModel.BreadcrumbViewModel.AddToCollection(team.DisplayName, SharePointItemCategory.Channel);
         }
         else if (canOpenLists)
         {

@@ -45,7 +45,7 @@ namespace Manager.View
                     page.DataContext = restoreHomePage;
                 }
 
-                var source = await viewModel.GetSource();
+                var source = await viewModel.LoadSourceDetails();
                 // Duplicates are matched by source URL, ignoring case, and the target is fetched
                 // only once this check passes.
                 if ((from restoreItem in restoreHomePage.ItemsToRestoreViewModel.RestoreItems
@@ -57,7 +57,7 @@ namespace Manager.View
                     return;
                 }
 
-                var target = await viewModel.GetTarget();
+                var target = await viewModel.LoadTargetDetails();
 
                 RestoreItem restoreItem1 = new RestoreItem(source, target);
 
@@ -110,14 +110,14 @@ namespace Manager.View
                 if (viewModel.ExplorerViewModel != null)
                 {
                     // A selected single file turns off the list option in the export dialog.
-                    if (viewModel.ExplorerViewModel.MasterListViewModel.SelectedItem.ItemType == Core.Archive.Models.ArchiveTypes.File)
+                    if (viewModel.ExplorerViewModel.MasterListViewModel.SelectedItem.ItemType == ArchiveListViewItemType.File)
                     {
                         exportWindowViewModel.IsListEnable = false;
                     }
                 }
                 else
                 {
-                    if (viewModel.SearchViewModel.MasterListViewModel.SelectedItem.ItemType == Core.Archive.Models.ArchiveTypes.File)
+                    if (viewModel.SearchViewModel.MasterListViewModel.SelectedItem.ItemType == ArchiveListViewItemType.File)
                     {
                         exportWindowViewModel.IsListEnable = false;
                     }

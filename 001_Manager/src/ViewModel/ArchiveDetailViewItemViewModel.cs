@@ -13,7 +13,6 @@ using System.Windows;
 using System.Windows.Forms;
 using System.Windows.Input;
 using Pelvera.SharePoint.Core;
-using Pelvera.Windows.Controls;
 using Manager.View;
 using System.Collections;
 

@@ -7,11 +7,7 @@ using Core.Archive.Models;
 using Manager.View;
 using Core.Restore.Models;
 using System.Collections.Generic;
-using static Core.FileSystem.FennodexProxyFileHandler;
-using static Core.Extensions.ProxyExtensions;
 using System.Windows.Forms;
-using AppConstants = Core.Constants;
-using static Manager.Utils.Utilities;
 
 namespace Manager.ViewModel
 {

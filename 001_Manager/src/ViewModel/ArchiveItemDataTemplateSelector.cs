@@ -1,6 +1,5 @@
 using System.Windows;
 using System.Windows.Controls;
-using AppConstants = Core.Constants;
 namespace Manager.ViewModel
 {
     /// <summary>

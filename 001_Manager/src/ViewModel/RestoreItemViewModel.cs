@@ -4,7 +4,6 @@ namespace Manager.ViewModel
     using Core.Restore.Models;
     using Core.Utilities;
     using Core.ViewModel;
-    using CSOM.SharePoint;
     using System;
     using System.Windows.Input;
     using Pelvera.SharePoint.Core;

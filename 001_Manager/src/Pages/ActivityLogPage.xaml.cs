@@ -18,7 +18,7 @@ namespace Manager.Pages
     /// </summary>
     public partial class ActivityLogPage : ContentPage
     {
-        public ActivityLogPage()
+        public ActivityLogPage() : base(Guid.NewGuid())
         {
             InitializeComponent();
         }
@@ -42,7 +42,7 @@ namespace Manager.Pages
                 {
                     // Resulting path: ArchiveActivityIndexFolder\Title\SnapName\INDEXDB_FILE_NAME.
                     var archiveActivityIndexFilePath = System.IO.Path.Combine(System.IO.Path.Combine(Product.ArchiveActivityIndexFolder, viewModel.Title), viewModel.Snap.SnapName);
-                    archiveActivityIndexFilePath = System.IO.Path.Combine(archiveActivityIndexFilePath, Activity.ArchiveActivityCrawler.INDEXDB_FILE_NAME);
+                    archiveActivityIndexFilePath = System.IO.Path.Combine(archiveActivityIndexFilePath, Core.Activity.ArchiveActivityCrawler.INDEXDB_FILE_NAME);
 
                     // The archive table is filtered by Status, and the restore table below is
                     // filtered by Remarks. Both lists stop at 50,000 rows, and only the archive
@@ -62,7 +62,7 @@ namespace Manager.Pages
                     // TrimStart leaves "S1".
                     string snapItem = viewModel.SnapPath.Substring(viewModel.SnapPath.LastIndexOf(@"\")).TrimStart(new char[] { '\\' });
                     var restoreActivityIndexFilePath = System.IO.Path.Combine(Core.Product.RestoreActivityIndexFolder, snapItem);
-                    restoreActivityIndexFilePath = System.IO.Path.Combine(restoreActivityIndexFilePath, Activity.RestoreActivityCrawler.INDEXDB_FILE_NAME);
+                    restoreActivityIndexFilePath = System.IO.Path.Combine(restoreActivityIndexFilePath, Core.Activity.RestoreActivityCrawler.INDEXDB_FILE_NAME);
 
                     string doneQuery = "SELECT Count(*) as Count FROM restore_activity where Remarks match 'Done'";
                     string failedQuery = "SELECT Count(*) as Count FROM restore_activity where Remarks match 'Failed'";

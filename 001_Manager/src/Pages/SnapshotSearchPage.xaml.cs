@@ -10,7 +10,7 @@ namespace Manager.Pages
     {
         private readonly string _repoName;
 
-        public SnapshotSearchPage() : base(default)
+        public SnapshotSearchPage() : base(default(System.Guid))
         {
             InitializeComponent();
         }

@@ -399,7 +399,7 @@ namespace Manager.ViewModel
 
             return await Task.Run(() => {
                 CurrentPath = Core.Product.CommonArchiveRepositoryFolderPath;
-                FileSystemInfoCache fileSystemObject = FileSystemTraversorFactory.CreateTraversor()
+                FileSystemInfoCache fileSystemObject = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal)
                                                     .CreateDirectoryCache(Core.Product.CommonArchiveRepositoryFolderPath);
                 ArchiveBreadcrumbItemViewModel breadcrumbItem =
                             new ArchiveBreadcrumbItemViewModel(this, fileSystemObject)
@@ -502,7 +502,7 @@ namespace Manager.ViewModel
         /// </summary>
         bool AddDirectoryItem(string path, string displayName = "")
         {
-            FileSystemTraversor fileSystemTraversor = FileSystemTraversorFactory.CreateTraversor();
+            FileSystemTraversor fileSystemTraversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
             if (fileSystemTraversor.IsDirectory(path))
             {
                 CurrentPath = path;

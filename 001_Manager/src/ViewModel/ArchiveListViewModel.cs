@@ -219,7 +219,7 @@ namespace Manager.ViewModel
                         await m_fileSystemTraversor.TraverseAsync(
                             m_currentPath,
                             FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders,
-                            callback: async (a, e, m) => await LoadArchiveExplorerItemsAsync(a),
+                            async (a, e, m) => await LoadArchiveExplorerItemsAsync(a),
                             "*.*");
                     }
 
@@ -228,7 +228,7 @@ namespace Manager.ViewModel
                         await m_teamsTraversor.TraverseAsync(
                             m_currentPath,
                             FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders,
-                            callback: async (a, e, m) => await LoadTeamsContentAsync(a, e, m),
+                            async (a, e, m) => await LoadTeamsContentAsync(a, e, m),
                             "*.*");
                     }
 

@@ -196,7 +196,7 @@ namespace Manager.ViewModel
                 }
                 else
                 {
-                    settings.Type = ExportType.TeamFile;
+                    settings.Type = ExportType.Messages;
                 }
 
                 return settings;

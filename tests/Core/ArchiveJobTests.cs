@@ -10,6 +10,7 @@ using Core;
 using Core.Archive;
 using Core.Archive.Models;
 using Core.Utilities;
+using CredentialProvider = Core.Utilities.CredentialProvider;
 using Pelvera.SharePoint.Core;
 using Xunit;
 
@@ -29,7 +30,7 @@ namespace Tests.Core
                 Profile = new Profile { Name = "owner@contoso.test", AuthenticationMode = SPAuthenticationMode.Windows } };
             var handler = Prepare("SiteRepo", source);
 
-            var context = await SPClaimsContext.CreateContextAsync(SiteUrl, SPAuthenticationMode.Windows, global::Core.Utilities.CredentialProvider.GetCredentials(source.Profile.Name));
+            var context = await SPClaimsContext.CreateContextAsync(SiteUrl, SPAuthenticationMode.Windows, CredentialProvider.GetCredentials(source.Profile.Name));
             var statistics = handler.statisticsCalculator.PostRequestAsync(StatisticsRequest.Create(context, source), CancellationToken.None);
             await new ArchiveClient(handler, context, source, Product.RepoSettings).ExecuteAsync();
             await handler.ListArchiveService.WhenAllCompleted();

@@ -40,8 +40,8 @@ namespace Manager.Pages
             // Call base ooad
             base.OnPageLoaded();
 
-            // Connect asynchronously to SharePoint
-            await this.MainViewModel.ConnectToSharePoint();
+            // Load the breadcrumb and list for the archives, repository or snapshot shown
+            await this.MainViewModel.OnFlyoutCollapsed();
         }
 
        
@@ -76,7 +76,7 @@ namespace Manager.Pages
         /// </summary>
         public void PrepareListView(ListViewColumnGroupType groupType)
         {
-            this.archiveexplReportList.SelectGroupType(groupType);
+            this.archiveexplReportList.SetColumnsViewAs(groupType);
         }
         public IArchiveExplorerPageViewService PageViewService { get { return this; } }
 

@@ -141,7 +141,7 @@ namespace Manager.ViewModel
                     {
                         // Empty or whitespace paths, and parameters that are not strings, are
                         // ignored.
-                        MasterListViewModel.BrowseTo(path);
+                        MasterListViewModel.ExecuteItemSelectChange(path);
                     }
                 }));
             }
@@ -314,7 +314,7 @@ namespace Manager.ViewModel
             {
                 // Parameters of any other type are logged and ignored, leaving
                 // ShowBreadcrumbVisuals and UpCommandEnabled as they were.
-                Log.FEN.ArchiveBreadcrumb.ItemOpenCommand.NonDataGridItemOpenCommand.ParameterNotInExpectedFormat();
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ArchiveBreadcrumbViewModel), nameof(ItemOpenCommand), "Parameter is not in the expected format");
                 return;
             }
 
@@ -399,7 +399,7 @@ namespace Manager.ViewModel
 
             return await Task.Run(() => {
                 CurrentPath = Core.Product.CommonArchiveRepositoryFolderPath;
-                FileSystemInfoCache fileSystemObject = FileSystemTraversorFactory.CreateTraversor()
+                FileSystemInfoCache fileSystemObject = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal)
                                                     .CreateDirectoryCache(Core.Product.CommonArchiveRepositoryFolderPath);
                 ArchiveBreadcrumbItemViewModel breadcrumbItem =
                             new ArchiveBreadcrumbItemViewModel(this, fileSystemObject)
@@ -502,7 +502,7 @@ namespace Manager.ViewModel
         /// </summary>
         bool AddDirectoryItem(string path, string displayName = "")
         {
-            FileSystemTraversor fileSystemTraversor = FileSystemTraversorFactory.CreateTraversor();
+            FileSystemTraversor fileSystemTraversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
             if (fileSystemTraversor.IsDirectory(path))
             {
                 CurrentPath = path;

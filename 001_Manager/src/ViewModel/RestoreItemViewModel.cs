@@ -4,7 +4,6 @@ namespace Manager.ViewModel
     using Core.Restore.Models;
     using Core.Utilities;
     using Core.ViewModel;
-    using CSOM.SharePoint;
     using System;
     using System.Windows.Input;
     using Pelvera.SharePoint.Core;
@@ -48,9 +47,9 @@ namespace Manager.ViewModel
             }
 
             this.url = item.Source.Url;
-            // Any source type other than List is shown as Day, so File sources never reach the
+            // Any source type other than List is shown as Web, so File sources never reach the
             // File branch of the refresh command.
-            this.type = item.Source.Type == RestoreSourceType.List ? RestoreSourceType.List : RestoreSourceType.Day;
+            this.type = item.Source.Type == RestoreSourceType.List ? RestoreSourceType.List : RestoreSourceType.Web;
             this.snapTime = item.Source.SnapTime;
             this.snapDisplayName = item.Source.SnapTime.GetLocalDateString();
 
@@ -178,15 +177,15 @@ namespace Manager.ViewModel
                                 SPListCache list = await web.GetListByIdAsync(this.uniqueId);
                                 this.StatsText = string.Format("{0} Items", list.ItemCount);
                             }
-                            else if (this.type == RestoreSourceType.Day)
+                            else if (this.type == RestoreSourceType.Web)
                             {
-                                var webCounter = new MigrationCounters();
+                                var webCounter = new EnumeratorCountViewModel();
                                 // The counter results arrive through OnWebCountCompleted, which
                                 // overwrites the text with web, list and item totals, for example
                                 // "3 Webs, 12 Lists, 840 Items".
-                                var pageId = webCounter.GetPageId();
+                                var pageId = webCounter.BeginPage();
 
-                                await webCounter.ExecuteAsync(new MigrationCounterRequest
+                                await webCounter.ExecuteAsync(new ExecutionInfo
                                 {
                                     Web = web,
                                     PageId = pageId,
@@ -197,10 +196,6 @@ namespace Manager.ViewModel
                                     }
                                 });
 
-                                // Counting is marked complete before awaiting, so WhenAllCompleted
-                                // has a finished set of work to wait on.
-                                webCounter.CompleteMigrationCounters();
-                                await webCounter.WhenAllCompleted();
                             }
 
 

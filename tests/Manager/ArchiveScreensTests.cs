@@ -1,0 +1,79 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Threading.Tasks;
+using Core;
+using Core.Export;
+using Core.Export.Model;
+using Core.FileSystem;
+using Core.Restore.Models;
+using Tests.Core;
+using Xunit;
+
+namespace Tests.Manager
+{
+    // The export and restore settings screens (J11, J10) on the archive the archive job made of the sample site. Their
+    // view models are bound to WPF types, so each test makes the Core call the screen makes, with the values it builds.
+    public class ArchiveScreensTests : IClassFixture<SampleArchive>
+    {
+        readonly SampleArchive archive;
+
+        public ArchiveScreensTests(SampleArchive archive) { this.archive = archive; }
+
+        // ExportWindowViewModel.LoadArchiveExportSettings for an item picked in the explorer: its list's and web's
+        // element folders, its archived path, metadata for each file (the dialog's default), ListItem for an item file
+        // named by its padded number, else File. The export runs behind the licence statistics check (ExportHandler),
+        // so it starts at the client the handler hands over to.
+        [Fact]
+        public async Task ExportingTwoItemsWritesTheirFiles()
+        {
+            var traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.ArchiveFolderTraversal);
+            var files = new List<FileSystemInfoCache>();
+            await traversor.TraverseAsync(archive.Snap.SnapFolderPath, FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders | FileSystemTraversalOption.Recursive,
+                (info, path, name) => { if (!info.IsDirectory) files.Add(info); return Task.FromResult(FileSystemTraversalCallbackResult.Continue); });
+            string target = Path.Combine(archive.Root, "export-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(target);
+
+            foreach (var item in new[] { files.First(f => f.ContainingList?.Title == "Documents"), files.First(f => f.ContainingList?.Title == "Tasks") })
+            {
+                string name = item.Name.Replace(".metadata", "");
+                var settings = new ExportSettings
+                {
+                    ListConfigPath = item.ContainingList.ElementFolderPath,
+                    WebConfigPath = item.ParentWeb.ElementFolderPath,
+                    TargetPath = Windows(target),
+                    AbsolutePath = Windows(item.FullName),
+                    CreateMetadataForEachFile = true,
+                    Type = int.TryParse(name, out int number) && name == string.Format("{0:00000000}", number) ? ExportType.ListItem : ExportType.File
+                };
+                await new ExportClient(new ExportHandler(settings, (status, size) => Task.CompletedTask)).RunExportAsync();
+            }
+
+            var written = Directory.GetFiles(target, "*", SearchOption.AllDirectories);
+            Assert.Contains(written, f => Path.GetFileName(f) == "Report.txt");
+            Assert.Contains(written, f => Path.GetFileName(f) == "Report.txt.xlsx");
+            Assert.Contains(written, f => Path.GetFileName(f) == "Book room.xlsx");
+        }
+
+        // DomainMappingViewModel saves the settings' mappings (rows with both names) with RestoreSettings.SaveAsync; the
+        // restore job reads them back from the same folder (RestoreHandler.ExecuteAsync).
+        [Fact]
+        public async Task ADomainMappingIsReadBackByTheRestoreJobsLoader()
+        {
+            var settings = new RestoreSettings();
+            settings.DomainMapping.Add(new DomainMapping { Source = "contoso.test", Target = "fabrikam.test" });
+            await settings.SaveAsync();
+
+            var loaded = await RestoreSettings.LoadProjectAsync(Path.Combine(Product.CommonUserDataFolderPath, "Restore", "Settings"));
+
+            var mapping = Assert.Single(loaded.DomainMapping);
+            Assert.Equal("contoso.test", mapping.Source);
+            Assert.Equal("fabrikam.test", mapping.Target);
+        }
+
+        // The export parses the paths it is given at their backslashes, as the program's paths on Windows are written
+        // (the runs here map them back with MONO_IOMAP).
+        static string Windows(string path) => path.Replace('/', '\\');
+    }
+}

@@ -525,6 +525,24 @@ namespace Manager.ViewModel
     }
     #endregion
 
+    #region IsSPListViewBusy
+
+    private bool isSPListViewBusy;
+
+    /// <summary>
+    /// Set by the restore target page while it loads the list for the chosen target site.
+    /// </summary>
+    public bool IsSPListViewBusy
+    {
+      get => isSPListViewBusy;
+      set
+      {
+        isSPListViewBusy = value;
+        OnPropertyChanged("IsSPListViewBusy");
+      }
+    }
+    #endregion
+
     #region IsArchiveJobType - Backup
 
     public ArchiveJobType IsArchiveJobType

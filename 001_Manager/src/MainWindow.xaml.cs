@@ -200,7 +200,7 @@ namespace Manager
                         else
                         {
                             settingsView.ShowHyperLink = false;
-                            settingsView.ValidateProperty(nameof(SettingsPageViewModel.CommonArchiveFolderPath));
+                            settingsView.IsFormPathValid(nameof(SettingsPageViewModel.CommonArchiveFolderPath));
                         }
                     }
                     else if (page is RestoreHomePage)
@@ -467,7 +467,7 @@ namespace Manager
                 if (networkCredentialViewWModel.CloseWindow)
                 {
                     spViewWModel.ShowHyperLink = false;
-                    spViewWModel.ValidateProperty(nameof(SettingsPageViewModel.CommonArchiveFolderPath));
+                    spViewWModel.IsFormPathValid(nameof(SettingsPageViewModel.CommonArchiveFolderPath));
                 }
             }
             catch (Exception ex)

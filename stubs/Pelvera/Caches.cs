@@ -262,6 +262,7 @@ namespace Pelvera.SharePoint.Core
         public SPItemCache Item => item;
         public string Name => item.Data.Name;
         public string ServerRelativeUrl => item.Data.ServerRelativeUrl;
+        public string AbsoluteUrl => item.Context.Store.AbsoluteUrl(item.Data.ServerRelativeUrl);
         public Guid UniqueId => item.Data.UniqueId;
         public DateTime Modified => item.Data.Modified;
     }

@@ -97,6 +97,8 @@ namespace Pelvera.SharePoint.Core.Teams
 
         public string Id => data.Id;
         public string Name => data.DisplayName;
+        public string Description => data.Description;
+        public TeamCache ParentTeam => team;
 
         public string ChannelSchemaJson => new JObject
         {

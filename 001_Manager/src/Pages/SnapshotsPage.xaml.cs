@@ -8,7 +8,7 @@ namespace Manager.Pages
 
     public partial class SnapshotsPage : ContentPage
     {
-        public SnapshotsPage() : base(default)
+        public SnapshotsPage() : base(default(System.Guid))
         {
             InitializeComponent();
         }

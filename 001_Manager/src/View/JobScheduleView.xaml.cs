@@ -148,8 +148,8 @@ namespace Manager.View
                             this.tbMnApp.Text = tmpstr.ToLower();
                             // The multi-select box is refreshed from its Text so that its display
                             // and check boxes match the loaded months.
-                            this.tbMnApp.UpdateText();
-                            this.tbMnApp.SelectNodesFromText();
+                            this.tbMnApp.FixUpTextDisplay();
+                            this.tbMnApp.SetCheckBoxes();
                             this.Monthly1.IsChecked = true;
                             this.Monthly2.IsChecked = false;
                             // DaysOfMonth must convert to a single integer; a value that does not

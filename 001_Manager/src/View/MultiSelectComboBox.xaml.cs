@@ -280,7 +280,7 @@ namespace Manager.View
         /// <summary>
         /// When SelectedItems has been changed this method will update the text field
         /// </summary>
-        internal void UpdateText()
+        private void UpdateText()
         {
             if (SelectedItems != null)
             {

@@ -390,13 +390,13 @@ namespace Manager.ViewModel
                         StatsText = $"{stats.WebCount} Webs, {stats.ListCount} Lists, {stats.ListItemCount} Items";
                     };
 
-                    var webStatistics = new WebStatistics();
-                    var siteId = webStatistics.CreateRootPage();
-                    await webStatistics.ExecuteAsync(new WebStatisticsParameters { Web = web, PageId = siteId, OnWebCountCompleted = taskWebCountCompleted });
+                    var webStatistics = new EnumeratorCountViewModel();
+                    var siteId = webStatistics.BeginPage();
+                    await webStatistics.ExecuteAsync(new ExecutionInfo { Web = web, PageId = siteId, OnWebCountCompleted = taskWebCountCompleted });
 
                     // Outstanding tasks are cancelled after the traversal returns, then awaited so
                     // none are still running when the method ends.
-                    webStatistics.CancelAllTasks();
+                    webStatistics.EndPage();
 
                     await webStatistics.WhenAllCompleted();
                 }

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Threading;
 using System.Threading.Tasks;
 using Diagnostics2;
@@ -24,11 +25,12 @@ namespace Manager.ViewModel
     }
 
     /// <summary>
-    /// Counts the subwebs, lists and list items below the webs shown on an explorer page, in the
-    /// background. A page's counts that are still running when the page ends are not reported.
+    /// Counts the subwebs, lists and list items below the webs shown on an explorer page. A page's
+    /// counts that are still running when the page ends are not reported.
     /// </summary>
     public class EnumeratorCountViewModel
     {
+        private readonly List<Task> counts = new List<Task>();
         private CancellationTokenSource pageCancellation = new CancellationTokenSource();
 
         public event EventHandler<WebCountCompletedEventArgs> AllWebCountCompletedEvent;
@@ -43,12 +45,12 @@ namespace Manager.ViewModel
         public void EndPage() => pageCancellation.Cancel();
 
         /// <summary>
-        /// Starts the count and returns; the totals arrive through the callback and the event.
+        /// Counts below the request's web; the totals go to its callback and to the event.
         /// </summary>
         public Task ExecuteAsync(ExecutionInfo info)
         {
             CancellationToken token = pageCancellation.Token;
-            Task.Run(async () =>
+            Task count = Task.Run(async () =>
             {
                 try
                 {
@@ -64,7 +66,15 @@ namespace Manager.ViewModel
                     ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(EnumeratorCountViewModel), nameof(ExecuteAsync), info.Web?.Url, exception.Message);
                 }
             });
-            return Task.CompletedTask;
+            lock (counts)
+                counts.Add(count);
+            return count;
+        }
+
+        public Task WhenAllCompleted()
+        {
+            lock (counts)
+                return Task.WhenAll(counts.ToArray());
         }
 
         private static async Task CountAsync(SPWebCache web, SPWebInformation stats, CancellationToken token)

@@ -180,13 +180,13 @@ namespace Manager.ViewModel
                             }
                             else if (this.type == RestoreSourceType.Web)
                             {
-                                var webCounter = new MigrationCounters();
+                                var webCounter = new EnumeratorCountViewModel();
                                 // The counter results arrive through OnWebCountCompleted, which
                                 // overwrites the text with web, list and item totals, for example
                                 // "3 Webs, 12 Lists, 840 Items".
-                                var pageId = webCounter.GetPageId();
+                                var pageId = webCounter.BeginPage();
 
-                                await webCounter.ExecuteAsync(new MigrationCounterRequest
+                                await webCounter.ExecuteAsync(new ExecutionInfo
                                 {
                                     Web = web,
                                     PageId = pageId,
@@ -199,7 +199,7 @@ namespace Manager.ViewModel
 
                                 // Counting is marked complete before awaiting, so WhenAllCompleted
                                 // has a finished set of work to wait on.
-                                webCounter.CompleteMigrationCounters();
+                                webCounter.EndPage();
                                 await webCounter.WhenAllCompleted();
                             }
 

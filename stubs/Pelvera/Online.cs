@@ -32,8 +32,9 @@ namespace Pelvera.SharePoint.Core
             this.cacheFilePath = cacheFilePath;
         }
 
-        /// <summary>The window that owns the sign-in dialogs.</summary>
-        public static Window ParentWindowXaml { get; set; }
+        /// <summary>The window that owns the sign-in dialogs (kept as an object, so the class loads where WPF does not run).</summary>
+        public static Window ParentWindowXaml { get => (Window)parentWindow; set => parentWindow = value; }
+        static object parentWindow;
 
         public string ClientId { get; }
 
@@ -114,10 +115,9 @@ namespace Pelvera.SharePoint.Core.OneDrive
             AdminUrl = admin?.Url ?? account.RootSiteUrl;
             var user = admin == null ? null : SPClaimsContext.Create(admin.Url, account.UserName);
             IsAdmin = user == null || user.IsSiteAdmin;
-            string personalName = account.UserName.Contains("@") ? account.UserName.Replace('@', '_').Replace('.', '_') : account.UserName;
-            PersonalUrl = sites.FirstOrDefault(s => s.Site.ServerRelativeUrl.StartsWith("/personal/", StringComparison.OrdinalIgnoreCase)
-                                                    && s.Site.ServerRelativeUrl.EndsWith("/" + personalName, StringComparison.OrdinalIgnoreCase))?.Url
-                          ?? account.RootSiteUrl + "/personal/" + personalName;
+            string personalPath = SPClaimsContext.PersonalSitePath(account.UserName);
+            PersonalUrl = sites.FirstOrDefault(s => string.Equals(s.Site.ServerRelativeUrl, personalPath, StringComparison.OrdinalIgnoreCase))?.Url
+                          ?? account.RootSiteUrl + personalPath;
         }
 
         internal TenantAccount Account { get; }

@@ -4,7 +4,6 @@ namespace Manager.ViewModel
     using Core.Restore.Models;
     using Core.Utilities;
     using Core.ViewModel;
-    using CSOM.SharePoint;
     using System;
     using System.Windows.Input;
     using Pelvera.SharePoint.Core;
@@ -197,10 +196,6 @@ namespace Manager.ViewModel
                                     }
                                 });
 
-                                // Counting is marked complete before awaiting, so WhenAllCompleted
-                                // has a finished set of work to wait on.
-                                webCounter.EndPage();
-                                await webCounter.WhenAllCompleted();
                             }
 
 

@@ -381,7 +381,7 @@ namespace Manager.Dialogs
         {
             // The recent list is changed on the dispatcher thread, the same thread where
             // LoadRecentSites reads it.
-            await App.Current.Dispatcher.BeginInvoke(new Action(() =>
+            await Manager.App.Current.Dispatcher.BeginInvoke(new Action(() =>
             {
                 try
                 {

@@ -189,7 +189,7 @@ namespace Manager.View
         /// <summary>
         /// Marks the nodes whose titles appear in the current text as selected.
         /// </summary>
-        internal void SelectNodesFromText()
+        internal void SetCheckBoxes()
         {
             try
             {
@@ -218,6 +218,19 @@ namespace Manager.View
             {
                 ErrorLogger.Instance().WriteError(Guid.NewGuid(), "MultiSelectComboBox", "ToogleButton_checked", new string[] { ex.Message });
             }
+        }
+
+        /// <summary>
+        /// Rewrites a Text set from outside (titles in any case, joined by ",") with each piece as
+        /// its node's title, still joined by "," so SetCheckBoxes matches every piece.
+        /// </summary>
+        internal void FixUpTextDisplay()
+        {
+            if (Text == null)
+                return;
+            var titles = Text.Split(new char[] { ',' }, StringSplitOptions.RemoveEmptyEntries)
+                .Select(t => nodeCollection.FirstOrDefault(n => string.Equals(n.Title.Trim(), t.Trim(), StringComparison.InvariantCultureIgnoreCase))?.Title ?? t.Trim());
+            Text = string.Join(",", titles);
         }
 
         /// <summary>

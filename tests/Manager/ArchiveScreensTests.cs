@@ -8,13 +8,14 @@ using Core.Export;
 using Core.Export.Model;
 using Core.FileSystem;
 using Core.Restore.Models;
+using Manager.ViewModel;
 using Tests.Core;
 using Xunit;
 
 namespace Tests.Manager
 {
-    // The export and restore settings screens (J11, J10) on the archive the archive job made of the sample site. Their
-    // view models are bound to WPF types, so each test makes the Core call the screen makes, with the values it builds.
+    // The export and restore settings screens (J11, J10) on the archive the archive job made of the sample site. Where a
+    // view model is bound to WPF types the test makes the Core call the screen makes, with the values it builds.
     public class ArchiveScreensTests : IClassFixture<SampleArchive>
     {
         readonly SampleArchive archive;
@@ -56,20 +57,28 @@ namespace Tests.Manager
             Assert.Contains(written, f => Path.GetFileName(f) == "Book room.xlsx");
         }
 
-        // DomainMappingViewModel saves the settings' mappings (rows with both names) with RestoreSettings.SaveAsync; the
-        // restore job reads them back from the same folder (RestoreHandler.ExecuteAsync).
+        // The restore settings' domain mapping view: rows are the settings' mappings plus a blank row to type in; its
+        // save command keeps the rows with both names and saves the settings, which the restore job reads back from
+        // the same folder (RestoreHandler.ExecuteAsync).
         [Fact]
-        public async Task ADomainMappingIsReadBackByTheRestoreJobsLoader()
+        public async Task DomainMappingsSavedFromTheScreenAreReadBackByTheRestoreJobsLoader()
         {
             var settings = new RestoreSettings();
             settings.DomainMapping.Add(new DomainMapping { Source = "contoso.test", Target = "fabrikam.test" });
-            await settings.SaveAsync();
+            var screen = new DomainMappingViewModel(settings);
+            screen.DomainMappingItems[1].SourceDomainName = "northwind.test";
+            screen.AddNewDomainCommand.Execute(null);
+            screen.DomainMappingItems[2].SourceDomainName = "adatum.test";
+            screen.DomainMappingItems[2].TargetDomainName = "woodgrove.test";
 
-            var loaded = await RestoreSettings.LoadProjectAsync(Path.Combine(Product.CommonUserDataFolderPath, "Restore", "Settings"));
+            string folder = Path.Combine(Product.CommonUserDataFolderPath, "Restore", "Settings");
+            File.Delete(Path.Combine(folder, RestoreSettings.FILE_NAME));
+            screen.DomainMappingSettingsSaveCommand.Execute(screen);
+            RestoreSettings loaded = null;
+            for (int wait = 0; wait < 100 && loaded == null; wait++, await Task.Delay(50))
+                loaded = await RestoreSettings.LoadProjectAsync(folder);
 
-            var mapping = Assert.Single(loaded.DomainMapping);
-            Assert.Equal("contoso.test", mapping.Source);
-            Assert.Equal("fabrikam.test", mapping.Target);
+            Assert.Equal(new[] { "contoso.test>fabrikam.test", "adatum.test>woodgrove.test" }, loaded.DomainMapping.Select(m => m.Source + ">" + m.Target));
         }
 
         // The export parses the paths it is given at their backslashes, as the program's paths on Windows are written

@@ -1,8 +1,8 @@
 using System;
-using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
+using Core;
 using Core.Utilities;
 using Diagnostics2;
 using Xunit;
@@ -20,14 +20,13 @@ namespace Tests.Core
             Directory.CreateDirectory(folder);
             File.WriteAllText(plain, "this file is not encrypted");
 
-            // Core's Startup.InitializeLoggingService does not compile yet; its own call is made here.
-            ErrorLogger.Initialize(folder, "Archive", new Dictionary<string, string> { { "Archive Name", "demo" } });
+            Assert.True(Startup.InitializeLoggingService(folder, "Archive"));
             var ok = await new Cryptographer().DecryptFileAsync(plain, plain + ".out", Convert.ToBase64String(new byte[16]), new byte[32]);
             ErrorLogger.DisposeLoggingService();
 
             Assert.False(ok);
             var text = File.ReadAllText(Directory.GetFiles(folder, "Archive_*.log").Single());
-            Assert.Contains("Archive Name: demo", text);
+            Assert.Contains("Log Folder Path: " + folder, text);
             Assert.Contains("ERROR\t" + Guid.Empty.ToString("D") + "\tCryptographer\tDecryptFileAsync\t", text);
         }
     }

@@ -1,0 +1,118 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Reflection;
+using System.Threading.Tasks;
+using Core;
+using Core.Archive;
+using Core.Archive.Models;
+using Core.Utilities;
+using Manager.ViewModel;
+using Pelvera.SharePoint.Core;
+using Xunit;
+
+namespace Tests.Manager
+{
+    // The repository, connect and archive settings screens (J2, J3, J4) through their view models, on repositories under a
+    // temporary folder and the sample site of the SharePoint stand-in.
+    public class RepositoryScreensTests
+    {
+        const string SiteUrl = "http://localhost/sites/demo";
+
+        public RepositoryScreensTests()
+        {
+            var root = Path.Combine(Path.GetTempPath(), "screens-" + Guid.NewGuid().ToString("N"));
+            Environment.SetEnvironmentVariable("SHAREPOINT_STANDIN_ROOT", Path.Combine(Path.GetDirectoryName(typeof(RepositoryScreensTests).Assembly.Location), "data", "sharepoint"));
+            Product.CommonUserDataFolderPath = Path.Combine(root, "data");
+            Product.CommonArchiveRepositoryFolderPath = Path.Combine(root, "Archives");
+            Directory.CreateDirectory(Product.CommonArchiveRepositoryFolderPath);
+            Product.RepoSettings = null;
+            Product.GeneralSettings.UseNativeFileSystemApi = false; // the Win32 file calls exist only on Windows
+        }
+
+        [Fact]
+        public async Task ARepositoryCreatedOnTheNewRepositoryScreenIsListed()
+        {
+            var screen = new NewRepositoryPageViewModel { Name = "Finance ", Description = "Ledgers", Tags = "2024;audit" };
+
+            Assert.NotNull(screen.CreateRepo());
+            var repos = new List<ArchiveRepository>();
+            await ArchiveRepository.EnumerateReposAsync(repos.Add);
+            var listed = repos.Single().ArchiveSettings;
+            Assert.Equal("Finance", listed.Name);
+            Assert.Equal("Ledgers", listed.Description);
+            Assert.Equal(new[] { "2024", "audit" }, listed.Tags);
+        }
+
+        [Fact]
+        public void TheNewRepositoryScreenRefusesAnEmptyBlankOrTakenName()
+        {
+            new NewRepositoryPageViewModel { Name = "Taken" }.CreateRepo();
+            var screen = new NewRepositoryPageViewModel();
+
+            foreach (var (name, error) in new[] { ("", "Name is required!"), ("   ", "Whitespace is not valid"), ("Taken", "Name already exists!") })
+            {
+                screen.Name = name;
+                Assert.False(screen.CreateButtonIsEnabled);
+                Assert.Equal(error, screen.GetErrors("Name").Cast<string>().Single());
+            }
+            screen.Name = "Fresh";
+            Assert.True(screen.CreateButtonIsEnabled);
+            Assert.Null(screen.GetErrors("Name"));
+        }
+
+        // The credential dialog's connect with Windows sign-in: SPCredentialViewModel builds the credential from the
+        // profile and password boxes and creates the site's context; its view model loads WPF types, so the test makes
+        // that call with the values it builds.
+        [Fact]
+        public async Task ConnectingToTheSampleSiteListsItsListsAndLibraries()
+        {
+            var context = await ConnectAsync(SiteUrl);
+
+            Assert.Equal(new[] { "Documents", "Tasks" }, (await context.Web.Lists).Select(l => l.Title).OrderBy(t => t));
+        }
+
+        // A failed connect ends in the dialog's catch, which shows "Unable to connect to the site '<url>' ...".
+        [Fact]
+        public async Task ConnectingToASiteThatDoesNotExistFails()
+        {
+            var failure = await Assert.ThrowsAsync<WebException>(() => ConnectAsync("http://intranet.test/sites/missing"));
+
+            Assert.Contains("(404) Not Found", failure.Message);
+        }
+
+        // What the explorer adds for a picked library (SharePointExplorerPageViewModel.AddItemToArchiveCommand), kept in
+        // the settings as the repository page's save does, and the thresholds saved by the threshold settings view.
+        [Fact]
+        public async Task ChosenContentAndThresholdsAreReadBackByTheArchiveJobsLoader()
+        {
+            var settings = new ArchiveSettings { Name = "Projects" };
+            settings.ContentSources.Add(new ArchiveSource
+            {
+                TypeOfArchive = ArchiveJobType.SPOnPremises, Url = SiteUrl + "/Shared Documents", WebUrl = SiteUrl, Type = "List",
+                ID = "b1c2d3e4-0000-4000-8000-000000000001", Title = "Documents",
+                Profile = new Profile { Name = "owner@contoso.test", AuthenticationMode = SPAuthenticationMode.Windows }
+            });
+            var thresholds = new ThresholdSettingsViewModel(settings) { BandWidthValue = 75, DataCollectorValue = 4 };
+            await (Task)typeof(ThresholdSettingsViewModel).GetMethod("Save", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(thresholds, null);
+
+            Product.ArchiveName = "Projects";
+            var loaded = await ArchiveSettings.LoadProjectAsync();
+            var source = loaded.ContentSources.Single();
+            Assert.Equal(SiteUrl + "/Shared Documents", source.Url);
+            Assert.Equal(ArchiveJobType.SPOnPremises, source.TypeOfArchive);
+            Assert.Equal("owner@contoso.test", source.Profile.Name);
+            Assert.Equal(75, loaded.Threshold.MaxBandwidthUsageInPercentage);
+            Assert.Equal(4, loaded.Threshold.MaxConcurrentFileUploadCount);
+        }
+
+        static Task<SPClaimsContext> ConnectAsync(string url)
+        {
+            string user = string.Empty, domain = string.Empty;
+            Assert.True(CredentialProvider.TryParseUserName("owner@contoso.test", ref user, ref domain));
+            return SPClaimsContext.CreateContextAsync(url, SPAuthenticationMode.Windows, new NetworkCredential(user, "secret", domain));
+        }
+    }
+}

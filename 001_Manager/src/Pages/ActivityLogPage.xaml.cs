@@ -18,7 +18,7 @@ namespace Manager.Pages
     /// </summary>
     public partial class ActivityLogPage : ContentPage
     {
-        public ActivityLogPage()
+        public ActivityLogPage() : base(Guid.NewGuid())
         {
             InitializeComponent();
         }
@@ -36,13 +36,13 @@ namespace Manager.Pages
                 // Every step is awaited in turn, so counts and lists load only after
                 // CommenceActivityIndexAsync completes.
                 await viewModel.CommenceActivityIndexAsync();
-                viewModel.RefreshDataGrid(false, false, true, true);
+                viewModel.ChangeUIButtonsEnabled(false, false, true, true);
 
                 if (viewModel.IsArchiveJob)
                 {
                     // Resulting path: ArchiveActivityIndexFolder\Title\SnapName\INDEXDB_FILE_NAME.
                     var archiveActivityIndexFilePath = System.IO.Path.Combine(System.IO.Path.Combine(Product.ArchiveActivityIndexFolder, viewModel.Title), viewModel.Snap.SnapName);
-                    archiveActivityIndexFilePath = System.IO.Path.Combine(archiveActivityIndexFilePath, Activity.ArchiveActivityCrawler.INDEXDB_FILE_NAME);
+                    archiveActivityIndexFilePath = System.IO.Path.Combine(archiveActivityIndexFilePath, Core.Activity.ArchiveActivityCrawler.INDEXDB_FILE_NAME);
 
                     // The archive table is filtered by Status, and the restore table below is
                     // filtered by Remarks. Both lists stop at 50,000 rows, and only the archive
@@ -53,8 +53,8 @@ namespace Manager.Pages
 
                     // Task.Run keeps the loading off the UI thread. Awaiting it makes the counts
                     // finish before the list loads.
-                    await Task.Run(() => viewModel.LoadActivityCountsAsync(doneQuery, failedQuery, archiveActivityIndexFilePath));
-                    await Task.Run(() => viewModel.LoadArchiveActivitiesAsync(archiveDoneQuery));
+                    await Task.Run(() => viewModel.GetRecordCount(doneQuery, failedQuery, archiveActivityIndexFilePath));
+                    await Task.Run(() => viewModel.LoadArchiveActivityLogAsync(archiveDoneQuery));
                 }
                 else
                 {
@@ -62,14 +62,14 @@ namespace Manager.Pages
                     // TrimStart leaves "S1".
                     string snapItem = viewModel.SnapPath.Substring(viewModel.SnapPath.LastIndexOf(@"\")).TrimStart(new char[] { '\\' });
                     var restoreActivityIndexFilePath = System.IO.Path.Combine(Core.Product.RestoreActivityIndexFolder, snapItem);
-                    restoreActivityIndexFilePath = System.IO.Path.Combine(restoreActivityIndexFilePath, Activity.RestoreActivityCrawler.INDEXDB_FILE_NAME);
+                    restoreActivityIndexFilePath = System.IO.Path.Combine(restoreActivityIndexFilePath, Core.Activity.RestoreActivityCrawler.INDEXDB_FILE_NAME);
 
                     string doneQuery = "SELECT Count(*) as Count FROM restore_activity where Remarks match 'Done'";
                     string failedQuery = "SELECT Count(*) as Count FROM restore_activity where Remarks match 'Failed'";
                     string restoreDoneQuery = "SELECT rowid, Source, Target, Version, Size, Modified, Remarks, Status FROM restore_activity WHERE Remarks match 'Done' Limit 50000";
 
-                    await Task.Run(() => viewModel.LoadActivityCountsAsync(doneQuery, failedQuery, restoreActivityIndexFilePath));
-                    await Task.Run(() => viewModel.LoadRestoreActivitiesAsync(restoreDoneQuery));
+                    await Task.Run(() => viewModel.GetRecordCount(doneQuery, failedQuery, restoreActivityIndexFilePath));
+                    await Task.Run(() => viewModel.LoadRestoreActivityLogAsync(restoreDoneQuery));
                 }
             }
             catch (Exception ex)

@@ -7,11 +7,7 @@ using Core.Archive.Models;
 using Manager.View;
 using Core.Restore.Models;
 using System.Collections.Generic;
-using static Core.FileSystem.FennodexProxyFileHandler;
-using static Core.Extensions.ProxyExtensions;
 using System.Windows.Forms;
-using AppConstants = Core.Constants;
-using static Manager.Utils.Utilities;
 
 namespace Manager.ViewModel
 {
@@ -179,7 +175,7 @@ namespace Manager.ViewModel
                     target.ID = CurrentItem.ArchiveList.ID.ToString();
                     target.Url = await GetConfigFolderPath(".metadata");
                     target.Url = target.Url.Substring(0, target.Url.LastIndexOf("/"));
-                    target.Type = RestoreTargetType.File;
+                    target.Type = RestoreTargetType.Item;
                 }
 
                 //Get the RestoreSource mapping for the source web from the archive source settings
@@ -258,7 +254,7 @@ namespace Manager.ViewModel
                 else
                 {
                     tempModel.Url = await GetConfigFolderPath(".metadata");
-                    tempModel.Type = RestoreSourceType.Item;
+                    tempModel.Type = RestoreSourceType.ListItem;
                 }
 
                 return tempModel;

@@ -54,7 +54,7 @@ namespace Tests.Manager
             var written = Directory.GetFiles(target, "*", SearchOption.AllDirectories);
             Assert.Contains(written, f => Path.GetFileName(f) == "Report.txt");
             Assert.Contains(written, f => Path.GetFileName(f) == "Report.txt.xlsx");
-            Assert.Contains(written, f => Path.GetFileName(f) == "Book room.xlsx");
+            Assert.Contains(written, f => Path.GetFileName(f) == "Plan kickoff.xlsx");
         }
 
         // The restore settings' domain mapping view: rows are the settings' mappings plus a blank row to type in; its

@@ -110,7 +110,7 @@ namespace Tests.Core
                 Assert.Contains("Report draft", cells);
             }
         }
-        static List<string> Query(string index, string sql, string text)
+        internal static List<string> Query(string index, string sql, string text)
         {
             using (var connection = new SQLiteConnection("Data Source=" + index))
             using (var command = new SQLiteCommand(sql, connection))

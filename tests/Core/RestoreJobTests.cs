@@ -8,6 +8,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using ContentTypeRestore;
 using Core;
+using Core.Activity;
 using Core.Restore;
 using Core.Restore.Models;
 using Profile = Core.Archive.Models.Profile;
@@ -74,6 +75,11 @@ namespace Tests.Core
             var attachment = tasks.Items[0].Attachments.Single();
             Assert.Equal(File.ReadAllText(Sample("notes.txt")), File.ReadAllText(Path.Combine(store.Folder, attachment.FilePath)));
             Assert.Equal(4, rows.Count(r => r.EndsWith(",\"Done\"")));
+
+            // The restore history screen hands the run's folder in Windows form to the activity crawler.
+            await new RestoreActivityCrawler(Product.RestoreTimestampFolder.Replace('/', '\\')).StartAsync();
+            var index = Path.Combine(Product.RestoreActivityIndexFolder, Path.GetFileName(Product.RestoreTimestampFolder), RestoreActivityCrawler.INDEXDB_FILE_NAME);
+            Assert.Equal(4, ArchiveUseTests.Query(index, "SELECT Remarks FROM restore_activity WHERE Status match @searchText", "Done").Count);
         }
 
         // Runs one restore item as the handler's ExecuteAsync does for it; returns the rows of RestoredItems.csv.

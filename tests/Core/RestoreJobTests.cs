@@ -25,7 +25,8 @@ namespace Tests.Core
     // a handler without its window, the settings and log it prepares, the connection it makes, RestoreClient.RunRestoreAsync.
     public class RestoreJobTests : IClassFixture<SampleArchive>
     {
-        const string TargetUrl = "http://localhost/sites/target", Library = "b1c2d3e4-0000-4000-8000-000000000001", Tasks = "b1c2d3e4-0000-4000-8000-000000000002";
+        const string TargetUrl = "http://localhost/sites/target", Library = "b1c2d3e4-0000-4000-8000-000000000001", Tasks = "b1c2d3e4-0000-4000-8000-000000000002",
+            SiteId = "5d1b2c7e-1a0f-4c43-9a55-2f0d3b6e7a01", WebId = "8a3e6f20-55b1-4b0e-9d7c-0c4f1e2d3a01";
         readonly SampleArchive archive;
 
         public RestoreJobTests(SampleArchive archive) { this.archive = archive; }
@@ -60,9 +61,9 @@ namespace Tests.Core
             CopySampleSiteTo("lists", site => { var json = JObject.Parse(site); ((JArray)json["RootWeb"]["Lists"]).RemoveAt(1); return json.ToString(); });
             var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
             var content = web.Substring(0, web.Length - ".config".Length);
-            var source = new RestoreSource { Type = RestoreSourceType.List, SiteID = "5d1b2c7e-1a0f-4c43-9a55-2f0d3b6e7a01", WebConfigFolderPath = web, ListConfigFolderPath = Path.Combine(content, Tasks + ".config"),
+            var source = new RestoreSource { Type = RestoreSourceType.List, SiteID = SiteId, WebConfigFolderPath = web, ListConfigFolderPath = Path.Combine(content, Tasks + ".config"),
                 AbsolutePath = Path.Combine(content, Tasks) };
-            var target = new RestoreTarget { Url = "http://localhost/sites/lists", Type = RestoreTargetType.Web,
+            var target = new RestoreTarget { ID = WebId, Url = "http://localhost/sites/lists", Type = RestoreTargetType.Web,
                 Profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } };
 
             var rows = await RestoreAsync(new RestoreItem(source, target));
@@ -80,6 +81,29 @@ namespace Tests.Core
             await new RestoreActivityCrawler(Product.RestoreTimestampFolder.Replace('/', '\\')).StartAsync();
             var index = Path.Combine(Product.RestoreActivityIndexFolder, Path.GetFileName(Product.RestoreTimestampFolder), RestoreActivityCrawler.INDEXDB_FILE_NAME);
             Assert.Equal(4, ArchiveUseTests.Query(index, "SELECT Remarks FROM restore_activity WHERE Status match @searchText", "Done").Count);
+        }
+
+        [Fact]
+        public async Task AFileOrListAlreadyInTheTargetIsReplacedAndNotDuplicated()
+        {
+            CopySampleSiteTo("existing", site => site);
+            var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
+            var content = web.Substring(0, web.Length - ".config".Length);
+            var profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows };
+            var file = new RestoreItem(new RestoreSource { Type = RestoreSourceType.File, WebConfigFolderPath = web, ListConfigFolderPath = Path.Combine(content, Library + ".config"),
+                AbsolutePath = Path.Combine(content, Library, "Reports", "Report.txt.v2.0.content") },
+                new RestoreTarget { ID = Library, Url = "http://localhost/sites/existing/Shared Documents/Reports", Profile = profile });
+            var list = new RestoreItem(new RestoreSource { Type = RestoreSourceType.List, SiteID = SiteId, WebConfigFolderPath = web,
+                ListConfigFolderPath = Path.Combine(content, Tasks + ".config"), AbsolutePath = Path.Combine(content, Tasks) },
+                new RestoreTarget { ID = WebId, Url = "http://localhost/sites/existing", Type = RestoreTargetType.Web, Profile = profile });
+
+            var rows = (await RestoreAsync(file)).Concat(await RestoreAsync(list)).ToArray();
+
+            var root = SiteStore.Open("http://localhost/sites/existing").Site.RootWeb;
+            Assert.Single(root.FindList(Guid.Parse(Library)).Items, i => i.Name == "Report.txt");
+            Assert.Single(root.Lists, l => l.Title == "Tasks");
+            Assert.Equal(new[] { "Plan kickoff", "Book room" }, root.Lists.Single(l => l.Title == "Tasks").Items.Select(i => i.Values["Title"]));
+            Assert.Contains(rows, r => r.StartsWith("\"Tasks\"") && r.EndsWith(",\"Ignored\""));
         }
 
         // Runs one restore item as the handler's ExecuteAsync does for it; returns the rows of RestoredItems.csv.

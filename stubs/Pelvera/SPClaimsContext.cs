@@ -140,13 +140,14 @@ namespace Pelvera.SharePoint.Core
         {
             if (string.IsNullOrWhiteSpace(name)) return null;
             var site = Store.Site;
-            string account = name.Contains("\\") ? name.Substring(name.LastIndexOf('\\') + 1) : name;
-            if (account.Contains("|")) account = account.Substring(account.LastIndexOf('|') + 1);
+            // The account follows the claim prefix; one qualified by a domain (contoso\ann) is found in that domain only.
+            string account = name.Substring(name.LastIndexOf('|') + 1);
+            bool qualified = account.Contains("\\");
             bool Match(string value) =>
                 !string.IsNullOrEmpty(value) && (string.Equals(value, name, StringComparison.OrdinalIgnoreCase)
                     || string.Equals(value, account, StringComparison.OrdinalIgnoreCase)
                     || value.EndsWith("|" + account, StringComparison.OrdinalIgnoreCase)
-                    || value.EndsWith("\\" + account, StringComparison.OrdinalIgnoreCase));
+                    || (!qualified && value.EndsWith("\\" + account, StringComparison.OrdinalIgnoreCase)));
             return (PrincipalData)site.Users.FirstOrDefault(u => Match(u.LoginName) || Match(u.Email))
                    ?? (PrincipalData)site.Groups.FirstOrDefault(g => Match(g.LoginName) || Match(g.Title))
                    ?? site.Users.FirstOrDefault(u => string.Equals(u.Title, name, StringComparison.OrdinalIgnoreCase));

@@ -106,13 +106,38 @@ namespace Tests.Core
             Assert.Contains(rows, r => r.StartsWith("\"Tasks\"") && r.EndsWith(",\"Ignored\""));
         }
 
+        // Ann is contoso\\ann in the archived site, fabrikam\\ann with another id in the target site collection.
+        [Fact]
+        public async Task AUserOfAMappedDomainIsFoundUnderTheTargetDomain()
+        {
+            CopySampleSiteTo("mapped", site =>
+            {
+                var json = JObject.Parse(site.Replace("\"Report.txt\"", "\"Old.txt\"").Replace(SiteId, "6e2c3d8f-2b1a-4d54-8a66-3a1e4c7f8b02"));
+                var ann = json["Users"].Single(u => (int)u["Id"] == 9);
+                ann["Id"] = 19;
+                ann["LoginName"] = "i:0#.w|fabrikam\\ann";
+                return json.ToString();
+            });
+            var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
+            var content = web.Substring(0, web.Length - ".config".Length);
+            var item = new RestoreItem(new RestoreSource { Type = RestoreSourceType.File, SiteID = SiteId, WebConfigFolderPath = web, ListConfigFolderPath = Path.Combine(content, Library + ".config"),
+                AbsolutePath = Path.Combine(content, Library, "Reports", "Report.txt.v2.0.content") },
+                new RestoreTarget { ID = Library, Url = "http://localhost/sites/mapped/Shared Documents/Reports", Profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } });
+
+            await RestoreAsync(item, new DomainMapping { Source = "contoso", Target = "fabrikam" });
+
+            var report = SiteStore.Open("http://localhost/sites/mapped").Site.RootWeb.FindList(Guid.Parse(Library)).FindItemByUrl("/sites/mapped/Shared Documents/Reports/Report.txt");
+            Assert.Equal(19, report.EditorId);
+        }
+
         // Runs one restore item as the handler's ExecuteAsync does for it; returns the rows of RestoredItems.csv.
-        static async Task<string[]> RestoreAsync(RestoreItem item)
+        static async Task<string[]> RestoreAsync(RestoreItem item, params DomainMapping[] mappings)
         {
             var handler = (RestoreHandler)FormatterServices.GetUninitializedObject(typeof(RestoreHandler));
             var hidden = BindingFlags.Instance | BindingFlags.NonPublic;
             handler.settings = new RestoreSettings();
             handler.settings.RestoreItems.Add(item);
+            handler.settings.DomainMapping.AddRange(mappings);
             handler._allTargetLists = new ConcurrentDictionary<Guid, SPListCache>();
             typeof(RestoreHandler).GetField("restoreStats", hidden).SetValue(handler, new RestoreStatistics());
             typeof(RestoreHandler).GetField("licenseManager", hidden).SetValue(handler, new ProductStatisticsManager());

@@ -106,7 +106,7 @@ namespace Tests.Core
             Assert.Contains(rows, r => r.StartsWith("\"Tasks\"") && r.EndsWith(",\"Ignored\""));
         }
 
-        // Ann is contoso\\ann in the archived site, fabrikam\\ann with another id in the target site collection.
+        // Ann is contoso\ann in the archived site, fabrikam\ann with another id in the target site collection.
         [Fact]
         public async Task AUserOfAMappedDomainIsFoundUnderTheTargetDomain()
         {

@@ -56,19 +56,26 @@ namespace Tests.Core
         }
 
         [Fact]
-        public async Task RestoringAListIntoASiteWithoutItCreatesItWithItsFieldsItemsAndAttachment()
+        public async Task RestoringListsIntoASiteWithoutThemCreatesThemWithTheirColumnsItemsFilesVersionsAndPermissions()
         {
-            CopySampleSiteTo("lists", site => { var json = JObject.Parse(site); ((JArray)json["RootWeb"]["Lists"]).RemoveAt(1); return json.ToString(); });
+            CopySampleSiteTo("lists", site => { var json = JObject.Parse(site); json["RootWeb"]["Lists"] = new JArray(); return json.ToString(); });
             var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
             var content = web.Substring(0, web.Length - ".config".Length);
-            var source = new RestoreSource { Type = RestoreSourceType.List, SiteID = SiteId, WebConfigFolderPath = web, ListConfigFolderPath = Path.Combine(content, Tasks + ".config"),
-                AbsolutePath = Path.Combine(content, Tasks) };
-            var target = new RestoreTarget { ID = WebId, Url = "http://localhost/sites/lists", Type = RestoreTargetType.Web,
-                Profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } };
+            RestoreItem Item(string list) => new RestoreItem(
+                new RestoreSource { Type = RestoreSourceType.List, SiteID = SiteId, WebConfigFolderPath = web, ListConfigFolderPath = Path.Combine(content, list + ".config"), AbsolutePath = Path.Combine(content, list) },
+                new RestoreTarget { ID = WebId, Url = "http://localhost/sites/lists", Type = RestoreTargetType.Web, Profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } });
 
-            var rows = await RestoreAsync(new RestoreItem(source, target));
+            var libraryRows = await RestoreAsync(Item(Library));
+            var rows = await RestoreAsync(Item(Tasks));
 
             var store = SiteStore.Open("http://localhost/sites/lists");
+            var library = store.Site.RootWeb.Lists.Single(l => l.Title == "Documents");
+            Assert.True(library.Items.Single(i => i.Name == "Reports").IsFolder);
+            var report = library.Items.Single(i => i.Name == "Report.txt");
+            Assert.Equal(File.ReadAllText(Sample("report-v2.txt")), File.ReadAllText(Path.Combine(store.Folder, report.FilePath)));
+            Assert.Equal(File.ReadAllText(Sample("report-v1.txt")), File.ReadAllText(Path.Combine(store.Folder, report.Versions.Single().FilePath)));
+            Assert.Equal(new[] { 7, 9 }, report.RoleAssignments.Select(r => r.PrincipalId).OrderBy(i => i));
+            Assert.Equal(4, libraryRows.Count(r => r.EndsWith(",\"Done\"")));
             var tasks = store.Site.RootWeb.Lists.Single(l => l.Title == "Tasks");
             Assert.Equal("Choice", tasks.FindField("Priority").TypeAsString);
             Assert.Contains("Priority", tasks.ContentTypes.Single(c => c.Name == "Item").FieldLinks);

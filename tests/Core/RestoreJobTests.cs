@@ -37,7 +37,7 @@ namespace Tests.Core
             CopySampleSiteTo("target", site => site.Replace("\"Report.txt\"", "\"Old.txt\""));
             var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
             var content = web.Substring(0, web.Length - ".config".Length);
-            var source = new RestoreSource { Type = RestoreSourceType.File, WebConfigFolderPath = web,
+            var source = new RestoreSource { Type = RestoreSourceType.File, SiteID = SiteId, WebConfigFolderPath = web,
                 ListConfigFolderPath = Path.Combine(content, Library + ".config"),
                 AbsolutePath = Path.Combine(content, Library, "Reports", "Report.txt.v2.0.content") };
             var target = new RestoreTarget { ID = Library, Url = TargetUrl + "/Shared Documents/Reports",
@@ -97,7 +97,7 @@ namespace Tests.Core
             var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
             var content = web.Substring(0, web.Length - ".config".Length);
             var profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows };
-            var file = new RestoreItem(new RestoreSource { Type = RestoreSourceType.File, WebConfigFolderPath = web, ListConfigFolderPath = Path.Combine(content, Library + ".config"),
+            var file = new RestoreItem(new RestoreSource { Type = RestoreSourceType.File, SiteID = SiteId, WebConfigFolderPath = web, ListConfigFolderPath = Path.Combine(content, Library + ".config"),
                 AbsolutePath = Path.Combine(content, Library, "Reports", "Report.txt.v2.0.content") },
                 new RestoreTarget { ID = Library, Url = "http://localhost/sites/existing/Shared Documents/Reports", Profile = profile });
             var list = new RestoreItem(new RestoreSource { Type = RestoreSourceType.List, SiteID = SiteId, WebConfigFolderPath = web,

@@ -58,7 +58,7 @@ namespace Pelvera.SharePoint.Core
     public partial class SPWebCache
     {
         /// <summary>What a server can do; the stand-in does all of it.</summary>
-        public enum FeatureSupported { GetListByUrl, MinimalResourcePermissions, OfflineAvailableFeatureSet }
+        public enum FeatureSupported { GetListByUrl, MinimalResourcePermissions }
 
         internal WebData Data;
 
@@ -320,10 +320,7 @@ namespace Pelvera.SharePoint.Core
 
         internal SPContentTypeCache(ContentTypeData data) { this.data = data; }
 
-        public string Id => data.Id;
         public string Name => data.Name;
-        public string Group => data.Group;
-        public string Description => data.Description;
     }
 
     /// <summary>A field (column) of a web or list.</summary>

@@ -16,24 +16,16 @@ namespace Pelvera.SharePoint.Core
         GenericList = 0,
         DocumentLibrary = 1,
         Library = 1,
-        DiscussionBoard = 3,
-        Survey = 4,
-        Issue = 5,
     }
 
     public enum SPListTemplateType
     {
         GenericList = 100,
-        DocumentLibrary = 101,
-        Survey = 102,
-        Links = 103,
         Announcements = 104,
-        Contacts = 105,
         Events = 106,
         Tasks = 107,
         DiscussionBoard = 108,
         DiscussionForum = 108,
-        PictureLibrary = 109,
         XMLForm = 115,
         WebPageLibrary = 119,
         MicroFeed = 544,
@@ -50,15 +42,11 @@ namespace Pelvera.SharePoint.Core
 
     public enum SPPrincipalType
     {
-        None = 0,
         User = 1,
-        DistributionList = 2,
-        SecurityGroup = 4,
         SharePointGroup = 8,
         UnresolvedUser = 16,
     }
 
+    /// <summary>Callers compare the number (above 2: later than SharePoint 2010), so every version keeps its place.</summary>
     public enum SPVersionFamily { SP2003, SharePoint2003 = SP2003, SP2007, SharePoint2007 = SP2007, SP2010, SP2013, SP2016, SP2019, ThreeSixtyFive }
-
-    public enum SPSiteOptionType { None, CreateAsNeeded }
 }

@@ -46,7 +46,6 @@ namespace Pelvera.SharePoint.Core.Teams
         public Guid ID => Guid.Parse(Data.Id);
         public string DisplayName => Data.DisplayName;
         public string Description => Data.Description;
-        public string SiteUrl => Data.SiteUrl;
 
         public string TeamSchemaJson => new JObject
         {

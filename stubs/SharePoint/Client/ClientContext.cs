@@ -27,13 +27,10 @@ namespace Microsoft.SharePoint.Client
             Store = SiteStore.Find(Url);
         }
 
-        public ClientContext(Uri webFullUrl) : this(webFullUrl?.AbsoluteUri) { }
-
         /// <summary>The URL the context was opened for.</summary>
         public string Url { get; }
         /// <summary>Accepted as given: the stand-in lets any credentials into a site that exists.</summary>
         public ICredentials Credentials { get; set; }
-        public int RequestTimeout { get; set; } = 180000;
 
         internal SiteStore Store { get; }
 
@@ -149,17 +146,6 @@ namespace Microsoft.SharePoint.Client
                 return data = found;
             }
         }
-
-        internal TData DataOrNull
-        {
-            get
-            {
-                try { return Data; }
-                catch (ServerException) { return null; }
-            }
-        }
-
-        internal void Bind(TData value) => data = value;
 
         internal void SetFinder(Func<TData> value) => find = value;
 

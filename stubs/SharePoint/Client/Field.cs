@@ -12,18 +12,8 @@ namespace Microsoft.SharePoint.Client
     {
         internal Field(ClientContext context, Func<FieldData> find, string describe) : base(context, find, describe) { }
 
-        public Guid Id => Data.Id;
         public string InternalName => Data.InternalName;
-        public string StaticName => Data.StaticName ?? Data.InternalName;
         public string Title => Data.Title;
-        public string TypeAsString => Data.TypeAsString;
-        public string Group => Data.Group;
-        public string Description => Data.Description;
-        public bool Hidden => Data.Hidden;
-        public bool ReadOnlyField => Data.ReadOnlyField;
-        public bool Required => Data.Required;
-        public bool FromBaseType => Data.FromBaseType;
-        public string SchemaXml => Data.SchemaXml ?? FieldCollection.SchemaOf(Data);
     }
 
     /// <summary>The fields of a web or list.</summary>
@@ -44,8 +34,6 @@ namespace Microsoft.SharePoint.Client
         public Field GetById(Guid id) => Where(f => f.Id == id, "Field " + id);
 
         public Field GetByInternalNameOrTitle(string name) => Member(() => FieldData.Find(Data, name), "Column '" + name + "'");
-
-        public Field GetByTitle(string title) => Where(f => string.Equals(f.Title, title, StringComparison.OrdinalIgnoreCase), "Column '" + title + "'");
 
         /// <summary>Adds a field from its schema (Field element: ID, Name, StaticName, DisplayName, Type, Group, Hidden, Required, ReadOnly).</summary>
         public Field AddFieldAsXml(string schemaXml, bool addToDefaultView, AddFieldOptions options)
@@ -94,11 +82,6 @@ namespace Microsoft.SharePoint.Client
         static bool IsTrue(XElement x, string attribute) =>
             string.Equals((string)x.Attribute(attribute), "TRUE", StringComparison.OrdinalIgnoreCase);
 
-        internal static string SchemaOf(FieldData f) =>
-            new XElement("Field", new XAttribute("ID", "{" + f.Id + "}"), new XAttribute("Name", f.InternalName ?? ""),
-                         new XAttribute("StaticName", f.StaticName ?? f.InternalName ?? ""), new XAttribute("DisplayName", f.Title ?? ""),
-                         new XAttribute("Type", f.TypeAsString ?? "Text")).ToString(SaveOptions.DisableFormatting);
-
         /// <summary>Adds an existing (site) column to this collection.</summary>
         public Field Add(Field field)
         {
@@ -116,11 +99,8 @@ namespace Microsoft.SharePoint.Client
     {
         DefaultValue = 0,
         AddToDefaultContentType = 1,
-        AddToNoContentType = 2,
         AddToAllContentTypes = 4,
-        AddFieldInternalNameHint = 8,
         AddFieldToDefaultView = 16,
-        AddFieldCheckDisplayName = 32,
     }
 
     public class ContentTypeId
@@ -140,13 +120,7 @@ namespace Microsoft.SharePoint.Client
         internal ContentType(ClientContext context, Func<ContentTypeData> find, string describe) : base(context, find, describe) { }
 
         public ContentTypeId Id => new ContentTypeId(Data.Id);
-        public string StringId => Data.Id;
         public string Name => Data.Name;
-        public string Description => Data.Description;
-        public string Group => Data.Group;
-        public bool Hidden => Data.Hidden;
-        public bool ReadOnly => Data.ReadOnly;
-        public bool Sealed => Data.Sealed;
 
         public string SchemaXml => Data.SchemaXml ??
             new XElement("ContentType", new XAttribute("ID", Data.Id ?? ""), new XAttribute("Name", Data.Name ?? ""), new XAttribute("Group", Data.Group ?? ""),

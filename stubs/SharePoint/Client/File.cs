@@ -25,8 +25,6 @@ namespace Microsoft.SharePoint.Client
         }
 
         public string ServerRelativeUrl => Data.ServerRelativeUrl;
-        public string Name => Data.Item?.Name ?? Data.List.RootFolder.Name;
-        public int ItemCount => Data.List.ItemsIn(Data.ServerRelativeUrl).Count();
 
         public FileCollection Files => new FileCollection(this);
 
@@ -71,12 +69,7 @@ namespace Microsoft.SharePoint.Client
             return at?.Item != null && !at.Item.IsFolder ? at : null;
         }
 
-        public string Name => Data.Item.Name;
         public string ServerRelativeUrl => Data.Item.ServerRelativeUrl;
-        public long Length => Data.Item.Size;
-        public string UIVersionLabel => Data.Item.VersionLabel;
-        public DateTime TimeLastModified => Data.Item.Modified;
-        public CheckOutType CheckOutType => Data.Item.CheckedOutById == 0 ? CheckOutType.None : CheckOutType.Online;
 
         public ListItem ListItemAllFields =>
             new ListItem(Context, () => Data.List, () => Data.Item, "List item of " + Describe);
@@ -113,11 +106,6 @@ namespace Microsoft.SharePoint.Client
                 if (item.Versions.Count > 0 && checkInType == CheckinType.OverwriteCheckIn) item.Versions.Last().CheckInComment = comment;
                 item.Values["_CheckinComment"] = comment;
             });
-        }
-
-        public void UndoCheckOut()
-        {
-            Context.Queue(() => Data.Item.CheckedOutById = 0);
         }
 
         public void DeleteObject()
@@ -161,16 +149,8 @@ namespace Microsoft.SharePoint.Client
             new WebException("The remote server returned an error: (404) Not Found.", null, WebExceptionStatus.ProtocolError, null);
     }
 
-    public enum CheckOutType
-    {
-        Online = 0,
-        Offline = 1,
-        None = 2,
-    }
-
     public enum CheckinType
     {
-        MinorCheckIn = 0,
         MajorCheckIn = 1,
         OverwriteCheckIn = 2,
     }

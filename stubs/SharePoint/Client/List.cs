@@ -25,14 +25,6 @@ namespace Microsoft.SharePoint.Client
 
         public Guid Id => Data.Id;
         public string Title { get => title ?? Data.Title; set => title = value; }
-        public string Description { get => description ?? Data.Description; set => description = value; }
-        public int BaseTemplate => Data.BaseTemplate;
-        public BaseType BaseType => (BaseType)Data.BaseType;
-        public bool Hidden => Data.Hidden;
-        public int ItemCount => Data.Items.Count;
-        public string EntityTypeName => Data.EntityTypeName;
-        public DateTime Created => Data.Created;
-        public DateTime LastItemModifiedDate => Data.LastItemModifiedDate;
         public bool ForceCheckout { get => forceCheckout ?? Data.ForceCheckout; set => forceCheckout = value; }
         public bool EnableVersioning { get => enableVersioning ?? Data.EnableVersioning; set => enableVersioning = value; }
         public bool EnableMinorVersions { get => enableMinorVersions ?? Data.EnableMinorVersions; set => enableMinorVersions = value; }
@@ -41,7 +33,6 @@ namespace Microsoft.SharePoint.Client
         public bool EnableFolderCreation { get => enableFolderCreation ?? Data.EnableFolderCreation; set => enableFolderCreation = value; }
         public bool ContentTypesEnabled { get => contentTypesEnabled ?? Data.ContentTypesEnabled; set => contentTypesEnabled = value; }
 
-        public Web ParentWeb => new Web(Context, web);
         public Folder RootFolder => new Folder(Context, () => new Located { Web = web(), List = Data }, "Root folder");
         public FieldCollection Fields => new FieldCollection(Context, () => Data.Fields, () => Data.ContentTypes, () => Data);
         public ContentTypeCollection ContentTypes => new ContentTypeCollection(Context, () => Data.ContentTypes);
@@ -66,11 +57,6 @@ namespace Microsoft.SharePoint.Client
             });
         }
 
-        public void DeleteObject()
-        {
-            Context.Queue(() => WebData.Lists.Remove(Data));
-        }
-
         /// <summary>A new item (or folder), created in the list when its Update is sent.</summary>
         public ListItem AddItem(ListItemCreationInformation parameters) => new ListItem(this, parameters ?? new ListItemCreationInformation());
 
@@ -84,17 +70,6 @@ namespace Microsoft.SharePoint.Client
         internal override SecurableData Parent => WebData;
 
         internal override IEnumerable<SecurableData> Children => Data.Items;
-    }
-
-    public enum BaseType
-    {
-        None = -1,
-        GenericList = 0,
-        DocumentLibrary = 1,
-        Unused = 2,
-        DiscussionBoard = 3,
-        Survey = 4,
-        Issue = 5,
     }
 
     public class ListCollection : ClientObjectCollection<ListData, List>
@@ -190,10 +165,7 @@ namespace Microsoft.SharePoint.Client
 
     public enum FileSystemObjectType
     {
-        Invalid = -1,
-        File = 0,
         Folder = 1,
-        Web = 2,
     }
 
     /// <summary>
@@ -223,18 +195,11 @@ namespace Microsoft.SharePoint.Client
 
         public int Id => Data.Id;
 
-        public FileSystemObjectType FileSystemObjectType => (FileSystemObjectType)Data.FileSystemObjectType;
-
-        public string DisplayName => Data.IsFolder || Data.IsFile ? Data.Name : Data.Title;
-
         public object this[string fieldName]
         {
             get => pending.TryGetValue(fieldName, out var v) ? v : ItemFields.Get(Data, fieldName);
             set => pending[fieldName] = value;
         }
-
-        /// <summary>Field values as the server holds them.</summary>
-        public Dictionary<string, object> FieldValues => ItemFields.All(Data);
 
         public List ParentList
         {
@@ -246,8 +211,6 @@ namespace Microsoft.SharePoint.Client
         }
 
         public File File => new File(Context, () => Data.IsFile ? new Located { List = list(), Item = Data } : null, "File of " + Describe);
-
-        public Folder Folder => new Folder(Context, () => Data.IsFolder ? new Located { List = list(), Item = Data } : null, "Folder");
 
         public AttachmentCollection AttachmentFiles => new AttachmentCollection(this);
 
@@ -303,8 +266,6 @@ namespace Microsoft.SharePoint.Client
             return item;
         }
 
-        internal void SetCreated(ItemData item) => created = item;
-
         public void DeleteObject()
         {
             Context.Queue(() => SiteWrites.DeleteItem(list(), Data));
@@ -347,14 +308,6 @@ namespace Microsoft.SharePoint.Client
         /// <summary>A value as the client library hands it out (a URL value read back from site.json becomes a FieldUrlValue again).</summary>
         static object Read(object v) =>
             v is JObject o && o["Url"] != null ? new FieldUrlValue { Url = (string)o["Url"], Description = (string)o["Description"] } : v;
-
-        public static Dictionary<string, object> All(ItemData item)
-        {
-            var all = new Dictionary<string, object>(item.Values, StringComparer.OrdinalIgnoreCase);
-            foreach (var n in new[] { "ID", "ContentTypeId", "Created", "Modified", "Author", "Editor", "FileLeafRef", "FileRef", "FileDirRef", "FSObjType", "_UIVersionString", "_ModerationStatus", "UniqueId", "Attachments" })
-                all[n] = Get(item, n);
-            return all;
-        }
 
         public static void Apply(ListData list, ItemData item, Dictionary<string, object> values, int userId)
         {
@@ -433,7 +386,6 @@ namespace Microsoft.SharePoint.Client
     {
         public string ViewXml { get; set; }
         public string FolderServerRelativeUrl { get; set; }
-        public string ListItemCollectionPosition { get; set; }
 
         public static CamlQuery CreateAllItemsQuery() => new CamlQuery { ViewXml = "<View Scope=\"RecursiveAll\"><Query></Query></View>" };
 
@@ -486,8 +438,6 @@ namespace Microsoft.SharePoint.Client
     {
         public string FieldName { get; set; }
         public string FieldValue { get; set; }
-        public string ErrorMessage { get; set; }
-        public bool HasException { get; set; }
     }
 
     public class FieldUrlValue

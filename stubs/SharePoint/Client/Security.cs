@@ -18,8 +18,6 @@ namespace Microsoft.SharePoint.Client
         /// <summary>Every object below it, for clearing their own permissions.</summary>
         internal abstract IEnumerable<SecurableData> Children { get; }
 
-        public bool HasUniqueRoleAssignments => Data.HasUniqueRoleAssignments;
-
         public RoleAssignmentCollection RoleAssignments => new RoleAssignmentCollection(Context, () => Data, () => Effective());
 
         public void BreakRoleInheritance(bool copyRoleAssignments, bool clearSubscopes)
@@ -36,15 +34,6 @@ namespace Microsoft.SharePoint.Client
                         child.RoleAssignments.Clear();
                     }
                 }
-            });
-        }
-
-        public void ResetRoleInheritance()
-        {
-            Context.Queue(() =>
-            {
-                Data.HasUniqueRoleAssignments = false;
-                Data.RoleAssignments.Clear();
             });
         }
 
@@ -85,24 +74,17 @@ namespace Microsoft.SharePoint.Client
         internal Principal(ClientContext context, Func<PrincipalData> find, string describe) : base(context, find, describe) { }
 
         public int Id => Data.Id;
-        public string Title => Data.Title;
-        public string LoginName => Data.LoginName;
-        public PrincipalType PrincipalType => (PrincipalType)Data.PrincipalType;
     }
 
     public class User : Principal
     {
         internal User(ClientContext context, Func<PrincipalData> find, string describe) : base(context, find, describe) { }
 
-        public string Email => ((UserData)Data).Email;
-        public bool IsSiteAdmin => ((UserData)Data).IsSiteAdmin;
     }
 
     public class Group : Principal
     {
         internal Group(ClientContext context, Func<PrincipalData> find, string describe) : base(context, find, describe) { }
-
-        public string Description => ((GroupData)Data).Description;
 
         public UserCollection Users => new UserCollection(Context, this);
     }
@@ -122,8 +104,6 @@ namespace Microsoft.SharePoint.Client
         internal override User Member(Func<UserData> find, string describe) => new User(Context, find, describe);
 
         public User GetById(int id) => Where(u => u.Id == id, "User cannot be found (id " + id + ")");
-
-        public User GetByEmail(string email) => Where(u => string.Equals(u.Email, email, StringComparison.OrdinalIgnoreCase), "User " + email);
 
         /// <summary>Adds a user of the site to the group.</summary>
         public User AddUser(User user)
@@ -183,11 +163,6 @@ namespace Microsoft.SharePoint.Client
         internal RoleDefinition(ClientContext context, Func<RoleDefinitionData> find, string describe) : base(context, find, describe) { }
 
         public int Id => Data.Id;
-        public string Name => Data.Name;
-        public string Description => Data.Description;
-        public bool Hidden => Data.Hidden;
-        public int Order => Data.Order;
-        public RoleType RoleTypeKind => (RoleType)Data.RoleTypeKind;
     }
 
     public class RoleDefinitionCollection : ClientObjectCollection<RoleDefinitionData, RoleDefinition>
@@ -198,7 +173,6 @@ namespace Microsoft.SharePoint.Client
 
         public RoleDefinition GetByName(string name) => Member(() => Context.SiteData.FindRoleDefinition(name), "Permission level '" + name + "'");
 
-        public RoleDefinition GetById(int id) => Member(() => Context.SiteData.FindRoleDefinition(id), "Permission level " + id);
     }
 
     /// <summary>Permission levels to give a principal; filled on the client, sent with RoleAssignments.Add.</summary>
@@ -234,8 +208,6 @@ namespace Microsoft.SharePoint.Client
 
         internal IEnumerable<RoleDefinition> Items => items;
 
-        public int Count => owner != null ? owner.Data.RoleDefinitionIds.Count : items.Count;
-
         public IEnumerator<RoleDefinition> GetEnumerator()
         {
             if (owner == null) return items.GetEnumerator();
@@ -253,10 +225,6 @@ namespace Microsoft.SharePoint.Client
 
         internal readonly List<RoleDefinition> Pending = new List<RoleDefinition>();
         internal bool RemoveAllPending;
-
-        public int PrincipalId => Data.PrincipalId;
-
-        public Principal Member => new Principal(Context, () => Context.SiteData.FindPrincipal(Data.PrincipalId), "Principal " + Data.PrincipalId);
 
         public RoleDefinitionBindingCollection RoleDefinitionBindings => new RoleDefinitionBindingCollection(this);
 
@@ -276,10 +244,6 @@ namespace Microsoft.SharePoint.Client
             });
         }
 
-        public void DeleteObject()
-        {
-            Context.Queue(() => Data.RoleDefinitionIds.Clear());
-        }
     }
 
     public class RoleAssignmentCollection : ClientObjectCollection<RoleAssignmentData, RoleAssignment>
@@ -315,9 +279,9 @@ namespace Microsoft.SharePoint.Client
 
         public RoleAssignment GetByPrincipal(Principal principal) => Where(r => r.PrincipalId == principal.Id, "Role assignment of the principal");
 
-        public RoleAssignment GetByPrincipalId(int principalId) => Where(r => r.PrincipalId == principalId, "Role assignment of principal " + principalId);
     }
 
+    /// <summary>Written by name into the archive's permission settings (XML), so every value keeps its name.</summary>
     [Flags]
     public enum PrincipalType
     {
@@ -327,17 +291,6 @@ namespace Microsoft.SharePoint.Client
         SecurityGroup = 4,
         SharePointGroup = 8,
         All = 15,
-    }
-
-    public enum RoleType
-    {
-        None = 0,
-        Guest = 1,
-        Reader = 2,
-        Contributor = 3,
-        WebDesigner = 4,
-        Administrator = 5,
-        Editor = 6,
     }
 
     public enum PermissionKind

@@ -72,7 +72,6 @@ namespace Microsoft.SharePoint.Client.Social
     public class SocialDataItem
     {
         public string AccountName { get; set; }
-        public string Text { get; set; }
     }
 
     public class SocialAttachment
@@ -84,7 +83,5 @@ namespace Microsoft.SharePoint.Client.Social
     public enum SocialAttachmentKind
     {
         Image = 0,
-        Video = 1,
-        Document = 2,
     }
 }

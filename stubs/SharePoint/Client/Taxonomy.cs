@@ -17,7 +17,6 @@ namespace Microsoft.SharePoint.Client.Taxonomy
 
         public TermStore GetDefaultKeywordsTermStore() => new TermStore(Context, () => Context.SiteData.TermStore, "Default keywords term store");
 
-        public TermStore GetDefaultSiteCollectionTermStore() => GetDefaultKeywordsTermStore();
     }
 
     public class TermStoreCollection : ClientObjectCollection<TermStoreData, TermStore>
@@ -28,8 +27,6 @@ namespace Microsoft.SharePoint.Client.Taxonomy
 
         public TermStore GetByName(string name) => Where(s => Same(s.Name, name), "Term store '" + name + "'");
 
-        public TermStore GetById(Guid id) => Where(s => s.Id == id, "Term store " + id);
-
         internal static bool Same(string a, string b) => string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
     }
 
@@ -39,13 +36,10 @@ namespace Microsoft.SharePoint.Client.Taxonomy
 
         public Guid Id => Data.Id;
         public string Name => Data.Name;
-        public int DefaultLanguage => Data.DefaultLanguage;
 
         public TermGroupCollection Groups => new TermGroupCollection(Context, () => Data.Groups);
 
         public TermGroup GetGroup(Guid id) => new TermGroup(Context, () => Data.FindGroup(id), "Term group " + id);
-
-        public TermSet GetTermSet(Guid id) => new TermSet(Context, () => Data.FindTermSet(id), "Term set " + id);
 
         public TermGroup CreateGroup(string name, Guid id)
         {
@@ -70,7 +64,6 @@ namespace Microsoft.SharePoint.Client.Taxonomy
 
         internal override TermGroup Member(Func<TermGroupData> find, string describe) => new TermGroup(Context, find, describe);
 
-        public TermGroup GetByName(string name) => Where(g => TermStoreCollection.Same(g.Name, name), "Term group '" + name + "'");
     }
 
     public class TermGroup : ClientObject<TermGroupData>
@@ -79,7 +72,6 @@ namespace Microsoft.SharePoint.Client.Taxonomy
 
         public Guid Id => Data.Id;
         public string Name => Data.Name;
-        public string Description => Data.Description;
 
         public TermSetCollection TermSets => new TermSetCollection(Context, () => Data.TermSets);
 
@@ -106,7 +98,6 @@ namespace Microsoft.SharePoint.Client.Taxonomy
 
         public TermSet GetByName(string name) => Where(s => TermStoreCollection.Same(s.Name, name), "Term set '" + name + "'");
 
-        public TermSet GetById(Guid id) => Where(s => s.Id == id, "Term set " + id);
     }
 
     public class TermSet : ClientObject<TermSetData>
@@ -115,9 +106,6 @@ namespace Microsoft.SharePoint.Client.Taxonomy
 
         public Guid Id => Data.Id;
         public string Name => Data.Name;
-        public string Description => Data.Description;
-
-        public TermCollection Terms => new TermCollection(Context, () => Data.Terms);
 
         /// <summary>Every term of the set, children included.</summary>
         public TermCollection GetAllTerms() => new TermCollection(Context, () => Data.AllTerms().ToList());
@@ -143,17 +131,13 @@ namespace Microsoft.SharePoint.Client.Taxonomy
 
         internal override Term Member(Func<TermData> find, string describe) => new Term(Context, find, describe);
 
-        public Term GetByName(string name) => Where(t => TermStoreCollection.Same(t.Name, name), "Term '" + name + "'");
     }
 
     public class Term : ClientObject<TermData>
     {
         internal Term(ClientContext context, Func<TermData> find, string describe) : base(context, find, describe) { }
 
-        public Guid Id => Data.Id;
         public string Name => Data.Name;
-        public string Description => Data.Description;
 
-        public TermCollection Terms => new TermCollection(Context, () => Data.Terms);
     }
 }

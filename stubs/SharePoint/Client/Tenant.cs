@@ -24,15 +24,11 @@ namespace Microsoft.Online.SharePoint.TenantAdministration
     public class SPOSitePropertiesEnumerableFilter
     {
         public PersonalSiteFilter IncludePersonalSite { get; set; }
-        public string Filter { get; set; }
-        public string StartIndex { get; set; }
         public string Template { get; set; }
-        public bool IncludeDetail { get; set; }
     }
 
     public enum PersonalSiteFilter
     {
-        UseServerDefault = 0,
         Include = 1,
         Exclude = 2,
     }

@@ -12,8 +12,6 @@ namespace Microsoft.SharePoint.Client
 
         protected override string Describe => "Site " + Context.Url;
 
-        public string Url => Context.Store.Url;
-
         public Web RootWeb => new Web(Context, () => Data.RootWeb);
     }
 
@@ -24,12 +22,7 @@ namespace Microsoft.SharePoint.Client
         protected override string Describe => "Web " + Context.Url;
 
         public Guid Id => Data.Id;
-        public string Title => Data.Title;
-        public string Description => Data.Description;
-        public string ServerRelativeUrl => Data.ServerRelativeUrl;
         public string Url => Context.Store.AbsoluteUrl(Data.ServerRelativeUrl);
-        public string WebTemplate => Data.WebTemplate;
-        public uint Language => (uint)Data.Language;
 
         public ListCollection Lists => new ListCollection(this);
         public WebCollection Webs => new WebCollection(this);

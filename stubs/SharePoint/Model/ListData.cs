@@ -39,8 +39,6 @@ namespace SharePointStandIn
 
         [JsonIgnore] public string RootFolderUrl => RootFolder?.ServerRelativeUrl ?? "";
         [JsonIgnore] public bool IsLibrary => BaseType == 1;
-        /// <summary>The folders of the list (below its root folder).</summary>
-        [JsonIgnore] public IEnumerable<ItemData> Folders => Items.Where(i => i.IsFolder);
 
         public ItemData FindItem(int id) => Items.FirstOrDefault(i => i.Id == id);
 
@@ -119,7 +117,6 @@ namespace SharePointStandIn
         public List<AttachmentData> Attachments { get; set; } = new List<AttachmentData>();
         /// <summary>Id of the user that has the file checked out; 0 when not checked out.</summary>
         public int CheckedOutById { get; set; }
-        public bool IsLocked { get; set; }
         /// <summary>Content approval: 0 approved, 1 denied, 2 pending, 3 draft.</summary>
         public int ModerationStatus { get; set; }
         /// <summary>Folders only: content type ids offered for new items in the folder, in order (null: the list's).</summary>
@@ -133,8 +130,6 @@ namespace SharePointStandIn
             get => Values.TryGetValue("Title", out var t) ? t?.ToString() : null;
             set => Values["Title"] = value;
         }
-
-        public object GetValue(string internalName) => Values.TryGetValue(internalName, out var v) ? v : null;
     }
 
     /// <summary>An earlier version of an item or file.</summary>

@@ -84,8 +84,6 @@ namespace SharePointStandIn
         public List<ListData> Lists { get; set; } = new List<ListData>();
         public List<FieldData> Fields { get; set; } = new List<FieldData>();
         public List<ContentTypeData> ContentTypes { get; set; } = new List<ContentTypeData>();
-        /// <summary>Web properties (property bag).</summary>
-        public Dictionary<string, string> Properties { get; set; } = new Dictionary<string, string>();
 
         public IEnumerable<WebData> SelfAndDescendants() => new[] { this }.Concat(Webs.SelectMany(w => w.SelfAndDescendants()));
 
@@ -94,10 +92,6 @@ namespace SharePointStandIn
         public ListData FindList(string title) =>
             Lists.FirstOrDefault(l => string.Equals(l.Title, title, StringComparison.OrdinalIgnoreCase));
 
-        public ListData FindListByUrl(string serverRelativeUrl) =>
-            Lists.FirstOrDefault(l => UrlUtil.SameUrl(l.RootFolderUrl, serverRelativeUrl));
-
-        public FieldData FindField(string internalNameOrTitle) => FieldData.Find(Fields, internalNameOrTitle);
     }
 
     /// <summary>Anything that can hold its own permissions (web, list, item).</summary>

@@ -122,12 +122,6 @@ namespace SharePointStandIn
             return u.GetLeftPart(UriPartial.Authority) + (serverRelativeUrl ?? "/");
         }
 
-        /// <summary>Forgets the open stores so that the next Open reads site.json again.</summary>
-        public static void Reset()
-        {
-            lock (open) open.Clear();
-        }
-
         static SiteStore OpenAt(string baseUrl, string path)
         {
             path = "/" + path.Trim('/');

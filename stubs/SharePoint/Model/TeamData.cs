@@ -36,8 +36,6 @@ namespace SharePointStandIn
         /// <summary>Top-level messages, each with its replies.</summary>
         public List<MessageData> Messages { get; set; } = new List<MessageData>();
 
-        public MessageData FindMessage(string id) =>
-            Messages.FirstOrDefault(m => m.Id == id) ?? Messages.SelectMany(m => m.Replies).FirstOrDefault(r => r.Id == id);
     }
 
     public class MessageData
@@ -67,7 +65,5 @@ namespace SharePointStandIn
         public string ContentType { get; set; } = "reference";
         /// <summary>URL of the file the attachment points at.</summary>
         public string ContentUrl { get; set; }
-        /// <summary>Path of the content, relative to the site's folder, when it is held here.</summary>
-        public string FilePath { get; set; }
     }
 }

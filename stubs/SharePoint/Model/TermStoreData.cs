@@ -9,7 +9,6 @@ namespace SharePointStandIn
     {
         public Guid Id { get; set; } = Guid.NewGuid();
         public string Name { get; set; } = "Taxonomy";
-        public int DefaultLanguage { get; set; } = 1033;
         public List<TermGroupData> Groups { get; set; } = new List<TermGroupData>();
 
         public TermGroupData FindGroup(Guid id) => Groups.FirstOrDefault(g => g.Id == id);
@@ -21,7 +20,6 @@ namespace SharePointStandIn
     {
         public Guid Id { get; set; } = Guid.NewGuid();
         public string Name { get; set; }
-        public string Description { get; set; }
         public List<TermSetData> TermSets { get; set; } = new List<TermSetData>();
     }
 
@@ -40,7 +38,6 @@ namespace SharePointStandIn
     {
         public Guid Id { get; set; } = Guid.NewGuid();
         public string Name { get; set; }
-        public string Description { get; set; }
         public List<TermData> Terms { get; set; } = new List<TermData>();
 
         public IEnumerable<TermData> SelfAndDescendants() => new[] { this }.Concat(Terms.SelectMany(t => t.SelfAndDescendants()));

@@ -26,9 +26,8 @@ namespace Pelvera.SharePoint.Core
     {
         readonly string cacheFilePath;
 
-        ClientApplicationContext(string clientId, string cacheFilePath)
+        ClientApplicationContext(string cacheFilePath)
         {
-            ClientId = clientId;
             this.cacheFilePath = cacheFilePath;
         }
 
@@ -36,9 +35,7 @@ namespace Pelvera.SharePoint.Core
         public static Window ParentWindowXaml { get => (Window)parentWindow; set => parentWindow = value; }
         static object parentWindow;
 
-        public string ClientId { get; }
-
-        public static ClientApplicationContext Create(string clientId, string cacheFilePath) => new ClientApplicationContext(clientId, cacheFilePath);
+        public static ClientApplicationContext Create(string clientId, string cacheFilePath) => new ClientApplicationContext(cacheFilePath);
 
         public Task<M365Context> CreateM365ContextAsync(string[] scopes, bool isOneDrive) => Task.Run(() => new M365Context(SignIn()));
 

@@ -23,11 +23,8 @@ namespace Pelvera.SharePoint.Core
     /// <summary>Base of the library's connections: disposing one ends it.</summary>
     public class ClaimsContext : IDisposable
     {
-        public bool IsDisposed { get; private set; }
-
         public void Dispose()
         {
-            IsDisposed = true;
             GC.SuppressFinalize(this);
         }
     }

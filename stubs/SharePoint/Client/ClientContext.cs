@@ -142,7 +142,7 @@ namespace Microsoft.SharePoint.Client
             {
                 if (data != null) return data;
                 TData found = find?.Invoke();
-                if (found == null) throw new ServerException(Describe + " does not exist.", "System.IO.FileNotFoundException", -2147024894);
+                if (found == null) throw new ServerException(Describe + " does not exist.");
                 return data = found;
             }
         }
@@ -177,16 +177,12 @@ namespace Microsoft.SharePoint.Client
     /// <summary>The error a request of the batch ended with on the server.</summary>
     public class ServerException : Exception
     {
-        public ServerException(string message, string serverErrorTypeName = "Microsoft.SharePoint.SPException", int serverErrorCode = -2146232832, string serverErrorValue = null)
+        public ServerException(string message, string serverErrorValue = null)
             : base(message)
         {
-            ServerErrorTypeName = serverErrorTypeName;
-            ServerErrorCode = serverErrorCode;
             ServerErrorValue = serverErrorValue;
         }
 
-        public string ServerErrorTypeName { get; }
-        public int ServerErrorCode { get; }
         public string ServerErrorValue { get; }
     }
 
@@ -201,10 +197,6 @@ namespace Microsoft.SharePoint.Client
             this.context = context;
         }
 
-        public bool HasException { get; private set; }
-        public string ErrorMessage { get; private set; }
-        public string ServerErrorValue { get; private set; }
-
         public IDisposable StartScope()
         {
             int start = context.QueuedCount;
@@ -218,11 +210,8 @@ namespace Microsoft.SharePoint.Client
                     {
                         foreach (var a in t) a();
                     }
-                    catch (ServerException ex)
+                    catch (ServerException)
                     {
-                        HasException = true;
-                        ErrorMessage = ex.Message;
-                        ServerErrorValue = ex.ServerErrorValue;
                         foreach (var a in c) a();
                     }
                     finally

@@ -33,7 +33,7 @@ namespace Microsoft.SharePoint.Client
         public bool EnableFolderCreation { get => enableFolderCreation ?? Data.EnableFolderCreation; set => enableFolderCreation = value; }
         public bool ContentTypesEnabled { get => contentTypesEnabled ?? Data.ContentTypesEnabled; set => contentTypesEnabled = value; }
 
-        public Folder RootFolder => new Folder(Context, () => new Located { Web = web(), List = Data }, "Root folder");
+        public Folder RootFolder => new Folder(Context, () => new Located { List = Data }, "Root folder");
         public FieldCollection Fields => new FieldCollection(Context, () => Data.Fields, () => Data.ContentTypes, () => Data);
         public ContentTypeCollection ContentTypes => new ContentTypeCollection(Context, () => Data.ContentTypes);
 
@@ -252,7 +252,7 @@ namespace Microsoft.SharePoint.Client
         {
             string folderUrl = string.IsNullOrEmpty(info.FolderUrl) ? l.RootFolderUrl : UrlUtil.ServerRelative(info.FolderUrl);
             if (!UrlUtil.SameUrl(folderUrl, l.RootFolderUrl) && l.FindItemByUrl(folderUrl)?.IsFolder != true)
-                throw new ServerException("File Not Found.", "System.IO.FileNotFoundException", -2147024894);
+                throw new ServerException("File Not Found.");
             bool folder = info.UnderlyingObjectType == FileSystemObjectType.Folder;
             if (folder && l.FindItemByUrl(UrlUtil.Combine(folderUrl, info.LeafName)) != null)
                 throw new ServerException("A file or folder with the name " + UrlUtil.Combine(folderUrl, info.LeafName).TrimStart('/') + " already exists.");
@@ -362,7 +362,7 @@ namespace Microsoft.SharePoint.Client
             string s = v?.ToString() ?? "";
             int cut = s.IndexOf(";#", StringComparison.Ordinal);
             if (int.TryParse(cut >= 0 ? s.Substring(0, cut) : s, out int id)) return id;
-            throw new ServerException("Invalid data has been used to update the list item. The field you are trying to update may be read only.", "Microsoft.SharePoint.SPException", -2147024809, field);
+            throw new ServerException("Invalid data has been used to update the list item. The field you are trying to update may be read only.", field);
         }
     }
 
@@ -448,8 +448,6 @@ namespace Microsoft.SharePoint.Client
 
     public class Attachment
     {
-        public string FileName { get; internal set; }
-        public string ServerRelativeUrl { get; internal set; }
     }
 
     public class AttachmentCollection : ClientObjectCollection<AttachmentData, Attachment>
@@ -461,16 +459,12 @@ namespace Microsoft.SharePoint.Client
             this.item = item;
         }
 
-        internal override Attachment Member(Func<AttachmentData> find, string describe)
-        {
-            var a = find();
-            return new Attachment { FileName = a.FileName, ServerRelativeUrl = UrlUtil.Combine(item.ListData.RootFolderUrl, "Attachments/" + item.Data.Id + "/" + a.FileName) };
-        }
+        internal override Attachment Member(Func<AttachmentData> find, string describe) => new Attachment();
 
         /// <summary>Adds a file to the item's attachments; the list must allow attachments.</summary>
         public Attachment Add(AttachmentCreationInformation attachmentCreationInfo)
         {
-            var result = new Attachment { FileName = attachmentCreationInfo.FileName };
+            var result = new Attachment();
             Context.Queue(() =>
             {
                 var list = item.ListData;
@@ -490,7 +484,6 @@ namespace Microsoft.SharePoint.Client
                     FilePath = Context.Store.WriteContent(attachmentCreationInfo.FileName, bytes),
                 });
                 data.Modified = DateTime.UtcNow;
-                result.ServerRelativeUrl = UrlUtil.Combine(list.RootFolderUrl, "Attachments/" + data.Id + "/" + attachmentCreationInfo.FileName);
             });
             return result;
         }

@@ -264,7 +264,7 @@ namespace Microsoft.SharePoint.Client
             var defs = roleBindings?.Items.ToList() ?? new List<RoleDefinition>();
             Context.Queue(() =>
             {
-                if (principal == null) throw new ServerException("Value cannot be null. Parameter name: principal", "System.ArgumentNullException");
+                if (principal == null) throw new ServerException("Value cannot be null. Parameter name: principal");
                 var target = owner();
                 if (!target.HasUniqueRoleAssignments && !(target is WebData w && Context.SiteData.RootWeb == w))
                     throw new ServerException("This operation is not allowed on an object that inherits permissions.");

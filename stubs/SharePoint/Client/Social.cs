@@ -38,7 +38,7 @@ namespace Microsoft.SharePoint.Client.Social
                 if (!string.IsNullOrEmpty(targetId) && !targetId.Contains("/"))
                 {
                     root = feed.Items.FirstOrDefault(i => ThreadId(feed, i) == targetId);
-                    if (root == null) throw new ServerException("The thread " + targetId + " was not found.", "Microsoft.Office.Server.Microfeed.MicrofeedException");
+                    if (root == null) throw new ServerException("The thread " + targetId + " was not found.");
                 }
                 var item = feed.AddItem(feed.RootFolderUrl, null, false);
                 item.Name = item.Id + "_.000";

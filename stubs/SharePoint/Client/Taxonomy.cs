@@ -55,7 +55,7 @@ namespace Microsoft.SharePoint.Client.Taxonomy
         }
 
         internal static ServerException Exists(string what, string name, Guid id) =>
-            new ServerException(what + " with the name \"" + name + "\" or the id " + id + " already exists.", "Microsoft.SharePoint.Taxonomy.TermStoreOperationException");
+            new ServerException(what + " with the name \"" + name + "\" or the id " + id + " already exists.");
     }
 
     public class TermGroupCollection : ClientObjectCollection<TermGroupData, TermGroup>
@@ -117,7 +117,7 @@ namespace Microsoft.SharePoint.Client.Taxonomy
             {
                 var set = Data;
                 if (set.AllTerms().Any(t => t.Id == newTermId) || set.Terms.Any(t => TermStoreCollection.Same(t.Name, name)))
-                    throw new ServerException("There is already a term with the same default label and parent term.", "Microsoft.SharePoint.Taxonomy.TermStoreOperationException");
+                    throw new ServerException("There is already a term with the same default label and parent term.");
                 created = new TermData { Id = newTermId, Name = name };
                 set.Terms.Add(created);
             });

@@ -50,7 +50,7 @@ namespace Microsoft.Online.SharePoint.TenantAdministration
                 if (store == null) continue;
                 var web = store.Site.RootWeb;
                 if (!string.IsNullOrEmpty(filter.Template) && !string.Equals(web.WebTemplate, filter.Template, StringComparison.OrdinalIgnoreCase)) continue;
-                sites.Add(new SiteProperties { Url = url, Title = web.Title, Description = web.Description, Template = web.WebTemplate, Lcid = (uint)web.Language });
+                sites.Add(new SiteProperties { Url = url, Title = web.Title, Description = web.Description });
             }
             return sites;
         }
@@ -61,7 +61,5 @@ namespace Microsoft.Online.SharePoint.TenantAdministration
         public string Url { get; internal set; }
         public string Title { get; internal set; }
         public string Description { get; internal set; }
-        public string Template { get; internal set; }
-        public uint Lcid { get; internal set; }
     }
 }

@@ -3,7 +3,7 @@ namespace System.Windows.Interactivity
 {
     public abstract class Behavior<T> : DependencyObject where T : DependencyObject
     {
-        public T AssociatedObject { get; private set; }
+        public T AssociatedObject { get; }
 
         protected virtual void OnAttached() { }
 

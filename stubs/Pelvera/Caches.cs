@@ -86,7 +86,7 @@ namespace Pelvera.SharePoint.Core
         public Task<List<SPContentTypeCache>> ContentTypes => Task.FromResult(Data.ContentTypes.Select(c => new SPContentTypeCache(c)).ToList());
 
         public Task<string> SchemaXml => Task.FromResult(Schema.Web(Context, Data).ToString());
-        public Task<string> FieldsSchemaXml => Task.FromResult(Schema.Fields(Context, Url, Data.Fields).ToString());
+        public Task<string> FieldsSchemaXml => Task.FromResult(Schema.Fields(Url, Data.Fields).ToString());
         public Task<string> ContentTypesSchemaXml => Task.FromResult(Schema.ContentTypes(Url, Data.ContentTypes).ToString());
 
         public bool HasSupport(FeatureSupported feature) => true;
@@ -151,7 +151,7 @@ namespace Pelvera.SharePoint.Core
         public Task<List<SPContentTypeCache>> ContentTypes => Task.FromResult(Data.ContentTypes.Select(c => new SPContentTypeCache(c)).ToList());
 
         public Task<string> SchemaXml => Task.FromResult(Schema.List(Context, ParentWeb.Data, Data).ToString());
-        public Task<string> FieldsSchemaXml => Task.FromResult(Schema.Fields(Context, ParentWeb.Url, Data.Fields).ToString());
+        public Task<string> FieldsSchemaXml => Task.FromResult(Schema.Fields(ParentWeb.Url, Data.Fields).ToString());
         public Task<string> ContentTypesSchemaXml => Task.FromResult(Schema.ContentTypes(ParentWeb.Url, Data.ContentTypes).ToString());
         public Task<string> ViewsSchemaXml => Task.FromResult(Schema.Views(ParentWeb.Url, Data).ToString());
         public Task<string> RoleAssignmentsSchemaXml => Task.FromResult(Schema.RoleAssignments(Context, ParentWeb.Url, Data).ToString());
@@ -225,7 +225,7 @@ namespace Pelvera.SharePoint.Core
         public Task<string> ServerRelativeUrl => Task.FromResult(Data.ServerRelativeUrl);
         public Task<long> Size => Task.FromResult(Data.Size);
         public Task<bool> IsUnique => Task.FromResult(Data.HasUniqueRoleAssignments);
-        public Task<string> ItemPropertiesXml => Task.FromResult(Schema.Item(Context, ContainingList, Data).ToString());
+        public Task<string> ItemPropertiesXml => Task.FromResult(Schema.Item(ContainingList, Data).ToString());
 
         public Task<IList<SPAttachmentCache>> Attachments => Task.FromResult<IList<SPAttachmentCache>>(
             Data.Attachments.Select(a => new SPAttachmentCache(this, a)).ToList());

@@ -26,10 +26,10 @@ namespace Pelvera.SharePoint.Core
             return Atom.Entry(Api(url), Api(url) + "Web", "SP.Web", p);
         }
 
-        public static XElement Fields(SPClaimsContext context, string webUrl, IEnumerable<FieldData> fields) =>
-            Atom.Feed(Api(webUrl), Api(webUrl) + "Fields", fields.Select(f => Atom.Entry(Api(webUrl), Api(webUrl) + "Fields(guid'" + f.Id + "')", "SP.Field", FieldProperties(context, f))));
+        public static XElement Fields(string webUrl, IEnumerable<FieldData> fields) =>
+            Atom.Feed(Api(webUrl), Api(webUrl) + "Fields", fields.Select(f => Atom.Entry(Api(webUrl), Api(webUrl) + "Fields(guid'" + f.Id + "')", "SP.Field", FieldProperties(f))));
 
-        static AtomProperties FieldProperties(SPClaimsContext context, FieldData f)
+        static AtomProperties FieldProperties(FieldData f)
         {
             var schema = FieldSchema(f);
             string type = f.TypeAsString ?? "Text";
@@ -159,7 +159,7 @@ namespace Pelvera.SharePoint.Core
             }));
 
         /// <summary>An item as REST answers it: the item's own properties, then the file's (a library) or the values as text (a list).</summary>
-        public static XElement Item(SPClaimsContext context, SPListCache list, ItemData item)
+        public static XElement Item(SPListCache list, ItemData item)
         {
             string webUrl = list.ParentWeb.Url;
             var p = new AtomProperties

@@ -271,7 +271,6 @@ namespace Pelvera.SharePoint.Core
             if (principal is GroupData group)
             {
                 p.Add("Description", group.Description ?? string.Empty);
-                p.Add("OwnerTitle", string.Empty);
             }
             return p;
         }

@@ -11,11 +11,15 @@ namespace Pelvera.SharePoint.Core
         Forms = 4, FormsBased = 4, Form_Based_Authentication = 4,
     }
 
+    /// <summary>The archive's list details show the name (ToString), so each base type a list can have keeps one.</summary>
     public enum SPBaseType
     {
         GenericList = 0,
         DocumentLibrary = 1,
         Library = 1,
+        DiscussionBoard = 3,
+        Survey = 4,
+        Issue = 5,
     }
 
     public enum SPListTemplateType

@@ -293,6 +293,7 @@ namespace Microsoft.SharePoint.Client
         All = 15,
     }
 
+    /// <summary>Read by name from the site's permission levels and written by name into the archive's permission settings (XML): every value keeps its name.</summary>
     public enum PermissionKind
     {
         EmptyMask = 0,

@@ -135,19 +135,23 @@ namespace Pelvera.SharePoint.Core.OneDrive
                            ?? throw new FileNotFoundException("List does not exist: " + match.Groups[2].Value);
                 var item = list.FindItem(int.Parse(match.Groups[3].Value)) ?? throw new FileNotFoundException("Item does not exist: " + match.Groups[3].Value);
                 var versions = new JArray();
-                versions.Add(Version(item.VersionLabel, item.Modified, item.Values));
-                foreach (var v in item.Versions.AsEnumerable().Reverse()) versions.Add(Version(v.VersionLabel, v.Created, v.Values));
+                versions.Add(Version(store.Site, item, item.VersionLabel, item.Modified, item.EditorId, item.Values));
+                foreach (var v in item.Versions.AsEnumerable().Reverse()) versions.Add(Version(store.Site, item, v.VersionLabel, v.Created, v.CreatedById, v.Values));
                 return new JObject { ["value"] = versions }.ToString();
             }
             throw new FileNotFoundException("The Graph stand-in does not answer " + path);
         }, cancellationToken);
 
-        static JObject Version(string label, DateTime modified, IDictionary<string, object> values)
+        /// <summary>A version's fields: its own values, and the system fields (the item's Author and Created hold for every version).</summary>
+        static JObject Version(SiteData site, ItemData item, string label, DateTime modified, int editorId, IDictionary<string, object> values)
         {
             var fields = new JObject();
             foreach (var value in values) fields[value.Key] = value.Value == null ? JValue.CreateNull() : JToken.FromObject(value.Value);
             fields["_UIVersionString"] = label;
             fields["Modified"] = modified.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ssZ");
+            fields["Created"] = item.Created.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ssZ");
+            fields["Author"] = item.AuthorId + ";#" + site.FindPrincipal(item.AuthorId)?.Title;
+            fields["Editor"] = editorId + ";#" + site.FindPrincipal(editorId)?.Title;
             return new JObject { ["id"] = label, ["lastModifiedDateTime"] = fields["Modified"], ["fields"] = fields };
         }
     }

@@ -26,7 +26,7 @@ namespace Pelvera.SharePoint.Core.ListManagement
     {
         const string SoapNs = "http://schemas.microsoft.com/sharepoint/soap/";
 
-        /// <summary>GetVersionCollection: &lt;Versions&gt; with one &lt;Version&gt; per version of the item, newest first, carrying the field's value and Modified/Editor.</summary>
+        /// <summary>GetVersionCollection: &lt;Versions&gt; with one &lt;Version&gt; per version of the item, newest first, carrying the field's value (the item's Author and Created hold for every version) and Modified/Editor.</summary>
         public static Task<XmlNode> GetVersionCollectionAsync(Lists service, string listId, string itemId, string fieldName) => Task.Run(() =>
         {
             var context = service.Context;
@@ -35,25 +35,32 @@ namespace Pelvera.SharePoint.Core.ListManagement
             var item = list?.FindItem(int.Parse(itemId)) ?? throw new InvalidOperationException("Item does not exist: " + listId + "/" + itemId);
             XNamespace ns = SoapNs;
             var versions = new XElement(ns + "Versions");
-            versions.Add(Version(context, ns, fieldName, item.VersionLabel, item.Modified, item.EditorId, item.Values));
+            versions.Add(Version(context, ns, fieldName, item, item.VersionLabel, item.Modified, item.EditorId, item.Values));
             foreach (var v in item.Versions.AsEnumerable().Reverse())
-                versions.Add(Version(context, ns, fieldName, v.VersionLabel, v.Created, v.CreatedById, v.Values));
+                versions.Add(Version(context, ns, fieldName, item, v.VersionLabel, v.Created, v.CreatedById, v.Values));
             var doc = new XmlDocument();
             doc.LoadXml(versions.ToString(SaveOptions.DisableFormatting));
             return (XmlNode)doc.DocumentElement;
         });
 
-        static XElement Version(SPClaimsContext context, XNamespace ns, string fieldName, string label, DateTime modified, int editorId, IDictionary<string, object> values)
+        static XElement Version(SPClaimsContext context, XNamespace ns, string fieldName, ItemData item, string label, DateTime modified, int editorId, IDictionary<string, object> values)
         {
-            var editor = context.Store.Site.FindPrincipal(editorId);
             var e = new XElement(ns + "Version");
             string value = fieldName == "_UIVersionString" ? label
-                         : fieldName == "Modified" ? null
+                         : fieldName == "Modified" || fieldName == "Editor" ? null
+                         : fieldName == "Author" ? User(context, item.AuthorId)
+                         : fieldName == "Created" ? Text(item.Created)
                          : values.TryGetValue(fieldName, out var v) ? Text(v) : null;
             if (value != null) e.SetAttributeValue(fieldName, value);
             e.SetAttributeValue("Modified", modified.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ssZ", CultureInfo.InvariantCulture));
-            e.SetAttributeValue("Editor", editorId + ";#" + (editor?.Title ?? string.Empty) + ",#" + (editor?.LoginName ?? string.Empty));
+            e.SetAttributeValue("Editor", User(context, editorId));
             return e;
+        }
+
+        static string User(SPClaimsContext context, int id)
+        {
+            var user = context.Store.Site.FindPrincipal(id);
+            return id + ";#" + (user?.Title ?? string.Empty) + ",#" + (user?.LoginName ?? string.Empty);
         }
 
         static string Text(object value)

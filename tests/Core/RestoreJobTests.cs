@@ -50,6 +50,7 @@ namespace Tests.Core
             Assert.Equal("Quarterly report", report.Values["Title"]);
             Assert.Equal(File.ReadAllText(Sample("report-v2.txt")), File.ReadAllText(Path.Combine(SiteStore.Open(TargetUrl).Folder, report.FilePath)));
             Assert.Equal("Report draft", report.Versions.Single().Values["Title"]);
+            Assert.Equal(7, report.Versions.Single().CreatedById); // the archived v1.0's Editor, not the restoring user
             Assert.True(report.HasUniqueRoleAssignments);
             Assert.Equal(new[] { 7, 9 }, report.RoleAssignments.Select(r => r.PrincipalId).OrderBy(i => i));
             Assert.Equal(2, rows.Count(r => r.EndsWith("\"File restored successfully.\",\"Done\"")));

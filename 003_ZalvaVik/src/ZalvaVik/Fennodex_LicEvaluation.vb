@@ -1525,7 +1525,7 @@ Public Class Fennodex_LicEvaluation
         Else
             LicenseManager.gstrProductLicenseType = m_LicenseType
             If iState = 2 Then
-                Evaluation = LicenseManager.GetEvalFlag_common(m_LicenseType, Fennodex_LicEvaluation.CReturn.AppFull)
+                Evaluation = LicenseManager.GetEvalFlag_common(m_LicenseType, LicenseManager.CReturn.AppFull)
             Else
                 If iState = 0 Then
                     LicenseManager.SetAppPath_common(LicenseManager.gszAppPath)
@@ -1543,11 +1543,11 @@ Public Class Fennodex_LicEvaluation
                             End If
 
                             If LicenseManager.gbActivateFullVersion = False Then
-                                Evaluation = LicenseManager.GetEvalFlag_common(m_LicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
+                                Evaluation = LicenseManager.GetEvalFlag_common(m_LicenseType, LicenseManager.CReturn.Appeval)
                                 Exit Do
                             ElseIf LicenseManager.gbActivateFullVersion = True Then
                                 If IsItFirstTime(szProductName, szVersion, LicenseManager.gszAppPath) = False Then
-                                    Evaluation = LicenseManager.GetEvalFlag_common(m_LicenseType, Fennodex_LicEvaluation.CReturn.AppFull)
+                                    Evaluation = LicenseManager.GetEvalFlag_common(m_LicenseType, LicenseManager.CReturn.AppFull)
                                     Exit Do
                                 End If
                                 Evaluation = Fennodex_LicEvaluation.CReturn.AppCancel
@@ -1566,7 +1566,7 @@ Public Class Fennodex_LicEvaluation
                             End If
                             If LicenseManager.gbActivateFullVersion = True Then
                                 If IsItFirstTime(szProductName, szVersion, LicenseManager.gszAppPath) = False Then
-                                    Evaluation = LicenseManager.GetEvalFlag_common(m_LicenseType, Fennodex_LicEvaluation.CReturn.AppFull)
+                                    Evaluation = LicenseManager.GetEvalFlag_common(m_LicenseType, LicenseManager.CReturn.AppFull)
                                     Exit Do
                                 End If
                                 Evaluation = Fennodex_LicEvaluation.CReturn.AppCancel
@@ -1579,13 +1579,13 @@ Public Class Fennodex_LicEvaluation
                         Loop
                     End If
                 Else
-                    Evaluation = LicenseManager.GetEvalFlag_common(m_LicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
+                    Evaluation = LicenseManager.GetEvalFlag_common(m_LicenseType, LicenseManager.CReturn.Appeval)
                 End If
                 Me.ReadLicenseInfo(3, StringTable.DecodeAt47092Len30(), LicenseManager.gstrConfigFileName, szProductName, szVersion)
 
 
                 If Evaluation <> Fennodex_LicEvaluation.CReturn.AppCancel Then
-                    Evaluation = LicenseManager.GetEvalFlag_common(m_LicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
+                    Evaluation = LicenseManager.GetEvalFlag_common(m_LicenseType, LicenseManager.CReturn.Appeval)
                 End If
             End If
         End If
@@ -2219,7 +2219,7 @@ Public Class Fennodex_LicEvaluation
         Else
             LicenseManager.gstrProductLicenseType = m_LicenseType
             If iState = 2 Then
-                EvaluationForModule = LicenseManager.GetEvalFlag_common(m_LicenseType, Fennodex_LicEvaluation.CReturn.AppFull)
+                EvaluationForModule = LicenseManager.GetEvalFlag_common(m_LicenseType, LicenseManager.CReturn.AppFull)
             Else
                 If iState = 0 Then
                     LicenseManager.SetAppPath_common(LicenseManager.gszAppPath)
@@ -2238,11 +2238,11 @@ Public Class Fennodex_LicEvaluation
                             End If
 
                             If LicenseManager.gbActivateFullVersion = False Then
-                                EvaluationForModule = LicenseManager.GetEvalFlag_common(m_LicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
+                                EvaluationForModule = LicenseManager.GetEvalFlag_common(m_LicenseType, LicenseManager.CReturn.Appeval)
                                 Exit Do
                             ElseIf LicenseManager.gbActivateFullVersion = True Then
                                 If IsItFirstTime(szProductName, szVersion, LicenseManager.gszAppPath) = False Then
-                                    EvaluationForModule = LicenseManager.GetEvalFlag_common(m_LicenseType, Fennodex_LicEvaluation.CReturn.AppFull)
+                                    EvaluationForModule = LicenseManager.GetEvalFlag_common(m_LicenseType, LicenseManager.CReturn.AppFull)
                                     Exit Do
                                 End If
                                 EvaluationForModule = Fennodex_LicEvaluation.CReturn.AppCancel
@@ -2261,7 +2261,7 @@ Public Class Fennodex_LicEvaluation
                             End If
                             If LicenseManager.gbActivateFullVersion = True Then
                                 If IsItFirstTime(szProductName, szVersion, LicenseManager.gszAppPath) = False Then
-                                    EvaluationForModule = LicenseManager.GetEvalFlag_common(m_LicenseType, Fennodex_LicEvaluation.CReturn.AppFull)
+                                    EvaluationForModule = LicenseManager.GetEvalFlag_common(m_LicenseType, LicenseManager.CReturn.AppFull)
                                     Exit Do
                                 End If
                                 EvaluationForModule = Fennodex_LicEvaluation.CReturn.AppCancel
@@ -2274,12 +2274,12 @@ Public Class Fennodex_LicEvaluation
 
                     End If
                 Else
-                    EvaluationForModule = LicenseManager.GetEvalFlag_common(m_LicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
+                    EvaluationForModule = LicenseManager.GetEvalFlag_common(m_LicenseType, LicenseManager.CReturn.Appeval)
                 End If
 
                 Me.ReadModuleLicenseInfo(3, StringTable.DecodeAt47092Len30(), LicenseManager.gstrConfigFileName, LicenseManager.gstrModuleName, LicenseManager.gstrModuleVersion)
                 If EvaluationForModule <> Fennodex_LicEvaluation.CReturn.AppCancel Then
-                    EvaluationForModule = LicenseManager.GetEvalFlag_common(m_LicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
+                    EvaluationForModule = LicenseManager.GetEvalFlag_common(m_LicenseType, LicenseManager.CReturn.Appeval)
                 End If
             End If
         End If
@@ -2831,12 +2831,11 @@ Public Class Fennodex_LicEvaluation
 
     Public Enum CReturn As Integer
         AppCancel = 0
-        Appeval = 1 'other than commercial license, Current License is Eval.
-        AppFull = 2 'CommercialLicense etc
+        Appeval = 1
+        AppFull = 2
         AppNFRLicense = 3
         AppMultiServer = 4
         AppConsultingLicense = 5
-        AppFreeLicense = 6
     End Enum
 
     Public Delegate Sub LicenseActivatedCallback(ByVal activatedLicenseType As Fennodex_LicEvaluation.CReturn, ByVal blnIsNeedToResetEvalLimit As Boolean)

@@ -53,6 +53,16 @@ Module LicenseManager
     Public LICENSEINFO_SEPARATOR As String = StringTable.DecodeAt5086Len2()
     Public lstModules As New List(Of String)
 
+    Public Enum CReturn
+        AppCancel = 0
+        Appeval = 1 'other than commercial license, Current License is Eval.
+        AppFull = 2 'CommercialLicense etc
+        AppNFRLicense = 3
+        AppMultiServer = 4
+        AppConsultingLicense = 5
+        AppFreeLicense = 6
+    End Enum
+
     Public Enum COMPUTER_NAME_FORMAT
         ComputerNameNetBIOS
         ComputerNameDnsHostname
@@ -608,29 +618,29 @@ Module LicenseManager
     ''' <param name="strInputLicenseType">Type of license</param>
     ''' <param name="appflag">[CReturn] Enumerator</param>
     ''' <returns>Corresponding to License Type returns as [CReturn]</returns>
-    Public Function GetEvalFlag_common(ByVal strInputLicenseType As String, ByVal appflag As Fennodex_LicEvaluation.CReturn) As Fennodex_LicEvaluation.CReturn
+    Public Function GetEvalFlag_common(ByVal strInputLicenseType As String, ByVal appflag As CReturn) As CReturn
 
         Select Case strInputLicenseType
             Case StringTable.DecodeAt6134Len26()
-                GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppMultiServer
+                GetEvalFlag_common = CReturn.AppMultiServer
 
             Case StringTable.DecodeAt4924Len28()
-                GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppFull
+                GetEvalFlag_common = CReturn.AppFull
             Case StringTable.DecodeAt2804Len22()
-                GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppNFRLicense
+                GetEvalFlag_common = CReturn.AppNFRLicense
             Case StringTable.DecodeAt45514Len30()
-                If appflag = Fennodex_LicEvaluation.CReturn.AppFull Then
-                    GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppFull
-                ElseIf appflag = Fennodex_LicEvaluation.CReturn.Appeval Then
-                    GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.Appeval
+                If appflag = CReturn.AppFull Then
+                    GetEvalFlag_common = CReturn.AppFull
+                ElseIf appflag = CReturn.Appeval Then
+                    GetEvalFlag_common = CReturn.Appeval
                 Else
-                    GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppCancel
+                    GetEvalFlag_common = CReturn.AppCancel
                 End If
 
             Case StringTable.DecodeAt6072Len36()
-                GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppConsultingLicense
+                GetEvalFlag_common = CReturn.AppConsultingLicense
             Case StringTable.DecodeAt2468Len24()
-                GetEvalFlag_common = Fennodex_LicEvaluation.CReturn.AppFreeLicense
+                GetEvalFlag_common = CReturn.AppFreeLicense
         End Select
 
     End Function
@@ -640,11 +650,11 @@ Module LicenseManager
                                     , ByVal strLicenseFilePath As String _
                                     , ByRef retVal As Integer _
                                     , ByVal m_resourceManager As Resources.ResourceManager _
-                                    , ByRef strActionResultMessage As String) As Fennodex_LicEvaluation.CReturn
+                                    , ByRef strActionResultMessage As String) As CReturn
 
         Dim Evalperiod As Short
         Dim app As Boolean
-        Dim flag As Fennodex_LicEvaluation.CReturn
+        Dim flag As CReturn
         Dim action, i As Short
         Dim lstrProductName As String = ""
         Dim lstrCodeProductName As String = ""
@@ -683,7 +693,7 @@ Module LicenseManager
                             , lstrCodeActivationID, lstrValidFromDate, "", "" _
                             , Nothing, Nothing, "")
 
-        flag = GetEvalFlag_common(lstrLicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
+        flag = GetEvalFlag_common(lstrLicenseType, CReturn.Appeval)
 
         ' If code not entered yet
         If lstrstartkey = "" Then
@@ -761,11 +771,11 @@ Module LicenseManager
 
                         action = 1
                         retVal = 1
-                        flag = GetEvalFlag_common(lstrstartkey, Fennodex_LicEvaluation.CReturn.Appeval)
+                        flag = GetEvalFlag_common(lstrstartkey, CReturn.Appeval)
 
                     Else
                         action = 4
-                        flag = GetEvalFlag_common(lstrLicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
+                        flag = GetEvalFlag_common(lstrLicenseType, CReturn.Appeval)
                     End If
 
                     If Not gobjLicenseActivationHandler Is Nothing Then
@@ -801,11 +811,11 @@ ExitCode:
                                     , ByVal ModuleVersion As String _
                                     , ByRef retVal As Integer _
                                     , ByVal m_resourcemanager As Resources.ResourceManager _
-                                    , ByRef strActionResultMessage As String) As Fennodex_LicEvaluation.CReturn
+                                    , ByRef strActionResultMessage As String) As CReturn
 
         Dim Evalperiod As Short
         Dim app As Boolean
-        Dim flag As Fennodex_LicEvaluation.CReturn
+        Dim flag As CReturn
         Dim action, i As Short
         Dim lstrProductName As String = ""
         Dim lstrCodeProductName As String = ""
@@ -845,7 +855,7 @@ ExitCode:
                             , "", "", "", "" _
                             , lstrCodeActivationID, lstrValidFromDate, "", "" _
                             , Nothing, Nothing, "")
-        flag = GetEvalFlag_common(lstrLicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
+        flag = GetEvalFlag_common(lstrLicenseType, CReturn.Appeval)
 
         ' If code not entered yet
         If lstrstartkey = "" Then
@@ -914,11 +924,11 @@ ExitCode:
                         SaveCFG_Modules(i, strLicenseFilePath, ModuleName, Evalperiod)
                         action = 1
                         retVal = 1
-                        flag = GetEvalFlag_common(lstrstartkey, Fennodex_LicEvaluation.CReturn.Appeval)
+                        flag = GetEvalFlag_common(lstrstartkey, CReturn.Appeval)
 
                     Else
                         action = 4
-                        flag = GetEvalFlag_common(lstrLicenseType, Fennodex_LicEvaluation.CReturn.Appeval)
+                        flag = GetEvalFlag_common(lstrLicenseType, CReturn.Appeval)
                     End If
 
 

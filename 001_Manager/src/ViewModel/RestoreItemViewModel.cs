@@ -196,6 +196,10 @@ namespace Manager.ViewModel
                                     }
                                 });
 
+                                // Counting is marked complete before awaiting, so WhenAllCompleted
+                                // has a finished set of work to wait on.
+                                webCounter.EndPage();
+                                await webCounter.WhenAllCompleted();
                             }
 
 

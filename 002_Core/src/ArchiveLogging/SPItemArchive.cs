@@ -802,7 +802,7 @@ namespace ArchiveLogging
 				// LIST jobs read version history through the lists web service, one call per
 				// field. Every other job type reads it through a single Graph versions request
 				// instead.
-				if (this.client.ContentSource.TypeOfArchive == ArchiveJobType.SPOnPremises)
+				if (this.client.ContentSource.TypeOfArchive == ArchiveJobType.Lists)
 				{
 					using (Lists listsData = new Lists(this.client.Context))
 					{

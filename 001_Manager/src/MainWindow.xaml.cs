@@ -140,7 +140,7 @@ namespace Manager
             try
             {
                 Pelvera.SharePoint.Core.ClientApplicationContext.ParentWindowXaml = this;
-                if (Product.EvalType == EvalTypes.Eval)
+                if (Product.EvalType == EvalTypes.Evaluation)
                 {
                     Title = "Dockit Archiver (Evaluation Version)";
                 }

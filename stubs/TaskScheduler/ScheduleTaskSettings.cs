@@ -17,6 +17,7 @@ namespace PelveraTaskScheduler
         OnBoot,
         OnIdle,
         AtLogon,
+        Boot,
         Once = OneTime,
         Monthly = MonthlyByDay,
         MonthlyDayOfWeek = MonthlyByWeek,

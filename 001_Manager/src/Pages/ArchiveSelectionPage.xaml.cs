@@ -64,8 +64,7 @@ namespace Manager.Pages
                 if (ContentPageHelper.IsPageCached<SharePointExplorerPage>())
                 {
                     var viewModel = ContentPageHelper.GetViewModel<SharePointExplorerPage, SharePointExplorerPageViewModel>();
-                    // Both OneDrive job types count as a match here. ProceedOnedriveInfo always
-                    // creates its selection page as RepositoryMicrosoftDrive.
+                    // ProceedOnedriveInfo always creates its selection page as a OneDrive job.
                     if (viewModel.ArchiveJobType == ArchiveJobType.OneDrive)
                     {
                         var p = ContentPageHelper.GetPage<SharePointExplorerPage>();

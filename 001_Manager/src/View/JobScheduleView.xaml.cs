@@ -90,7 +90,8 @@ namespace Manager.View
                     }
 
                     // SelectedIndex follows the combo order Daily, Weekly, Monthly, One time.
-                    // Daily and Once both map to Daily, and AtLogon selects nothing.
+                    // Daily and Once both map to Daily, Boot maps to Weekly, and AtLogon selects
+                    // nothing.
                     switch (schT.ScheduleRunType)
                     {
                         case ScheduleTaskRunType.Daily:
@@ -101,6 +102,7 @@ namespace Manager.View
                             this.cmbSchedule.SelectedIndex = 0;
                             break;
                         case ScheduleTaskRunType.Weekly:
+                        case ScheduleTaskRunType.Boot:
                             this.cmbSchedule.SelectedIndex = 1;
                             dataContext.NumericUpDownVM.NumValue = schT.WeeksInterval;
                             // Day names are matched as upper-case substrings, so order and

@@ -1196,7 +1196,7 @@ namespace Manager.ViewModel
           var spContext = await commonApplicationContext.CreateSharePointContextAsync(
                                                                                       model.SiteCollectionUrl,
                                                                                       appScopes);
-          // Opening a site collection switches the job type to Archive before its root web is
+          // Opening a site collection switches the job type to site collections before its root web is
           // loaded.
           this.IsArchiveJobType = ArchiveJobType.SiteCollections;
 

@@ -154,7 +154,7 @@ namespace ArchiveLogging
                             await sweb.MountIfRequiredAsync();
                             var archiver = new WebArchive(this, sweb);
                             await archiver.ArchiveWebAsync();
-                            // Completed is shared across concurrent archive work, so it is
+                            // The exported sites count is shared across concurrent archive work, so it is
                             // incremented atomically. ArchiveWebAsync catches its own exceptions,
                             // so a subsite is counted even when it stopped early; only a failure
                             // before that call leaves it uncounted.

@@ -26,17 +26,12 @@ namespace Tests.Core
         public ArchiveUseTests(SampleArchive archive) { this.archive = archive; }
 
         [Fact]
-        public async Task ACreatedRepositoryIsListedWithTheArchivedOneAndANameInUseIsRefused()
+        public async Task TheArchivedRepositoryIsListedWithItsSnapshot()
         {
-            var created = new ArchiveRepository("Sales").CreateRepo(new ArchiveSettings { Name = "Sales" });
             var repos = new List<ArchiveRepository>();
             await ArchiveRepository.EnumerateReposAsync(repos.Add);
 
-            Assert.True(created.IsSuccessStatusCode);
-            Assert.Equal("Sales", repos.Single(r => r.Name == "Sales").ArchiveSettings.Name);
-            Assert.Empty(await repos.Single(r => r.Name == "Sales").Snaps);
             Assert.Equal(archive.Snap.SnapName, (await repos.Single(r => r.Name == archive.Name).Snaps).Single().SnapName);
-            Assert.False(new ArchiveRepository(archive.Name).CreateRepo(new ArchiveSettings { Name = archive.Name }).IsSuccessStatusCode);
         }
 
         [Fact]

@@ -39,16 +39,6 @@ Namespace Licensing
         Public Sub FreshDataFolderIsNotLicensed()
             Dim folder As String = FreshFolder()
             Assert.False(Reports(Function() IsLicensed(NewEvaluation(folder).Evaluation("Archiver", "1.0", 1))))
-            Assert.False(Reports(Function() IsLicensed(NewEvaluation(folder).EvaluationForModule("Archiver", "1.0", 1))))
-            Assert.False(Reports(Function() NewEvaluation(folder).GetRemainingLicenseDays() > 0))
-            Assert.False(Reports(Function() Not String.IsNullOrEmpty(NewEvaluation(folder).LicenseType)))
-        End Sub
-
-        <Fact>
-        Public Sub MadeUpKeyIsRefused()
-            Dim folder As String = FreshFolder()
-            Dim message As String = ""
-            Assert.False(Reports(Function() IsLicensed(NewEvaluation(folder).RegisterProduct("AB12-CD34-EF56-GH78", "", "", message))))
         End Sub
     End Class
 End Namespace

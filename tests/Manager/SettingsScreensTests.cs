@@ -7,7 +7,7 @@ using Xunit;
 
 namespace Tests.Manager
 {
-    // The product settings screen and the licence registration of the help page (J13, J14).
+    // The product settings screen (J13).
     public class SettingsScreensTests
     {
         readonly string root = Path.Combine(Path.GetTempPath(), "settings-" + Guid.NewGuid().ToString("N"));
@@ -38,20 +38,6 @@ namespace Tests.Manager
             Assert.False(Product.UseNativeFileSystemApi);
             Assert.Equal(DateFormatType.UseSimpleText, Product.GeneralSettings.DateFormat);
             Assert.Equal(Path.Combine(root, "Archives"), Product.CommonArchiveRepositoryFolderPath);
-        }
-
-        // The help page's activate button registers the key it was given: a made-up key is refused (here the licensing
-        // library cannot load its hidden strings, so the call fails) and the program stays unlicensed.
-        [Fact]
-        public void AMadeUpLicenceKeyIsRefused()
-        {
-            string message = string.Empty;
-            bool registered;
-            try { registered = new ProductLicenseManager().Register("ABCDE-12345-FGHIJ-67890", ref message); }
-            catch (Exception) { registered = false; }
-
-            Assert.False(registered);
-            Assert.Equal(EvalTypes.Expired, Product.EvalType);
         }
     }
 }

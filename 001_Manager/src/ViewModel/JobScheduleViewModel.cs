@@ -36,7 +36,7 @@ namespace Manager.ViewModel
         private bool _isFridayCheckBoxChecked;
         private bool _isSaturdayCheckBoxChecked;
         private bool _runOnlyUserLoggedOnIsChecked;
-        private bool _isDaysRadioButtonChecked;
+        private bool _isDaysRadioButtonChecked = true;
         private bool _ishighPrivilegeEnabled = true;
         private string _errorText;
         private bool _ishighPrivilegeChecked;

@@ -36,6 +36,14 @@ namespace Manager.Dialogs
             if (e.KeyboardDevice.IsKeyDown(Key.Tab))
                 ((PasswordBox)sender).SelectAll();
         }
+
+        /// <summary>
+        /// A password box cannot be bound, so each change is handed to the view model.
+        /// </summary>
+        private void txtPassword_PasswordChanged(object sender, RoutedEventArgs e)
+        {
+            (this.DataContext as Manager.ViewModel.NetworkCredentialDialogViewModel).PassWord = ((PasswordBox)sender).Password;
+        }
         /// <summary>
         /// Cancel also only closes; IsCancel makes Escape reach this handler too.
         /// </summary>

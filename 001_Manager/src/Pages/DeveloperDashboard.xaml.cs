@@ -141,7 +141,7 @@ namespace Manager.Pages
                     var snaps = await repo.Snaps;
                     foreach (var snap in snaps)
                     {
-                        await viewModel.DeleteFolderAsync(snap.SnapFolderPath);
+                        await viewModel.RunForFolder(snap.SnapFolderPath);
                     }
                 }
             });
@@ -151,7 +151,7 @@ namespace Manager.Pages
         {
             var viewModel = DataContext as DeveloperDashboardViewModel;
             var path = "C:\\CMPContent";
-            await viewModel.DeleteFolderAsync(path);
+            await viewModel.RunForFolder(path);
         }
     }
 }

@@ -6,7 +6,7 @@ using System.Threading.Tasks;
 namespace Manager.ViewModel
 {
     /// <summary>
-    /// Developer page view model that deletes a folder tree and exposes running counts of removed
+    /// Developer page view model that goes through or deletes a folder tree and exposes running counts of removed
     /// files and folders.
     /// </summary>
     public sealed class DeveloperDashboardViewModel : Core.ViewModel.ViewModelBase
@@ -48,6 +48,21 @@ namespace Manager.ViewModel
         }
         #endregion
         #region private helpers
+
+        /// <summary>
+        /// Goes through the folder pointed to by <paramref name="folderPath"/>, its sub-folders and files, and logs each
+        /// one it finds; nothing is changed.
+        /// </summary>
+        internal Task RunForFolder(string folderPath)
+        {
+            var fst = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
+            return fst.TraverseAsync(folderPath, FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders | FileSystemTraversalOption.Recursive,
+                delegate (FileSystemInfoCache cache, string relativePath, NameLiteral nameLiteral)
+                {
+                    ErrorLogger.GetLogger().WriteLine(Guid.Empty, "DeveloperDashboardViewModel", nameof(RunForFolder), new string[] { cache.FullName });
+                    return Task.FromResult(FileSystemTraversalCallbackResult.Continue);
+                }, "*.*");
+        }
 
         /// <summary>
         /// Deletes a folder pointed to by <paramref name="folderPath"/> along with all its sub-folders and files in it.

@@ -14,7 +14,7 @@ using Xunit;
 
 namespace Tests.Manager
 {
-    // The export and restore settings screens (J11, J10) on the archive the archive job made of the sample site. Where a
+    // The export, restore and restore settings screens (J11, J10) on the archive the archive job made of the sample site. Where a
     // view model is bound to WPF types the test makes the Core call the screen makes, with the values it builds.
     public class ArchiveScreensTests : IClassFixture<SampleArchive>
     {
@@ -79,6 +79,26 @@ namespace Tests.Manager
                 loaded = await RestoreSettings.LoadProjectAsync(folder);
 
             Assert.Equal(new[] { "contoso.test>fabrikam.test", "adatum.test>woodgrove.test" }, loaded.DomainMapping.Select(m => m.Source + ">" + m.Target));
+        }
+
+        // "Add to restore" on an archived item gives the restore page a view model built from the restore settings and
+        // adds the item to its queue; Restore saves the settings where the restore job reads them.
+        [Fact]
+        public async Task AnItemAddedToTheRestorePagesQueueIsSavedForTheRestoreJob()
+        {
+            var screen = new RestoreHomePageViewModel(new RestoreSettings());
+            var source = new RestoreSource { Type = RestoreSourceType.File, AbsolutePath = Directory.GetFiles(archive.Snap.SnapFolderPath, "*.content", SearchOption.AllDirectories).First() };
+            screen.ItemsToRestoreViewModel.AddItem(new RestoreItem(source, new RestoreTarget { Url = "http://localhost/sites/target" }));
+
+            string folder = Path.Combine(Product.CommonUserDataFolderPath, "Restore", "Settings");
+            File.Delete(Path.Combine(folder, RestoreSettings.FILE_NAME));
+            screen.SaveSettingsCommand.Execute(null);
+            RestoreSettings loaded = null;
+            for (int wait = 0; wait < 100 && loaded == null; wait++, await Task.Delay(50))
+                loaded = await RestoreSettings.LoadProjectAsync(folder);
+
+            Assert.Single(screen.ItemsToRestoreViewModel.RestoreItems);
+            Assert.Equal(source.AbsolutePath, loaded.RestoreItems.Single().Source.AbsolutePath);
         }
 
         // The export parses the paths it is given at their backslashes, as the program's paths on Windows are written

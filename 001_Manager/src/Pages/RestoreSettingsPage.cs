@@ -22,7 +22,7 @@ namespace Manager.Pages
 
         private void SettingsItemsSort(object sender, FilterEventArgs e)
         {
-            // Every item is accepted, so the view shows the full SettingItems list in source
+            // Every item is accepted, so the view shows the full SettingsItems list in source
             // order; despite the name, no sorting happens here.
             e.Accepted = true;
         }
@@ -45,6 +45,7 @@ namespace Manager.Pages
             // shown once the page is ready; base loading runs only after this completes.
             await Application.Current.Dispatcher.BeginInvoke(new Action(() =>
             {
+                (DataContext as RestoreSettingsPageViewModel).LoadSettingsCommand.Execute(this);
                 RestoreItems.Focus();
                 ScheduleSettings();
             }));

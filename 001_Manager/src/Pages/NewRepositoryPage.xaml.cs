@@ -64,6 +64,7 @@ namespace Manager.Pages
                         // After navigating, the matching entry on the home page is selected and
                         // focused so the list shows the new repository.
                         HomePageViewModel homeViewModel = ContentPageHelper.GetViewModel<HomePage,HomePageViewModel>();
+                        (box.DataContext as RepositoryPageViewModel).HomePageViewModel = homeViewModel;
                         RepoViewModel repoViewModel = homeViewModel.GetRepoViewModel(repository);
                         homeViewModel.SelectedRepoItem = repoViewModel;
                         homeViewModel.IsFocused = true;

@@ -2,6 +2,7 @@ using Core.ViewModel;
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Windows;
 
 namespace Manager.Pages
 {
@@ -84,6 +85,16 @@ namespace Manager.Pages
                 return true;
             }
             return false;
+        }
+
+        internal static void ShowHeader()
+        {
+            (Application.Current.MainWindow as MainWindow).header.Visibility = Visibility.Visible;
+        }
+
+        internal static void ShowFooter()
+        {
+            (Application.Current.MainWindow as MainWindow).footer.Visibility = Visibility.Visible;
         }
 
         internal static void ClearCache()

@@ -32,6 +32,8 @@ namespace Manager.Pages
         protected override void OnPageRendered()
         {
             base.OnPageRendered();
+            ContentPageHelper.ShowHeader();
+            ContentPageHelper.ShowFooter();
         }
 
         /// <summary>
@@ -52,6 +54,9 @@ namespace Manager.Pages
                 Manager.ViewModel.RepositoryPageViewModel repovm = new Manager.ViewModel.RepositoryPageViewModel(repository);
                 // The repository view model keeps a reference back to the home view model.
                 repovm.HomePageViewModel = vm;
+
+                ContentPageHelper.ShowHeader();
+                ContentPageHelper.ShowFooter();
 
                 Manager.Pages.RepositoryPage ContentPage = ContentPageHelper.GetOrCreatePage<RepositoryPage>();
                 ContentPage.DataContext = repovm;

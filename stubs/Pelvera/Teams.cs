@@ -50,7 +50,7 @@ namespace Pelvera.SharePoint.Core.Teams
         public string TeamSchemaJson => new JObject
         {
             ["id"] = Data.Id, ["displayName"] = Data.DisplayName, ["description"] = Data.Description, ["visibility"] = Data.Visibility,
-            ["mailNickname"] = Data.MailNickname, ["webUrl"] = Data.SiteUrl, ["createdDateTime"] = Data.CreatedDateTime,
+            ["mailNickname"] = Data.MailNickname, ["mailEnabled"] = Data.MailEnabled, ["securityEnabled"] = Data.SecurityEnabled, ["webUrl"] = Data.SiteUrl, ["createdDateTime"] = Data.CreatedDateTime,
         }.ToString();
 
         /// <summary>The members, one property per member (keyed by login or e-mail).</summary>

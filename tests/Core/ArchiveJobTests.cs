@@ -53,8 +53,7 @@ namespace Tests.Core
         [Fact]
         public async Task ArchivingATeamWritesItsChannelMessagesAndReplies()
         {
-            var source = new ArchiveSource { Title = "Demo Team", Url = SiteUrl, WebUrl = SiteUrl, Type = "Team", TypeOfArchive = ArchiveJobType.Teams,
-                Team = new Team { ID = "2f6c1d3e-0000-4000-8000-000000000001" } };
+            var source = TeamSource();
             await RunAsync(Prepare("TeamRepo", source, 1L << 30, site => { }), "ConnectTeamAsync", source);
 
             var team = Path.Combine(Product.ArchiveTimestampFolder, source.Team.ID);
@@ -99,6 +98,12 @@ namespace Tests.Core
             Assert.False(Directory.Exists(web));
         }
 
+        // The team archived into the snapshot of the last run, as the job takes a repository's next source.
+        internal static Task ArchiveTeamIntoLastSnapAsync() => RunAsync(Handler(Path.GetDirectoryName(Product.CommonArchiveRepositoryFolderPath)), "ConnectTeamAsync", TeamSource());
+
+        static ArchiveSource TeamSource() => new ArchiveSource { Title = "Demo Team", Url = SiteUrl, WebUrl = SiteUrl, Type = "Team", TypeOfArchive = ArchiveJobType.Teams,
+            Team = new Team { ID = "2f6c1d3e-0000-4000-8000-000000000001" } };
+
         // Archives the site as an online source; returns the web's folder.
         static async Task<string> ArchiveSiteAsync(string name, long licensedBytes, Action<JObject> changeSite)
         {
@@ -138,7 +143,11 @@ namespace Tests.Core
             Directory.CreateDirectory(Product.ArchiveTimestampLogsFolder); // as Startup.Main does
             Directory.CreateDirectory(Path.GetDirectoryName(ProductStatisticsManager.StatisticsFilePath));
             XmlSerializationManager<ProductStatistics>.SerializeSecured(new ProductStatistics { TotalBytesAllowed = licensedBytes }, ProductStatisticsManager.StatisticsFilePath);
+            return Handler(root);
+        }
 
+        static ArchiveHandler Handler(string root)
+        {
             var handler = (ArchiveHandler)FormatterServices.GetUninitializedObject(typeof(ArchiveHandler));
             Set(handler, "cancellation", new CancellationTokenSource());
             Set(handler, "_statisticsManager", new ProductStatisticsManager());

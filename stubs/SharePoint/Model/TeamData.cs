@@ -13,6 +13,9 @@ namespace SharePointStandIn
         public string Description { get; set; }
         public string Visibility { get; set; } = "Private";
         public string MailNickname { get; set; }
+        /// <summary>A team's group is a Microsoft 365 group: mail-enabled, not a security group.</summary>
+        public bool MailEnabled { get; set; } = true;
+        public bool SecurityEnabled { get; set; }
         /// <summary>URL of the team's SharePoint site.</summary>
         public string SiteUrl { get; set; }
         public DateTime CreatedDateTime { get; set; } = DateTime.UtcNow;

@@ -544,9 +544,11 @@ namespace Core.FileSystem
                         else
                         {
                             this.traverser.WebCache = archiveWebFileCache;
-                            // A new web clears the list, so a list from an earlier web is not
-                            // carried into this one.
+                            // A new web clears the list, team and channel, so none from an
+                            // earlier folder is carried into this one.
                             this.traverser.ListCache = null;
+                            this.traverser.TeamCache = null;
+                            this.traverser.ChannelCache = null;
                             this.traverser.OnArchiveFileFound(new ArchiveFileFoundEventArgs(archiveWebFileCache, directoryTraversalInfo));
                         }
 

@@ -112,7 +112,7 @@ namespace Core.Archive.Teams
                 {
                     FileSystemTraversor traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
 
-                    string teamJsonFilePath = Path.Combine(teamConfigFolder.FullName, "team.json");
+                    string teamJsonFilePath = Path.Combine(teamConfigFolder.FullName, "Team.json");
 
                     FileSystemInfoCache teamJsonFile = traversor.CreateFileCache(teamJsonFilePath);
 
@@ -122,7 +122,7 @@ namespace Core.Archive.Teams
                         using (var sr = new StreamReader(fs))
                         using (var jrdr = new JsonTextReader(sr))
                         {
-                            // The cast requires the root of team.json to be an object; an array
+                            // The cast requires the root of Team.json to be an object; an array
                             // root throws InvalidCastException, which is logged and gives null.
                             dynamic jobj = (JObject)JToken.ReadFrom(jrdr);
                             return new ArchiveTeamCache(teamConfigFolder.FullName, jobj);

@@ -2,6 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Reflection;
+using System.Runtime.Serialization;
 using System.Threading.Tasks;
 using Core;
 using Core.Export;
@@ -14,10 +16,12 @@ using Xunit;
 
 namespace Tests.Manager
 {
-    // The export and restore settings screens (J11, J10) on the archive the archive job made of the sample site. Where a
-    // view model is bound to WPF types the test makes the Core call the screen makes, with the values it builds.
+    // The export and restore settings screens and the permissions panel (J11, J10, J8) on the archive the archive job made
+    // of the sample site. Where a view model is bound to WPF types the test makes the Core call the screen makes, with the
+    // values it builds, or starts the view model past its WPF parts.
     public class ArchiveScreensTests : IClassFixture<SampleArchive>
     {
+        static readonly BindingFlags Hidden = BindingFlags.Instance | BindingFlags.NonPublic;
         readonly SampleArchive archive;
 
         public ArchiveScreensTests(SampleArchive archive) { this.archive = archive; }
@@ -29,10 +33,7 @@ namespace Tests.Manager
         [Fact]
         public async Task ExportingTwoItemsWritesTheirFiles()
         {
-            var traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.ArchiveFolderTraversal);
-            var files = new List<FileSystemInfoCache>();
-            await traversor.TraverseAsync(archive.Snap.SnapFolderPath, FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders | FileSystemTraversalOption.Recursive,
-                (info, path, name) => { if (!info.IsDirectory) files.Add(info); return Task.FromResult(FileSystemTraversalCallbackResult.Continue); });
+            var files = await ArchivedFilesAsync();
             string target = Path.Combine(archive.Root, "export-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(target);
 
@@ -57,6 +58,38 @@ namespace Tests.Manager
             Assert.Contains(written, f => Path.GetFileName(f) == "Plan kickoff.xlsx");
         }
 
+        // "Export This Item" on a snapshot (ExportWindowViewModel.EnumerateSnapAsync; the dialog's command hands over to
+        // it past the dialog itself) exports each web of the snapshot with its lists' files.
+        [Fact]
+        public async Task ExportingASnapshotWritesItsFiles()
+        {
+            var screen = new ExportWindowViewModel(archive.Snap, "Export This Item") { TargetExportFolderPath = Path.Combine(archive.Root, "snap-export") };
+            Directory.CreateDirectory(screen.TargetExportFolderPath);
+
+            await (Task)typeof(ExportWindowViewModel).GetMethod("EnumerateSnapAsync", Hidden).Invoke(screen, null);
+
+            var written = Directory.GetFiles(screen.TargetExportFolderPath, "*", SearchOption.AllDirectories).Select(Path.GetFileName).ToList();
+            Assert.Contains("Report.txt", written);
+            Assert.Contains("notes.txt", written);
+        }
+
+        // The permissions panel of a file found by search: its constructor and the detail view's register the rows with
+        // WPF, which doesn't load here, so both are made without them; the panel loads the rows as its toggle command does.
+        [Fact]
+        public async Task AFilesPermissionsPanelListsItsArchivedRoles()
+        {
+            var report = (await ArchivedFilesAsync()).Single(f => f.ContainingList?.Title == "Documents");
+            var detail = (ArchiveDetailViewModel)FormatterServices.GetUninitializedObject(typeof(ArchiveDetailViewModel));
+            detail.CurrentItem = new ArchiveDetailViewItemViewModel(detail, new SearchListViewItemModel(null, report, archive.Name, archive.Snap), null);
+            var panel = (ArchivePermissionsViewModel)FormatterServices.GetUninitializedObject(typeof(ArchivePermissionsViewModel));
+            typeof(ArchivePermissionsViewModel).GetField("_lockObject", Hidden).SetValue(panel, new object());
+
+            await (Task)typeof(ArchivePermissionsViewModel).GetMethod("LoadProperties", Hidden).Invoke(panel, new object[] { detail.CurrentItem });
+
+            Assert.Equal("Permissions - Report.txt", panel.ArchiveItemName);
+            Assert.Equal(new[] { "Full Control User", "Read User" }, panel.ArchiveItemPermissions.Select(p => p.Name + " " + p.Type));
+        }
+
         // The restore settings' domain mapping view: rows are the settings' mappings plus a blank row to type in; its
         // save command keeps the rows with both names and saves the settings, which the restore job reads back from
         // the same folder (RestoreHandler.ExecuteAsync).
@@ -79,6 +112,16 @@ namespace Tests.Manager
                 loaded = await RestoreSettings.LoadProjectAsync(folder);
 
             Assert.Equal(new[] { "contoso.test>fabrikam.test", "adatum.test>woodgrove.test" }, loaded.DomainMapping.Select(m => m.Source + ">" + m.Target));
+        }
+
+        // The archived files of the snapshot, as the search index walks it.
+        async Task<List<FileSystemInfoCache>> ArchivedFilesAsync()
+        {
+            var files = new List<FileSystemInfoCache>();
+            await FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.ArchiveFolderTraversal).TraverseAsync(archive.Snap.SnapFolderPath,
+                FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders | FileSystemTraversalOption.Recursive,
+                (info, path, name) => { if (!info.IsDirectory) files.Add(info); return Task.FromResult(FileSystemTraversalCallbackResult.Continue); });
+            return files;
         }
 
         // The export parses the paths it is given at their backslashes, as the program's paths on Windows are written

@@ -103,10 +103,13 @@ namespace Manager.ViewModel
                     }
 
                     FileSystemTraversor FileSystemTraversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
-                    // Permissions are read from a "permissions.xml" file inside a sibling folder
-                    // named after the item plus ".config". For example, "a.docx" is read from
-                    // "a.docx.config\permissions.xml".
-                    string fullPath = Path.Combine(archiveDetailViewItemViewModel.FullName + ".config", "permissions.xml");
+                    // A web or list keeps its permissions in "permissions.xml" of its ".config"
+                    // folder; a file, folder or list item in "<name>.permissions" beside it, e.g.
+                    // "a.docx.permissions" or "00000015.permissions", as the archive writes them.
+                    var item = archiveDetailViewItemViewModel.ItemCache;
+                    string fullPath = item.IsArchiveEntity
+                        ? Path.Combine(Path.GetDirectoryName(item.FullName), item.ArchiveEntity.Name.Replace(".metadata", "") + ".permissions")
+                        : Path.Combine(archiveDetailViewItemViewModel.FullName + ".config", "permissions.xml");
                     
                     // If the file does not exist, the panel shows no permissions and no error is
                     // logged.

@@ -277,12 +277,12 @@ namespace Manager.ViewModel
         {
             try
             {
-                // Every file under the snapshot folder is exported through OnTraverseFiles, one
-                // export per file.
+                // Every web folder of the snapshot is exported through OnTraverseFiles, one
+                // export per web.
                 var traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.ArchiveFolderTraversal);
 
                 await traversor.TraverseAsync(archiveEvent.SnapFolderPath,
-                       FileSystemTraversalOption.Files,
+                       FileSystemTraversalOption.Folders,
                        OnTraverseFiles,
                        "*.*");
             }

@@ -199,8 +199,8 @@ namespace Core.Archive
         {
             try
             {
-                var permissionsFileName = Path.Combine(webConfigFolderPath, "Permissions.xml");
-                // Permissions.xml is written only for webs with their own permissions; a web that
+                var permissionsFileName = Path.Combine(webConfigFolderPath, "permissions.xml");
+                // permissions.xml is written only for webs with their own permissions; a web that
                 // inherits gets no file.
                 if (await webCache.HasUniquePermissions)
                 {
@@ -281,10 +281,10 @@ namespace Core.Archive
         {
             try
             {
-                // As with webs, only lists that break inheritance get a Permissions.xml.
+                // As with webs, only lists that break inheritance get a permissions.xml.
                 if (await listCache.HasUniquePermissions)
                 {
-                    var permissionsFileName = Path.Combine(listConfigFolderPath, "Permissions.xml");
+                    var permissionsFileName = Path.Combine(listConfigFolderPath, "permissions.xml");
                     var sourcePermissions = await listCache.Roles;
                     var metadata = new Models.PermissionSettings();
                     foreach (var sourcePermission in sourcePermissions)

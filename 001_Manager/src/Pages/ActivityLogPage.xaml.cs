@@ -58,9 +58,8 @@ namespace Manager.Pages
                 }
                 else
                 {
-                    // Keeps the last path segment. For "C:\snaps\S1", the substring is "\S1" and
-                    // TrimStart leaves "S1".
-                    string snapItem = viewModel.SnapPath.Substring(viewModel.SnapPath.LastIndexOf(@"\")).TrimStart(new char[] { '\\' });
+                    // Keeps the last path segment: "C:\snaps\S1" gives "S1".
+                    string snapItem = System.IO.Path.GetFileName(viewModel.SnapPath);
                     var restoreActivityIndexFilePath = System.IO.Path.Combine(Core.Product.RestoreActivityIndexFolder, snapItem);
                     restoreActivityIndexFilePath = System.IO.Path.Combine(restoreActivityIndexFilePath, Core.Activity.RestoreActivityCrawler.INDEXDB_FILE_NAME);
 

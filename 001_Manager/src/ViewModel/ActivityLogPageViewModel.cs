@@ -964,9 +964,8 @@ namespace Manager.ViewModel
             {
                 try
                 {
-                    // Takes the last path segment, so @"C:\jobs\snap1" gives "snap1". A path with
-                    // no backslash makes Substring throw, which is logged by the catch below.
-                    var snapName = this.SnapPath.Substring(this.SnapPath.LastIndexOf(@"\")).TrimStart(new char[] { '\\' });
+                    // Takes the last path segment, so @"C:\jobs\snap1" gives "snap1".
+                    var snapName = Path.GetFileName(this.SnapPath);
                     var restoreFolderPath = Path.Combine(Product.RestoreActivityIndexFolder, snapName);
                     var databaseFilePath = Path.Combine(restoreFolderPath, RestoreActivityCrawler.INDEXDB_FILE_NAME);
                     var traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
@@ -1260,7 +1259,7 @@ namespace Manager.ViewModel
                     }
                     else
                     {
-                        var snapName = this.SnapPath.Substring(this.SnapPath.LastIndexOf(@"\")).TrimStart(new char[] { '\\' });
+                        var snapName = Path.GetFileName(this.SnapPath);
                         var restoreIndexFolderPath = Path.Combine(Product.RestoreActivityIndexFolder, snapName);
                         var restoreActivityIndexFilePath = Path.Combine(restoreIndexFolderPath, RestoreActivityCrawler.INDEXDB_FILE_NAME);
                         query = "SELECT rowid, Source, Target, Version, Size, Modified, Remarks, Status FROM restore_activity WHERE restore_activity match @searchText";

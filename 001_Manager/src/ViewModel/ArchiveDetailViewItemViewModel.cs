@@ -168,11 +168,7 @@ namespace Manager.ViewModel
                             int count = 1;
                             foreach (var attFile in (await _itemCache.Attachments))
                             {
-                                // Keeps the text after the last backslash, so "C:\a\b.txt" becomes
-                                // "b.txt". A path with no backslash makes Substring(-1) throw. The
-                                // outer catch then logs it, and the attachments added so far
-                                // remain.
-                                var fileName = attFile.Substring(attFile.LastIndexOf("\\")).TrimStart('\\');
+                                var fileName = System.IO.Path.GetFileName(attFile);
                                 // Attachments are numbered from 1 in the order the cache returns
                                 // them.
                                 _attachments.Add(new AttachmentItemProperty(fileName.ToString(), attFile, count++));

@@ -295,7 +295,7 @@ namespace Manager.ViewModel
                 // The archived path ends in a ".v" version suffix, and everything from the last
                 // ".v" onward is removed. For example, "C:\a\doc.docx.v3" becomes "C:\a\doc.docx".
                 var fileName = this.AssociatedFilePath.Substring(0, this.AssociatedFilePath.LastIndexOf(".v"));
-                var fileOnlyName = fileName.Substring(fileName.LastIndexOf(@"\")).TrimStart(new char[] { '\\' });
+                var fileOnlyName = Path.GetFileName(fileName);
                 var fileExtension = System.IO.Path.GetExtension(fileName);
 
                 // For example, "doc.docx", version "1.0" and a new Guid give

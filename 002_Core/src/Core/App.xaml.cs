@@ -166,7 +166,7 @@ namespace Core
 
                     // The project's Detail.xml is copied into the timestamped settings folder
                     // before the settings are loaded, so each run keeps its own copy.
-                    string dataFile = Path.Combine(Product.ArchiveFolder, "settings", "Detail.xml");
+                    string dataFile = Path.Combine(Product.ArchiveFolder, "Settings", "Detail.xml");
                     string destData = Path.Combine(Product.ArchiveTimestampSettingsFolder, "Detail.xml");
 
                     FileSystemHelper.CopyFile(dataFile, destData);

@@ -64,9 +64,8 @@ namespace Core.Activity
         {
             try
             {
-                // Takes the text after the last backslash, e.g. "D:\Snaps\Snap01" gives "Snap01";
-                // with no backslash, LastIndexOf returns -1 and Substring throws.
-                string indexFile = snapFolderPath.Substring(snapFolderPath.LastIndexOf("\\")).TrimStart('\\');
+                // Takes the last path segment, e.g. "D:\Snaps\Snap01" gives "Snap01".
+                string indexFile = Path.GetFileName(snapFolderPath);
 
                 FileSystem.FileSystemTraversor traversor = FileSystem.FileSystemTraversorFactory.CreateTraversor(FileSystem.FileSystemFolderTraversalType.ArchiveFolderTraversal);
                 string searchIndexFolder = Path.Combine(Product.RestoreActivityIndexFolder, indexFile);

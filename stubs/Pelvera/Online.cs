@@ -108,7 +108,7 @@ namespace Pelvera.SharePoint.Core.OneDrive
         {
             Account = account;
             var sites = account.Sites().ToList();
-            var admin = sites.FirstOrDefault();
+            var admin = sites.FirstOrDefault(s => s.Site.ServerRelativeUrl == "/");
             AdminUrl = admin?.Url ?? account.RootSiteUrl;
             var user = admin == null ? null : SPClaimsContext.Create(admin.Url, account.UserName);
             IsAdmin = user == null || user.IsSiteAdmin;

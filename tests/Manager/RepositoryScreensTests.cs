@@ -2,13 +2,11 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Net;
 using System.Reflection;
 using System.Threading.Tasks;
 using Core;
 using Core.Archive;
 using Core.Archive.Models;
-using Core.Utilities;
 using Manager.ViewModel;
 using Pelvera.SharePoint.Core;
 using Xunit;
@@ -63,24 +61,19 @@ namespace Tests.Manager
             Assert.Null(screen.GetErrors("Name"));
         }
 
-        // The credential dialog's connect with Windows sign-in: SPCredentialViewModel builds the credential from the
-        // profile and password boxes and creates the site's context; its view model loads WPF types, so the test makes
-        // that call with the values it builds.
+        // The credential dialog's Connect (ConnectCommand) signs in first (ConnectToSource), then creates the site's context;
+        // the rest of the command reaches WPF types, which don't load here. With the dialog's first mode, Cloud Identity, the
+        // sample site signs in, and a site the server does not hold on the same host is refused (404).
         [Fact]
-        public async Task ConnectingToTheSampleSiteListsItsListsAndLibraries()
+        public async Task TheCredentialDialogSignsInToTheSampleSiteAndNotToOneTheServerDoesNotHold()
         {
-            var context = await ConnectAsync(SiteUrl);
+            foreach (var (url, connects) in new[] { (SiteUrl, true), ("http://localhost/sites/missing", false) })
+            {
+                var dialog = new SPCredentialViewModel { SiteUrlText = url, AuthText = "Cloud Identity", ProfileText = "owner@contoso.test", PasswordBoxText = "secret" };
+                var signIn = typeof(SPCredentialViewModel).GetMethod("ConnectToSource", BindingFlags.Instance | BindingFlags.NonPublic);
 
-            Assert.Equal(new[] { "Documents", "Tasks" }, (await context.Web.Lists).Select(l => l.Title).OrderBy(t => t));
-        }
-
-        // A failed connect ends in the dialog's catch, which shows "Unable to connect to the site '<url>' ...".
-        [Fact]
-        public async Task ConnectingToASiteThatDoesNotExistFails()
-        {
-            var failure = await Assert.ThrowsAsync<WebException>(() => ConnectAsync("http://intranet.test/sites/missing"));
-
-            Assert.Contains("(404) Not Found", failure.Message);
+                Assert.Equal(connects, await (Task<bool>)signIn.Invoke(dialog, null));
+            }
         }
 
         // What the explorer adds for a picked library (SharePointExplorerPageViewModel.AddItemToArchiveCommand), kept in
@@ -106,13 +99,6 @@ namespace Tests.Manager
             Assert.Equal("owner@contoso.test", source.Profile.Name);
             Assert.Equal(75, loaded.Threshold.MaxBandwidthUsageInPercentage);
             Assert.Equal(4, loaded.Threshold.MaxConcurrentFileUploadCount);
-        }
-
-        static Task<SPClaimsContext> ConnectAsync(string url)
-        {
-            string user = string.Empty, domain = string.Empty;
-            Assert.True(CredentialProvider.TryParseUserName("owner@contoso.test", ref user, ref domain));
-            return SPClaimsContext.CreateContextAsync(url, SPAuthenticationMode.Windows, new NetworkCredential(user, "secret", domain));
         }
     }
 }

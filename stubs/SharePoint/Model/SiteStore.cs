@@ -57,7 +57,8 @@ namespace SharePointStandIn
             return OpenAt(baseUrl, path);
         }
 
-        /// <summary>The site collection that holds a URL (web, list, folder or file URL): the deepest one whose URL starts it; null when none.</summary>
+        /// <summary>The site collection that holds a URL (web, list, folder or file URL, or a web's _layouts/_api/_vti_bin path): the
+        /// deepest one whose URL starts it; null when none, or when none of its webs and lists is there (SharePoint answers 404).</summary>
         public static SiteStore Find(string url)
         {
             if (!TrySplit(url, out string baseUrl, out string path)) return null;
@@ -65,9 +66,17 @@ namespace SharePointStandIn
             for (int n = segments.Count; n >= 0; n--)
             {
                 var store = OpenAt(baseUrl, "/" + string.Join("/", segments.Take(n)));
-                if (store != null) return store;
+                if (store != null) return store.Holds(path) ? store : null;
             }
             return null;
+        }
+
+        bool Holds(string path)
+        {
+            var (web, list, _) = Site.Locate(path);
+            if (web == null) return false;
+            string rest = UrlUtil.Trim(path).TrimEnd('/').Substring(UrlUtil.Trim(web.ServerRelativeUrl).TrimEnd('/').Length);
+            return list != null || rest.Length == 0 || rest.StartsWith("/_");
         }
 
         /// <summary>Absolute URLs of every site collection the model holds on the host of the given URL.</summary>

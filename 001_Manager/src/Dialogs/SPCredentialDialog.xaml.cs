@@ -58,6 +58,11 @@ namespace Manager.Dialogs
                 ((PasswordBox)sender).SelectAll();
         }
 
+        private void txtPassword_PasswordChanged(object sender, RoutedEventArgs e)
+        {
+            (this.DataContext as SPCredentialViewModel).PasswordBoxText = txtPassword.Password;
+        }
+
         /// <summary>
         /// Fills the form from a clicked connected site. The mode enum names are mapped to the
         /// combo item texts, so "Federated" becomes "Federated Identity" and "CloudIdentity"

@@ -230,6 +230,7 @@ namespace Manager.Pages
                 SPCredentialViewModel spCredential = new SPCredentialViewModel(repoViewModel);
 
                 await spCredential.LoadRecentSiteUrl();
+                spCredential.WindowLoad.Execute(null);
                 foreach (ArchiveSource url in settings.ContentSources)
                 {
                     if (!string.IsNullOrWhiteSpace(url.Url))

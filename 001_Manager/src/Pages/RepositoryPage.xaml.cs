@@ -130,6 +130,7 @@ namespace Manager.Pages
 
             SPCredentialViewModel spCredentialViewModel = new SPCredentialViewModel(viewModel);
             await spCredentialViewModel.LoadRecentSiteUrl();
+            spCredentialViewModel.WindowLoad.Execute(null);
 
             //Recently connected sites
             foreach (ArchiveSource source in settings.ContentSources)

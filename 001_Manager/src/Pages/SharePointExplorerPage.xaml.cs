@@ -182,6 +182,7 @@ namespace Manager.Pages
             	ArchiveSettings archiveSettings = await ArchiveSettings.LoadProjectAsync(Path.Combine(Product.CommonArchiveRepositoryFolderPath, repoPageViewModel.Name, "Settings"));
             	SPCredentialViewModel vm = new SPCredentialViewModel(repoPageViewModel);
                 await vm.LoadRecentSiteUrl();
+                vm.WindowLoad.Execute(null);
                 // ShowRecentlyConnectedSites ends up reflecting only the last source, so one
                 // source without a URL at the end hides the list.
                 foreach(ArchiveSource newSource in archiveSettings.ContentSources)

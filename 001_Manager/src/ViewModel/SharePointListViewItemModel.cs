@@ -50,7 +50,7 @@ namespace Manager.ViewModel
 
         /// <summary>
         /// Leaves the associated web, list and folder and both lazy URLs null, so reading
-        /// ServerRelativeUrl or Url on such an item throws a NullReferenceException.
+        /// ServerRelativeUrl on such an item throws a NullReferenceException; its Url is its SiteCollectionUrl.
         /// </summary>
         public SharePointListViewItemModel(SharePointListViewModel masterListViewModel, SharePointItemCategory itemCatogory)
         {
@@ -65,7 +65,7 @@ namespace Manager.ViewModel
 
             this.displayName = web.Title;
             this.uniqueID = web.ID.ToString();
-            this.containingWebUrl = web.Url;
+            this.siteCollectionUrl = this.containingWebUrl = web.Url;
             this.description = web.Description;
             // The root web of a site collection is marked Site; every other web is Web.
             this.itemCategory = web.IsRootWeb ? SharePointItemCategory.Site : SharePointItemCategory.Web;
@@ -87,7 +87,7 @@ namespace Manager.ViewModel
             this.description = list.Description;
             this.internalName = list.EntityTypeName;
             this.uniqueID = list.ID.ToString();
-            this.containingWebUrl = list.ParentWeb.Url;
+            this.siteCollectionUrl = this.containingWebUrl = list.ParentWeb.Url;
             this.itemCategory = SharePointItemCategory.List;
             this.lastModifiedOn = list.LastItemModifiedDate;
             this.imageUrl = new Uri(new Uri(this.associatedWeb.Url.TrimEnd('/')), list.ImageUrl).OriginalString;
@@ -285,6 +285,6 @@ namespace Manager.ViewModel
         /// </summary>
         public Task<string> ServerRelativeUrl => this.serverRelativeUrl.Value;
 
-        public Task<string> Url => this.url.Value;
+        public Task<string> Url => this.url?.Value ?? Task.FromResult(this.siteCollectionUrl);
     }
 }

@@ -104,12 +104,7 @@ namespace Tests.Manager
             screen.DomainMappingItems[2].SourceDomainName = "adatum.test";
             screen.DomainMappingItems[2].TargetDomainName = "woodgrove.test";
 
-            string folder = Path.Combine(Product.CommonUserDataFolderPath, "Restore", "Settings");
-            File.Delete(Path.Combine(folder, RestoreSettings.FILE_NAME));
-            screen.DomainMappingSettingsSaveCommand.Execute(screen);
-            RestoreSettings loaded = null;
-            for (int wait = 0; wait < 100 && loaded == null; wait++, await Task.Delay(50))
-                loaded = await RestoreSettings.LoadProjectAsync(folder);
+            RestoreSettings loaded = await SavedForTheRestoreJobAsync(() => screen.DomainMappingSettingsSaveCommand.Execute(screen));
 
             Assert.Equal(new[] { "contoso.test>fabrikam.test", "adatum.test>woodgrove.test" }, loaded.DomainMapping.Select(m => m.Source + ">" + m.Target));
         }
@@ -123,15 +118,23 @@ namespace Tests.Manager
             var source = new RestoreSource { Type = RestoreSourceType.File, AbsolutePath = Directory.GetFiles(archive.Snap.SnapFolderPath, "*.content", SearchOption.AllDirectories).First() };
             screen.ItemsToRestoreViewModel.AddItem(new RestoreItem(source, new RestoreTarget { Url = "http://localhost/sites/target" }));
 
-            string folder = Path.Combine(Product.CommonUserDataFolderPath, "Restore", "Settings");
-            File.Delete(Path.Combine(folder, RestoreSettings.FILE_NAME));
-            screen.SaveSettingsCommand.Execute(null);
-            RestoreSettings loaded = null;
-            for (int wait = 0; wait < 100 && loaded == null; wait++, await Task.Delay(50))
-                loaded = await RestoreSettings.LoadProjectAsync(folder);
+            RestoreSettings loaded = await SavedForTheRestoreJobAsync(() => screen.SaveSettingsCommand.Execute(null));
 
             Assert.Single(screen.ItemsToRestoreViewModel.RestoreItems);
             Assert.Equal(source.AbsolutePath, loaded.RestoreItems.Single().Source.AbsolutePath);
+        }
+
+        // Runs a screen's save (which saves in the background) and reads the restore settings back from the folder the restore
+        // job loads them from (RestoreHandler.ExecuteAsync).
+        static async Task<RestoreSettings> SavedForTheRestoreJobAsync(Action save)
+        {
+            string folder = Path.Combine(Product.CommonUserDataFolderPath, "Restore", "Settings");
+            File.Delete(Path.Combine(folder, RestoreSettings.FILE_NAME));
+            save();
+            RestoreSettings loaded = null;
+            for (int wait = 0; wait < 100 && loaded == null; wait++, await Task.Delay(50))
+                loaded = await RestoreSettings.LoadProjectAsync(folder);
+            return loaded;
         }
 
         // The archived files of the snapshot, as the search index walks it.

@@ -142,10 +142,11 @@ namespace Pelvera.SharePoint.Core.OneDrive
             throw new FileNotFoundException("The Graph stand-in does not answer " + path);
         }, cancellationToken);
 
-        /// <summary>A version's fields: its own values, and the system fields (the item's Author and Created hold for every version).</summary>
+        /// <summary>A version's fields: its own values (the item's content type and attachment flag; a file's check-in comment always, empty when none), and the system fields (the item's Author and Created hold for every version).</summary>
         static JObject Version(SiteData site, ItemData item, string label, DateTime modified, int editorId, IDictionary<string, object> values)
         {
-            var fields = new JObject();
+            var fields = new JObject { ["ContentTypeId"] = item.ContentTypeId, ["Attachments"] = item.Attachments.Count > 0 };
+            if (item.IsFile) fields["_CheckinComment"] = string.Empty;
             foreach (var value in values) fields[value.Key] = value.Value == null ? JValue.CreateNull() : JToken.FromObject(value.Value);
             fields["_UIVersionString"] = label;
             fields["Modified"] = modified.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ssZ");

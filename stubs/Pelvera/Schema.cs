@@ -158,7 +158,7 @@ namespace Pelvera.SharePoint.Core
                 });
             }));
 
-        /// <summary>An item as REST answers it: the item's own properties, then the file's (a library) or the values as text (a list).</summary>
+        /// <summary>An item as REST answers it: the item's own properties (a file's check-in comment always, empty when none), then the file's (a library) or the values as text (a list).</summary>
         public static XElement Item(SPListCache list, ItemData item)
         {
             string webUrl = list.ParentWeb.Url;
@@ -169,6 +169,7 @@ namespace Pelvera.SharePoint.Core
                 { "AuthorId", item.AuthorId }, { "EditorId", item.EditorId }, { "OData__UIVersionString", item.VersionLabel },
                 { "Attachments", item.Attachments.Count > 0 }, { "OData__ModerationStatus", item.ModerationStatus },
             };
+            if (item.IsFile && !item.Values.ContainsKey("_CheckinComment")) p.Add("OData__CheckinComment", string.Empty);
             foreach (var value in item.Values)
             {
                 if (p.Any(x => string.Equals(x.Key, value.Key, StringComparison.OrdinalIgnoreCase))) continue;

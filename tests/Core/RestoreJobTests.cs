@@ -75,12 +75,14 @@ namespace Tests.Core
             var report = library.Items.Single(i => i.Name == "Report.txt");
             Assert.Equal(File.ReadAllText(Sample("report-v2.txt")), File.ReadAllText(Path.Combine(store.Folder, report.FilePath)));
             Assert.Equal(File.ReadAllText(Sample("report-v1.txt")), File.ReadAllText(Path.Combine(store.Folder, report.Versions.Single().FilePath)));
+            Assert.Equal("Quarterly report/Report draft", report.Values["Title"] + "/" + report.Versions.Single().Values["Title"]); // versions without a check-in comment
             Assert.Equal(new[] { 7, 9 }, report.RoleAssignments.Select(r => r.PrincipalId).OrderBy(i => i));
             Assert.Equal(4, libraryRows.Count(r => r.EndsWith(",\"Done\"")));
             var tasks = store.Site.RootWeb.Lists.Single(l => l.Title == "Tasks");
             Assert.Equal("Choice", tasks.FindField("Priority").TypeAsString);
             Assert.Contains("Priority", tasks.ContentTypes.Single(c => c.Name == "Item").FieldLinks);
             Assert.Equal(new[] { "Plan kickoff:High", "Book room:Normal" }, tasks.Items.Select(i => i.Values["Title"] + ":" + i.Values["Priority"]));
+            Assert.Equal(new[] { "Plan:Normal" }, tasks.Items[0].Versions.Select(v => v.Values["Title"] + ":" + v.Values["Priority"]));
             var attachment = tasks.Items[0].Attachments.Single();
             Assert.Equal(File.ReadAllText(Sample("notes.txt")), File.ReadAllText(Path.Combine(store.Folder, attachment.FilePath)));
             Assert.Equal(4, rows.Count(r => r.EndsWith(",\"Done\"")));

@@ -93,6 +93,35 @@ namespace Tests.Core
             Assert.Equal(4, ArchiveUseTests.Query(index, "SELECT Remarks FROM restore_activity WHERE Status match @searchText", "Done").Count);
         }
 
+        // The archived Tasks list into a list of another title and id that lacks its Priority column: the column is
+        // added to that list, and the items keep their values.
+        [Fact]
+        public async Task RestoringAListIntoAnExistingListOfAnotherTitleAddsItsColumns()
+        {
+            const string Jobs = "b1c2d3e4-0000-4000-8000-000000000009";
+            CopySampleSiteTo("retitled", site =>
+            {
+                var json = JObject.Parse(site);
+                var list = json["RootWeb"]["Lists"][1];
+                list["Id"] = Jobs;
+                list["Title"] = "Jobs";
+                list["Fields"] = new JArray(list["Fields"][0]);
+                list["ContentTypes"][0]["FieldLinks"] = new JArray("Title");
+                list["Items"] = new JArray();
+                return json.ToString();
+            });
+            var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
+            var content = web.Substring(0, web.Length - ".config".Length);
+
+            await RestoreAsync(new RestoreItem(
+                new RestoreSource { Type = RestoreSourceType.List, SiteID = SiteId, WebConfigFolderPath = web, ListConfigFolderPath = Path.Combine(content, Tasks + ".config"), AbsolutePath = Path.Combine(content, Tasks) },
+                new RestoreTarget { ID = Jobs, Url = "http://localhost/sites/retitled/Lists/Tasks", Type = RestoreTargetType.List, Profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } }));
+
+            var jobs = SiteStore.Open("http://localhost/sites/retitled").Site.RootWeb.FindList(Guid.Parse(Jobs));
+            Assert.Equal("Choice", jobs.FindField("Priority").TypeAsString);
+            Assert.Equal(new[] { "Plan kickoff:High", "Book room:Normal" }, jobs.Items.Select(i => i.Values["Title"] + ":" + i.Values["Priority"]));
+        }
+
         [Fact]
         public async Task AFileOrListAlreadyInTheTargetIsReplacedAndNotDuplicated()
         {

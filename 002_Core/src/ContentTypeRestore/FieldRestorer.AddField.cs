@@ -9,16 +9,16 @@ namespace ContentTypeRestore
     internal partial class FieldRestorer
     {
         /// <summary>
-        /// Adds the site column just created on the target web to the restored list, found by the
-        /// archived list's title as CreateSingleLineOfTextFieldAsync finds it.
+        /// Adds the site column just created on the target web to the live target list the caller
+        /// loaded, whatever its title.
         /// </summary>
-        private async Task AddFieldAsync(ArchiveFieldCache archiveField, ArchiveListCache archiveList)
+        private async Task AddFieldAsync(ArchiveFieldCache archiveField, List targetList)
         {
             try
             {
                 using (ClientContext context = _client.CreateClientContext())
                 {
-                    List list = context.Web.Lists.GetByTitle(archiveList.Title);
+                    List list = context.Web.Lists.GetById(targetList.Id);
                     Field field = context.Web.Fields.GetByInternalNameOrTitle(archiveField.InternalName);
                     list.Fields.Add(field);
                     list.Update();
@@ -27,7 +27,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPFieldRestore", "AddFieldAsync", archiveField.InternalName, archiveList.Title, ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPFieldRestore", "AddFieldAsync", archiveField.InternalName, ex.Message);
             }
         }
     }

@@ -435,7 +435,7 @@ namespace ContentTypeRestore
                                 {
                                     // Site columns also go through AddFieldAsync, which is not
                                     // shown here, after the web column exists.
-                                    await AddFieldAsync(archiveField, archiveList);
+                                    await AddFieldAsync(archiveField, targetList);
                                 }
                             }
                             catch (Exception ex)

@@ -99,10 +99,10 @@ namespace Tests.Core
             Assert.False(Directory.Exists(web));
         }
 
-        // Archives the site as an online source; returns the web's folder.
+        // Archives the site as an online source, with its site id as the explorer records it; returns the web's folder.
         static async Task<string> ArchiveSiteAsync(string name, long licensedBytes, Action<JObject> changeSite)
         {
-            var source = new ArchiveSource { Title = "Demo", Url = SiteUrl, WebUrl = SiteUrl, ID = WebId, Type = "Web", TypeOfArchive = ArchiveJobType.Office365 };
+            var source = new ArchiveSource { Title = "Demo", Url = SiteUrl, WebUrl = SiteUrl, ID = WebId, SiteId = "5d1b2c7e-1a0f-4c43-9a55-2f0d3b6e7a01", Type = "Web", TypeOfArchive = ArchiveJobType.Office365 };
             var handler = Prepare(name, source, licensedBytes, changeSite);
             await RunAsync(handler, "ConnectSharePointAsync", source, handler.GetType().GetField("online", Hidden).GetValue(handler), false);
             return Path.Combine(Product.ArchiveTimestampFolder, WebId);

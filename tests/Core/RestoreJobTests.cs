@@ -9,8 +9,10 @@ using System.Threading.Tasks;
 using ContentTypeRestore;
 using Core;
 using Core.Activity;
+using Core.FileSystem;
 using Core.Restore;
 using Core.Restore.Models;
+using Manager.ViewModel;
 using Profile = Core.Archive.Models.Profile;
 using Pelvera.SharePoint.Core;
 using SharePointStandIn;
@@ -31,19 +33,25 @@ namespace Tests.Core
 
         public RestoreJobTests(SampleArchive archive) { this.archive = archive; }
 
+        // A file picked alone in the archive (a search or explorer row's "add to restore"): the detail view model gives
+        // the source, with the settings the job program copies into the snapshot at its start; the target is the
+        // library of another site as the restore target page sets it. Its versions have no check-in comment.
         [Fact]
-        public async Task RestoringAFileIntoAnExistingLibraryBringsItsContentAndWritesARow()
+        public async Task RestoringAFilePickedAloneIntoAnExistingLibraryBringsItsContentAndWritesARow()
         {
             CopySampleSiteTo("target", site => site.Replace("\"Report.txt\"", "\"Old.txt\""));
-            var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
-            var content = web.Substring(0, web.Length - ".config".Length);
-            var source = new RestoreSource { Type = RestoreSourceType.File, SiteID = SiteId, WebConfigFolderPath = web,
-                ListConfigFolderPath = Path.Combine(content, Library + ".config"),
-                AbsolutePath = Path.Combine(content, Library, "Reports", "Report.txt.v2.0.content") };
+            Directory.CreateDirectory(archive.Snap.SnapSettingsFolderPath);
+            File.Copy(Path.Combine(archive.Repository.RepoSettingsFolderPath, "Detail.xml"), Path.Combine(archive.Snap.SnapSettingsFolderPath, "Detail.xml"), true);
+            FileSystemInfoCache file = null;
+            await FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.ArchiveFolderTraversal).TraverseAsync(archive.Snap.SnapFolderPath,
+                FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders | FileSystemTraversalOption.Recursive,
+                (info, path, name) => { if (info.ArchiveEntity?.Name == "Report.txt") file = info; return Task.FromResult(FileSystemTraversalCallbackResult.Continue); });
+            var detail = (ArchiveDetailViewModel)FormatterServices.GetUninitializedObject(typeof(ArchiveDetailViewModel)); // its panes' view models are WPF's
+            detail.CurrentItem = new ArchiveDetailViewItemViewModel(detail, new SearchListViewItemModel(null, file, archive.Name, archive.Snap), string.Empty);
             var target = new RestoreTarget { ID = Library, Url = TargetUrl + "/Shared Documents/Reports",
                 Profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } };
 
-            var rows = await RestoreAsync(new RestoreItem(source, target));
+            var rows = await RestoreAsync(new RestoreItem(await detail.LoadSourceDetails(), target));
 
             var library = SiteStore.Open(TargetUrl).Site.RootWeb.FindList(Guid.Parse(Library));
             var report = library.FindItemByUrl("/sites/target/Shared Documents/Reports/Report.txt");

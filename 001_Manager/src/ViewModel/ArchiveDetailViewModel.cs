@@ -218,8 +218,8 @@ namespace Manager.ViewModel
         }
 
         /// <summary>
-        /// Classifies the item as web, list, folder or item, and derives its absolute URL from the
-        /// archive layout. Returns null after logging on failure.
+        /// Classifies the item as web, list, folder, library file or list item, and derives its
+        /// absolute URL from the archive layout. Returns null after logging on failure.
         /// </summary>
         internal async Task<SourceTypeAndUrl> GetTypeAndUrl()
         {
@@ -254,7 +254,7 @@ namespace Manager.ViewModel
                 else
                 {
                     tempModel.Url = await GetConfigFolderPath(".metadata");
-                    tempModel.Type = RestoreSourceType.ListItem;
+                    tempModel.Type = CurrentItem.ItemCache.ArchiveEntity?.EntityType == Core.FileSystem.ArchiveEntityType.File ? RestoreSourceType.File : RestoreSourceType.ListItem;
                 }
 
                 return tempModel;

@@ -9,8 +9,10 @@ using System.Threading.Tasks;
 using ContentTypeRestore;
 using Core;
 using Core.Activity;
+using Core.FileSystem;
 using Core.Restore;
 using Core.Restore.Models;
+using Manager.ViewModel;
 using Profile = Core.Archive.Models.Profile;
 using Pelvera.SharePoint.Core;
 using SharePointStandIn;
@@ -31,19 +33,25 @@ namespace Tests.Core
 
         public RestoreJobTests(SampleArchive archive) { this.archive = archive; }
 
+        // A file picked alone in the archive (a search or explorer row's "add to restore"): the detail view model gives
+        // the source, with the settings the job program copies into the snapshot at its start; the target is the
+        // library of another site as the restore target page sets it. Its versions have no check-in comment.
         [Fact]
-        public async Task RestoringAFileIntoAnExistingLibraryBringsItsContentAndWritesARow()
+        public async Task RestoringAFilePickedAloneIntoAnExistingLibraryBringsItsContentAndWritesARow()
         {
             CopySampleSiteTo("target", site => site.Replace("\"Report.txt\"", "\"Old.txt\""));
-            var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
-            var content = web.Substring(0, web.Length - ".config".Length);
-            var source = new RestoreSource { Type = RestoreSourceType.File, SiteID = SiteId, WebConfigFolderPath = web,
-                ListConfigFolderPath = Path.Combine(content, Library + ".config"),
-                AbsolutePath = Path.Combine(content, Library, "Reports", "Report.txt.v2.0.content") };
+            Directory.CreateDirectory(archive.Snap.SnapSettingsFolderPath);
+            File.Copy(Path.Combine(archive.Repository.RepoSettingsFolderPath, "Detail.xml"), Path.Combine(archive.Snap.SnapSettingsFolderPath, "Detail.xml"), true);
+            FileSystemInfoCache file = null;
+            await FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.ArchiveFolderTraversal).TraverseAsync(archive.Snap.SnapFolderPath,
+                FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders | FileSystemTraversalOption.Recursive,
+                (info, path, name) => { if (info.ArchiveEntity?.Name == "Report.txt") file = info; return Task.FromResult(FileSystemTraversalCallbackResult.Continue); });
+            var detail = (ArchiveDetailViewModel)FormatterServices.GetUninitializedObject(typeof(ArchiveDetailViewModel)); // its panes' view models are WPF's
+            detail.CurrentItem = new ArchiveDetailViewItemViewModel(detail, new SearchListViewItemModel(null, file, archive.Name, archive.Snap), string.Empty);
             var target = new RestoreTarget { ID = Library, Url = TargetUrl + "/Shared Documents/Reports",
                 Profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } };
 
-            var rows = await RestoreAsync(new RestoreItem(source, target));
+            var rows = await RestoreAsync(new RestoreItem(await detail.LoadSourceDetails(), target));
 
             var library = SiteStore.Open(TargetUrl).Site.RootWeb.FindList(Guid.Parse(Library));
             var report = library.FindItemByUrl("/sites/target/Shared Documents/Reports/Report.txt");
@@ -75,12 +83,14 @@ namespace Tests.Core
             var report = library.Items.Single(i => i.Name == "Report.txt");
             Assert.Equal(File.ReadAllText(Sample("report-v2.txt")), File.ReadAllText(Path.Combine(store.Folder, report.FilePath)));
             Assert.Equal(File.ReadAllText(Sample("report-v1.txt")), File.ReadAllText(Path.Combine(store.Folder, report.Versions.Single().FilePath)));
+            Assert.Equal("Quarterly report/Report draft", report.Values["Title"] + "/" + report.Versions.Single().Values["Title"]); // versions without a check-in comment
             Assert.Equal(new[] { 7, 9 }, report.RoleAssignments.Select(r => r.PrincipalId).OrderBy(i => i));
             Assert.Equal(4, libraryRows.Count(r => r.EndsWith(",\"Done\"")));
             var tasks = store.Site.RootWeb.Lists.Single(l => l.Title == "Tasks");
             Assert.Equal("Choice", tasks.FindField("Priority").TypeAsString);
             Assert.Contains("Priority", tasks.ContentTypes.Single(c => c.Name == "Item").FieldLinks);
             Assert.Equal(new[] { "Plan kickoff:High", "Book room:Normal" }, tasks.Items.Select(i => i.Values["Title"] + ":" + i.Values["Priority"]));
+            Assert.Equal(new[] { "Plan:Normal" }, tasks.Items[0].Versions.Select(v => v.Values["Title"] + ":" + v.Values["Priority"]));
             var attachment = tasks.Items[0].Attachments.Single();
             Assert.Equal(File.ReadAllText(Sample("notes.txt")), File.ReadAllText(Path.Combine(store.Folder, attachment.FilePath)));
             Assert.Equal(4, rows.Count(r => r.EndsWith(",\"Done\"")));
@@ -89,6 +99,35 @@ namespace Tests.Core
             await new RestoreActivityCrawler(Product.RestoreTimestampFolder.Replace('/', '\\')).StartAsync();
             var index = Path.Combine(Product.RestoreActivityIndexFolder, Path.GetFileName(Product.RestoreTimestampFolder), RestoreActivityCrawler.INDEXDB_FILE_NAME);
             Assert.Equal(4, ArchiveUseTests.Query(index, "SELECT Remarks FROM restore_activity WHERE Status match @searchText", "Done").Count);
+        }
+
+        // The archived Tasks list into a list of another title and id that lacks its Priority column: the column is
+        // added to that list, and the items keep their values.
+        [Fact]
+        public async Task RestoringAListIntoAnExistingListOfAnotherTitleAddsItsColumns()
+        {
+            const string Jobs = "b1c2d3e4-0000-4000-8000-000000000009";
+            CopySampleSiteTo("retitled", site =>
+            {
+                var json = JObject.Parse(site);
+                var list = json["RootWeb"]["Lists"][1];
+                list["Id"] = Jobs;
+                list["Title"] = "Jobs";
+                list["Fields"] = new JArray(list["Fields"][0]);
+                list["ContentTypes"][0]["FieldLinks"] = new JArray("Title");
+                list["Items"] = new JArray();
+                return json.ToString();
+            });
+            var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
+            var content = web.Substring(0, web.Length - ".config".Length);
+
+            await RestoreAsync(new RestoreItem(
+                new RestoreSource { Type = RestoreSourceType.List, SiteID = SiteId, WebConfigFolderPath = web, ListConfigFolderPath = Path.Combine(content, Tasks + ".config"), AbsolutePath = Path.Combine(content, Tasks) },
+                new RestoreTarget { ID = Jobs, Url = "http://localhost/sites/retitled/Lists/Tasks", Type = RestoreTargetType.List, Profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } }));
+
+            var jobs = SiteStore.Open("http://localhost/sites/retitled").Site.RootWeb.FindList(Guid.Parse(Jobs));
+            Assert.Equal("Choice", jobs.FindField("Priority").TypeAsString);
+            Assert.Equal(new[] { "Plan kickoff:High", "Book room:Normal" }, jobs.Items.Select(i => i.Values["Title"] + ":" + i.Values["Priority"]));
         }
 
         [Fact]

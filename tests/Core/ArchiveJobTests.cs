@@ -84,7 +84,7 @@ namespace Tests.Core
             var report = Path.Combine(web, Library, "Reports", "Report.txt");
             Assert.Equal(File.ReadAllText(Sample("report-v2.txt")), File.ReadAllText(report + ".v2.0.content"));
             Assert.True(File.Exists(report + ".permissions"));
-            Assert.Empty(Directory.GetFiles(Path.Combine(web, Tasks), "*.permissions"));
+            Assert.Equal(new[] { "00000002.permissions" }, Directory.GetFiles(Path.Combine(web, Tasks), "*.permissions").Select(Path.GetFileName));
             var emptyConfig = Path.Combine(web, "b1c2d3e4-0000-4000-8000-000000000003.config");
             Assert.True(File.Exists(Path.Combine(emptyConfig, "List.xml")));
             Assert.Empty(Directory.GetFiles(Path.Combine(web, "b1c2d3e4-0000-4000-8000-000000000003"), "*", SearchOption.AllDirectories));

@@ -91,6 +91,8 @@ namespace Tests.Core
             Assert.Contains("Priority", tasks.ContentTypes.Single(c => c.Name == "Item").FieldLinks);
             Assert.Equal(new[] { "Plan kickoff:High", "Book room:Normal" }, tasks.Items.Select(i => i.Values["Title"] + ":" + i.Values["Priority"]));
             Assert.Equal(new[] { "Plan:Normal" }, tasks.Items[0].Versions.Select(v => v.Values["Title"] + ":" + v.Values["Priority"]));
+            Assert.Equal("7 2024-02-05T08:00:00", tasks.Items[0].EditorId + " " + tasks.Items[0].Modified.ToUniversalTime().ToString("s")); // the current version's archived editor and time
+            Assert.Equal(new[] { 9 }, tasks.Items[1].RoleAssignments.Select(r => r.PrincipalId)); // the item's own permissions (00000002.permissions)
             var attachment = tasks.Items[0].Attachments.Single();
             Assert.Equal(File.ReadAllText(Sample("notes.txt")), File.ReadAllText(Path.Combine(store.Folder, attachment.FilePath)));
             Assert.Equal(4, rows.Count(r => r.EndsWith(",\"Done\"")));

@@ -41,7 +41,8 @@ namespace ContentTypeRestore
         /// <summary>
         /// Writes a later archived version onto the item the first version created (SyncState),
         /// so the target item gains one version per archived one. Field matching follows
-        /// RestoreListItemAsync: display name, then internal name, never hidden or read-only.
+        /// RestoreListItemAsync: display name, then internal name, never hidden or read-only; its
+        /// author, editor and times are stamped as RestoreListItemAsync stamps them.
         /// </summary>
         private async Task RestoreFileVersionAsync(FileSystemInfoCache fileSystemInfoCache)
         {
@@ -64,6 +65,7 @@ namespace ContentTypeRestore
                         if (field != null)
                             listItem[field.InternalName] = this.FieldNameMap[key];
                     }
+                    await this.StampAuthorAndTimesAsync(listItem, fileSystemInfoCache, fileSystemInfoCache.ContainingList.ListMetadata);
                     listItem.Update();
                     await clientContext.ExecuteQueryAsync();
                 }

@@ -708,64 +708,7 @@ namespace ContentTypeRestore
                                     });
                                 }
                             }
-                            try
-                            {
-                                this.ListGuid = new Guid(this.Client.currentItem.Source.SiteID);
-                                this.WebGuid = this.Client.Context.Site.ID;
-                                // The latest version read over a non-Soap protocol takes the
-                                // author and editor from the AuthorId and EditorId entries. Other
-                                // versions use the Author and Editor entries.
-                                if (fileSystemInfoCache.IsLatestVersion && listMetadata.ServerProtocolName != "Soap")
-                                {
-                                    listItem["Author"] = await new RestoreFieldValueResolver("AuthorId", this).UserId;
-                                    listItem["Editor"] = await new RestoreFieldValueResolver("EditorId", this).UserId;
-                                }
-                                else
-                                {
-                                    listItem["Author"] = await new RestoreFieldValueResolver("Author", this).UserId;
-                                    listItem["Editor"] = await new RestoreFieldValueResolver("Editor", this).UserId;
-                                }
-                                CultureInfo culture = new CultureInfo(await this.TargetList.ParentWeb.LocaleId);
-                                DateTime modified = DateTime.Now;
-                                DateTime created = DateTime.Now;
-                                this.modifiedValue = this.FieldNameMap["Modified"];
-                                this.createdValue = this.FieldNameMap["Created"];
-                                // Values stored as "id;#text" keep only the part after the first
-                                // '#'. For example, "3;#2015-04-01 10:00" becomes "2015-04-01
-                                // 10:00". These two fields are also kept for
-                                // RestoreAttachmentAsync, which stamps the same times on the item
-                                // after adding each attachment.
-                                if (this.modifiedValue.Contains(";#"))
-                                {
-                                    string[] modifiedParts = this.modifiedValue.Split(new char[]
-                                    {
-                                        '#'
-                                    });
-                                    this.modifiedValue = modifiedParts[1];
-                                }
-                                if (this.createdValue.Contains(";#"))
-                                {
-                                    string[] createdParts = this.createdValue.Split(new char[]
-                                    {
-                                        '#'
-                                    });
-                                    this.createdValue = createdParts[1];
-                                }
-                                // If either text fails to parse, the item gets DateTime.MinValue
-                                // converted with ToLocalTime, not the current time.
-                                DateTime.TryParse(this.modifiedValue, culture, DateTimeStyles.None, out modified);
-                                listItem["Modified"] = modified.ToLocalTime();
-                                DateTime.TryParse(this.createdValue, culture, DateTimeStyles.None, out created);
-                                listItem["Created"] = created.ToLocalTime();
-                            }
-                            catch (Exception ex)
-                            {
-                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFile2010Async", new string[]
-                                {
-                                    "Modified values",
-                                    ex.Message
-                                });
-                            }
+                            await this.StampAuthorAndTimesAsync(listItem, fileSystemInfoCache, listMetadata);
                         }
                         // One round trip saves all field values. The list settings read at the
                         // start are then restored in a second round trip, including versioning if
@@ -855,6 +798,73 @@ namespace ContentTypeRestore
                 ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreListItemAsync", new string[]
                 {
                     "Context-Error",
+                    ex.Message
+                });
+            }
+        }
+
+        /// <summary>
+        /// Stamps the item with the archived author, editor, created and modified values of the
+        /// version being restored; the first version (RestoreListItemAsync) and each later one
+        /// (RestoreFileVersionAsync) call it before saving.
+        /// </summary>
+        private async Task StampAuthorAndTimesAsync(ListItem listItem, FileSystemInfoCache fileSystemInfoCache, ListMetadataSettings listMetadata)
+        {
+            try
+            {
+                this.ListGuid = new Guid(this.Client.currentItem.Source.SiteID);
+                this.WebGuid = this.Client.Context.Site.ID;
+                // The latest version read over a non-Soap protocol takes the
+                // author and editor from the AuthorId and EditorId entries. Other
+                // versions use the Author and Editor entries.
+                if (fileSystemInfoCache.IsLatestVersion && listMetadata.ServerProtocolName != "Soap")
+                {
+                    listItem["Author"] = await new RestoreFieldValueResolver("AuthorId", this).UserId;
+                    listItem["Editor"] = await new RestoreFieldValueResolver("EditorId", this).UserId;
+                }
+                else
+                {
+                    listItem["Author"] = await new RestoreFieldValueResolver("Author", this).UserId;
+                    listItem["Editor"] = await new RestoreFieldValueResolver("Editor", this).UserId;
+                }
+                CultureInfo culture = new CultureInfo(await this.TargetList.ParentWeb.LocaleId);
+                DateTime modified = DateTime.Now;
+                DateTime created = DateTime.Now;
+                this.modifiedValue = this.FieldNameMap["Modified"];
+                this.createdValue = this.FieldNameMap["Created"];
+                // Values stored as "id;#text" keep only the part after the first
+                // '#'. For example, "3;#2015-04-01 10:00" becomes "2015-04-01
+                // 10:00". These two fields are also kept for
+                // RestoreAttachmentAsync, which stamps the same times on the item
+                // after adding each attachment.
+                if (this.modifiedValue.Contains(";#"))
+                {
+                    string[] modifiedParts = this.modifiedValue.Split(new char[]
+                    {
+                        '#'
+                    });
+                    this.modifiedValue = modifiedParts[1];
+                }
+                if (this.createdValue.Contains(";#"))
+                {
+                    string[] createdParts = this.createdValue.Split(new char[]
+                    {
+                        '#'
+                    });
+                    this.createdValue = createdParts[1];
+                }
+                // If either text fails to parse, the item gets DateTime.MinValue
+                // converted with ToLocalTime, not the current time.
+                DateTime.TryParse(this.modifiedValue, culture, DateTimeStyles.None, out modified);
+                listItem["Modified"] = modified.ToLocalTime();
+                DateTime.TryParse(this.createdValue, culture, DateTimeStyles.None, out created);
+                listItem["Created"] = created.ToLocalTime();
+            }
+            catch (Exception ex)
+            {
+                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFile2010Async", new string[]
+                {
+                    "Modified values",
                     ex.Message
                 });
             }

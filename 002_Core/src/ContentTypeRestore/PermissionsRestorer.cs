@@ -180,7 +180,8 @@ namespace ContentTypeRestore
 
         /// <summary>
         /// The item's permission file sits beside the archived item file and is named after the
-        /// archive entity, with ".permissions" appended.
+        /// archive entity without ".metadata", with ".permissions" appended: "a.docx.permissions",
+        /// or "00000015.permissions" for the list item "00000015.metadata".
         /// </summary>
         private async Task RestoreItemPermissionsAsync()
         {
@@ -190,7 +191,7 @@ namespace ContentTypeRestore
                 // Keeps everything before the last backslash. For example, "D:\arc\list\doc1.xml"
                 // gives the folder "D:\arc\list".
                 string itemFolder = Path.GetDirectoryName(m_archiveItem.FileInfoCache.FullName);
-                string restoreFile = System.IO.Path.Combine(itemFolder, m_archiveItem.FileInfoCache.ArchiveEntity.Name + ".permissions");
+                string restoreFile = System.IO.Path.Combine(itemFolder, m_archiveItem.FileInfoCache.ArchiveEntity.Name.Replace(".metadata", "") + ".permissions");
                 if (FileSystemHandler.CreateHandler().CheckFileExists(restoreFile))
                 {
                     using (ClientContext ctx = m_client.CreateClientContext())
@@ -663,7 +664,7 @@ namespace ContentTypeRestore
             {
                 // Same folder rule as RestoreItemPermissionsAsync, so both read the same file.
                 string itemFolder = Path.GetDirectoryName(infoCache.FullName);
-                string permissionsFilePath = System.IO.Path.Combine(itemFolder, infoCache.ArchiveEntity.Name + ".permissions");
+                string permissionsFilePath = System.IO.Path.Combine(itemFolder, infoCache.ArchiveEntity.Name.Replace(".metadata", "") + ".permissions");
                 FileSystemTraversor oTraverser = FileSystemTraversorFactory
                     .CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal);
                 FileSystemInfoCache oInfoCache = oTraverser.CreateFileCache(permissionsFilePath);

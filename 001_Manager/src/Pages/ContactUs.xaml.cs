@@ -205,6 +205,11 @@ namespace Manager.Pages
                     validationSummaryText.Text = "";
                     return true;
                 }
+                else
+                {
+                    validationSummaryText.Visibility = Visibility.Visible;
+                    return false;
+                }
             }
             catch (Exception ex)
             {

@@ -99,6 +99,7 @@ namespace Manager.View
         {
             //avoid rebuilding same columns again and again
             if (columnType == type) return;
+            columnType = type;
 
             // Each branch replaces the whole GridView and then resizes it, because the new columns
             // have no widths yet.

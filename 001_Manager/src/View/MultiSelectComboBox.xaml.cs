@@ -154,14 +154,15 @@ namespace Manager.View
                 }
                 // When every node except "Select All" is checked, "Select All" turns on too; with
                 // 5 nodes it takes 4 checked items. FirstOrDefault returns null if no "Select All"
-                // node exists, so this path assumes ItemsSource holds that key.
-                if (selectnode == nodeCollection.Count - 1)
+                // node exists, and then there is nothing to toggle.
+                Node selectAllNode = nodeCollection.FirstOrDefault(a => a.Title == "Select All");
+                if (selectAllNode != null && selectnode == nodeCollection.Count - 1)
                 {
-                    nodeCollection.FirstOrDefault(a => a.Title == "Select All").IsSelected = true;
+                    selectAllNode.IsSelected = true;
                 }
-                else
+                else if (selectAllNode != null)
                 {
-                    nodeCollection.FirstOrDefault(a => a.Title == "Select All").IsSelected = false;
+                    selectAllNode.IsSelected = false;
                 }
             }
             // SelectedItems is rebuilt before the text so the text reflects the same selection.
@@ -176,6 +177,10 @@ namespace Manager.View
         {
             // This only adds selections: nodes absent from SelectedItems keep whatever state they
             // had, and keys with no matching node are ignored.
+            if (SelectedItems == null)
+            {
+                return;
+            }
             foreach (KeyValuePair<string, object> keyValue in SelectedItems)
             {
                 Node node = nodeCollection.FirstOrDefault(a => a.Title == keyValue.Key);

@@ -4,6 +4,7 @@ using Manager.ViewModel;
 using System;
 using System.Diagnostics;
 using System.Linq;
+using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
@@ -94,10 +95,10 @@ namespace Manager.View
         {
             try
             {
-                // Deferred through the dispatcher so selection handling finishes first. The async
-                // lambda runs as an Action, so the await and this catch do not cover exceptions
+                // Deferred through the dispatcher so selection handling finishes first. The task
+                // returned by the async lambda is awaited, so this catch also covers exceptions
                 // thrown after its first await.
-                await Application.Current.Dispatcher.BeginInvoke((Action)(async () =>
+                await await Application.Current.Dispatcher.InvokeAsync((Func<Task>)(async () =>
                 {
                     option = false;
                     var comboBox = sender as ComboBox;

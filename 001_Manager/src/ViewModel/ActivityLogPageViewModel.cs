@@ -159,8 +159,8 @@ namespace Manager.ViewModel
                 return this.lastPageCommand ?? (this.lastPageCommand = new RelayCommand(async (object obj) =>
                 {
                     var query = string.Empty;
-                    // The last page starts MaxActivityRowCount below the tab's total count. For
-                    // example, 120000 done rows give a rowid window of 70000 to 120000.
+                    // The last page starts MaxActivityRowCount below the tab's total count and is
+                    // left open at the top. For example, 120000 done rows give rowids from 70000.
                     var LowerLimitForLastPage = 0L;
 
                     LowerLimitForLastPage = this.SelectedTabIndex == 0 ? this.SuccessCount - MaxActivityRowCount : this.ErrorCount - MaxActivityRowCount;
@@ -176,12 +176,12 @@ namespace Manager.ViewModel
                     this.ClearItems();
                     if (this.IsArchiveJob)
                     {
-                        query = $"SELECT rowid, Source, Target, Version, Size, Modified, Remarks, Status FROM archive_activity WHERE Status match {this.SelectedtabItem.Quoted()} and rowid between {LowerLimitForLastPage} and {upperLimit}";
+                        query = $"SELECT rowid, Source, Target, Version, Size, Modified, Remarks, Status FROM archive_activity WHERE Status match {this.SelectedtabItem.Quoted()} and rowid between {LowerLimitForLastPage} and {long.MaxValue}";
                         await Task.Run(() => this.LoadArchiveActivityLogAsync(query));
                     }
                     else
                     {
-                        query = $"SELECT rowid, Source, Target, Version, Size, Modified, Remarks, Status FROM restore_activity WHERE Remarks match {this.SelectedtabItem.Quoted()} and rowid between {LowerLimitForLastPage} and {upperLimit}";
+                        query = $"SELECT rowid, Source, Target, Version, Size, Modified, Remarks, Status FROM restore_activity WHERE Remarks match {this.SelectedtabItem.Quoted()} and rowid between {LowerLimitForLastPage} and {long.MaxValue}";
                         await Task.Run(() => this.LoadRestoreActivityLogAsync(query));
                     }
                 }));
@@ -278,7 +278,7 @@ namespace Manager.ViewModel
                     var nextPageRemainingRowCount = this.SelectedTabIndex == 0 ? this.SuccessCount - LowerLimitForNextPage : this.ErrorCount - LowerLimitForNextPage;
 
                     // With 70000 rows left, the window is 50000 to 100000 and Next stays enabled.
-                    // With 50000 or fewer left, the range runs to the total count and only First
+                    // With 50000 or fewer left, the range is left open at the top and only First
                     // and Previous remain.
                     var upperLimit = LowerLimitForNextPage + MaxActivityRowCount;
 
@@ -295,8 +295,8 @@ namespace Manager.ViewModel
                             }
                             else
                             {
-                                // The tab's total count is used as the final rowid.
-                                var lastRowID = this.SelectedTabIndex == 0 ? this.SuccessCount : this.ErrorCount;
+                                // The range is left open at the top, so every later row of the tab is included.
+                                var lastRowID = long.MaxValue;
                                 query = $"SELECT rowid, Source, Target, Version, Size, Modified, Remarks, Status FROM archive_activity WHERE Status match {this.SelectedtabItem.Quoted()} and rowid between {LowerLimitForNextPage} and {lastRowID}";
                                 this.ChangeUIButtonsEnabled(true, true, false, false);
                             }
@@ -311,8 +311,8 @@ namespace Manager.ViewModel
                             }
                             else
                             {
-                                // The total count closes the range, as in the archive branch.
-                                var lastRowID = this.SelectedTabIndex == 0 ? this.SuccessCount : this.ErrorCount;
+                                // The range is left open at the top, as in the archive branch.
+                                var lastRowID = long.MaxValue;
                                 query = $"SELECT rowid, Source, Target, Version, Size, Modified, Remarks, Status FROM restore_activity WHERE Remarks match {this.SelectedtabItem.Quoted()} and rowid between {LowerLimitForNextPage} and {lastRowID}";
                                 this.ChangeUIButtonsEnabled(true, true, false, false);
                             }
@@ -1220,7 +1220,6 @@ namespace Manager.ViewModel
                 var query = string.Empty;
                 if (!string.IsNullOrWhiteSpace(this.SearchText))
                 {
-                    this.ClearItems();
                     await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                     {
                         this.StatusMessage = "Searching Please wait...";
@@ -1237,6 +1236,7 @@ namespace Manager.ViewModel
                         this.ActivityViewerViewModel.IsSearchTab = true;
                         this.LowerLimit = 1;
                     }));
+                    this.ClearItems();
 
                     if (this.IsArchiveJob)
                     {

@@ -410,7 +410,10 @@ namespace Manager.ViewModel
                                 ArchiveItemCategory = ArchiveItemCategory.CommonArchiveFolderPath
                             };
 
-                items.Add(breadcrumbItem);
+                lock (itemsLock)
+                {
+                    items.Add(breadcrumbItem);
+                }
                 CurrentItem = this.items.LastOrDefault();
                 return true;
             });
@@ -436,7 +439,10 @@ namespace Manager.ViewModel
                                 ItemCategory = ItemCategory.ArchiveRepository,
                                 ArchiveItemCategory = ArchiveItemCategory.ArchiveRepository
                             };
-                items.Add(breadcrumbItem);
+                lock (itemsLock)
+                {
+                    items.Add(breadcrumbItem);
+                }
                 // The trail was just cleared, so this normally leaves Up disabled.
                 UpCommandEnabled = this.items.Count > 1;
                 CurrentItem = this.items.LastOrDefault();
@@ -461,7 +467,10 @@ namespace Manager.ViewModel
                                 ItemCategory = ItemCategory.ArchiveRepository,
                                 ArchiveItemCategory = ArchiveItemCategory.ArchiveRepository
                             };
-                items.Add(breadcrumbItem);
+                lock (itemsLock)
+                {
+                    items.Add(breadcrumbItem);
+                }
                 CurrentItem = this.items.LastOrDefault();
                 return true;
             });
@@ -487,7 +496,10 @@ namespace Manager.ViewModel
                        AbsolutePath = associatedFileSystemObject.FullName
                    };
 
-                   items.Add(breadCrumbItem);
+                   lock (itemsLock)
+                   {
+                       items.Add(breadCrumbItem);
+                   }
                    CurrentItem = this.items.LastOrDefault();
 
                    return true;
@@ -513,11 +525,14 @@ namespace Manager.ViewModel
                 {
                     displayName = fileSystemObject.Name;
                 }
-                items.Add(new ArchiveBreadcrumbItemViewModel(this, fileSystemObject)
+                lock (itemsLock)
                 {
-                    Name = displayName,
-                    AbsolutePath = pathBuilder.ToString()
-                }); ;
+                    items.Add(new ArchiveBreadcrumbItemViewModel(this, fileSystemObject)
+                    {
+                        Name = displayName,
+                        AbsolutePath = pathBuilder.ToString()
+                    }); ;
+                }
                 // Recomputed here because this path clears the trail first, so the new crumb is
                 // normally the only one.
                 UpCommandEnabled = this.items.Count > 1;

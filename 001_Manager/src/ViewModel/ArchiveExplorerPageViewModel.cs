@@ -282,9 +282,10 @@ namespace Manager.ViewModel
 
                 if (fileSystemTraversor.IsDirectory(path))
                 {
-                    // Async void: the traversal does not wait for the field load, so
-                    // _selectedFieldCache may be filled after the returned task completes.
-                    async void ArchiveFileFoundHandler(object sender, ArchiveFileFoundEventArgs e)
+                    // The fields of the last list found are loaded after the traversal has
+                    // finished, so _selectedFieldCache matches _archiveList.
+                    var itemFound = false;
+                    void ArchiveFileFoundHandler(object sender, ArchiveFileFoundEventArgs e)
                     {
                         // The element is the parent of what was found: a web for its lists, a
                         // list for its items.
@@ -297,10 +298,7 @@ namespace Manager.ViewModel
                         {
                             contentDirectory = e.ContentDirectory.FullName;
                             _archiveList = e.Element as ArchiveListCache;
-                            // A null result from the 'as' cast makes this line throw inside the
-                            // async void handler.
-                            var fields = await _archiveList.Fields;
-                            _selectedFieldCache = fields.ToList();
+                            itemFound = true;
                         }
                     }
 
@@ -317,6 +315,12 @@ namespace Manager.ViewModel
                     {
                         return callBackResultTask;
                     }, "*.*");
+
+                    if (itemFound && _archiveList != null)
+                    {
+                        var fields = await _archiveList.Fields;
+                        _selectedFieldCache = fields.ToList();
+                    }
                 }
 
                 return contentDirectory;

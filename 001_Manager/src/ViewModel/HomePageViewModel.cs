@@ -127,8 +127,8 @@ namespace Manager.ViewModel
             }
             return Task.Run(async () =>
             {
-                // NewRepo runs on the pool thread and adds to _vmRepos without taking the lock
-                // itself.
+                // NewRepo runs on the pool thread and takes the lock itself when adding to
+                // _vmRepos.
                 await ArchiveRepository.EnumerateReposAsync(repo => NewRepo(repo));
                 // Selecting the first repository also starts its stats load; with no repositories
                 // the selection becomes null and nothing loads.
@@ -146,7 +146,10 @@ namespace Manager.ViewModel
         internal RepoViewModel NewRepo(ArchiveRepository repo)
         {
             var rvm = new RepoViewModel(repo);
-            _vmRepos.Add(rvm);
+            lock (_syncRepos)
+            {
+                _vmRepos.Add(rvm);
+            }
             return rvm;
         }
 

@@ -209,8 +209,19 @@ namespace Manager.ViewModel
         }
 
         /// <summary>
-        /// Reordering changes only _archiveItems and never ContentSources, so the new order is not
-        /// carried into the settings by this class.
+        /// Rewrites ContentSources in the current order of _archiveItems.
+        /// </summary>
+        private void SyncSourceOrder()
+        {
+            _settings.ContentSources.Clear();
+            foreach (var item in _archiveItems)
+            {
+                _settings.ContentSources.Add(item.Model);
+            }
+        }
+
+        /// <summary>
+        /// Reordering changes _archiveItems and then rewrites ContentSources in the same order.
         /// </summary>
         private void MoveItemToTop(ArchiveItemViewModel archiveItem)
         {
@@ -222,6 +233,7 @@ namespace Manager.ViewModel
                 if (index != 0)
                 {
                     _archiveItems.Move(index, 0);
+                    SyncSourceOrder();
                     SelectedArchiveItem = archiveItem;
                 }
             }
@@ -238,6 +250,7 @@ namespace Manager.ViewModel
                 if (upIndex >= 0)
                 {
                     _archiveItems.Move(index, upIndex);
+                    SyncSourceOrder();
                     SelectedArchiveItem = archiveItem;
                 }
             }
@@ -254,6 +267,7 @@ namespace Manager.ViewModel
                 if (downIndex < _archiveItems.Count)
                 {
                     _archiveItems.Move(index, downIndex);
+                    SyncSourceOrder();
                     SelectedArchiveItem = archiveItem;
                 }
             }
@@ -270,6 +284,7 @@ namespace Manager.ViewModel
                 if (lastIndex != index)
                 {
                     _archiveItems.Move(index, lastIndex);
+                    SyncSourceOrder();
                     SelectedArchiveItem = archiveItem;
                 }
             }

@@ -58,6 +58,7 @@ namespace Manager.ViewModel
                 if (newIndex >= 0)
                 {
                     _restoreItems.Move(currentIndex, newIndex);
+                    SyncSettingsOrder();
                     SelectedRestoreItem = a;
                 }
             }
@@ -77,6 +78,7 @@ namespace Manager.ViewModel
                 if (currentIndex != 0)
                 {
                     _restoreItems.Move(currentIndex, 0);
+                    SyncSettingsOrder();
                     SelectedRestoreItem = a;
                 }
             }
@@ -99,6 +101,7 @@ namespace Manager.ViewModel
                 if (newIndex < _restoreItems.Count)
                 {
                     _restoreItems.Move(currentIndex, newIndex);
+                    SyncSettingsOrder();
                     SelectedRestoreItem = a;
                 }
             }
@@ -119,8 +122,21 @@ namespace Manager.ViewModel
                 if (lastIndex != currentIndex)
                 {
                     _restoreItems.Move(currentIndex, lastIndex);
+                    SyncSettingsOrder();
                     SelectedRestoreItem = a;
                 }
+            }
+        }
+
+        /// <summary>
+        /// Rewrites the settings queue in the order shown by the view collection.
+        /// </summary>
+        private void SyncSettingsOrder()
+        {
+            _restoreSettings.RestoreItems.Clear();
+            foreach (var vm in _restoreItems)
+            {
+                _restoreSettings.RestoreItems.Add(vm.Model);
             }
         }
 

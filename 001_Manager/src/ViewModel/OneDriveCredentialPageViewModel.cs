@@ -782,9 +782,9 @@ namespace Manager.ViewModel
                         MsOnlineClaimsHelper claimsHelper = new MsOnlineClaimsHelper(this.SiteUrlText, cloudCredential.UserName, cloudCredential.Password);
                         this._cookies = claimsHelper.CookieContainer;
                         this._userName = cloudCredential.UserName;
-                        // The raw password box text is remembered, which may be the placeholder
-                        // when a stored credential was used.
-                        this._userPassword = this.PasswordBoxText;
+                        // The password of the resolved credential is remembered, as for the other
+                        // methods.
+                        this._userPassword = cloudCredential.Password;
                         if (cloudCredential.UserName != "")
                         {
                             ErrorLogger.GetLogger().WriteLine(Guid.Empty, "ConnectToSource", "CloudIdentity", new string[]

@@ -86,7 +86,7 @@ namespace Manager.ViewModel
                             relativePath = selectedArchiveItem?.ListItemPath;
                         }
 
-                        if (selectedArchiveItem != null)
+                        if (selectedArchiveItem != null && selectedSPItem != null)
                         {
                             // When the item has no archive web or list, the IDs become Guid.Empty
                             // and the text fields become empty. LastModifiedOn falls back to the

@@ -58,7 +58,7 @@ namespace Manager.ViewModel
             showRestoreProgressBar = isRestoreJobRun;
             _propertyCollection = new ObservableCollection<string>();
             // Statistics load in the background, so the total properties keep their empty defaults
-            // until the task ends, and no change notification is raised for them after it does.
+            // until the task ends, and a change notification is raised for them once they are set.
             ReadStatistics().ContinueWith(async (statsTask) =>
             {
                 await statsTask;
@@ -170,6 +170,13 @@ namespace Manager.ViewModel
                         elapsedTime = statsData.ElapsedTime.ToString();
                         // This value is in kilobytes, as the source name says, not bytes.
                         totalSizeRestored = statsData.RestoreStatistics.TotalSizeRestoredInKB;
+                        NotifyPropertyChanged("TotalSitesRestored");
+                        NotifyPropertyChanged("TotalListsRestored");
+                        NotifyPropertyChanged("TotalListItemsRestored");
+                        NotifyPropertyChanged("TotalErrors");
+                        NotifyPropertyChanged("TotalWarnings");
+                        NotifyPropertyChanged("ElapsedTime");
+                        NotifyPropertyChanged("TotalSize");
                     }
                 }
                 catch (Exception ex)

@@ -6,6 +6,7 @@ using System;
 using System.IO;
 using System.Linq;
 using System.Windows.Input;
+using System.Threading.Tasks;
 using Core.FileSystem;
 using Pelvera.SharePoint.Core;
 using Core;
@@ -92,15 +93,14 @@ namespace Manager.ViewModel
             get
             {
                 return commenceRestoreCommand ??
-                    (commenceRestoreCommand = new RelayCommand((obj) =>
+                    (commenceRestoreCommand = new RelayCommand(async (obj) =>
                     {
                         // Settings are saved only when there is at least one item to restore;
                         // otherwise the user gets a notification and nothing is started.
                         if (ItemsToRestoreViewModel.RestoreItems.Count() > 0)
                         {
-                            // Save runs as an async void handler, so CommenceRestore can start
-                            // before the settings file has been fully written.
-                            SaveSettingsCommand.Execute(obj);
+                            // The settings file is fully written before CommenceRestore starts.
+                            await SaveSettingsAsync();
                             Product.CommenceRestore();
                         }   
                         else
@@ -108,23 +108,21 @@ namespace Manager.ViewModel
                     }));
             }
         }
+        private async Task SaveSettingsAsync()
+        {
+            // Settings always go to the same Detail.xml under the common user data
+            // folder, so each save overwrites the last one.
+            string restoreSettingsRoot = System.IO.Path.Combine(Product.CommonUserDataFolderPath, "Restore", "Settings");
+            fileHandler.CreateDirectoryIfNotExists(restoreSettingsRoot);
+            await settings.SaveAsync(System.IO.Path.Combine(restoreSettingsRoot, "Detail.xml"));
+        }
         private ICommand saveSettingsCommand;
         public ICommand SaveSettingsCommand
         {
             get
             {
                 return saveSettingsCommand ??
-                    (saveSettingsCommand = new RelayCommand(async (obj) =>
-                    {
-                        // Settings always go to the same Detail.xml under the common user data
-                        // folder, so each save overwrites the last one.
-                        string restoreSettingsRoot = System.IO.Path.Combine(Product.CommonUserDataFolderPath, "Restore", "Settings");
-
-                        fileHandler.CreateDirectoryIfNotExists(restoreSettingsRoot);
-                        var  settingFilePath = System.IO.Path.Combine(restoreSettingsRoot, "Detail.xml");
-
-                        await settings.SaveAsync(settingFilePath);
-                    }));
+                    (saveSettingsCommand = new RelayCommand(async (obj) => await SaveSettingsAsync()));
             }
         }
         private ICommand loadCommand;

@@ -160,7 +160,7 @@ namespace Manager.ViewModel
           {
             if (!string.IsNullOrWhiteSpace(contentSource.WebUrl))
             {
-              if (this.ConnectedSites.Any(a => a.Url != contentSource.WebUrl) || this.ConnectedSites.Count() == 0)
+              if (!this.ConnectedSites.Any(a => a.Url == contentSource.WebUrl) || this.ConnectedSites.Count() == 0)
               {
                 this.ConnectedSites.Add(new ConnectedSitesStats()
                 {

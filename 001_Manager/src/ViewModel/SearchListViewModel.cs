@@ -361,6 +361,11 @@ namespace Manager.ViewModel
                                             string archiveWebPath = reader.GetString(reader.GetOrdinal("webElement"));
                                             string archiveListPath = reader.GetString(reader.GetOrdinal("listElement"));
 
+                                            traversor.CurrentWeb = null;
+                                            traversor.ContainingList = null;
+                                            traversor.CurrentTeam = null;
+                                            traversor.ContainingChannel = null;
+
                                             ArchiveWebCache web = null;
 
                                             // A blank web path means the element has no containing
@@ -375,8 +380,8 @@ namespace Manager.ViewModel
                                                     // The traversor carries the current web, list, team
                                                     // and channel as context for the file caches it
                                                     // creates below. The same traversor serves every
-                                                    // row, so a value set for an earlier row stays in
-                                                    // place when a later row has no value of its own.
+                                                    // row, so its context is reset at the start of
+                                                    // each row.
                                                     traversor.CurrentWeb = web;
                                                 }
                                             }
@@ -436,13 +441,16 @@ namespace Manager.ViewModel
                                             // Example: a document in a library gets its stub
                                             // entry, while a channel message or a site folder
                                             // falls through to the plain cache entry.
-                                            if (traversor.IsFile(elementFolderPath) && web != null && list != null)
+                                            lock (this._lock)
                                             {
-                                                this._archiveItems.Add(new SearchListViewItemModel(this, stub, repoName, snap));
-                                            }
-                                            else
-                                            {
-                                                this._archiveItems.Add(new SearchListViewItemModel(this, info, repoName, snap));
+                                                if (traversor.IsFile(elementFolderPath) && web != null && list != null)
+                                                {
+                                                    this._archiveItems.Add(new SearchListViewItemModel(this, stub, repoName, snap));
+                                                }
+                                                else
+                                                {
+                                                    this._archiveItems.Add(new SearchListViewItemModel(this, info, repoName, snap));
+                                                }
                                             }
 
                                             title = null;

@@ -226,6 +226,11 @@ namespace Manager.ViewModel
         }
         private void SaveSettingsExecuted(object obj)
         {
+            if (File.Exists(Path.Combine(_commonArchiveFolderPath, "Settings", "Detail.xml")))
+            {
+                NotificationBoxHelper.OpenNotification("A repositary path of an archiver job cannot be used as Common Archive Folder path. Provide a different path. ", "Notification");
+                return;
+            }
             // A path not already ending in "Archives" gets that subfolder created and used. The
             // check is on the string only, so "C:\MyArchives" is kept as is.
             if (!_commonArchiveFolderPath.EndsWith("Archives", StringComparison.InvariantCultureIgnoreCase))

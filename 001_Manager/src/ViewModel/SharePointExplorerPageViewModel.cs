@@ -514,7 +514,7 @@ namespace Manager.ViewModel
 									if (source.Type == "Channel")
 									{
 										matchedItem = ArchiveItemsViewModel?.ArchiveItems?.FirstOrDefault((x) => string.Equals(x.TeamID, source.Team.ID, StringComparison.InvariantCultureIgnoreCase)
-										&& string.Equals(x.Model?.Team.Channel?.ID, string.Empty, StringComparison.InvariantCultureIgnoreCase));
+										&& string.IsNullOrEmpty(x.Model?.Team.Channel?.ID));
 										if (matchedItem != null)
 										{
 											Manager.Utilities.NotificationBoxHelper.OpenNotification($"Team containing this channel already added for archive", 3, "Alert");

@@ -318,22 +318,32 @@ namespace Manager.ViewModel
             IncludePersonalSite = PersonalSiteFilter.Exclude
           };
 
-          var siteProperties = tenant.GetSitePropertiesFromSharePointByFilters(filter);
+          string startIndex = null;
 
-          clientContext.Load(siteProperties);
-          // No property values are available until this round trip completes. Reading Title or Url
-          // before it would fail.
-          await clientContext.ExecuteQueryAsync();
-
-          foreach (var site in siteProperties)
+          do
           {
-            siteCollections.Add(new SiteCollectionInfo
+            filter.StartIndex = startIndex;
+
+            var siteProperties = tenant.GetSitePropertiesFromSharePointByFilters(filter);
+
+            clientContext.Load(siteProperties);
+            // No property values are available until this round trip completes. Reading Title or Url
+            // before it would fail.
+            await clientContext.ExecuteQueryAsync();
+
+            foreach (var site in siteProperties)
             {
-              Title = site.Title,
-              Url = site.Url,
-              Description = site.Description
-            });
+              siteCollections.Add(new SiteCollectionInfo
+              {
+                Title = site.Title,
+                Url = site.Url,
+                Description = site.Description
+              });
+            }
+
+            startIndex = siteProperties.NextStartIndexFromSharePoint;
           }
+          while (!string.IsNullOrEmpty(startIndex));
         }
       }
       catch (Exception exception)
@@ -729,7 +739,10 @@ namespace Manager.ViewModel
 
                 var item = new SharePointListViewItemModel(this, folderCache);
 
-                Items.Add(item);
+                lock (syncLock)
+                {
+                  Items.Add(item);
+                }
               }
 
               // Returning true asks the enumeration to go on with the next entry.
@@ -905,7 +918,10 @@ namespace Manager.ViewModel
                     item.PersonalUrl = personalSiteInformation.Url;
                     // This is the time of listing, not a value read from the personal site.
                     item.LastModifiedOn = DateTime.Now;
-                    Items.Add(item);
+                    lock (syncLock)
+                    {
+                      Items.Add(item);
+                    }
                   }
                 }
                 catch (Exception exception)
@@ -958,7 +974,10 @@ namespace Manager.ViewModel
 
         webItem.ItemCategory = SharePointItemCategory.Site;
 
-        Items.Add(webItem);
+        lock (syncLock)
+        {
+          Items.Add(webItem);
+        }
 
         return webItem;
       }
@@ -1011,7 +1030,10 @@ namespace Manager.ViewModel
 
             var item = new SharePointListViewItemModel(this, subWeb);
 
-            Items.Add(item);
+            lock (syncLock)
+            {
+              Items.Add(item);
+            }
 
             // Only the direct subweb is counted here. Deeper webs, lists and items arrive later
             // through OnWebCountCompletedEvent.
@@ -1114,7 +1136,10 @@ namespace Manager.ViewModel
             var item
               = new SharePointListViewItemModel(this, list);
 
-            Items.Add(item);
+            lock (syncLock)
+            {
+              Items.Add(item);
+            }
 
             webInformation._listCount++;
             webInformation._listItemCount += list.ItemCount;

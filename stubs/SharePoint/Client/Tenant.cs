@@ -25,6 +25,8 @@ namespace Microsoft.Online.SharePoint.TenantAdministration
     {
         public PersonalSiteFilter IncludePersonalSite { get; set; }
         public string Template { get; set; }
+        /// <summary>Where a page starts: the NextStartIndexFromSharePoint of the page before it, or null for the first.</summary>
+        public string StartIndex { get; set; }
     }
 
     public enum PersonalSiteFilter
@@ -35,9 +37,30 @@ namespace Microsoft.Online.SharePoint.TenantAdministration
 
     public class SPOSitePropertiesEnumerable : ClientObjectCollection<SiteProperties, SiteProperties>
     {
-        internal SPOSitePropertiesEnumerable(ClientContext context, SPOSitePropertiesEnumerableFilter filter) : base(context, () => Read(context, filter)) { }
+        /// <summary>The most site collections one page holds.</summary>
+        internal const int PageSize = 300;
+
+        readonly string[] nextStartIndex;
+
+        internal SPOSitePropertiesEnumerable(ClientContext context, SPOSitePropertiesEnumerableFilter filter) : this(context, filter, new string[1]) { }
+
+        SPOSitePropertiesEnumerable(ClientContext context, SPOSitePropertiesEnumerableFilter filter, string[] nextStartIndex) : base(context, () => ReadPage(context, filter, nextStartIndex))
+        {
+            this.nextStartIndex = nextStartIndex;
+        }
+
+        /// <summary>Where the next page starts, or null when this page is the last.</summary>
+        public string NextStartIndexFromSharePoint => nextStartIndex[0];
 
         internal override SiteProperties Member(Func<SiteProperties> find, string describe) => find();
+
+        static List<SiteProperties> ReadPage(ClientContext context, SPOSitePropertiesEnumerableFilter filter, string[] nextStartIndex)
+        {
+            var sites = Read(context, filter);
+            int start = string.IsNullOrEmpty(filter.StartIndex) ? 0 : int.Parse(filter.StartIndex);
+            nextStartIndex[0] = start + PageSize < sites.Count ? (start + PageSize).ToString() : null;
+            return sites.Skip(start).Take(PageSize).ToList();
+        }
 
         static List<SiteProperties> Read(ClientContext context, SPOSitePropertiesEnumerableFilter filter)
         {

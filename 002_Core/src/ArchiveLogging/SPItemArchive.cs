@@ -565,14 +565,15 @@ namespace ArchiveLogging
 		}
 
 		/// <summary>
-		/// Returns Result true whenever the output file could be created and no exception was
-		/// thrown, even when every download path failed. Those failures show only in errorCount and
+		/// Returns Result true only when the output file could be created, no exception was thrown
+		/// and one of the download paths succeeded. Failures also show in errorCount and
 		/// CurrentState.
 		/// </summary>
 		private async Task<CreateFileResult> DownloadFileAsync(string sourcePath, string destinationPath, string originalPath)
 		{
 			bool result = false;
 			string remarks = string.Empty;
+			bool failed = false;
 			try
 			{
 				using (FileStream outputFile = this.FileHandler.CreateFile(destinationPath))
@@ -596,6 +597,7 @@ namespace ArchiveLogging
 						{
 							this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.faulted;
 							Interlocked.Increment(ref this.client.ArchiveStats.errorCount);
+							failed = true;
 						}
 					}
 					else if (this.IsServerRenderedFile(originalPath) && this.client.ContentSource.Profile.AuthenticationMode != SPAuthenticationMode.OnlineJobTask)
@@ -608,6 +610,7 @@ namespace ArchiveLogging
 						{
 							this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.faulted;
 							Interlocked.Increment(ref this.client.ArchiveStats.errorCount);
+							failed = true;
 						}
 					}
 					else
@@ -618,6 +621,7 @@ namespace ArchiveLogging
 							{
 								this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.faulted;
 								Interlocked.Increment(ref this.client.ArchiveStats.errorCount);
+								failed = true;
 							}
 							else if (httpResponseMessage.IsSuccessStatusCode)
 							{
@@ -635,12 +639,13 @@ namespace ArchiveLogging
 							{
 								this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.faulted;
 								Interlocked.Increment(ref this.client.ArchiveStats.errorCount);
+								failed = true;
 							}
 						}
 					}
 					outputFile.Close();
-					result = true;
-					remarks = string.Empty;
+					result = !failed;
+					remarks = failed ? "File could not be downloaded" : string.Empty;
 				}
 			}
 			catch (Exception ex)
@@ -1292,8 +1297,8 @@ namespace ArchiveLogging
 		internal string defaultValue = string.Empty;
 
 		/// <summary>
-		/// Result reports whether the output file was written without throwing. Remarks carries the
-		/// exception message when it was not.
+		/// Result reports whether the output file was downloaded and written without throwing.
+		/// Remarks carries the reason when it was not.
 		/// </summary>
 		private struct CreateFileResult
 		{

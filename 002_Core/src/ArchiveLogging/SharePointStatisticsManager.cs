@@ -497,13 +497,13 @@ namespace ArchiveLogging
                     else
                     {
                         string scanLogFileName;
-                        // OneDrive and site-collection jobs name the folder and log after site
-                        // IDs. Other job types use the web ID and list ID. The choice must match
+                        // OneDrive and site-collection jobs name the folder after the site ID.
+                        // Other job types use the web ID. The log is named after the list ID. The choice must match
                         // the one in TraverseCalculateWebAsync so both write to the same layout.
                         if (archiveHandler.TypeOfArchive == ArchiveJobType.OneDrive || archiveHandler.TypeOfArchive == ArchiveJobType.SiteCollections)
                         {
                             scanLogFileName = Path.Combine(Product.ArchiveTimestampFolder, web.Context.Site.ID.ToString());
-                            scanLogFileName = Path.Combine(scanLogFileName, source.ParentWeb.Context.Site.ID.ToString() + ".config");
+                            scanLogFileName = Path.Combine(scanLogFileName, source.ID.ToString() + ".config");
                         }
                         else
                         {
@@ -524,7 +524,14 @@ namespace ArchiveLogging
                         {
                             Interlocked.Add(ref totalListItems, source.ItemCount);
                         }
-                        Interlocked.Increment(ref totalLibraries);
+                        if (source.BaseType == SPBaseType.DocumentLibrary)
+                        {
+                            Interlocked.Increment(ref totalLibraries);
+                        }
+                        else
+                        {
+                            Interlocked.Increment(ref totalLists);
+                        }
                         // A direct list request carries CancellationToken.None, so only the
                         // licence and CanProceed checks can stop its scan.
                         await listBuffer.SendAsync(new ListMessage(c, source, CancellationToken.None, scanLogWriterService));
@@ -800,6 +807,12 @@ namespace ArchiveLogging
             {
                 itemBuffer.Completion,
                 itemProcessor.Completion
+            }).ConfigureAwait(false);
+            attachmentBuffer.Complete();
+            await Task.WhenAll(new Task[]
+            {
+                attachmentBuffer.Completion,
+                attachmentProcessor.Completion
             }).ConfigureAwait(false);
         }
 

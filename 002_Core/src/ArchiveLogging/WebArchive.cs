@@ -52,10 +52,10 @@ namespace ArchiveLogging
             if (client.Handler.TypeOfArchive == ArchiveJobType.OneDrive ||
                 client.Handler.TypeOfArchive == ArchiveJobType.SiteCollections)
             {
-                // Under OneDrive and site-collection jobs a subsite inherits the same site
-                // collection ID, so its folder name matches its parent's, one level deeper.
-                webFolderPath = Path.Combine(@from.WebFolderPath, spweb.Context.Site.ID.ToString());
-                webFolderConfigPath = Path.Combine(@from.WebFolderPath, spweb.Context.Site.ID.ToString() + ".config");
+                // Under OneDrive and site-collection jobs a subsite shares the site collection ID
+                // with its siblings, so its folder is named after its own web ID, one level deeper.
+                webFolderPath = Path.Combine(@from.WebFolderPath, spweb.ID.ToString());
+                webFolderConfigPath = Path.Combine(@from.WebFolderPath, spweb.ID.ToString() + ".config");
             }
             else
             {

@@ -24,6 +24,7 @@ namespace ChannelExport
 			this.writer = new MessageLogWriterService(this);
 			this.fileHandler = FileSystemHandler.CreateHandler();
 			this.exportedIds = new HashSet<string>();
+			this.attachmentNames = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
 		}
 
 		internal async Task ExportChannelAsync()
@@ -164,10 +165,10 @@ namespace ChannelExport
 						// they are not copied.
 						if (file.Extension != ".json")
 						{
-							// All attachments share one flat folder named by file name only, so
-							// files with the same name from different messages land on the same
-							// target path.
-							string target = Path.Combine(this.channelFolderPath, "Attachments", file.Name);
+							// All attachments share one flat folder. A file name already taken by
+							// another message's attachment is prefixed with this message's id, so
+							// both files are kept.
+							string target = Path.Combine(this.channelFolderPath, "Attachments", this.attachmentNames.Add(file.Name) ? file.Name : messageId + "_" + file.Name);
 							await this.CopyFileAsync(file.FullName, target);
 						}
 					}
@@ -214,5 +215,7 @@ namespace ChannelExport
 		protected readonly FileSystemHandler fileHandler;
 
 		private HashSet<string> exportedIds;
+
+		private HashSet<string> attachmentNames;
 	}
 }

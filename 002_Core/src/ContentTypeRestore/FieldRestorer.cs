@@ -1133,9 +1133,9 @@ namespace ContentTypeRestore
         }
 
         /// <summary>
-        /// A parseable SourceId counts as a site column only when it equals the archived list id,
-        /// which is the opposite of what the name suggests. With no GUID, a column that has a group
-        /// and an absolute-URI ID counts as a site column.
+        /// A parseable SourceId counts as a site column only when it differs from the archived list
+        /// id. With no GUID, a column that has a group and an absolute-URI ID counts as a site
+        /// column.
         /// </summary>
         private bool IsSiteField(ArchiveListCache sourceList, ArchiveFieldCache field)
         {
@@ -1145,7 +1145,7 @@ namespace ContentTypeRestore
                 Uri source = null;
                 if (Guid.TryParse(field.SourceId, out sourceId))
                 {
-                    return sourceId.Equals(sourceList.ID);
+                    return !sourceId.Equals(sourceList.ID);
                 }
 
                 if ((!string.IsNullOrWhiteSpace(field.Group)) && Uri.TryCreate(field.ID, UriKind.Absolute, out source))
@@ -1169,14 +1169,13 @@ namespace ContentTypeRestore
                 return false;
             }
 
-            // The task is started but not awaited, so baseTemplate is usually still GenericList
-            // when it is checked below. The discussion, event and form checks therefore seldom
-            // take effect.
+            // The template is read on a worker task that is waited for, so baseTemplate is set
+            // before it is checked below.
             SPListTemplateType baseTemplate = SPListTemplateType.GenericList;
             Task.Run(async () =>
             {
                 baseTemplate = (await field.ParentList.SPListTemplate).BaseTemplate;
-            });
+            }).GetAwaiter().GetResult();
 
             if (baseTemplate == SPListTemplateType.DiscussionBoard)
             {

@@ -105,7 +105,10 @@ namespace ContentTypeRestore
             try
             {
                 await this.PrepareMetadataAsync();
-                await this.CheckListItemExistsAsync();
+                if (!await this.CheckListItemExistsAsync())
+                {
+                    return false;
+                }
             }
             catch (Exception ex)
             {
@@ -114,8 +117,8 @@ namespace ContentTypeRestore
                     ex.Message
                 });
             }
-            // The result of CheckListItemExistsAsync and any logged exception are not consulted.
-            // This method returns true in every case, so restore proceeds.
+            // Any logged exception is not consulted. This method returns true unless an existing
+            // item could not be deleted, so restore proceeds.
             return true;
         }
 
@@ -883,6 +886,7 @@ namespace ContentTypeRestore
                 bool success = true;
                 FileSystemInfoCache attachmentFile = this.Traverser.CreateFileCache(sourcePath);
                 bool versioningEnabled = false;
+                bool versioningRead = false;
                 using (ClientContext clientContext = this.CreateSiteClientContext())
                 {
                     try
@@ -893,6 +897,7 @@ namespace ContentTypeRestore
                         clientContext.Load(list);
                         await clientContext.ExecuteQueryAsync();
                         versioningEnabled = list.EnableVersioning;
+                        versioningRead = true;
                         // Versioning is turned off while the attachment is added, so the upload
                         // and the time fix do not create extra versions. It is restored in the
                         // same round trip as the item update.
@@ -938,6 +943,23 @@ namespace ContentTypeRestore
                         {
                             ex.Message
                         });
+                        if (versioningRead)
+                        {
+                            try
+                            {
+                                List restoreTarget = clientContext.Web.Lists.GetByTitle(this.TargetList.Title);
+                                restoreTarget.EnableVersioning = versioningEnabled;
+                                restoreTarget.Update();
+                                await clientContext.ExecuteQueryAsync();
+                            }
+                            catch (Exception innerEx)
+                            {
+                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreAttchmentAsync - Versioning", new string[]
+                                {
+                                    innerEx.Message
+                                });
+                            }
+                        }
                     }
                 }
                 // One log entry is written for each attachment. It carries the item's name, the
@@ -1078,10 +1100,15 @@ namespace ContentTypeRestore
                         try
                         {
                             string replyId = await this.CreateNewsFeedReplyAsync(this.FileInfoCache);
-                            // The reply's list item is taken to be the returned id plus one. An
-                            // empty id, returned when no root post was recorded, makes int.Parse
-                            // throw, and that is logged as "Reply Creation".
-                            int itemId = int.Parse(replyId) + 1;
+                            // The reply's list item is taken to be the item id in the returned
+                            // thread id plus one. An empty id, returned when no root post was
+                            // recorded, makes the lookup throw, and that is logged as "Reply
+                            // Creation".
+                            string[] replyIdParts = replyId.Split(new char[]
+                            {
+                                '.'
+                            });
+                            int itemId = int.Parse(replyIdParts[replyIdParts.Length - 2]) + 1;
                             list = clientContext.Web.Lists.GetByTitle(this.TargetList.Title);
                             clientContext.Load(list);
                             await clientContext.ExecuteQueryAsync();
@@ -1617,9 +1644,9 @@ namespace ContentTypeRestore
                 {
                     socialDataItem
                 };
-                // The indexer never returns null here; a missing key throws instead. So replies
-                // always post SearchContent text and never the image attachment.
-                if (properties["SearchContent"] == null)
+                // A reply with no SearchContent text is posted as an image from
+                // MediaLinkUISnippet.
+                if (string.IsNullOrEmpty(properties["SearchContent"]))
                 {
                     SocialAttachment socialAttachment = new SocialAttachment();
                     socialAttachment.AttachmentKind = SocialAttachmentKind.Image;

@@ -112,10 +112,10 @@ namespace ContentTypeRestore
 
             protected internal virtual string GetUserName(string userName)
             {
-                // A claims-style name keeps only the part after the first '|'; a name with no '|'
+                // A claims-style name keeps only the part after the last '|'; a name with no '|'
                 // is returned as is.
                 if (userName.Contains("|"))
-                    return userName.Split('|')[1];
+                    return userName.Split('|').Last();
                 return userName;
             }
 

@@ -415,7 +415,7 @@ namespace ContentTypeRestore
                                                     string urlValues = existingURLValue;
                                                     string urlDescription = existingURLValue;
 
-                                                    int separatorCount = existingURLValue.IndexOf("#");
+                                                    int separatorCount = existingURLValue.IndexOf("#\"");
                                                     if (separatorCount != -1 && separatorCount <= existingURLValue.Length)
                                                     {
                                                         urlValues = existingURLValue.Substring(0, separatorCount);
@@ -892,7 +892,7 @@ namespace ContentTypeRestore
                                                     string urlValues = existingURLValue;
                                                     string urlDescription = existingURLValue;
 
-                                                    int separatorCount = existingURLValue.IndexOf("#");
+                                                    int separatorCount = existingURLValue.IndexOf("#\"");
                                                     if (separatorCount != -1 && separatorCount <= existingURLValue.Length)
                                                     {
                                                         urlValues = existingURLValue.Substring(0, separatorCount);
@@ -1354,7 +1354,7 @@ namespace ContentTypeRestore
                                             // and a fresh docset_LastRefresh stamp, so the stamp
                                             // written at creation is not lost when MetaInfo is
                                             // overwritten here.
-                                            string metaInfoValue = "Keywords:SW|" + finalKeywordValue + "/ndocset_LastRefresh:SW|" + DateTime.UtcNow.ToString();
+                                            string metaInfoValue = "Keywords:SW|" + finalKeywordValue + "\ndocset_LastRefresh:SW|" + DateTime.UtcNow.ToString();
 
                                             try
                                             {

@@ -18,6 +18,7 @@ namespace Core.Activity
         private readonly string CrawledArchiveReposFolderPath;
         private readonly Guid sessionId;
         private FileSystemHandler fsHanlder;
+        private bool indexFailed;
 
         public ArchiveActivityCrawler(ArchiveSnap snap, string repoName)
         {
@@ -67,12 +68,13 @@ namespace Core.Activity
 
         private async Task CreateIndex(ArchiveSnap snap)
         {
+            string idxFile = string.Empty;
             try
             {
 
                 // An empty result means either the index already exists or creating it failed;
                 // both end the run here.
-                string idxFile = CreateIndexDB(snap);
+                idxFile = CreateIndexDB(snap);
                 if (string.IsNullOrWhiteSpace(idxFile))
                 {
                     return;
@@ -89,6 +91,12 @@ namespace Core.Activity
                     connection.Close();
                 }
 
+                if (indexFailed)
+                {
+                    File.Delete(idxFile);
+                    return;
+                }
+
                 ErrorLogger.RunOnUiThread(() =>
                 {
                     ErrorLogger.Instance().WriteLine(sessionId, nameof(ArchiveActivityCrawler), nameof(CreateIndex), snap.SnapName, "Indexed");
@@ -97,6 +105,10 @@ namespace Core.Activity
             catch (Exception ex)
             {
                 ErrorLogger.Instance().WriteError(sessionId, nameof(ArchiveActivityCrawler), nameof(CreateIndex), snap.SnapName, ex.Message);
+                if (!string.IsNullOrWhiteSpace(idxFile))
+                {
+                    File.Delete(idxFile);
+                }
             }
         }
 
@@ -131,13 +143,12 @@ namespace Core.Activity
                                             // afterwards.
                                             var strCSVdContent = sr.ReadToEnd().ToString();
                                             string[] tmpArr = strCSVdContent.Split('\n');
-                                            // The last element after the split is dropped: with a
-                                            // trailing newline it is the empty remainder, without
-                                            // one it is the final data row, which is then never
-                                            // indexed. Each remaining line is parsed on its own,
+                                            // Every element after the split is parsed; the empty
+                                            // remainder after a trailing newline yields no fields.
+                                            // Each line is parsed on its own,
                                             // so a quoted field that spans lines is split into
                                             // separate, partial rows.
-                                            for (int j = 0; j < tmpArr.Count() - 1; j++)
+                                            for (int j = 0; j < tmpArr.Count(); j++)
                                             {
                                                 using (TextFieldParser tfp = new TextFieldParser(new StringReader(tmpArr[j].ToString())))
                                                 {
@@ -183,6 +194,7 @@ namespace Core.Activity
             }
             catch (Exception ex)
             {
+                indexFailed = true;
                 ErrorLogger.Instance().WriteError(sessionId, nameof(ArchiveActivityCrawler), nameof(CreateIndex), snap.SnapName, ex.Message);
             }
         }
@@ -228,8 +240,9 @@ namespace Core.Activity
                 using (var transaction = connection.BeginTransaction())
                 {
                     // Without IF NOT EXISTS this fails on a database that already holds the table;
-                    // the error is only logged and indexing still proceeds. FTS4 stores every
-                    // column as text, so Size and Modified are compared as strings in queries.
+                    // the error is logged, indexing still proceeds and CreateIndex then deletes the
+                    // file. FTS4 stores every column as text, so Size and Modified are compared as
+                    // strings in queries.
                     using (var command = new SQLiteCommand($"CREATE VIRTUAL TABLE archive_activity USING fts4 (ItemID, Source, Target, Version, Size, Modified, ActionResult, Remarks, Status)", connection, transaction))
                     {
                         await command.ExecuteNonQueryAsync();
@@ -239,6 +252,7 @@ namespace Core.Activity
             }
             catch (Exception ex)
             {
+                indexFailed = true;
                 ErrorLogger.Instance().WriteError(sessionId, nameof(ArchiveActivityCrawler), nameof(CreateTablesAsync), ex.Message);
             }
         }
@@ -288,8 +302,8 @@ namespace Core.Activity
                 }
                 else
                 {
-                    // The file is created before tables and rows exist, so if a later step fails
-                    // the empty or partial file still blocks every future run for this snapshot.
+                    // The file is created before tables and rows exist; if a later step fails
+                    // CreateIndex deletes it so a future run can rebuild this snapshot.
                     SQLiteConnection.CreateFile(searchIndexFilePath);
 
                     ErrorLogger.RunOnUiThread(() =>

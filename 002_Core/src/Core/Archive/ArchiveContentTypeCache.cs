@@ -54,8 +54,8 @@ namespace Core.Archive
 
 					int childCTIdLength = id.Length;
 					// A child ID is its parent's ID plus a 32-character suffix, so removing 32
-					// characters gives the parent ID. An ID of 32 characters or fewer is left as
-					// it is.
+					// characters gives the parent ID. An ID of 32 characters or fewer gives an
+					// empty parent ID, so no parent is found.
 					const int offset = 32;
 					parentCTId = string.Empty;
 
@@ -65,7 +65,7 @@ namespace Core.Archive
 					}
 					else
 					{
-						parentCTId = id;
+						parentCTId = string.Empty;
 					}
 
 					var contentTypes = await WebCache.ContentTypeInfoCache;

@@ -248,19 +248,21 @@ namespace Core.Archive
                             return;
                         }
                        
-                        var task = CalculateSourceStatisticsAsync(context, source, cancellation.Token);
+                        var statsCancellation = CancellationTokenSource.CreateLinkedTokenSource(cancellation.Token);
+                        var task = CalculateSourceStatisticsAsync(context, source, statsCancellation.Token);
                         var client = new ArchiveClient(this, context, source, Product.RepoSettings);
                         await client.ExecuteAsync().ConfigureAwait(false);
                         // If the archive finishes while statistics calculation is still running,
-                        // the shared cancellation token is cancelled and the task awaited so it
-                        // ends before the next source starts. The token is never reset, so every
-                        // later source sees it already cancelled.
+                        // this source's statistics token is cancelled and the task awaited so it
+                        // ends before the next source starts. The shared token stays untouched,
+                        // so later sources are not affected.
                         if (task.Status != TaskStatus.Faulted && task.Status != TaskStatus.RanToCompletion)
                         {
                             ErrorLogger.GetLogger().WriteLine(Guid.Empty, "Archivehandler", "ExecuteAsync", "Archive operation is complete, but statistis calculation is still running. Hence, statistics calculator is cancelled for the sake of performance");
-                            Cancel();
+                            statsCancellation.Cancel();
                             await task;
                         }
+                        statsCancellation.Dispose();
                     }
                     catch (Exception ex)
                     {
@@ -401,15 +403,17 @@ namespace Core.Archive
                     ErrorLogger.GetLogger().WriteWarning(Guid.Empty, "Archivehandler", "ConnectSharePointAsync", "Unable to load eval restrictor component");
                     return;
                 }
-                var task = CalculateSourceStatisticsAsync(context, contentSource, cancellation.Token);
+                var statsCancellation = CancellationTokenSource.CreateLinkedTokenSource(cancellation.Token);
+                var task = CalculateSourceStatisticsAsync(context, contentSource, statsCancellation.Token);
                 var client = new ArchiveClient(this, context1, context, contentSource, Product.RepoSettings);
                 await client.ExecuteAsync().ConfigureAwait(false);
                 if (task.Status != TaskStatus.Faulted && task.Status != TaskStatus.RanToCompletion)
                 {
                     ErrorLogger.GetLogger().WriteLine(Guid.Empty, "Archivehandler", "ConnectSharePointAsync", "Archive operation is complete, but statistis calculation is still running. Hence, statistics calculator is cancelled for the sake of performance");
-                    Cancel();
+                    statsCancellation.Cancel();
                     await task;
                 }
+                statsCancellation.Dispose();
             }
             catch (Exception ex)
             {
@@ -435,15 +439,17 @@ namespace Core.Archive
                     ErrorLogger.GetLogger().WriteWarning(Guid.Empty, "Archivehandler", "ExecuteAsync", "Unable to load eval restrictor component");
                     return;
                 }
-                var task = CalculateTeamStatisticsAsync(context, tcc, contentSource, cancellation.Token);
+                var statsCancellation = CancellationTokenSource.CreateLinkedTokenSource(cancellation.Token);
+                var task = CalculateTeamStatisticsAsync(context, tcc, contentSource, statsCancellation.Token);
                 var client = new ArchiveClient(this, tcc, context, contentSource, Product.RepoSettings);
                 await client.ExecuteAsync().ConfigureAwait(false);
                 if (task.Status != TaskStatus.Faulted && task.Status != TaskStatus.RanToCompletion)
                 {
                     ErrorLogger.GetLogger().WriteLine(Guid.Empty, "Archivehandler", "ConnectTeamAsync", "Archive operation is complete, but statistis calculation is still running. Hence, statistics calculator is cancelled for the sake of performance");
-                    Cancel();
+                    statsCancellation.Cancel();
                     await task;
                 }
+                statsCancellation.Dispose();
             }
             catch (Exception ex)
             {

@@ -290,7 +290,7 @@ namespace Core.Archive
                                 webXmlDoc.Load(stream);
                                 var element = webXmlDoc.DocumentElement;
                                 // Exceptions raised while the SOAP properties are parsed, such as
-                                // a malformed Id or Url, are not caught in the handler. They reach
+                                // a malformed Id, are not caught in the handler. They reach
                                 // the catch below, and no cache is created.
                                 return (new ArchiveWebCache(webConfigFolder.FullName, element, settings));
                             }
@@ -535,7 +535,7 @@ namespace Core.Archive
                 // Missing Title or Url attributes become empty strings.
                 WebTitle = docElement.GetAttributeValueOrEmpty("Title");
                 WebUrl = docElement.GetAttributeValueOrEmpty("Url");
-                ServerRelativePath = new Uri(WebUrl).AbsolutePath;
+                ServerRelativePath = Uri.TryCreate(WebUrl, UriKind.Absolute, out var webUri) ? webUri.AbsolutePath : WebUrl;
             }
         }
     }

@@ -145,7 +145,8 @@ namespace Core.Export
                 }
                 else if (this.Handler.ExportSettings.Type == ExportType.Folder)
                 {
-                    pathToUse = this.Handler.ExportSettings.AbsolutePath.Substring(0, this.Handler.ExportSettings.AbsolutePath.LastIndexOf('\\'));
+                    pathToUse = this.Handler.ExportSettings.AbsolutePath.TrimEnd('\\');
+                    pathToUse = pathToUse.Substring(0, pathToUse.LastIndexOf('\\'));
                     FileSystemInfoCache pathInfoParent = this.Traversor.CreateDirectoryCache(pathToUse);
                     // The trailing backslash is trimmed, so "C:\A\Reports\" yields
                     // "C:\A\Reports.folder.metadata".

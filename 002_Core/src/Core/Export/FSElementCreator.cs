@@ -83,10 +83,11 @@ namespace Core.Export
 
                 foreach (var targetchannel in targetchannels)
                 {
+                    try {
                     if (targetchannel != null)
                     {
                         var targetpath = Path.Combine(path,
-                            targetchannel.Name);
+                            targetchannel.Name.Replace(':', '_'));
 
                         this.FileSystem.CreateDirectory(targetpath);
 
@@ -97,6 +98,9 @@ namespace Core.Export
                             await file.FlushAsync();
                         }
 
+                    }
+                    } catch (Exception ex) {
+                        ErrorLogger.Instance().WriteError(Guid.Empty, "FSElementCreator", "EnumerateChannelAsync", new string[] { ex.Message });
                     }
                 }
             }

@@ -62,7 +62,7 @@ namespace Core.Export
             try
             {
                 // The last path segment becomes the folder name. A path with no backslash gives
-                // LastIndexOf -1, which throws and is swallowed below.
+                // LastIndexOf -1, which throws and is logged below.
                 string FolderName = filePath.Substring(filePath.LastIndexOf("\\")).TrimStart('\\');
                 Dictionary<string, string> Properties = await this._filesystemInfoCache.Properties;
 
@@ -78,8 +78,9 @@ namespace Core.Export
                     await ExportMetadataFileAsync(Properties, _filesystemInfoCache.FullName, filePath);
                 }
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                ErrorLogger.GetLogger().WriteError(Guid.Empty, "FSFolderExport", "ExportFolderContents", ex.Message);
             }
         }
 
@@ -128,9 +129,10 @@ namespace Core.Export
                 {
                     Dictionary<string, string> properties = await SourceInfo.Properties;
                     string title = string.Empty;
-                    // When the item has no Title, title ends up null and Path.Combine drops it, so
+                    // When the item has no Title, title is set to empty and Path.Combine drops it, so
                     // itemPath becomes the item's containing folder.
                     properties.TryGetValue("Title", out title);
+                    title = title ?? string.Empty;
                     string itemPath = Path.Combine(filePath, relativeAddress, title);
                     if (!IsWithinFolder(filePath, itemPath))
                     {

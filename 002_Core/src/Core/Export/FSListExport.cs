@@ -149,10 +149,11 @@ namespace Core.Export {
                                                                  Dictionary<string, string> _sourceProperty = await sourceinfo.Properties;
                                                                  string _Title = string.Empty;
                                                                  // When "Title" is absent, TryGetValue sets the value
-                                                                 // to null. IsSingleName accepts null, so
-                                                                 // Path.Combine then omits the segment and the item
-                                                                 // maps onto its parent folder.
+                                                                 // to null; it is taken as empty, so Path.Combine
+                                                                 // omits the segment and the item maps onto its
+                                                                 // parent folder.
                                                                  _sourceProperty.TryGetValue("Title", out _Title);
+                                                                 _Title = _Title ?? string.Empty;
                                                                  if (!IsSingleName(_Title)) {
                                                                      Diagnostics2.ErrorLogger.GetInstance().WriteError(Guid.Empty, "FSListExport", "ExecuteAsync",
                                                                          new[] { $"Skipped item with invalid local path: {_Title}" });

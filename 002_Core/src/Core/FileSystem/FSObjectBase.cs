@@ -266,7 +266,8 @@ namespace Core.FileSystem
                 //Adding Source Path & Destination Path & ContentType In Properties
                 properties.Add("Source Path", this.client.Handler.ExportSettings.AbsolutePath);
                 properties.Add("Destination Path", this.client.Handler.ExportSettings.TargetPath);
-                // This plain Add throws when the properties already hold "ContentType".
+                // Remove before Add so an existing "ContentType" value is replaced.
+                properties.Remove("ContentType");
                 properties.Add("ContentType", _contentType);
 
                 //Convert File Created Time to local time

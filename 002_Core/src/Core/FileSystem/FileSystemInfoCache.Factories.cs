@@ -423,9 +423,9 @@ namespace Core.FileSystem
                             // glitch, by default the folder could not have been uploaded without atleast one version, there is no way to trace this because it is harmless.  
                         }
 
-                        // The metadata file path is cached through the directory factory here,
-                        // unlike the versioned branch, which uses the file factory.
-                        FileSystemInfoCache currentFolder = traversor.CreateDirectoryCache(metadataFilePath);
+                        // The metadata file path is cached through the file factory here,
+                        // as in the versioned branch.
+                        FileSystemInfoCache currentFolder = traversor.CreateFileCache(metadataFilePath);
 
                         FileSystemArchiveEntity fileEntity = new FileSystemArchiveEntity(currentFolder.Name, ArchiveEntityType.ListItem, majorVersion, minorVersion);
 

@@ -167,9 +167,10 @@ namespace Core.FileSystem
                 // If the path is a long path, we must windows prefix it.
                 var longPath = FileSystemHelper.NormalizeLongPath(filePath);
                 // FindFirstFile on a bare drive root returns no entry for the root itself, so a
-                // wildcard is appended and the first child's find data is read instead; in that
-                // case the name comes from that child, not the root.
-                if (FileSystemHelper.IsDriveRootDirectory(filePath, attr))
+                // wildcard is appended and the first child's find data is read instead; the root's
+                // own name, attributes and times are then read from the root directory itself.
+                var isDriveRoot = FileSystemHelper.IsDriveRootDirectory(filePath, attr);
+                if (isDriveRoot)
                 {
                     if (longPath.EndsWith(@"\"))
                         longPath += @"*";
@@ -195,6 +196,21 @@ namespace Core.FileSystem
                 // comparisons and Path operations see the ordinary path.
                 FullName = filePath;
                 PopulateFileSystemInfoWin32Attribute(win32FindData);
+                if (isDriveRoot)
+                {
+                    var rootDirectory = new DirectoryInfo(filePath);
+                    Name = rootDirectory.Name;
+                    AlternateName = string.Empty;
+                    Extension = string.Empty;
+                    Length = 0;
+                    Attributes = rootDirectory.Attributes;
+                    CreationTime = rootDirectory.CreationTime;
+                    CreationTimeUtc = rootDirectory.CreationTimeUtc;
+                    LastWriteTime = rootDirectory.LastWriteTime;
+                    LastWriteTimeUtc = rootDirectory.LastWriteTimeUtc;
+                    LastAccessTime = rootDirectory.LastAccessTime;
+                    LastAccessTimeUtc = rootDirectory.LastAccessTimeUtc;
+                }
             }
             else
                 PopulateFileSystemInfoAttributes(filePath, defaultAttribute);

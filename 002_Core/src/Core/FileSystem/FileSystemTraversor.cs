@@ -532,6 +532,7 @@ namespace Core.FileSystem
                                 else
                                 {
                                     this.traverser.TeamCache = archiveTeamFileCache;
+                                    this.traverser.ChannelCache = null;
                                     this.traverser.OnTeamArchiveFileFound(new ArchiveFileFoundEventArgs(archiveTeamFileCache, directoryTraversalInfo));
                                 }
                             }

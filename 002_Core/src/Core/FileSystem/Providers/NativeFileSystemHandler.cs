@@ -84,9 +84,9 @@ namespace Core.FileSystem.Providers {
 				if (filePath.Length >= FileSystemApi.MAX_FILEPATH_LIMIT) {
 					var validPath = GetValidPath(filePath);
 					var fileAttribs = FileSystemApi.GetFileAttributes(validPath);
-					// An invalid-attributes result still returns true here.
+					// An invalid-attributes result returns false here.
 					if (fileAttribs == FileSystemApi.INVALID_FILE_ATTRIBUTES) {
-						return exists;
+						return exists = false;
 					}
 
 					return exists = true;

@@ -36,8 +36,9 @@ namespace Core.FileWriter
             }
             catch (Exception ex)
             {
-                // Errors are only logged, so MainWorkbookPart can stay null afterward.
+                // Errors are logged and then passed on to the caller.
                 ErrorLogger.CreateInstance().WriteError(Guid.Empty, "XlsxFile", "CreateDocument", ex.Message);
+                throw;
             }
         }
 
@@ -53,6 +54,7 @@ namespace Core.FileWriter
             {
                 // Unlike CreateDocument, this logs with a fresh Guid.
                 ErrorLogger.CreateInstance().WriteError(Guid.NewGuid(), "XlsxFile", "OpenDocument", ex.Message);
+                throw;
             }
         }
 

@@ -20,14 +20,6 @@ namespace Core.Native
         const int ERROR_INVALID_DRIVE = 15;
         const int ERROR_FILENAME_EXCED_RANGE = 206;
 
-        /// <summary>
-        /// These three values are taken once when the type loads and are the times SetFileTime
-        /// writes; the time arguments of the setters are not used.
-        /// </summary>
-        static long creationTime = DateTime.UtcNow.ToFileTimeUtc();
-        static long lastAccessTime = DateTime.UtcNow.ToFileTimeUtc();
-        static long lastWriteTime = DateTime.UtcNow.ToFileTimeUtc();
-
         public static string InvalidCharacterMessage
         {
             get
@@ -102,6 +94,11 @@ namespace Core.Native
             catch (Exception ex)
             {
                 Diagnostics2.ErrorLogger.GetLogger().WriteError(Guid.Empty, "FileSystemHelper", "AddLongPathPrefix", new string[] { "UNC", path, ex.Message });
+            }
+            // A relative path is resolved to a full path first, since the prefix requires one.
+            if (!Path.IsPathRooted(path))
+            {
+                return NormalizeLongPath(path);
             }
             // A bare drive such as "C:" or "C:\" is turned into its volume GUID path when the
             // lookup succeeds, since a prefixed bare drive letter does not name the root.
@@ -398,7 +395,9 @@ namespace Core.Native
         {
             SafeFileHandle sfh = null;
             GetFileSafeHandle(path, ref sfh);
-            if (!FileSystemApi.SetFileTime(sfh, ref creationTime, ref lastAccessTime, ref lastWriteTime))
+            long newCreationTime = time.ToFileTimeUtc();
+            long unchangedTime = 0;
+            if (!FileSystemApi.SetFileTime(sfh, ref newCreationTime, ref unchangedTime, ref unchangedTime))
             {
                 var error = Marshal.GetLastWin32Error();
                 Diagnostics2.ErrorLogger.GetLogger().WriteError(Guid.NewGuid(), "FileSystemHelper", "SetCreationTimeUtc", new string[] { new System.ComponentModel.Win32Exception(error).Message });
@@ -409,7 +408,9 @@ namespace Core.Native
         {
             SafeFileHandle sfh = null;
             GetFileSafeHandle(path, ref sfh);
-            if (!FileSystemApi.SetFileTime(sfh, ref creationTime, ref lastAccessTime, ref lastWriteTime))
+            long newWriteTime = time.ToFileTimeUtc();
+            long unchangedTime = 0;
+            if (!FileSystemApi.SetFileTime(sfh, ref unchangedTime, ref unchangedTime, ref newWriteTime))
             {
                 var error = Marshal.GetLastWin32Error();
                 Diagnostics2.ErrorLogger.GetLogger().WriteError(Guid.Empty, "FileSystemHelper", "SetLastWriteTimeUtc", new string[] { new System.ComponentModel.Win32Exception(error).Message });
@@ -522,7 +523,7 @@ namespace Core.Native
             var win32FileAccess = mode == FileMode.Append ? FileSystemApi.FileAccess.FileAppend : FileSystemApi.FileAccess.GenericRead | FileSystemApi.FileAccess.GenericWrite;
 
             path = path.Trim();
-            var handle = FileSystemApi.CreateFileW(AddLongPathPrefix(path), win32FileAccess, FileSystemApi.FileShare.None, IntPtr.Zero, (FileSystemApi.CreationDisposition)mode, FileSystemApi.FileAttributes.Normal, IntPtr.Zero);
+            var handle = FileSystemApi.CreateFileW(AddLongPathPrefix(path), win32FileAccess, FileSystemApi.FileShare.None, IntPtr.Zero, mode == FileMode.Append ? FileSystemApi.CreationDisposition.OpenExisting : (FileSystemApi.CreationDisposition)mode, FileSystemApi.FileAttributes.Normal, IntPtr.Zero);
             int lastWin32Error = Marshal.GetLastWin32Error();
 
             // On failure null is returned after logging rather than throwing, so callers must

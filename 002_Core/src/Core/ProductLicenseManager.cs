@@ -138,8 +138,8 @@ namespace Core
 					&& !folderChangeIsDueToRestore
 				)
 				{
-					if (CanShowCopyPreviousSettingsToNewLocation
-					&& MessageBox.Show(
+					if (!CanShowCopyPreviousSettingsToNewLocation
+					|| MessageBox.Show(
 						$"Archiver Job is currently running. You will be able to copy all contents that are available upto this instance. \r\n\r\nDo you wish to proceed?\r\n\r\nNote: You can manually copy all application settings and data later from the old folder location to the new folder location.",
 						"Copy Data",
 						MessageBoxButton.YesNo,

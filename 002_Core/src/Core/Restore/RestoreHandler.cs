@@ -163,9 +163,8 @@ namespace Core.Restore
 										{
 											this.claimsContext = await SPClaimsContext.CreateContextAsync(restoreItem.Target.Url, this.authMode, this.credentials);
 										}
-										// A user without site collection admin rights only gets a
-										// warning, and the status message is overwritten just
-										// below.
+										// A user without site collection admin rights gets a
+										// warning, and the item is skipped.
 										if (!this.claimsContext.IsSiteAdmin)
 										{
 											ErrorLogger.GetInstance().WriteWarning(Guid.Empty, "RestoreHandler", "ExecuteAsync", new string[]
@@ -174,6 +173,7 @@ namespace Core.Restore
 											});
 											this.restoreStats.StatusMessage = "The specified user is not a site collection administrator.";
 											((ClaimsContext)this.claimsContext).Dispose();
+											continue;
 										}
 										this.restoreStats.StatusMessage = "Sharepoint Connected Successfully ...";
 										// ConfigureAwait(false) means the rest of the loop and the

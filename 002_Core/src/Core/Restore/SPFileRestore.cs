@@ -128,6 +128,8 @@ namespace Core.Restore
                     var _isVersioningRequested = false;
                     var _fileRel = string.Empty;
                     var _msKey = string.Empty;
+                    FileStream fileStream = null;
+                    var _settingsRead = false;
 
                     _isVersioningRequested = fileSystemInfoCache.ArchiveEntity.IsMajorVersion;
                     _filePath = fileSystemInfoCache.FullName;
@@ -154,7 +156,8 @@ namespace Core.Restore
                             _preserveVersions = true;
                         }
 
-                        FileStream fileStream = this.FileSystemHandler.OpenFile(_filePath);
+                        _settingsRead = true;
+                        fileStream = this.FileSystemHandler.OpenFile(_filePath);
                         var webServerRelativeUrl = await this.TargetList.ServerRelativeUrl;
 
                         if (string.IsNullOrEmpty(this.RestoreUrl))
@@ -192,9 +195,9 @@ namespace Core.Restore
                         this.RemoveFileFieldsBeforeUpdate();
 
                         var _queriedFields = await this.TargetList.Fields;
-                        // The indexer throws KeyNotFoundException when the archive has no
-                        // _CheckinComment. That fails this file through the outer catch.
-                        _checkInComment = this.FieldNameMap["_CheckinComment"];
+                        // When the archive has no _CheckinComment, the comment stays empty.
+                        if (this.FieldNameMap.ContainsKey("_CheckinComment"))
+                            _checkInComment = this.FieldNameMap["_CheckinComment"];
                         //Check out the newly uploaded file
                         if ((!string.IsNullOrEmpty(_checkInComment)) && _forceCheckout)
                         {
@@ -225,7 +228,8 @@ namespace Core.Restore
                                     try
                                     {
                                         fileListItem["_ModerationStatus"] = _approvalStatus;
-                                        fileListItem["_ModerationComments"] = this.FieldNameMap["_ModerationComments"];
+                                        if (this.FieldNameMap.ContainsKey("_ModerationComments"))
+                                            fileListItem["_ModerationComments"] = this.FieldNameMap["_ModerationComments"];
                                     }
                                     catch (Exception _exw)
                                     {
@@ -778,6 +782,7 @@ namespace Core.Restore
 
                         if (fileListItem != null && fileListItem["ID"] != null) this.SyncState = fileListItem.Id;
 
+                        fileStream.Dispose();
                         fileStream = null;
                         webServerRelativeUrl = null;
                         fileCreationInformation = null;
@@ -795,14 +800,17 @@ namespace Core.Restore
                                                         fileSystemInfoCache.FullName,
                                                         _excp.Message);
 
-                        // _spList is still null when GetByTitle's ExecuteQuery fails. This line
-                        // then throws a NullReferenceException, which the outer catch logs.
-                        _spList.ForceCheckout = _forceCheckout;
-                        _spList.EnableModeration = _enableApproval;
-                        _spList.EnableVersioning = _enableVersioning;
-                        _spList.EnableMinorVersions = _enableMinorVerson;
-                        _spList.Update();
-                        await _spClientContext.ExecuteQueryAsync();
+                        // The settings are written back only once they have been read from the
+                        // list.
+                        if (_settingsRead)
+                        {
+                            _spList.ForceCheckout = _forceCheckout;
+                            _spList.EnableModeration = _enableApproval;
+                            _spList.EnableVersioning = _enableVersioning;
+                            _spList.EnableMinorVersions = _enableMinorVerson;
+                            _spList.Update();
+                            await _spClientContext.ExecuteQueryAsync();
+                        }
 
                     }
                     catch (WebException _webExecp)
@@ -816,22 +824,28 @@ namespace Core.Restore
                                                         fileSystemInfoCache.FullName,
                                                         _webExecp.Message);
 
-                        _spList.ForceCheckout = _forceCheckout;
-                        _spList.EnableModeration = _enableApproval;
-                        _spList.EnableVersioning = _enableVersioning;
-                        _spList.EnableMinorVersions = _enableMinorVerson;
-                        _spList.Update();
-                        await _spClientContext.ExecuteQueryAsync();
+                        if (_settingsRead)
+                        {
+                            _spList.ForceCheckout = _forceCheckout;
+                            _spList.EnableModeration = _enableApproval;
+                            _spList.EnableVersioning = _enableVersioning;
+                            _spList.EnableMinorVersions = _enableMinorVerson;
+                            _spList.Update();
+                            await _spClientContext.ExecuteQueryAsync();
+                        }
                     }
                     catch (Exception _exp)
                     {
                         hasError = false;
-                        _spList.ForceCheckout = _forceCheckout;
-                        _spList.EnableModeration = _enableApproval;
-                        _spList.EnableVersioning = _enableVersioning;
-                        _spList.EnableMinorVersions = _enableMinorVerson;
-                        _spList.Update();
-                        await _spClientContext.ExecuteQueryAsync();
+                        if (_settingsRead)
+                        {
+                            _spList.ForceCheckout = _forceCheckout;
+                            _spList.EnableModeration = _enableApproval;
+                            _spList.EnableVersioning = _enableVersioning;
+                            _spList.EnableMinorVersions = _enableMinorVerson;
+                            _spList.Update();
+                            await _spClientContext.ExecuteQueryAsync();
+                        }
                         ErrorLogger.GetInstance().WriteError(
                                                         Guid.Empty,
                                                         "SPFileRestore",
@@ -849,6 +863,7 @@ namespace Core.Restore
                     _checkInComment = null;
                     _filePath = null;
                     _fileName = null;
+                    if (fileStream != null) fileStream.Dispose();
                     _authorID = null;
                     _editorID = null;
                     _fileRel = null;
@@ -889,6 +904,8 @@ namespace Core.Restore
                     var _isVersioningRequested = false;
                     var _fileRel = string.Empty;
                     string _msKey = string.Empty;
+                    FileStream fileStream = null;
+                    var _settingsRead = false;
 
                     _isVersioningRequested = fileSystemInfoCache.ArchiveEntity.IsMajorVersion;
                     _filePath = fileSystemInfoCache.FullName;
@@ -916,7 +933,8 @@ namespace Core.Restore
                             _preserveVersions = true;
                         }
 
-                        FileStream fileStream = this.FileSystemHandler.OpenFile(_filePath);
+                        _settingsRead = true;
+                        fileStream = this.FileSystemHandler.OpenFile(_filePath);
                         var webServerRelativeUrl = await this.TargetList.ServerRelativeUrl;
                         if (string.IsNullOrEmpty(this.RestoreUrl))
                         {
@@ -1004,7 +1022,8 @@ namespace Core.Restore
 
                         var _queriedFields = await this.TargetList.Fields;
                         //Check out the newly uploaded file
-                        _checkInComment = this.FieldNameMap["_CheckinComment"];
+                        if (this.FieldNameMap.ContainsKey("_CheckinComment"))
+                            _checkInComment = this.FieldNameMap["_CheckinComment"];
                         // A checkout happens only when a comment exists and the library forced
                         // checkout. The matching check-in further down carries the archived
                         // comment.
@@ -1038,7 +1057,8 @@ namespace Core.Restore
                                     try
                                     {
                                         fileListItem["_ModerationStatus"] = _approvalStatus;
-                                        fileListItem["_ModerationComments"] = this.FieldNameMap["_ModerationComments"];
+                                        if (this.FieldNameMap.ContainsKey("_ModerationComments"))
+                                            fileListItem["_ModerationComments"] = this.FieldNameMap["_ModerationComments"];
                                     }
                                     catch (Exception _exw)
                                     {
@@ -1542,6 +1562,7 @@ namespace Core.Restore
                                                                         "Modified values",
                                                                         ex.Message);
                                     }
+                                    fileListItem.Update();
                                     if (_forceCheckout) _spFile.CheckIn(_checkInComment, CheckinType.OverwriteCheckIn);
                                 }
                                 using (
@@ -1625,6 +1646,7 @@ namespace Core.Restore
                         await _spClientContext.ExecuteQueryAsync();
 
                         if (fileListItem != null && fileListItem["ID"] != null) this.SyncState = fileListItem.Id;
+                        fileStream.Dispose();
                         fileStream = null;
                         webServerRelativeUrl = null;
                         fileListItem = null;
@@ -1641,12 +1663,15 @@ namespace Core.Restore
                                                         fileSystemInfoCache.FullName,
                                                         _excp.Message);
 
-                        _spList.ForceCheckout = _forceCheckout;
-                        _spList.EnableModeration = _enableApproval;
-                        _spList.EnableVersioning = _enableVersioning;
-                        _spList.EnableMinorVersions = _enableMinorVerson;
-                        _spList.Update();
-                        await _spClientContext.ExecuteQueryAsync();
+                        if (_settingsRead)
+                        {
+                            _spList.ForceCheckout = _forceCheckout;
+                            _spList.EnableModeration = _enableApproval;
+                            _spList.EnableVersioning = _enableVersioning;
+                            _spList.EnableMinorVersions = _enableMinorVerson;
+                            _spList.Update();
+                            await _spClientContext.ExecuteQueryAsync();
+                        }
 
                     }
                     catch (WebException _webExecp)
@@ -1660,22 +1685,28 @@ namespace Core.Restore
                                                         fileSystemInfoCache.FullName,
                                                         _webExecp.Message);
 
-                        _spList.ForceCheckout = _forceCheckout;
-                        _spList.EnableModeration = _enableApproval;
-                        _spList.EnableVersioning = _enableVersioning;
-                        _spList.EnableMinorVersions = _enableMinorVerson;
-                        _spList.Update();
-                        await _spClientContext.ExecuteQueryAsync();
+                        if (_settingsRead)
+                        {
+                            _spList.ForceCheckout = _forceCheckout;
+                            _spList.EnableModeration = _enableApproval;
+                            _spList.EnableVersioning = _enableVersioning;
+                            _spList.EnableMinorVersions = _enableMinorVerson;
+                            _spList.Update();
+                            await _spClientContext.ExecuteQueryAsync();
+                        }
                     }
                     catch (Exception _exp)
                     {
                         hasError = false;
-                        _spList.ForceCheckout = _forceCheckout;
-                        _spList.EnableModeration = _enableApproval;
-                        _spList.EnableVersioning = _enableVersioning;
-                        _spList.EnableMinorVersions = _enableMinorVerson;
-                        _spList.Update();
-                        await _spClientContext.ExecuteQueryAsync();
+                        if (_settingsRead)
+                        {
+                            _spList.ForceCheckout = _forceCheckout;
+                            _spList.EnableModeration = _enableApproval;
+                            _spList.EnableVersioning = _enableVersioning;
+                            _spList.EnableMinorVersions = _enableMinorVerson;
+                            _spList.Update();
+                            await _spClientContext.ExecuteQueryAsync();
+                        }
                         ErrorLogger.GetInstance().WriteError(
                                                         Guid.Empty,
                                                         "SPFileRestore",
@@ -1693,6 +1724,7 @@ namespace Core.Restore
                     _checkInComment = null;
                     _filePath = null;
                     _fileName = null;
+                    if (fileStream != null) fileStream.Dispose();
                     _fileRel = null;
                     _msKey = null;
                     listMetadataSettings = null;

@@ -476,11 +476,11 @@ namespace Core.Restore
                     if (existingDisplayNameCacheExists == null)
                     {
                         // A second decode handles names that were encoded twice. When it changes
-                        // the name, the match is tried on the once-decoded name.
+                        // the name, the match is tried on the twice-decoded name.
                         var encodedFieldName = XmlConvert.DecodeName(fieldDisplayName);
                         if (!string.Equals(fieldDisplayName, encodedFieldName, StringComparison.InvariantCultureIgnoreCase))
                         {
-                            var existingFieldCacheExists = fieldList.FirstOrDefault(c => string.Equals(c.DisplayName, decodeName, StringComparison.InvariantCultureIgnoreCase) && !c.Hidden && !c.ReadOnlyField);
+                            var existingFieldCacheExists = fieldList.FirstOrDefault(c => string.Equals(c.DisplayName, encodedFieldName, StringComparison.InvariantCultureIgnoreCase) && !c.Hidden && !c.ReadOnlyField);
                             if (existingFieldCacheExists != null)
                             {
                                 return existingFieldCacheExists;

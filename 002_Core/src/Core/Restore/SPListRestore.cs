@@ -131,9 +131,9 @@ namespace Core.Restore
                 // ProcessEntryAsync is invoked for each entry.
                 await traverser.TraverseAsync(ArchiveList, Core.FileSystem.FileSystemTraversalOption.Files | Core.FileSystem.FileSystemTraversalOption.Folders | Core.FileSystem.FileSystemTraversalOption.Recursive, ProcessEntryAsync, "*.*");
             }
-            catch (Exception)
+            catch (Exception ex)
             {
-
+                Diagnostics2.ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListRestore", "TraverseAsync", ex.Message);
             }
         }
 

@@ -176,16 +176,15 @@ namespace Core.Restore
 								array2 = array;
 								for (int i = 0; i < array2.Length; i++)
 								{
-									string productLookupId = array2[i];
-									if (num != array.Count())
+									if (num < array.Count())
 									{
+										string productLookupId = array[num].TrimStart('#');
 										string value2 = await TraverseUsingRESTAsync(traversor, lookupList, productLookupId);
 										empty = GetValue(empty, value2);
 										// The counter steps by two while the loop index steps by
-										// one, so the guard stops only when the counter lands
-										// exactly on the array length; this older-version branch
-										// passes every split element to the traversal, including
-										// the ones that hold display text.
+										// one, so only the IDs at even positions are passed to the
+										// traversal, with the leading '#' trimmed; display text
+										// is skipped.
 										Interlocked.Add(ref num, 2);
 									}
 								}

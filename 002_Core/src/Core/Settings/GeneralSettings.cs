@@ -97,17 +97,17 @@ namespace Core.Settings
 
             return new GeneralSettings();
         }
-        public static Task<GeneralSettings> LoadAsync()
+        public static async Task<GeneralSettings> LoadAsync()
         {
             try
             {
                 if (File.Exists(GeneralSettingsFilePath))
                 {
-                    return XmlSerializationManager<GeneralSettings>.DeserializeAsync(GeneralSettingsFilePath);
+                    return await XmlSerializationManager<GeneralSettings>.DeserializeAsync(GeneralSettingsFilePath);
                 }
                 else
                 {
-                    return Task.FromResult(new GeneralSettings());
+                    return new GeneralSettings();
                 }
             }
             catch (Exception e)
@@ -115,7 +115,7 @@ namespace Core.Settings
                 ErrorLogger.CreateHandler().WriteError(Guid.Empty, "GeneralSettings", "LoadAsync", e.Message);
             }
 
-            return Task.FromResult(new GeneralSettings());
+            return new GeneralSettings();
         }
 
         public static bool DoesGeneralSettingsFileExist()

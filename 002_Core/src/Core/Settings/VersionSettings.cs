@@ -48,8 +48,8 @@ namespace Core.Settings
 
         public Task SaveAsync()
         {
-            if (!Directory.Exists(Product.SettingsFolder))
-                Directory.CreateDirectory(Product.SettingsFolder);
+            if (!Directory.Exists(Product.ArchiveTimestampSettingsFolder))
+                Directory.CreateDirectory(Product.ArchiveTimestampSettingsFolder);
 
             return XmlSerializationManager<VersionSettings>.SerializeAsync(this, VersionSettingsFilePath);
         }
@@ -75,17 +75,17 @@ namespace Core.Settings
             return new VersionSettings();
         }
 
-        public static  Task<VersionSettings> LoadAsync()
+        public static async Task<VersionSettings> LoadAsync()
         {
             try
             {
                 if (File.Exists(VersionSettingsFilePath))
                 {
-                    return XmlSerializationManager<VersionSettings>.DeserializeAsync(VersionSettingsFilePath);
+                    return await XmlSerializationManager<VersionSettings>.DeserializeAsync(VersionSettingsFilePath);
                 }
                 else
                 {
-                    return Task.FromResult(new VersionSettings());
+                    return new VersionSettings();
                 }
             }
             catch (Exception e)
@@ -93,7 +93,7 @@ namespace Core.Settings
                 ErrorLogger.CreateHandler().WriteError(Guid.Empty, "GeneralSettings", "LoadAsync", e.Message);
             }
 
-            return Task.FromResult(new VersionSettings());
+            return new VersionSettings();
         }
 
         public static bool DoesVersionSettingsFileExist()

@@ -99,9 +99,9 @@ namespace Core.Utilities
         }
 
         /// <summary>
-        /// Keys are matched with Contains on the whole item, and JobId is tested before IV and
-        /// Content. The value is the text after the last colon, so "IV:ab:cd" yields "cd". An item
-        /// with no colon yields the item itself. A second item for the same key makes
+        /// Keys are matched with Contains on the text before the first colon, and JobId is tested
+        /// before IV and Content. The value is the text after the last colon, so "IV:ab:cd" yields
+        /// "cd". An item with no colon yields the item itself. A second item for the same key makes
         /// Dictionary.Add throw.
         /// </summary>
         public async Task<Dictionary<string,string>> GetIVorContentValue(string[] value)
@@ -110,17 +110,17 @@ namespace Core.Utilities
             
             foreach (var item in value)
             {
-                if (item.Contains("JobId"))
+                if (item.Split(':').First().Contains("JobId"))
                 {
                     var jobId = await splitStringValue(item, ':');
                     contentList.Add("JobId", jobId.LastOrDefault());
                 }
-                else if (item.Contains("IV"))
+                else if (item.Split(':').First().Contains("IV"))
                 {
                     var ivValue = await splitStringValue(item, ':');
                     contentList.Add("IV", ivValue.LastOrDefault());
                 }
-                else if (item.Contains("Content"))
+                else if (item.Split(':').First().Contains("Content"))
                 {
                     var contentValue =await splitStringValue(item, ':');
                     contentList.Add("Content", contentValue.LastOrDefault());
@@ -168,17 +168,17 @@ namespace Core.Utilities
             Key = string.Empty;
             foreach (var item in content)
             {
-                if (item.Contains("JobId"))
+                if (item.Split(':').First().Contains("JobId"))
                 {
                     var jobIdValue = my_splitStringValue(item, ':');
                     Key = jobIdValue.LastOrDefault();
                 }
-                else if (item.Contains("IV"))
+                else if (item.Split(':').First().Contains("IV"))
                 {
                     var ivValue = my_splitStringValue(item, ':');
                     IV = ivValue.LastOrDefault();
                 }
-                else if (item.Contains("Content"))
+                else if (item.Split(':').First().Contains("Content"))
                 {
                     var contentValue = my_splitStringValue(item, ':');
                     Content = contentValue.LastOrDefault();

@@ -123,8 +123,6 @@ namespace Core.Utilities
 
             var inQuotes = false;
             var splitNow = false;
-            // '\0' never equals a quote, so the first quote on a line always toggles inQuotes.
-            var lastAddedChar = '\0'; // initialize to an invalid value
 
             //The list of split fields. 
             var columnList = new List<string>();
@@ -139,23 +137,21 @@ namespace Core.Utilities
                 var nextChar = sourceEntryData[uOffset];
 
                 // A doubled quote inside quotes becomes one literal quote: "a""b" yields a"b. The
-                // first quote of the pair is skipped, and the second is appended because the
-                // previous character was a quote.
+                // pair is appended as a single quote and both of its characters are consumed.
                 if (nextChar == '"')
                 {
                     //Check if this is a double quotation
-                    if (!(uOffset < srcLength - 1 && sourceEntryData[uOffset + 1] == nextChar))
+                    //this is to add a double quotation to the split field. Windows insert a double
+                    //double quotation if a " is found within the field
+                    if (inQuotes && uOffset < srcLength - 1 && sourceEntryData[uOffset + 1] == nextChar)
                     {
-                        if (lastAddedChar != nextChar)
-                        {
-                            inQuotes = !inQuotes;
-                        }
-                        //this is to add a double quotation to the split field. Windows insert a double
-                        //double quotation if a " is found within the field
-                        else if (inQuotes)
-                        {
-                            columnData.Append(nextChar);
-                        }
+                        columnData.Append(nextChar);
+                        uOffset++;
+                        loopIndex++;
+                    }
+                    else
+                    {
+                        inQuotes = !inQuotes;
                     }
                 }
                 else if (nextChar == Comma)
@@ -183,8 +179,6 @@ namespace Core.Utilities
                     columnData.Clear();
                     splitNow = false;
                 }
-
-                lastAddedChar = nextChar;
             }
 
             return columnList.ToArray();

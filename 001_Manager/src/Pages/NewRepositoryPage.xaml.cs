@@ -53,7 +53,7 @@ namespace Manager.Pages
                 ArchiveRepository repository = viewModel.CreateRepo();
                 // Only a repository that came back with settings is opened; the button is disabled
                 // first so a second click cannot create it twice.
-                if (repository.ArchiveSettings != null)
+                if (repository?.ArchiveSettings != null)
                 {
                     this.CreateBtn.IsEnabled = false;
                     if (repository != null)

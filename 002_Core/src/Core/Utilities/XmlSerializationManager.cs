@@ -29,6 +29,7 @@ namespace Core.Utilities
             catch (Exception e)
             {
                 ErrorLogger.CreateHandler().WriteError(Guid.Empty, "XmlSerializationManager", "Serialize", absoluteFilePath, e.Message);
+                throw;
             }
             finally
             {

@@ -2,6 +2,7 @@ namespace XlsxMetadataExport
 {
     using System;
     using System.Collections.Generic;
+    using System.Globalization;
     using System.Linq;
     using System.Xml;
 
@@ -127,7 +128,7 @@ namespace XlsxMetadataExport
                     {
                         // Style index 1 is the header format from CreateStylesheet: bold font, the
                         // main tab colour fill and thin borders.
-                        this.AppendTextCell(cellNames[columnIndex], decodevalue, this.xlsxWriter, 1);
+                        this.AppendTextCell(cellNames[columnIndex] + currentRow.ToString(), decodevalue, this.xlsxWriter, 1);
                     }
                 }
 
@@ -221,7 +222,7 @@ namespace XlsxMetadataExport
 
                                         Cell cell = new Cell();
                                         cell.CellValue = new CellValue(url);
-                                        cell.CellReference = cellNames[columnIndex];
+                                        cell.CellReference = cellNames[columnIndex] + currentRow.ToString();
                                         cell.DataType = CellValues.String;
                                         cell.StyleIndex = 0;
                                         Cell cellValue = cell;
@@ -249,10 +250,10 @@ namespace XlsxMetadataExport
                                         }
                                         else
                                         {
-                                            // The double is written back with the current
-                                            // culture's formatting. Spreadsheet number cells
+                                            // The double is written back with invariant
+                                            // culture formatting. Spreadsheet number cells
                                             // expect a culture-neutral form.
-                                            value = doubleValue.ToString();
+                                            value = doubleValue.ToString(CultureInfo.InvariantCulture);
                                             this.AppendNumericCell(cellNames[columnIndex] + currentRow.ToString(), value, this.xlsxWriter, 0);
                                         }
                                     }

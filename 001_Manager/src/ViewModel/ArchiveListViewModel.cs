@@ -51,7 +51,7 @@ namespace Manager.ViewModel
         {
             m_archiveItems = new ObservableCollection<ArchiveListViewItemModel>();
             // Items are added from Task.Run threads, so the collection is bound to m_padlock for
-            // WPF. Clears take the same lock so they cannot overlap a view read.
+            // WPF. Adds and clears take the same lock so they cannot overlap a view read.
             BindingOperations.EnableCollectionSynchronization(m_archiveItems, m_padlock);
             m_loadedMessages = new HashSet<string>();
             m_snapSizeCalculatorService = new SnapSizeCalculatorService();
@@ -260,7 +260,7 @@ namespace Manager.ViewModel
                     newArchiveItem.PropertyCollection.Add("Version history");
                     newArchiveItem.PropertyCollection.Add("Properties");
                 }
-                m_archiveItems.Add(newArchiveItem);
+                lock (m_padlock) m_archiveItems.Add(newArchiveItem);
             }
             catch (Exception ex)
             {
@@ -329,7 +329,7 @@ namespace Manager.ViewModel
 
                 item.PropertyCollection.Add("Export this item");
                 item.PropertyCollection.Add("Open Source Location");
-                m_archiveItems.Add(item);
+                lock (m_padlock) m_archiveItems.Add(item);
                 // Folders also reach this point, so they are listed with only the export and
                 // location actions.
                 item = null;
@@ -504,7 +504,7 @@ namespace Manager.ViewModel
                 {
                     // Each repository is added as it is enumerated, so the list fills
                     // progressively.
-                    m_archiveItems.Add(new ArchiveListViewItemModel(this, repo));
+                    lock (m_padlock) m_archiveItems.Add(new ArchiveListViewItemModel(this, repo));
                 });
             });
         }
@@ -532,7 +532,7 @@ namespace Manager.ViewModel
                     newArchiveItem.PropertyCollection.Add("Open Archive Location");
                     newArchiveItem.PropertyCollection.Add("View Activity Log");
 
-                    m_archiveItems.Add(newArchiveItem);
+                    lock (m_padlock) m_archiveItems.Add(newArchiveItem);
                     // Items accepted by the service get their Length set later. Locked snapshots
                     // are never buffered and keep their current size.
                     await m_snapSizeCalculatorService.ExecuteAsync(newArchiveItem);

@@ -304,11 +304,14 @@ namespace Manager.ViewModel
         {
             // The add runs on a thread-pool thread. The WPF view can still observe it because the
             // collection was registered for cross-thread synchronization in the constructor. The
-            // entry is added without taking syncRoot, unlike ClearCollection.
+            // entry is added under syncRoot, as in ClearCollection.
             return Task.Run(() =>
             {
                 var item = new SharePointBreadcrumbItemViewModel(this, web);
-                items.Add(item);
+                lock (syncRoot)
+                {
+                    items.Add(item);
+                }
                 UpCommandEnabled = items.Count > 1;
                 // The current item always follows the newest entry, and Up is enabled once there
                 // are two or more entries.
@@ -321,7 +324,10 @@ namespace Manager.ViewModel
             return Task.Run(() =>
             {
                 var item = new SharePointBreadcrumbItemViewModel(this, displayName, itemCatogory);
-                items.Add(item);
+                lock (syncRoot)
+                {
+                    items.Add(item);
+                }
                 UpCommandEnabled = items.Count > 1;
                 CurrentItem = items.LastOrDefault();
             }
@@ -332,7 +338,10 @@ namespace Manager.ViewModel
             return Task.Run(() =>
             {
                 var item = new SharePointBreadcrumbItemViewModel(this, list);
-                items.Add(item);
+                lock (syncRoot)
+                {
+                    items.Add(item);
+                }
                 UpCommandEnabled = items.Count > 1;
                 CurrentItem = items.LastOrDefault();
             }
@@ -343,7 +352,10 @@ namespace Manager.ViewModel
             return Task.Run(() =>
             {
                 var item = new SharePointBreadcrumbItemViewModel(this, folder);
-                items.Add(item);
+                lock (syncRoot)
+                {
+                    items.Add(item);
+                }
                 UpCommandEnabled = items.Count > 1;
                 CurrentItem = items.LastOrDefault();
             }

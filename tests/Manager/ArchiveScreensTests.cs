@@ -124,6 +124,21 @@ namespace Tests.Manager
             Assert.Equal(source.AbsolutePath, loaded.RestoreItems.Single().Source.AbsolutePath);
         }
 
+        // Moving a queued item up changes the order the restore job runs the queue in, not only the list shown.
+        [Fact]
+        public async Task AQueuedItemMovedUpIsSavedInThatOrderForTheRestoreJob()
+        {
+            var screen = new RestoreHomePageViewModel(new RestoreSettings());
+            var paths = Directory.GetFiles(archive.Snap.SnapFolderPath, "*.content", SearchOption.AllDirectories).Take(2).ToList();
+            foreach (string path in paths)
+                screen.ItemsToRestoreViewModel.AddItem(new RestoreItem(new RestoreSource { Type = RestoreSourceType.File, AbsolutePath = path }, new RestoreTarget { Url = "http://localhost/sites/target" }));
+            screen.ItemsToRestoreViewModel.MoveItemUpCommand.Execute(screen.ItemsToRestoreViewModel.RestoreItems[1]);
+
+            RestoreSettings loaded = await SavedForTheRestoreJobAsync(() => screen.SaveSettingsCommand.Execute(null));
+
+            Assert.Equal(new[] { paths[1], paths[0] }, loaded.RestoreItems.Select(i => i.Source.AbsolutePath));
+        }
+
         // Runs a screen's save (which saves in the background) and reads the restore settings back from the folder the restore
         // job loads them from (RestoreHandler.ExecuteAsync).
         static async Task<RestoreSettings> SavedForTheRestoreJobAsync(Action save)

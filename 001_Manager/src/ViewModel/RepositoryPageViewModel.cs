@@ -139,11 +139,10 @@ namespace Manager.ViewModel
             get
             {
                 // Saving runs first so the archive job uses the current content sources.
-                return commandCommence ?? (commandCommence = new RelayCommand(obj =>
+                return commandCommence ?? (commandCommence = new RelayCommand(async obj =>
                 {
-                    // SaveSettingsCommand's handler is async, so Execute returns at its first
-                    // await and CommenceArchive can run before SaveAsync completes.
-                    SaveSettingsCommand.Execute(obj);
+                    // The settings file is fully written before CommenceArchive starts.
+                    await SaveSettingsAsync();
                     Repo.CommenceArchive();
                 }));
             }
@@ -157,17 +156,19 @@ namespace Manager.ViewModel
         {
             get
             {
-                return commandSave ?? (commandSave = new RelayCommand(async obj =>
-                {
-                    NotificationBoxHelper.OpenPopup("Saving");
-                    // Content sources are rebuilt from the list in its current order; removed
-                    // items drop out and nothing is merged.
-                    Settings.ContentSources.Clear();
-                    foreach (ArchiveItemViewModel item in ArchiveItemsViewModel.ArchiveItems)
-                        Settings.ContentSources.Add(item.Model);
-                    await Settings.SaveAsync();
-                }));
+                return commandSave ?? (commandSave = new RelayCommand(async obj => await SaveSettingsAsync()));
             }
+        }
+
+        private async Task SaveSettingsAsync()
+        {
+            NotificationBoxHelper.OpenPopup("Saving");
+            // Content sources are rebuilt from the list in its current order; removed
+            // items drop out and nothing is merged.
+            Settings.ContentSources.Clear();
+            foreach (ArchiveItemViewModel item in ArchiveItemsViewModel.ArchiveItems)
+                Settings.ContentSources.Add(item.Model);
+            await Settings.SaveAsync();
         }
 
         /// <summary>

@@ -770,9 +770,7 @@ namespace Manager.ViewModel
           MsOnlineClaimsHelper msOnlnClaimsHelper = new MsOnlineClaimsHelper(this.SiteUrlText, nCredential.UserName, nCredential.Password);
           this.eclClientContext = msOnlnClaimsHelper.CookieContainer;
           this.userName = nCredential.UserName;
-          // For Cloud, the password saved later is the text as typed, not the value read back from
-          // the credential.
-          this.password = this.PasswordBoxText;
+          this.password = nCredential.Password;
           // An empty user name falls through and the method returns false, even though the cookie
           // container is already set.
           if (nCredential.UserName != "")

@@ -200,9 +200,7 @@ namespace Manager.Dialogs
                         }
 
                         this.signedInUserName = userCredentials.UserName;
-                        // The raw password box text is kept so it can be passed to AddCredentials
-                        // after a successful connection.
-                        _password = this.passBoxKey.Password;
+                        _password = userCredentials.Password;
                     }
                     else if (this.authenticationMode == SPAuthenticationMode.Forms)
                     {

@@ -7,6 +7,7 @@ using System.Threading.Tasks;
 using Core;
 using Core.Archive;
 using Core.Archive.Models;
+using Core.Utilities;
 using Manager.ViewModel;
 using Pelvera.SharePoint.Core;
 using Xunit;
@@ -73,6 +74,33 @@ namespace Tests.Manager
                 var signIn = typeof(SPCredentialViewModel).GetMethod("ConnectToSource", BindingFlags.Instance | BindingFlags.NonPublic);
 
                 Assert.Equal(connects, await (Task<bool>)signIn.Invoke(dialog, null));
+            }
+        }
+
+        // Signing in with a stored profile leaves the password box on its placeholder; the password the SharePoint and
+        // OneDrive dialogs save as the profile's after connecting (their password fields) is still the stored one.
+        [Fact]
+        public async Task SigningInWithAStoredProfileKeepsItsPassword()
+        {
+            var dataHome = Environment.GetEnvironmentVariable("XDG_DATA_HOME");
+            Environment.SetEnvironmentVariable("XDG_DATA_HOME", Product.CommonUserDataFolderPath); // the profiles file, under Mono
+            try
+            {
+                CredentialProvider.SaveCredentials("owner@contoso.test", "secret");
+                var hidden = BindingFlags.Instance | BindingFlags.NonPublic;
+                foreach (var (dialog, signIn, password) in new (object, string, string)[]
+                {
+                    (new SPCredentialViewModel { SiteUrlText = SiteUrl, AuthText = "Cloud Identity", ProfileText = "owner@contoso.test", PasswordBoxText = "Stored Credential" }, "ConnectToSource", "password"),
+                    (new OneDriveCredentialPageViewModel { SiteUrlText = SiteUrl, AuthText = "Cloud Identity", ProfileText = "owner@contoso.test", PasswordBoxText = "Stored Credential" }, "ConnectToSourceSharePoint", "_userPassword")
+                })
+                {
+                    Assert.True(await (Task<bool>)dialog.GetType().GetMethod(signIn, hidden).Invoke(dialog, null));
+                    Assert.Equal("secret", dialog.GetType().GetField(password, hidden).GetValue(dialog));
+                }
+            }
+            finally
+            {
+                Environment.SetEnvironmentVariable("XDG_DATA_HOME", dataHome);
             }
         }
 

@@ -648,9 +648,9 @@ namespace ArchiveLogging
             StatisticsRequest req = message.Request;
             CancellationToken token = message.Token;
             string webFolderPath;
-            // For OneDrive and site-collection jobs every web resolves to the same site-ID folder,
-            // so subwebs share their parent's folder and scan logs rather than nesting.
-            if (archiveHandler.TypeOfArchive == ArchiveJobType.OneDrive || archiveHandler.TypeOfArchive == ArchiveJobType.SiteCollections)
+            // For OneDrive and site-collection jobs the top web's folder is named after the site ID.
+            // Subwebs, as in WebArchive, are named after their own web ID, one level deeper.
+            if ((archiveHandler.TypeOfArchive == ArchiveJobType.OneDrive || archiveHandler.TypeOfArchive == ArchiveJobType.SiteCollections) && d == Product.ArchiveTimestampFolder)
             {
                 webFolderPath = Path.Combine(d, web.Context.Site.ID.ToString());
             }

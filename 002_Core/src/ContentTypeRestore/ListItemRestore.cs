@@ -557,7 +557,7 @@ namespace ContentTypeRestore
                                             string urlValue = this.FieldNameMap[key];
                                             string url = urlValue;
                                             string description = urlValue;
-                                            int hashIndex = urlValue.IndexOf("#");
+                                            int hashIndex = urlValue.IndexOf("#\"");
                                             if (hashIndex != -1 && hashIndex <= urlValue.Length)
                                             {
                                                 url = urlValue.Substring(0, hashIndex);
@@ -1280,10 +1280,11 @@ namespace ContentTypeRestore
                                             string url = urlValue;
                                             string description = urlValue;
                                             // Same URL parsing as in RestoreListItemAsync:
-                                            // "url#xDescx" drops the separator after '#' and the
-                                            // last character, and "url, desc" is split on its
+                                            // "url#"Desc"" is split at the two-character separator
+                                            // #", so an anchor '#' in the url stays in it, and the
+                                            // closing quote is dropped; "url, desc" is split on its
                                             // single comma.
-                                            int hashIndex = urlValue.IndexOf("#");
+                                            int hashIndex = urlValue.IndexOf("#\"");
                                             if (hashIndex != -1 && hashIndex <= urlValue.Length)
                                             {
                                                 url = urlValue.Substring(0, hashIndex);

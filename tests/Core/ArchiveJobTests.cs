@@ -90,6 +90,26 @@ namespace Tests.Core
             Assert.Empty(Directory.GetFiles(Path.Combine(web, "b1c2d3e4-0000-4000-8000-000000000003"), "*", SearchOption.AllDirectories));
         }
 
+        // A site-collection job over a site with two subsites that hold a list each: every subsite keeps its own Web.xml,
+        // and each list's scanned rows lie in the list's folder.
+        [Fact]
+        public async Task SiblingSubsitesOfASiteCollectionAreArchivedIntoFoldersOfTheirOwn()
+        {
+            await ArchiveSiteAsync("SubsitesRepo", 1L << 30, site => site["RootWeb"]["Webs"] = new JArray(new[] { "a", "b" }.Select(name =>
+            {
+                var list = (JObject)site["RootWeb"]["Lists"][1].DeepClone();
+                list["Id"] = "b1c2d3e4-0000-4000-8000-0000000000" + name + name;
+                list["RootFolder"] = new JObject { ["Name"] = "Tasks", ["ServerRelativeUrl"] = "/sites/demo/" + name + "/Lists/Tasks" };
+                list["Items"] = new JArray();
+                return new JObject { ["Id"] = "8a3e6f20-55b1-4b0e-9d7c-0c4f1e2d3a0" + name, ["Title"] = "Team " + name, ["ServerRelativeUrl"] = "/sites/demo/" + name, ["Lists"] = new JArray(list) };
+            })), ArchiveJobType.SiteCollections);
+
+            var webs = Directory.GetFiles(Product.ArchiveTimestampFolder, "Web.xml", SearchOption.AllDirectories).Select(File.ReadAllText).ToList();
+            Assert.Single(webs, w => w.Contains("Team a"));
+            Assert.Single(webs, w => w.Contains("Team b"));
+            Assert.All(Directory.GetFiles(Product.ArchiveTimestampFolder, "List.xml", SearchOption.AllDirectories), l => Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(l), "ListItems.csv"))));
+        }
+
         [Fact]
         public async Task WithoutLicensedUnitsNothingIsArchived()
         {
@@ -105,9 +125,9 @@ namespace Tests.Core
             Team = new Team { ID = "2f6c1d3e-0000-4000-8000-000000000001" } };
 
         // Archives the site as an online source, with its site id as the explorer records it; returns the web's folder.
-        static async Task<string> ArchiveSiteAsync(string name, long licensedBytes, Action<JObject> changeSite)
+        static async Task<string> ArchiveSiteAsync(string name, long licensedBytes, Action<JObject> changeSite, ArchiveJobType type = ArchiveJobType.Office365)
         {
-            var source = new ArchiveSource { Title = "Demo", Url = SiteUrl, WebUrl = SiteUrl, ID = WebId, SiteId = "5d1b2c7e-1a0f-4c43-9a55-2f0d3b6e7a01", Type = "Web", TypeOfArchive = ArchiveJobType.Office365 };
+            var source = new ArchiveSource { Title = "Demo", Url = SiteUrl, WebUrl = SiteUrl, ID = WebId, SiteId = "5d1b2c7e-1a0f-4c43-9a55-2f0d3b6e7a01", Type = "Web", TypeOfArchive = type };
             var handler = Prepare(name, source, licensedBytes, changeSite);
             await RunAsync(handler, "ConnectSharePointAsync", source, handler.GetType().GetField("online", Hidden).GetValue(handler), false);
             return Path.Combine(Product.ArchiveTimestampFolder, WebId);

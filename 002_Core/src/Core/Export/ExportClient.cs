@@ -81,6 +81,7 @@ namespace Core.Export
                     Dictionary<string, string> properties = await fsicCached.Properties;
                     string source = string.Empty;
                     properties.TryGetValue("Title", out source);
+                    source = source ?? string.Empty;
                     // The item's Title names both the output folder and the source passed to the
                     // item export.
                     string folderToExport = Path.Combine(this.Handler.ExportSettings.TargetPath, source);

@@ -270,7 +270,7 @@ namespace Core.Restore
                 else if (item.Source.Type == RestoreSourceType.Folder)
                 {
                     // Create Source.Parent cache
-                    targetFilename = Path.GetDirectoryName(item.Source.AbsolutePath);
+                    targetFilename = Path.GetDirectoryName(item.Source.AbsolutePath.TrimEnd('\\'));
                     var _targetFolder = traversor.CreateDirectoryCache(targetFilename);
 
                     // Create file cache

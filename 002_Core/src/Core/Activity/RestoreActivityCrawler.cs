@@ -165,11 +165,9 @@ namespace Core.Activity
                             // most once.
                             var _t = sr.ReadToEnd().ToString();
                             var _splited = _t.Split('\n');
-                            // The last element after splitting on '\n' is skipped; with a trailing
-                            // newline it is the empty remainder, e.g. "h\na\nb\n" yields four
-                            // parts and indexes "a" and "b". Without a trailing newline the final
-                            // row is lost.
-                            for (int i = 0; i < _splited.Count() - 1; i++)
+                            // Every element after splitting on '\n' is parsed; with a trailing
+                            // newline the last one is the empty remainder and yields no fields.
+                            for (int i = 0; i < _splited.Count(); i++)
                             {
                                 // Each physical line is parsed alone, so quoted fields containing
                                 // line breaks are split across rows.

@@ -18,6 +18,7 @@ namespace Core.Activity
         private string snapFolderPath;
         private readonly Guid indexingCorrelation;
         private FileSystem.FileSystemHandler fileHandler;
+        private bool indexFailed;
 
         /// <summary>
         /// The index folder is named from the last path segment of snapPath, so two snapshots with
@@ -87,8 +88,8 @@ namespace Core.Activity
                     // empty too.
                     return string.Empty;
                 }
-                // The file is created before any table exists; if table creation fails later, the
-                // empty file remains and blocks every later run.
+                // The file is created before any table exists; if a later step fails, CreateIndex
+                // deletes it so a later run can rebuild it.
                 SQLiteConnection.CreateFile(searchIndexFilePath);
                 Task.Run(() =>
                 {
@@ -117,9 +118,10 @@ namespace Core.Activity
         /// </summary>
         private async Task CreateIndex()
         {
+            string indexFilePath = string.Empty;
             try
             {
-                string indexFilePath = CreateIndexDB();
+                indexFilePath = CreateIndexDB();
                 if (string.IsNullOrWhiteSpace(indexFilePath))
                 {
                     return;
@@ -135,12 +137,22 @@ namespace Core.Activity
                     connection.Close();
                 }
 
+                if (indexFailed)
+                {
+                    File.Delete(indexFilePath);
+                    return;
+                }
+
                 Task.Run(() => LogIndexed());
             }
             catch (Exception runtimeException)
             {
                 Diagnostics2.ErrorLogger.CreateLogger().WriteError(this.indexingCorrelation,
                     "RestoreActivityCrawler", "CreateIndex", runtimeException.Message);
+                if (!string.IsNullOrWhiteSpace(indexFilePath))
+                {
+                    File.Delete(indexFilePath);
+                }
             }
         }
 
@@ -200,6 +212,7 @@ namespace Core.Activity
             }
             catch (Exception runtimeException)
             {
+                indexFailed = true;
                 Diagnostics2.ErrorLogger.CreateLogger().WriteError(this.indexingCorrelation,
                     "RestoreActivityCrawler", "CreateIndex", runtimeException.Message);
             }
@@ -211,7 +224,8 @@ namespace Core.Activity
             {
                 using (SQLiteTransaction tran = connection.BeginTransaction())
                 {
-                    // Creating the table a second time fails and is only logged.
+                    // Creating the table a second time fails; the failure is logged and the index
+                    // file deleted.
                     using (SQLiteCommand cmd = new SQLiteCommand("CREATE VIRTUAL TABLE restore_activity USING fts4 (Source, Target, Version, Size, Modified, ActionResult, Remarks, Status)", connection, tran))
                     {
                         await cmd.ExecuteNonQueryAsync();
@@ -221,6 +235,7 @@ namespace Core.Activity
             }
             catch (Exception runtimeException)
             {
+                indexFailed = true;
                 Diagnostics2.ErrorLogger.CreateLogger().WriteError(this.indexingCorrelation, "RestoreActivityCrawler", "CreateTablesAsync", runtimeException.Message);
             }
         }

@@ -77,6 +77,22 @@ namespace Tests.Core
         }
 
         [Fact]
+        public async Task TheActivityIndexHoldsTheLastRowOfALogWithoutAClosingLineBreak()
+        {
+            // A list's log as the job wrote it, less its last line break, in a snapshot of its own.
+            var log = Directory.GetFiles(archive.Snap.SnapFolderPath, "ArchivedItems.csv", SearchOption.AllDirectories).First();
+            var snapFolder = Path.Combine(archive.Root, "unterminated", archive.Snap.SnapName);
+            Directory.CreateDirectory(Path.Combine(snapFolder, "list.config"));
+            File.WriteAllText(Path.Combine(snapFolder, "list.config", "ArchivedItems.csv"), File.ReadAllText(log).TrimEnd('\r', '\n'));
+            var snap = new ArchiveSnap(archive.Repository, FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.RegularFolderTraversal).CreateDirectoryCache(snapFolder));
+
+            await new ArchiveActivityCrawler(snap, "unterminated").StartAsync();
+            var index = Path.Combine(Product.ArchiveActivityIndexFolder, "unterminated", snap.SnapName, ArchiveActivityCrawler.INDEXDB_FILE_NAME);
+
+            Assert.Equal(File.ReadAllLines(log).Length - 1, Query(index, "SELECT Remarks FROM archive_activity WHERE Status match @searchText", "Done").Count);
+        }
+
+        [Fact]
         public async Task ExportingALibraryWritesItsFilesAndVersionsAndReplacesAnEarlierMetadataSheet()
         {
             var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();

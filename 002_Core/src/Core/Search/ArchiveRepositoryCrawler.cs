@@ -18,6 +18,7 @@ namespace Core.Search
         private readonly Guid _guid;
         public static string INDEXDB_FILE_NAME = "100.archiveindex";
         private FileSystemHandler _fileSystem;
+        private bool _indexFailed;
 
         public ArchiveRepositoryCrawler(ArchiveRepository repo)
         {
@@ -143,6 +144,7 @@ namespace Core.Search
             }
             catch (Exception ex)
             {
+                _indexFailed = true;
                 ErrorLogger.GetLogger().WriteError(_guid, nameof(ArchiveRepositoryCrawler), nameof(CreateIndex), snap.SnapName, ex.Message);
             }
         }
@@ -180,6 +182,7 @@ namespace Core.Search
             }
             catch (Exception ex)
             {
+                _indexFailed = true;
                 ErrorLogger.GetLogger().WriteError(_guid, nameof(ArchiveRepositoryCrawler), nameof(CreateTablesAsync), ex.Message);
             }
         }
@@ -223,7 +226,8 @@ namespace Core.Search
                 }
 
                 // CreateFile creates an empty database file. The schema is added later by
-                // CreateTablesAsync.
+                // CreateTablesAsync; if a later step fails, CreateIndex deletes the file so a later
+                // run can rebuild it.
                 SQLiteConnection.CreateFile(searchIndexFilePath);
                 ErrorLogger.GetLogger().WriteLine(_guid, "SQLiteRegistryService", "CreateIndexDB", "Registry Store File Created", searchIndexFilePath);
 
@@ -263,9 +267,11 @@ namespace Core.Search
 
         private async Task CreateIndex(ArchiveSnap snap)
         {
+            string indexFilePath = string.Empty;
+            _indexFailed = false;
             try
             {
-                string indexFilePath = CreateOrOpenIndexDBAsync(snap);
+                indexFilePath = CreateOrOpenIndexDBAsync(snap);
 
                 // An empty path means the index already existed or creating it failed. Either way
                 // this snapshot gets no indexing.
@@ -288,11 +294,21 @@ namespace Core.Search
                     connection.Close();
                 }
 
+                if (_indexFailed)
+                {
+                    File.Delete(indexFilePath);
+                    return;
+                }
+
                 ErrorLogger.GetLogger().WriteLine(_guid, "ArchiveRepositoryCrawler", "CommenceAsync", snap.SnapName, "Indexed");
             }
             catch (Exception ex)
             {
                 ErrorLogger.GetLogger().WriteError(_guid, "ArchiveRepositoryCrawler", "CreateIndex", snap.SnapName, ex.Message);
+                if (!string.IsNullOrWhiteSpace(indexFilePath))
+                {
+                    File.Delete(indexFilePath);
+                }
             }
         }
 

@@ -55,6 +55,22 @@ namespace Tests.Core
             Assert.NotEqual(File.ReadAllText(report.FullName), File.ReadAllText(report.FileVersions.Single().File.FullName));
         }
         [Fact]
+        public async Task AListItemWithoutAVersionsFileIsMountedAsItsMetadataFile()
+        {
+            var traversor = FileSystemTraversorFactory.CreateTraversor(FileSystemFolderTraversalType.ArchiveFolderTraversal);
+            var web = await ArchiveWebCache.CreateCache(traversor.CreateDirectoryCache(Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single()));
+            traversor.ContainingList = (await web.AllLists).Single(l => l.Title == "Tasks");
+            var item = Directory.GetFiles(archive.Snap.SnapFolderPath, "00000002.metadata", SearchOption.AllDirectories).Single();
+            var folder = Directory.CreateDirectory(Path.Combine(archive.Root, "unversioned")).FullName;
+            File.Copy(item, Path.Combine(folder, "00000002.metadata"), true);
+
+            var mounted = await traversor.CreateFileCache(Path.Combine(folder, "00000002.metadata")).CreateStubFileAsync(traversor.CreateDirectoryCache(folder));
+
+            Assert.True(mounted.Exists);
+            Assert.Equal(new FileInfo(item).Length, mounted.Length);
+        }
+
+        [Fact]
         public async Task TheSearchIndexFindsAnItemByAWordOfItsTitleAndNothingForAnUnknownWord()
         {
             await new ArchiveRepositoryCrawler(archive.Repository).StartAsync();

@@ -361,6 +361,7 @@ namespace Core.FileSystem
             catch (Exception e)
             {
                 ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPFileExport", "CreateDocument", e.Message);
+                throw;
             }
         }
 

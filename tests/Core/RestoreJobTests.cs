@@ -155,6 +155,31 @@ namespace Tests.Core
             Assert.Contains(rows, r => r.StartsWith("\"Tasks\"") && r.EndsWith(",\"Ignored\""));
         }
 
+        // A file whose archived versions carry no check-in comment entry at all, as an archive may hold them.
+        [Fact]
+        public async Task AFileArchivedWithoutACheckInCommentIsRestored()
+        {
+            CopySampleSiteTo("nocomment", site => site.Replace("\"Report.txt\"", "\"Old.txt\""));
+            var snap = Path.Combine(Path.GetTempPath(), "nocomment-" + Guid.NewGuid().ToString("N"));
+            foreach (var file in Directory.GetFiles(archive.Snap.SnapFolderPath, "*", SearchOption.AllDirectories))
+            {
+                var copy = Path.Combine(snap, file.Substring(archive.Snap.SnapFolderPath.TrimEnd('/', '\\').Length + 1));
+                Directory.CreateDirectory(Path.GetDirectoryName(copy));
+                if (file.EndsWith(".metadata")) File.WriteAllLines(copy, File.ReadAllLines(file).Where(l => !l.Contains("CheckinComment")));
+                else File.Copy(file, copy);
+            }
+            var web = Directory.GetDirectories(snap, "*.config").Single();
+            var content = web.Substring(0, web.Length - ".config".Length);
+
+            var rows = await RestoreAsync(new RestoreItem(new RestoreSource { Type = RestoreSourceType.File, SiteID = SiteId, WebConfigFolderPath = web,
+                ListConfigFolderPath = Path.Combine(content, Library + ".config"), AbsolutePath = Path.Combine(content, Library, "Reports", "Report.txt.v2.0.content") },
+                new RestoreTarget { ID = Library, Url = "http://localhost/sites/nocomment/Shared Documents/Reports", Profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } }));
+
+            var report = SiteStore.Open("http://localhost/sites/nocomment").Site.RootWeb.FindList(Guid.Parse(Library)).FindItemByUrl("/sites/nocomment/Shared Documents/Reports/Report.txt");
+            Assert.Equal("Quarterly report/Report draft", report.Values["Title"] + "/" + report.Versions.Single().Values["Title"]);
+            Assert.Equal(2, rows.Count(r => r.EndsWith("\"File restored successfully.\",\"Done\"")));
+        }
+
         // Ann is contoso\ann in the archived site, fabrikam\ann with another id in the target site collection.
         [Fact]
         public async Task AUserOfAMappedDomainIsFoundUnderTheTargetDomain()

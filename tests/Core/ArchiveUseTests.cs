@@ -135,6 +135,8 @@ namespace Tests.Core
                 Assert.Contains("Source Path", cells);
                 Assert.Contains("Quarterly report", cells);
                 Assert.Contains("Report draft", cells);
+                foreach (var row in sheet.WorkbookPart.WorksheetParts.Single().Worksheet.Descendants<Row>())
+                    Assert.All(row.Elements<Cell>(), c => Assert.Matches("^[A-Z]+" + row.RowIndex + "$", c.CellReference.Value));
             }
         }
         internal static List<string> Query(string index, string sql, string text)

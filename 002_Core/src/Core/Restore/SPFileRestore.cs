@@ -458,7 +458,7 @@ namespace Core.Restore
 
                                                 string _urlToAssign = _totalString;
                                                 string _descriptionAssign = _totalString;
-                                                int _indexOfSeparator = _totalString.IndexOf("#");
+                                                int _indexOfSeparator = _totalString.IndexOf("#\"");
                                                 if (_indexOfSeparator != -1 && _indexOfSeparator <= _totalString.Length)
                                                 {
                                                     _urlToAssign = _totalString.Substring(0, _indexOfSeparator);
@@ -1287,7 +1287,7 @@ namespace Core.Restore
 
                                                 string _urlToAssign = _totalString;
                                                 string _descriptionAssign = _totalString;
-                                                int _indexOfSeparator = _totalString.IndexOf("#");
+                                                int _indexOfSeparator = _totalString.IndexOf("#\"");
                                                 if (_indexOfSeparator != -1 && _indexOfSeparator <= _totalString.Length)
                                                 {
                                                     _urlToAssign = _totalString.Substring(0, _indexOfSeparator);
@@ -1751,7 +1751,10 @@ namespace Core.Restore
             try
             {
                 await this.PrepareMetadata();
-                await this.CheckFileExistsAsync();
+                if (await this.CheckFileExistsAsync())
+                {
+                    return false;
+                }
             }
             catch (Exception ex)
             {
@@ -1761,7 +1764,7 @@ namespace Core.Restore
                                                     "BeginRestoreAsync",
                                                     ex.Message);
             }
-            // Always true, even after an exception, so the caller always goes on to the upload.
+            // True unless an existing file could not be deleted; an exception is only logged.
             return true;
         }
         #endregion
@@ -1770,7 +1773,7 @@ namespace Core.Restore
         #region "Private Methods"
         /// <summary>
         /// Deletes any file already at the target URL so the upload starts clean. When the delete
-        /// fails, the file is marked Ignored, but the return value never stops the restore.
+        /// fails, the file is marked Ignored and true is returned, which stops the restore.
         /// </summary>
         private async Task<bool> CheckFileExistsAsync()
         {
@@ -1803,8 +1806,7 @@ namespace Core.Restore
                                             RestoreStatus.Ignored,
                                             RestoreItemType.File,
                                             fileRel);
-                        // Returns true only on this path. BeginRestoreAsync ignores the result and
-                        // still returns true.
+                        // Returns true only on this path, so BeginRestoreAsync stops the restore.
                         return true;
                     }
                 }

@@ -189,6 +189,7 @@ namespace ContentTypeRestore
                     ListItem listItem = null;
                     string folderUrl = string.Empty;
                     bool isReply = false;
+                    bool settingsRead = false;
                     ListMetadataSettings listMetadata = fileSystemInfoCache.ContainingList.ListMetadata;
                     try
                     {
@@ -199,6 +200,7 @@ namespace ContentTypeRestore
                         enableVersioning = list.EnableVersioning;
                         enableMinorVersions = list.EnableMinorVersions;
                         enableModeration = list.EnableModeration;
+                        settingsRead = true;
                         // The map is reloaded from the version being restored, so each version
                         // writes its own values.
                         this.FieldNameMap = await fileSystemInfoCache.Properties;
@@ -753,12 +755,15 @@ namespace ContentTypeRestore
                         // On failure, the original list settings are pushed back. If that call
                         // also fails, the outer catch logs "Context-Error", and no restore status
                         // is recorded for this item.
-                        list.ForceCheckout = forceCheckout;
-                        list.EnableModeration = enableModeration;
-                        list.EnableVersioning = enableVersioning;
-                        list.EnableMinorVersions = enableMinorVersions;
-                        list.Update();
-                        await clientContext.ExecuteQueryAsync();
+                        if (settingsRead)
+                        {
+                            list.ForceCheckout = forceCheckout;
+                            list.EnableModeration = enableModeration;
+                            list.EnableVersioning = enableVersioning;
+                            list.EnableMinorVersions = enableMinorVersions;
+                            list.Update();
+                            await clientContext.ExecuteQueryAsync();
+                        }
                     }
                     catch (WebException ex)
                     {
@@ -769,12 +774,15 @@ namespace ContentTypeRestore
                             fileSystemInfoCache.FullName,
                             ex.Message
                         });
-                        list.ForceCheckout = forceCheckout;
-                        list.EnableModeration = enableModeration;
-                        list.EnableVersioning = enableVersioning;
-                        list.EnableMinorVersions = enableMinorVersions;
-                        list.Update();
-                        await clientContext.ExecuteQueryAsync();
+                        if (settingsRead)
+                        {
+                            list.ForceCheckout = forceCheckout;
+                            list.EnableModeration = enableModeration;
+                            list.EnableVersioning = enableVersioning;
+                            list.EnableMinorVersions = enableMinorVersions;
+                            list.Update();
+                            await clientContext.ExecuteQueryAsync();
+                        }
                     }
                     catch (Exception ex)
                     {
@@ -783,12 +791,15 @@ namespace ContentTypeRestore
                             "UpdateMetdata",
                             ex.Message
                         });
-                        list.EnableModeration = enableModeration;
-                        list.EnableVersioning = enableVersioning;
-                        list.EnableMinorVersions = enableMinorVersions;
-                        list.ForceCheckout = forceCheckout;
-                        list.Update();
-                        await clientContext.ExecuteQueryAsync();
+                        if (settingsRead)
+                        {
+                            list.EnableModeration = enableModeration;
+                            list.EnableVersioning = enableVersioning;
+                            list.EnableMinorVersions = enableMinorVersions;
+                            list.ForceCheckout = forceCheckout;
+                            list.Update();
+                            await clientContext.ExecuteQueryAsync();
+                        }
                         success = false;
                     }
                     // The status is recorded against the top-level cache. When called with a
@@ -916,7 +927,7 @@ namespace ContentTypeRestore
                         DateTime modified = DateTime.Now;
                         DateTime created = DateTime.Now;
                         CultureInfo culture = new CultureInfo(await this.TargetList.ParentWeb.LocaleId);
-                        FileStream fileStream = attachmentFile.OpenRead();
+                        using FileStream fileStream = attachmentFile.OpenRead();
                         AttachmentCreationInformation newAttachment = new AttachmentCreationInformation();
                         newAttachment.ContentStream = fileStream;
                         newAttachment.FileName = fileName;

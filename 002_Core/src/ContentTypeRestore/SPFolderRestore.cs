@@ -678,6 +678,7 @@ namespace ContentTypeRestore
                     bool forceCheckout = false;
                     bool isRestoreSuccess = true;
                     bool EnableVersioning = false;
+                    bool settingsRead = false;
 
                     ListItemCreationInformation itemCreateInfo = new ListItemCreationInformation();
                     ListItem fileItem = null;
@@ -692,6 +693,7 @@ namespace ContentTypeRestore
 
                         forceCheckout = destinationList.ForceCheckout;
                         EnableVersioning = destinationList.EnableVersioning;
+                        settingsRead = true;
 
                         this.FieldNameMap = await fileSystemInfoCache.Properties;
 
@@ -1084,22 +1086,28 @@ namespace ContentTypeRestore
                         // read at the start are written back before the error is recorded as a
                         // failure. If this call throws as well, it escapes to the outer catch and
                         // the status update at the end is not reached.
-                        destinationList.ForceCheckout = forceCheckout;
-                        destinationList.EnableVersioning = EnableVersioning;
-                        destinationList.Update();
+                        if (settingsRead)
+                        {
+                            destinationList.ForceCheckout = forceCheckout;
+                            destinationList.EnableVersioning = EnableVersioning;
+                            destinationList.Update();
 
-                        await context.ExecuteQueryAsync();
+                            await context.ExecuteQueryAsync();
+                        }
                     }
                     catch (WebException exception)
                     {
                         isRestoreSuccess = false;
                         ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPFolderRestore", "RestoreFolderSP2010Async", new string[] { "WebException", fileSystemInfoCache.FullName, exception.Message });
 
-                        destinationList.ForceCheckout = forceCheckout;
-                        destinationList.EnableVersioning = EnableVersioning;
-                        destinationList.Update();
+                        if (settingsRead)
+                        {
+                            destinationList.ForceCheckout = forceCheckout;
+                            destinationList.EnableVersioning = EnableVersioning;
+                            destinationList.Update();
 
-                        await context.ExecuteQueryAsync();
+                            await context.ExecuteQueryAsync();
+                        }
                     }
                     catch (Exception ex)
                     {

@@ -37,7 +37,7 @@ namespace Manager
         {
             // Wired up in App.xaml. The error is logged and marked handled, so a failure in the
             // interface does not end the process.
-            ErrorLogger.__n11f437edcd80159c3002a383().WriteLine(System.Guid.Empty, typeof(App).Name, nameof(this.Application_DispatcherUnhandledException), e.Exception.Message, e.Exception.StackTrace);
+            ErrorLogger.GetInstance().WriteLine(System.Guid.Empty, typeof(App).Name, nameof(this.Application_DispatcherUnhandledException), e.Exception.Message, e.Exception.StackTrace);
             e.Handled = true;
         }
     }

@@ -48,7 +48,7 @@ namespace Manager
             }
             catch (System.Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(System.Guid.Empty, typeof(SplashScreen).Name, nameof(this.HandleTimerElapsed), ex.Message);
+                ErrorLogger.GetInstance().WriteError(System.Guid.Empty, typeof(SplashScreen).Name, nameof(this.HandleTimerElapsed), ex.Message);
             }
         }
 

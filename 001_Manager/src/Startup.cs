@@ -38,7 +38,7 @@ namespace Manager
                 // IsEvaluationReached keeps whatever value it already had.
                 if (!check)
                 {
-                    ErrorLogger.__n11f437edcd80159c3002a383().WriteError(System.Guid.Empty, typeof(Startup).Name, nameof(Main), "Evaluation has expired");
+                    ErrorLogger.GetInstance().WriteError(System.Guid.Empty, typeof(Startup).Name, nameof(Main), "Evaluation has expired");
                 }
                 else
                 {
@@ -59,7 +59,7 @@ namespace Manager
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383()?.WriteError(System.Guid.Empty, typeof(Startup).Name, nameof(Main), ex.Message);
+                ErrorLogger.GetInstance()?.WriteError(System.Guid.Empty, typeof(Startup).Name, nameof(Main), ex.Message);
             }
             finally
             {
@@ -76,7 +76,7 @@ namespace Manager
 
         private void Application_DispatcherUnhandledException(object sender, System.Windows.Threading.DispatcherUnhandledExceptionEventArgs e)
         {
-            ErrorLogger.__n11f437edcd80159c3002a383().WriteLine(System.Guid.Empty, typeof(Startup).Name, nameof(this.Application_DispatcherUnhandledException), e.Exception.Message, e.Exception.StackTrace);
+            ErrorLogger.GetInstance().WriteLine(System.Guid.Empty, typeof(Startup).Name, nameof(this.Application_DispatcherUnhandledException), e.Exception.Message, e.Exception.StackTrace);
             // Marking the error as handled keeps the application running after it is logged.
             e.Handled = true;
         }

@@ -86,7 +86,6 @@ namespace Diagnostics2
         public static ErrorLogger GetCurrentSession() => _logger;
         public static ErrorLogger GetLog() => _logger;
         public static ErrorLogger Create() => _logger;
-        public static ErrorLogger __n11f437edcd80159c3002a383() => _logger;
 
         public void WriteError(Guid jobId, string className, string methodName, params string[] messages)
             => Write("ERROR", jobId, className, methodName, messages);

@@ -124,7 +124,7 @@ namespace ArchiveLogging
 				}
 				catch (Exception ex)
 				{
-					ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "DownLoadGenericListItemAsync", new string[]
+					ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "DownLoadGenericListItemAsync", new string[]
 					{
 						ex.Message
 					});
@@ -187,7 +187,7 @@ namespace ArchiveLogging
 									{
 										if (this.DownloadFileUsingRpcLegacy(this.item.Context, this.item.ContainingList.ParentWeb.Url, attachment.Url, outputFile))
 										{
-											ErrorLogger.__n11f437edcd80159c3002a383().WriteLine(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
+											ErrorLogger.GetInstance().WriteLine(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
 											{
 												"Rpc handled",
 												attachment.Url
@@ -196,7 +196,7 @@ namespace ArchiveLogging
 										else
 										{
 											await this.LogActionAsync(-1, "Failed", "List attachment could not be archived", attachmentFile);
-											ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
+											ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
 											{
 												"List attachment could not be archived"
 											});
@@ -207,7 +207,7 @@ namespace ArchiveLogging
 								{
 									if (this.DownloadFileUsingRpcLegacy(this.item.Context, this.item.ContainingList.ParentWeb.Url, attachment.Url, outputFile))
 									{
-										ErrorLogger.__n11f437edcd80159c3002a383().WriteLine(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
+										ErrorLogger.GetInstance().WriteLine(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
 										{
 											"Rpc handled",
 											attachment.Url
@@ -216,7 +216,7 @@ namespace ArchiveLogging
 									else
 									{
 										await this.LogActionAsync(-1, "Failed", "List attachment could not be archived", attachmentFile);
-										ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
+										ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
 										{
 											"List attachment could not be archived"
 										});
@@ -231,7 +231,7 @@ namespace ArchiveLogging
 										if (httpResponseMessage == null)
 										{
 											await this.LogActionAsync(-1, "Failed", "List attachment could not be archived", attachmentFile);
-											ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
+											ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
 											{
 												"List attachment could not be archived"
 											});
@@ -243,7 +243,7 @@ namespace ArchiveLogging
 										}
 										else if (this.DownloadFileUsingRpcLegacy(this.item.Context, this.item.ContainingList.ParentWeb.Url, attachment.Url, outputFile))
 										{
-											ErrorLogger.__n11f437edcd80159c3002a383().WriteLine(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
+											ErrorLogger.GetInstance().WriteLine(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
 											{
 												"Rpc handled",
 												attachment.Url
@@ -252,7 +252,7 @@ namespace ArchiveLogging
 										else
 										{
 											await this.LogActionAsync(-1, "Failed", "List attachment could not be archived", attachmentFile);
-											ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
+											ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "DownloadListItemAttachmentsAsync", new string[]
 											{
 												"List attachment could not be archived"
 											});
@@ -277,7 +277,7 @@ namespace ArchiveLogging
 							catch (Exception ex)
 							{
 								await this.LogActionAsync(-1, "Failed", "List attachment could not be archived", attachmentFile);
-								ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "DownloadAttachmentsFromListItem - CreateFile", new string[]
+								ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "DownloadAttachmentsFromListItem - CreateFile", new string[]
 								{
 									ex.Message
 								});
@@ -287,7 +287,7 @@ namespace ArchiveLogging
 					catch (Exception ex2)
 					{
 						await this.LogActionAsync(-1, "Failed", "List attachment could not be archived", "");
-						ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "DownLoadListItemAttachmentsAsync", new string[]
+						ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "DownLoadListItemAttachmentsAsync", new string[]
 						{
 							ex2.Message,
 							ex2.StackTrace
@@ -298,7 +298,7 @@ namespace ArchiveLogging
 			catch (Exception ex3)
 			{
 				await this.LogActionAsync(-1, "Failed", "List attachment could not be archived", "");
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "DownLoadListItemAttachmentsAsync", new string[]
+				ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "DownLoadListItemAttachmentsAsync", new string[]
 				{
 					ex3.Message
 				});
@@ -326,7 +326,7 @@ namespace ArchiveLogging
 			catch (Exception ex)
 			{
 				result = false;
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "DownloadFileUsingRpcLegacy", new string[]
+				ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "DownloadFileUsingRpcLegacy", new string[]
 				{
 					text,
 					ex.Message
@@ -383,7 +383,7 @@ namespace ArchiveLogging
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "GetNameTag", new string[]
+				ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "GetNameTag", new string[]
 				{
 					ex.Message
 				});
@@ -437,7 +437,7 @@ namespace ArchiveLogging
 				}
 				catch (Exception ex)
 				{
-					ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "DownloadDocumentLibraryVersionAsync", new string[]
+					ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "DownloadDocumentLibraryVersionAsync", new string[]
 					{
 						ex.Message
 					});
@@ -485,7 +485,7 @@ namespace ArchiveLogging
 				}
 				catch (Exception ex)
 				{
-					ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "DownloadFileVersionAsync", new string[]
+					ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "DownloadFileVersionAsync", new string[]
 					{
 						ex.Message
 					});
@@ -525,7 +525,7 @@ namespace ArchiveLogging
 				catch (Exception ex)
 				{
 					await this.LogActionAsync(-1, "Failed: File could not be archived", ex.Message, "");
-					ErrorLogger.__n11f437edcd80159c3002a383().WriteError(this.ObjectId, "SPItemArchive", "ArchiveLatestVersionAsync", new string[]
+					ErrorLogger.GetInstance().WriteError(this.ObjectId, "SPItemArchive", "ArchiveLatestVersionAsync", new string[]
 					{
 						ex.Message
 					});
@@ -557,7 +557,7 @@ namespace ArchiveLogging
 			{
 				string err = ex.Message.Replace("\r\n", "").ToString();
 				await this.LogActionAsync(-1, "Failed: File could not be archived", err, "");
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "ArchiveLatestVersionAsync", new string[]
+				ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "ArchiveLatestVersionAsync", new string[]
 				{
 					err
 				});
@@ -654,7 +654,7 @@ namespace ArchiveLogging
 				this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.faulted;
 				result = false;
 				remarks = ex.Message;
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "DownloadFileAsync", new string[]
+				ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "DownloadFileAsync", new string[]
 				{
 					sourcePath,
 					destinationPath,
@@ -683,7 +683,7 @@ namespace ArchiveLogging
 					{
 						if (metadataFile == null)
 						{
-							ErrorLogger.__n11f437edcd80159c3002a383().WriteError(this.item.ContainingList.ID, "SPItemArchive", "CreateMetadataFileAsync", new string[]
+							ErrorLogger.GetInstance().WriteError(this.item.ContainingList.ID, "SPItemArchive", "CreateMetadataFileAsync", new string[]
 							{
 								this.item.ID,
 								metadatafilePath,
@@ -704,7 +704,7 @@ namespace ArchiveLogging
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(this.item.ContainingList.ID, "SPItemArchive", "CreateMetadataFileAsync", new string[]
+				ErrorLogger.GetInstance().WriteError(this.item.ContainingList.ID, "SPItemArchive", "CreateMetadataFileAsync", new string[]
 				{
 					this.item.ID,
 					metadatafilePath,
@@ -748,7 +748,7 @@ namespace ArchiveLogging
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", "WriteVersionMetadataAsync", new string[]
+				ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", "WriteVersionMetadataAsync", new string[]
 				{
 					ex.Message,
 					ex.StackTrace
@@ -790,7 +790,7 @@ namespace ArchiveLogging
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPItemArchive", itemPath, new string[]
+				ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPItemArchive", itemPath, new string[]
 				{
 					"GetItemVersionPropertiesUsingOauthAsync",
 					ex.Message
@@ -882,7 +882,7 @@ namespace ArchiveLogging
 										}
 										catch (Exception ex)
 										{
-											ErrorLogger.__n11f437edcd80159c3002a383().WriteError(this.item.ContainingList.ID, "SPItemArchive", "GetItemVersionPropertiesAsync", new string[]
+											ErrorLogger.GetInstance().WriteError(this.item.ContainingList.ID, "SPItemArchive", "GetItemVersionPropertiesAsync", new string[]
 											{
 												"resultMetadata enumeration",
 												this.item.ContainingList.Title,
@@ -898,7 +898,7 @@ namespace ArchiveLogging
 							}
 							catch (Exception ex2)
 							{
-								ErrorLogger.__n11f437edcd80159c3002a383().WriteError(this.item.ContainingList.ID, "SPItemArchive", "GetItemVersionPropertiesAsync", new string[]
+								ErrorLogger.GetInstance().WriteError(this.item.ContainingList.ID, "SPItemArchive", "GetItemVersionPropertiesAsync", new string[]
 								{
 									"Fields",
 									this.item.ContainingList.Title,
@@ -918,7 +918,7 @@ namespace ArchiveLogging
 			}
 			catch (Exception ex3)
 			{
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(this.item.ContainingList.ID, "SPItemArchive", "GetItemVersionPropertiesAsync", new string[]
+				ErrorLogger.GetInstance().WriteError(this.item.ContainingList.ID, "SPItemArchive", "GetItemVersionPropertiesAsync", new string[]
 				{
 					"Fields",
 					this.item.ContainingList.Title,
@@ -947,7 +947,7 @@ namespace ArchiveLogging
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(this.ObjectId, "SPItemArchive", "WriteMetadataForSingleVersion", new[] { ex.Message });
+				ErrorLogger.GetInstance().WriteError(this.ObjectId, "SPItemArchive", "WriteMetadataForSingleVersion", new[] { ex.Message });
 			}
 			return fileMetadata;
 		}
@@ -970,7 +970,7 @@ namespace ArchiveLogging
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(this.ObjectId, "SPItemArchive", "WriteMetadataForSingleVersion", new[] { ex.Message });
+				ErrorLogger.GetInstance().WriteError(this.ObjectId, "SPItemArchive", "WriteMetadataForSingleVersion", new[] { ex.Message });
 			}
 			return fileMetadata;
 		}
@@ -1017,7 +1017,7 @@ namespace ArchiveLogging
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(this.ObjectId, "SPItemArchive", "IsMetadataFound", new string[]
+				ErrorLogger.GetInstance().WriteError(this.ObjectId, "SPItemArchive", "IsMetadataFound", new string[]
 				{
 					ex.Message
 				});
@@ -1090,7 +1090,7 @@ namespace ArchiveLogging
 				}
 				catch (Exception ex)
 				{
-					ErrorLogger.__n11f437edcd80159c3002a383().WriteError(this.ObjectId, "SPItemArchive", "SplitComplexStringLiteral", new string[]
+					ErrorLogger.GetInstance().WriteError(this.ObjectId, "SPItemArchive", "SplitComplexStringLiteral", new string[]
 					{
 						content,
 						ex.Message
@@ -1133,7 +1133,7 @@ namespace ArchiveLogging
 			catch (Exception ex)
 			{
 				parsedDate = DateTime.MinValue;
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(this.ObjectId, "SPItemArchive", "TryParse", new string[]
+				ErrorLogger.GetInstance().WriteError(this.ObjectId, "SPItemArchive", "TryParse", new string[]
 				{
 					value,
 					ex.Message
@@ -1205,7 +1205,7 @@ namespace ArchiveLogging
 			catch (Exception ex)
 			{
 				await this.LogActionAsync(-1, "Failed", "Folder could not be archived", "");
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteError(this.ObjectId, "SPItemArchive", "ArchiveFolderAsync", new string[]
+				ErrorLogger.GetInstance().WriteError(this.ObjectId, "SPItemArchive", "ArchiveFolderAsync", new string[]
 				{
 					rootFolderPath ?? string.Empty,
 					ex.Message

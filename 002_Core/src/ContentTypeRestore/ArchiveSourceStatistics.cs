@@ -244,7 +244,7 @@ namespace ContentTypeRestore
 				// Every failure is logged and swallowed, so the returned task still completes
 				// normally. A failed request leaves partial totals rather than faulting the
 				// pipeline.
-				Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateStatisticsAsync", ex.Message);
+				Diagnostics2.ErrorLogger.GetInstance().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateStatisticsAsync", ex.Message);
 			}
 		}
 
@@ -270,7 +270,7 @@ namespace ContentTypeRestore
 			}
 			catch (Exception ex)
 			{
-				Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateWebStatisticsAsync", ex.Message);
+				Diagnostics2.ErrorLogger.GetInstance().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateWebStatisticsAsync", ex.Message);
 			}
 		}
 
@@ -282,7 +282,7 @@ namespace ContentTypeRestore
 			}
 			catch (Exception ex)
 			{
-				Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateListStatisticsAsync", ex.Message);
+				Diagnostics2.ErrorLogger.GetInstance().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateListStatisticsAsync", ex.Message);
 			}
 		}
 
@@ -321,7 +321,7 @@ namespace ContentTypeRestore
 			}
 			catch (Exception ex)
 			{
-				Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateListTotalSizeAsync", ex.Message);
+				Diagnostics2.ErrorLogger.GetInstance().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateListTotalSizeAsync", ex.Message);
 			}
 		}
 
@@ -343,7 +343,7 @@ namespace ContentTypeRestore
 			}
 			catch (Exception ex)
 			{
-				Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateListitemFileVersionsSize", ex.Message);
+				Diagnostics2.ErrorLogger.GetInstance().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateListitemFileVersionsSize", ex.Message);
 			}
 		}
 
@@ -371,7 +371,7 @@ namespace ContentTypeRestore
 			}
 			catch (Exception ex)
 			{
-				Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateLibraryFileVersionsSize", ex.Message);
+				Diagnostics2.ErrorLogger.GetInstance().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateLibraryFileVersionsSize", ex.Message);
 			}
 		}
 
@@ -408,7 +408,7 @@ namespace ContentTypeRestore
 			}
 			catch (Exception ex)
 			{
-				Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateFolderStatisticsAsync", ex.Message);
+				Diagnostics2.ErrorLogger.GetInstance().WriteError(Guid.Empty, "ArchiveSourceStatistics", "CalculateFolderStatisticsAsync", ex.Message);
 			}
 		}
 
@@ -429,7 +429,7 @@ namespace ContentTypeRestore
 			}
 			catch (Exception ex)
 			{
-				Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "ArchiveSourceStatistics", "EnumerateListsAsync", ex.Message);
+				Diagnostics2.ErrorLogger.GetInstance().WriteError(Guid.Empty, "ArchiveSourceStatistics", "EnumerateListsAsync", ex.Message);
 			}
 		}
 
@@ -460,7 +460,7 @@ namespace ContentTypeRestore
 			}
 			catch (Exception ex)
 			{
-				Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "ArchiveSourceStatistics", "FindBaseTypeAndCalculateListSize", ex.Message);
+				Diagnostics2.ErrorLogger.GetInstance().WriteError(Guid.Empty, "ArchiveSourceStatistics", "FindBaseTypeAndCalculateListSize", ex.Message);
 			}
 		}
 	}

@@ -33,7 +33,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "FileExistsAsync", new string[] { folderUrl, ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "FileExistsAsync", new string[] { folderUrl, ex.Message });
             }
             return false;
         }
@@ -72,7 +72,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileVersionAsync", new string[] { fileSystemInfoCache.FullName, ex.Message });
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileVersionAsync", new string[] { fileSystemInfoCache.FullName, ex.Message });
                 this.UpdateRestoreStatusAsync(this.FileInfoCache, RestoreStatus.Failed, RestoreItemType.ListItem, this.RestoreUrl);
             }
         }

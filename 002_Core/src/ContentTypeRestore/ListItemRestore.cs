@@ -112,7 +112,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "BeginRestoreAsync", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "BeginRestoreAsync", new string[]
                 {
                     ex.Message
                 });
@@ -164,7 +164,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "CheckListItemExistsAsync", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "CheckListItemExistsAsync", new string[]
                 {
                     ex.Message
                 });
@@ -289,7 +289,7 @@ namespace ContentTypeRestore
                             }
                             catch (Exception ex)
                             {
-                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreListItemAsync", new string[]
+                                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreListItemAsync", new string[]
                                 {
                                     "DiscussionItem",
                                     ex.Message
@@ -366,7 +366,7 @@ namespace ContentTypeRestore
                                             }
                                             catch (Exception ex)
                                             {
-                                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileAsync", new string[]
+                                                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileAsync", new string[]
                                                 {
                                                     "BDCField",
                                                     ex.Message
@@ -386,7 +386,7 @@ namespace ContentTypeRestore
                                         }
                                         catch (Exception ex)
                                         {
-                                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileAsync", new string[]
+                                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileAsync", new string[]
                                             {
                                                 "BDCField",
                                                 ex.Message
@@ -496,7 +496,7 @@ namespace ContentTypeRestore
                                         }
                                         catch (Exception ex)
                                         {
-                                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
+                                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
                                             {
                                                 "MetaInfo",
                                                 ex.Message
@@ -515,7 +515,7 @@ namespace ContentTypeRestore
                                         }
                                         catch (Exception ex)
                                         {
-                                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
+                                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
                                             {
                                                 "MetaInfo1",
                                                 ex.Message
@@ -587,7 +587,7 @@ namespace ContentTypeRestore
                                                 }
                                                 catch (Exception ex)
                                                 {
-                                                    ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
+                                                    ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
                                                     {
                                                         "URLField",
                                                         field.InternalName,
@@ -605,7 +605,7 @@ namespace ContentTypeRestore
                                         }
                                         catch (Exception ex)
                                         {
-                                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
+                                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
                                             {
                                                 "URLField1",
                                                 field.InternalName,
@@ -628,7 +628,7 @@ namespace ContentTypeRestore
                                         }
                                         catch (Exception ex)
                                         {
-                                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileAsync", new string[]
+                                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileAsync", new string[]
                                             {
                                                 "Field",
                                                 "Lookup Update",
@@ -652,7 +652,7 @@ namespace ContentTypeRestore
                                         }
                                         catch (Exception ex)
                                         {
-                                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileAsync", new string[]
+                                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileAsync", new string[]
                                             {
                                                 "Field",
                                                 "Lookup Update",
@@ -673,7 +673,7 @@ namespace ContentTypeRestore
                                         }
                                         catch (Exception ex)
                                         {
-                                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileAsync", new string[]
+                                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileAsync", new string[]
                                             {
                                                 "Field",
                                                 "Taxonomy Update",
@@ -692,7 +692,7 @@ namespace ContentTypeRestore
                                     }
                                     catch (Exception ex)
                                     {
-                                        ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
+                                        ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
                                         {
                                             "Field",
                                             field.FieldType,
@@ -706,7 +706,7 @@ namespace ContentTypeRestore
                                 }
                                 catch (Exception ex)
                                 {
-                                    ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileAsync", new string[]
+                                    ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileAsync", new string[]
                                     {
                                         "UpdateMetdata-Inner",
                                         ex.Message
@@ -746,7 +746,7 @@ namespace ContentTypeRestore
                     catch (ServerException ex)
                     {
                         success = false;
-                        ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreListItemAsync", new string[]
+                        ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreListItemAsync", new string[]
                         {
                             "ServerException",
                             fileSystemInfoCache.FullName,
@@ -768,7 +768,7 @@ namespace ContentTypeRestore
                     catch (WebException ex)
                     {
                         success = false;
-                        ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreListItemAsync", new string[]
+                        ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreListItemAsync", new string[]
                         {
                             "WebException",
                             fileSystemInfoCache.FullName,
@@ -786,7 +786,7 @@ namespace ContentTypeRestore
                     }
                     catch (Exception ex)
                     {
-                        ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreListItemAsync", new string[]
+                        ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreListItemAsync", new string[]
                         {
                             "UpdateMetdata",
                             ex.Message
@@ -809,7 +809,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreListItemAsync", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreListItemAsync", new string[]
                 {
                     "Context-Error",
                     ex.Message
@@ -876,7 +876,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFile2010Async", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFile2010Async", new string[]
                 {
                     "Modified values",
                     ex.Message
@@ -950,7 +950,7 @@ namespace ContentTypeRestore
                     catch (Exception ex)
                     {
                         success = false;
-                        ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreAttchmentAsync - Inner", new string[]
+                        ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreAttchmentAsync - Inner", new string[]
                         {
                             ex.Message
                         });
@@ -965,7 +965,7 @@ namespace ContentTypeRestore
                             }
                             catch (Exception innerEx)
                             {
-                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreAttchmentAsync - Versioning", new string[]
+                                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreAttchmentAsync - Versioning", new string[]
                                 {
                                     innerEx.Message
                                 });
@@ -997,7 +997,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreAttchmentAsync", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreAttchmentAsync", new string[]
                 {
                     ex.Message
                 });
@@ -1018,7 +1018,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "PrepareAttachmentsAsync", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "PrepareAttachmentsAsync", new string[]
                 {
                     ex.Message
                 });
@@ -1098,7 +1098,7 @@ namespace ContentTypeRestore
                         }
                         catch (Exception ex)
                         {
-                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
+                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
                             {
                                 "Post Creation",
                                 this.FileInfoCache.FullName,
@@ -1129,7 +1129,7 @@ namespace ContentTypeRestore
                         }
                         catch (Exception ex)
                         {
-                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
+                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
                             {
                                 "Reply Creation",
                                 this.FileInfoCache.FullName,
@@ -1241,7 +1241,7 @@ namespace ContentTypeRestore
                                         }
                                         catch (Exception ex)
                                         {
-                                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
+                                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
                                             {
                                                 "MetaInfo",
                                                 ex.Message
@@ -1255,7 +1255,7 @@ namespace ContentTypeRestore
                                         }
                                         catch (Exception ex)
                                         {
-                                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
+                                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
                                             {
                                                 "MetaInfo1",
                                                 ex.Message
@@ -1323,7 +1323,7 @@ namespace ContentTypeRestore
                                                 }
                                                 catch (Exception ex)
                                                 {
-                                                    ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
+                                                    ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
                                                     {
                                                         "URLField",
                                                         field.InternalName,
@@ -1341,7 +1341,7 @@ namespace ContentTypeRestore
                                         }
                                         catch (Exception ex)
                                         {
-                                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
+                                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFileSP2010Async", new string[]
                                             {
                                                 "URLField1",
                                                 field.InternalName,
@@ -1372,7 +1372,7 @@ namespace ContentTypeRestore
                                         }
                                         catch (Exception ex)
                                         {
-                                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
+                                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
                                             {
                                                 "Field",
                                                 "Lookup Update",
@@ -1424,7 +1424,7 @@ namespace ContentTypeRestore
                                         }
                                         catch (Exception ex)
                                         {
-                                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
+                                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
                                             {
                                                 "Field",
                                                 "Lookup Update",
@@ -1455,7 +1455,7 @@ namespace ContentTypeRestore
                                         }
                                         catch (Exception ex)
                                         {
-                                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
+                                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
                                             {
                                                 "Field",
                                                 "Taxonomy Update",
@@ -1472,7 +1472,7 @@ namespace ContentTypeRestore
                                     }
                                     catch (Exception ex)
                                     {
-                                        ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
+                                        ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
                                         {
                                             "Field",
                                             field.FieldType,
@@ -1502,7 +1502,7 @@ namespace ContentTypeRestore
                             }
                             catch (Exception ex)
                             {
-                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
+                                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
                                 {
                                     "UpdateMetdata-Inner",
                                     ex.Message
@@ -1581,7 +1581,7 @@ namespace ContentTypeRestore
                         }
                         catch (Exception ex)
                         {
-                            ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFile2010Async", new string[]
+                            ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreFile2010Async", new string[]
                             {
                                 "Modified values",
                                 ex.Message
@@ -1602,7 +1602,7 @@ namespace ContentTypeRestore
             catch (ServerException ex)
             {
                 success = false;
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
                 {
                     "ServerException",
                     this.FileInfoCache.FullName,
@@ -1612,7 +1612,7 @@ namespace ContentTypeRestore
             catch (WebException ex)
             {
                 success = false;
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
                 {
                     "WebException",
                     this.FileInfoCache.FullName,
@@ -1622,7 +1622,7 @@ namespace ContentTypeRestore
             catch (Exception ex)
             {
                 success = false;
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "RestoreNewsfeedAsync", new string[]
                 {
                     this.FileInfoCache.FullName,
                     ex.Message
@@ -1681,7 +1681,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "CreateNewsFeedReplyAsync", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "CreateNewsFeedReplyAsync", new string[]
                 {
                     fileSystemInfoCache.FullName,
                     ex.Message
@@ -1727,7 +1727,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "CreateNewsFeedAsync", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "CreateNewsFeedAsync", new string[]
                 {
                     fileSystemInfoCache.FullName,
                     ex.Message
@@ -1758,7 +1758,7 @@ namespace ContentTypeRestore
             catch (Exception ex)
             {
                 deleted = false;
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "DeleteFileAsync", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "DeleteFileAsync", new string[]
                 {
                     ex.Message
                 });
@@ -1777,7 +1777,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "PrepareMetadata", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "PrepareMetadata", new string[]
                 {
                     ex.Message
                 });
@@ -1804,7 +1804,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "SetURLFields", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "SetURLFields", new string[]
                 {
                     ex.Message
                 });
@@ -1833,7 +1833,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "SetDateTimeList", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "SetDateTimeList", new string[]
                 {
                     ex.Message
                 });
@@ -1860,7 +1860,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "UpdateMetadata", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "UpdateMetadata", new string[]
                 {
                     ex.Message
                 });
@@ -1887,7 +1887,7 @@ namespace ContentTypeRestore
                     }
                     catch (Exception ex)
                     {
-                        ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "ReplaceInvalidChar - Inner", new string[]
+                        ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "ReplaceInvalidChar - Inner", new string[]
                         {
                             "",
                             ex.Message
@@ -1897,7 +1897,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPListItemRestore", "ReplaceInvalidChar", new string[]
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListItemRestore", "ReplaceInvalidChar", new string[]
                 {
                     ex.Message
                 });

@@ -102,7 +102,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "ExecuteAsync", ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "ExecuteAsync", ex.Message);
             }
         }
 
@@ -138,7 +138,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreWebPermissionsAsync", archiveWeb.Title, archiveWeb.ElementContentFolderPath, ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreWebPermissionsAsync", archiveWeb.Title, archiveWeb.ElementContentFolderPath, ex.Message);
             }
         }
 
@@ -174,7 +174,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreListPermissionsAsync", archiveList.Title, archiveList.ElementContentFolderPath,  ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreListPermissionsAsync", archiveList.Title, archiveList.ElementContentFolderPath,  ex.Message);
             }
         }
 
@@ -219,7 +219,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreItemPermissionsAsync", ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreItemPermissionsAsync", ex.Message);
             }
         }
 
@@ -403,7 +403,7 @@ namespace ContentTypeRestore
                                             }
                                             catch (Exception ex)
                                             {
-                                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "PermissionRequestAsync - AssignRoleToGroup", princId, archiveWeb.Title, archiveWeb.ElementContentFolderPath, ex.Message);
+                                                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "PermissionRequestAsync - AssignRoleToGroup", princId, archiveWeb.Title, archiveWeb.ElementContentFolderPath, ex.Message);
                                             }
 
                                         }
@@ -416,7 +416,7 @@ namespace ContentTypeRestore
                                             }
                                             catch (Exception ex)
                                             {
-                                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "PermissionRequestAsync - AssignRoleToUser", princId, archiveWeb.Title, archiveWeb.ElementContentFolderPath, ex.Message);
+                                                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "PermissionRequestAsync - AssignRoleToUser", princId, archiveWeb.Title, archiveWeb.ElementContentFolderPath, ex.Message);
                                             }
 
                                         }
@@ -425,7 +425,7 @@ namespace ContentTypeRestore
                             }
                             catch (Exception ex)
                             {
-                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "PermissionRequestAsync - AssignRoles", princId, archiveWeb.Title, archiveWeb.ElementContentFolderPath, ex.Message);
+                                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "PermissionRequestAsync - AssignRoles", princId, archiveWeb.Title, archiveWeb.ElementContentFolderPath, ex.Message);
                             }
                         }
                     }
@@ -433,7 +433,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "PermissionRequestAsync", archiveWeb.Title, archiveWeb.ElementContentFolderPath, ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "PermissionRequestAsync", archiveWeb.Title, archiveWeb.ElementContentFolderPath, ex.Message);
             }
         }
 
@@ -619,7 +619,7 @@ namespace ContentTypeRestore
                                             }
                                             catch (Exception ex)
                                             {
-                                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreListRoleDefinitionsAsync - AssignRoleToGroup", princId, archiveList.Title, archiveList.ElementContentFolderPath, ex.Message);
+                                                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreListRoleDefinitionsAsync - AssignRoleToGroup", princId, archiveList.Title, archiveList.ElementContentFolderPath, ex.Message);
                                             }
 
                                         }
@@ -632,7 +632,7 @@ namespace ContentTypeRestore
                                             }
                                             catch (Exception ex)
                                             {
-                                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreListRoleDefinitionsAsync - AssignRoleToUser", princId, archiveList.Title, archiveList.ElementContentFolderPath, ex.Message);
+                                                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreListRoleDefinitionsAsync - AssignRoleToUser", princId, archiveList.Title, archiveList.ElementContentFolderPath, ex.Message);
                                             }
 
                                         }
@@ -641,7 +641,7 @@ namespace ContentTypeRestore
                             }
                             catch (Exception ex)
                             {
-                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreListRoleDefinitionsAsync - AssignRoles", princId, archiveList.Title, archiveList.ElementContentFolderPath, ex.Message);
+                                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreListRoleDefinitionsAsync - AssignRoles", princId, archiveList.Title, archiveList.ElementContentFolderPath, ex.Message);
                             }
                         }
                     }
@@ -649,7 +649,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreListRoleDefinitionsAsync", archiveList.Title, archiveList.ElementContentFolderPath, ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreListRoleDefinitionsAsync", archiveList.Title, archiveList.ElementContentFolderPath, ex.Message);
             }
         }
 
@@ -822,7 +822,7 @@ namespace ContentTypeRestore
                                             }
                                             catch (Exception ex)
                                             {
-                                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreItemRoleDefinitionsAsync - AssignRoleToGroup", princId, infoCache.ArchiveEntity.Name, infoCache.ContainingList.ElementContentFolderPath, ex.Message);
+                                                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreItemRoleDefinitionsAsync - AssignRoleToGroup", princId, infoCache.ArchiveEntity.Name, infoCache.ContainingList.ElementContentFolderPath, ex.Message);
                                             }
 
                                         }
@@ -835,7 +835,7 @@ namespace ContentTypeRestore
                                             }
                                             catch (Exception ex)
                                             {
-                                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreItemRoleDefinitionsAsync - AssignRoleToUser", princId, infoCache.ArchiveEntity.Name, infoCache.ContainingList.ElementContentFolderPath, ex.Message);
+                                                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreItemRoleDefinitionsAsync - AssignRoleToUser", princId, infoCache.ArchiveEntity.Name, infoCache.ContainingList.ElementContentFolderPath, ex.Message);
                                             }
 
                                         }
@@ -844,7 +844,7 @@ namespace ContentTypeRestore
                             }
                             catch (Exception ex)
                             {
-                                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreItemRoleDefinitionsAsync - AssignRoles", princId, infoCache.ArchiveEntity.Name, infoCache.ContainingList.ElementContentFolderPath, ex.Message);
+                                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreItemRoleDefinitionsAsync - AssignRoles", princId, infoCache.ArchiveEntity.Name, infoCache.ContainingList.ElementContentFolderPath, ex.Message);
                             }
                         }
                     }
@@ -852,7 +852,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreItemRoleDefinitionsAsync", infoCache.ArchiveEntity.Name, infoCache.ContainingList.ElementContentFolderPath, ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "RestoreItemRoleDefinitionsAsync", infoCache.ArchiveEntity.Name, infoCache.ContainingList.ElementContentFolderPath, ex.Message);
             }
         }
 
@@ -965,7 +965,7 @@ namespace ContentTypeRestore
                 catch (Exception ex)
                 {
                     // Errors in domain mapping are logged and then the plain-name step is tried.
-                    ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "QueryMappedDomain -inner", sourceUserId, ex.Message);
+                    ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "QueryMappedDomain -inner", sourceUserId, ex.Message);
                 }
 
                 try
@@ -990,7 +990,7 @@ namespace ContentTypeRestore
                 }
                 catch (Exception ex)
                 {
-                    ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "QueryMappedDomain - Inner2", sourceUserId, ex.Message);
+                    ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "QueryMappedDomain - Inner2", sourceUserId, ex.Message);
                 }
 
                 // "-1" and "-2" are both treated as unmapped, which sends the principal to the
@@ -1033,7 +1033,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "QueryMappedDomain", sourceUserId, ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "QueryMappedDomain", sourceUserId, ex.Message);
             }
 
             return restore_user_mapped;
@@ -1070,7 +1070,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "GetArchiveSiteUserInfoCache", ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "GetArchiveSiteUserInfoCache", ex.Message);
             }
         }
 
@@ -1164,7 +1164,7 @@ namespace ContentTypeRestore
             }
             catch (Exception ex)
             {
-                ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "SPPermissionsRestore", "CreateGroupAsync", ex.Message);
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPPermissionsRestore", "CreateGroupAsync", ex.Message);
             }
 
             return groupId;

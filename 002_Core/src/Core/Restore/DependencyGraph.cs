@@ -37,20 +37,20 @@ namespace Core.Restore
                     // The graph depends on _SPLists, which is loaded just above.
                     if (!await this.MountListsDependencyGraph())
                     {
-                        Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteLine(Guid.Empty, "DependencyGraph", "Cannot create Dependency Graph");
+                        Diagnostics2.ErrorLogger.GetInstance().WriteLine(Guid.Empty, "DependencyGraph", "Cannot create Dependency Graph");
                     }
                     // Sorting runs even when graph building reported a mismatch, so whatever
                     // entries were built are still ordered.
                     if (!this.ResolveListDependency())
                     {
-                        Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteLine(Guid.Empty, "DependencyGraph", "Cannot sort Dependency Graph");
+                        Diagnostics2.ErrorLogger.GetInstance().WriteLine(Guid.Empty, "DependencyGraph", "Cannot sort Dependency Graph");
                     }
                     // sortedEntries holds only entries, and 600-template lists have none, so any
                     // such list makes this comparison false. _SPLists is null here only if
                     // AllLists returned null, and the resulting exception is caught below.
                     if (_SPLists.Count == sortedEntries.Count)
                     {
-                        Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteLine(Guid.Empty, "DependencyGraph", "Resolved lists count equals to archieve lists count in Dependency Graph");
+                        Diagnostics2.ErrorLogger.GetInstance().WriteLine(Guid.Empty, "DependencyGraph", "Resolved lists count equals to archieve lists count in Dependency Graph");
                         return true;
                     }
                     return false;
@@ -58,7 +58,7 @@ namespace Core.Restore
             }
             catch (Exception ex)
             {
-                Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "DependencyGraph", "Resolve", ex.Message);
+                Diagnostics2.ErrorLogger.GetInstance().WriteError(Guid.Empty, "DependencyGraph", "Resolve", ex.Message);
             }
             return false;
         }
@@ -75,7 +75,7 @@ namespace Core.Restore
             }
             catch (Exception ex)
             {
-                Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteError(Guid.Empty, "DependencyGraph", "MountAllLists", ex.Message);
+                Diagnostics2.ErrorLogger.GetInstance().WriteError(Guid.Empty, "DependencyGraph", "MountAllLists", ex.Message);
             }
             return false;
         }
@@ -206,7 +206,7 @@ namespace Core.Restore
             }
             catch (Exception ex)
             {
-                Diagnostics2.ErrorLogger.__n11f437edcd80159c3002a383().WriteError(new Guid(), "DependencyGraph", "GetLookupListGuid", ex.Message);
+                Diagnostics2.ErrorLogger.GetInstance().WriteError(new Guid(), "DependencyGraph", "GetLookupListGuid", ex.Message);
 
             }
 

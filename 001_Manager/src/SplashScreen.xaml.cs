@@ -1,4 +1,3 @@
-using c;
 using System.Timers;
 using System.Windows;
 using System.Windows.Input;

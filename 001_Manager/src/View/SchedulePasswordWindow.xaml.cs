@@ -25,7 +25,7 @@ namespace Manager.View
             {
                 // The trimmed password is stored, while the match check compared the untrimmed
                 // entries.
-                c.qmhIfZ.Key = txtpwd.Password.Trim();
+                SessionState.Key = txtpwd.Password.Trim();
                 this.Close();
             }
         }

@@ -952,10 +952,10 @@ namespace Manager.ViewModel
             SchedulePasswordWindow schedulePasswordDialog = new SchedulePasswordWindow();
             schedulePasswordDialog.Owner = mainWindow;
             schedulePasswordDialog.ShowDialog();
-            _scheduleSettings.Password = c.qmhIfZ.Key;
+            _scheduleSettings.Password = SessionState.Key;
             // The store is cleared right after reading, so the same password is not picked up by a
             // later dialog.
-            c.qmhIfZ.Key = null;
+            SessionState.Key = null;
         }
         /// <summary>
         /// Check whether task is available or not.

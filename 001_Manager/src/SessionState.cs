@@ -3,13 +3,13 @@ using System.Windows.Controls;
 using System.Security.Principal;
 
 
-namespace c
+namespace Manager
 {
     /// <summary>
     /// Process-wide session state shared by the windows. Every value is static, so it lives for the
     /// whole run and starts as null or 0 until something assigns it.
     /// </summary>
-    internal class qmhIfZ
+    internal class SessionState
     {
         private static string _key
         {

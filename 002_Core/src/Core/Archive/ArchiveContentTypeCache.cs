@@ -26,11 +26,11 @@ namespace Core.Archive
 		{
 			protected internal ArchiveWebCache WebCache;
 
-			protected internal string Name2;
+			protected internal string Name;
 			protected internal string Id;
-			protected internal string SchemaXml2;
-			protected internal string Group2;
-			protected internal string Description2;
+			protected internal string SchemaXml;
+			protected internal string Group;
+			protected internal string Description;
 
 			protected internal ArchiveContentTypeCache ParentCache;
 
@@ -126,11 +126,11 @@ namespace Core.Archive
 
 				// SelectSingleNode returns null for a missing element, so each of these five
 				// elements must exist or loading throws.
-				this.Name2 = document.SelectSingleNode("d:Name", SPClaimsContext.DefaultNamespaces).Value;
+				this.Name = document.SelectSingleNode("d:Name", SPClaimsContext.DefaultNamespaces).Value;
 				this.Id = document.SelectSingleNode("d:StringId", SPClaimsContext.DefaultNamespaces).Value;
-				this.SchemaXml2 = document.SelectSingleNode("d:SchemaXml", SPClaimsContext.DefaultNamespaces).Value;
-				this.Group2 = document.SelectSingleNode("d:Group", SPClaimsContext.DefaultNamespaces).Value;
-				this.Description2 = document.SelectSingleNode("d:Description", SPClaimsContext.DefaultNamespaces).Value;
+				this.SchemaXml = document.SelectSingleNode("d:SchemaXml", SPClaimsContext.DefaultNamespaces).Value;
+				this.Group = document.SelectSingleNode("d:Group", SPClaimsContext.DefaultNamespaces).Value;
+				this.Description = document.SelectSingleNode("d:Description", SPClaimsContext.DefaultNamespaces).Value;
 			}
 		}
 
@@ -148,9 +148,9 @@ namespace Core.Archive
 			public void LoadProperties(XmlElement document)
 			{
 				this.Id = document.GetAttributeValueOrEmpty("ID");
-				this.Name2 = document.GetAttributeValueOrEmpty("Name");
-				this.Group2 = document.GetAttributeValueOrEmpty("Group");
-				this.Description2 = document.GetAttributeValueOrEmpty("Description");
+				this.Name = document.GetAttributeValueOrEmpty("Name");
+				this.Group = document.GetAttributeValueOrEmpty("Group");
+				this.Description = document.GetAttributeValueOrEmpty("Description");
 			}
 		}
 
@@ -207,7 +207,7 @@ namespace Core.Archive
 		/// </summary>
 		public string Name
 		{
-			get { return _contentTypeProperty.Name2; }
+			get { return _contentTypeProperty.Name; }
 		}
 
 		/// <summary>
@@ -223,7 +223,7 @@ namespace Core.Archive
 		/// </summary>
 		public string SchemaXml
 		{
-			get { return _contentTypeProperty.SchemaXml2; }
+			get { return _contentTypeProperty.SchemaXml; }
 		}
 
 		/// <summary>
@@ -231,7 +231,7 @@ namespace Core.Archive
 		/// </summary>
 		public string Group
 		{
-			get { return _contentTypeProperty.Group2; }
+			get { return _contentTypeProperty.Group; }
 		}
 
 		/// <summary>
@@ -239,7 +239,7 @@ namespace Core.Archive
 		/// </summary>
 		public string Description
 		{
-			get { return _contentTypeProperty.Description2; }
+			get { return _contentTypeProperty.Description; }
 		}
 
 		/// <summary>

@@ -189,7 +189,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.EnableVersioning2;
+                return _archiveListLoader.EnableVersioning;
             }
         }
 
@@ -200,7 +200,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.BaseType2;
+                return _archiveListLoader.BaseType;
             }
         }
 
@@ -211,7 +211,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.EnableMinorVersions2;
+                return _archiveListLoader.EnableMinorVersions;
             }
         }
 
@@ -222,7 +222,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.ParentWebUrl2;
+                return _archiveListLoader.ParentWebUrl;
             }
         }
 
@@ -233,7 +233,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.ItemCount2;
+                return _archiveListLoader.ItemCount;
             }
         }
 
@@ -244,7 +244,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.LastItemModifiedDate2;
+                return _archiveListLoader.LastItemModifiedDate;
             }
         }
 
@@ -255,7 +255,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.Title2;
+                return _archiveListLoader.Title;
             }
         }
 
@@ -266,7 +266,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.Description3;
+                return _archiveListLoader.Description;
             }
         }
 
@@ -277,7 +277,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.Hidden2;
+                return _archiveListLoader.Hidden;
             }
         }
 
@@ -288,7 +288,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.EnableModeration2;
+                return _archiveListLoader.EnableModeration;
             }
         }
 
@@ -299,7 +299,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.ImageUrl2;
+                return _archiveListLoader.ImageUrl;
             }
         }
 
@@ -310,7 +310,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.EntityTypeName2;
+                return _archiveListLoader.EntityTypeName;
             }
         }
 
@@ -321,7 +321,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.ForceCheckout2;
+                return _archiveListLoader.ForceCheckout;
             }
         }
 
@@ -332,7 +332,7 @@ namespace Core.Archive
         {
             get
             {
-                return _archiveListLoader.EnableAttachments2;
+                return _archiveListLoader.EnableAttachments;
             }
         }
 
@@ -412,26 +412,26 @@ namespace Core.Archive
                        LazyThreadSafetyMode.PublicationOnly);
             }
 
-            protected internal bool EnableVersioning2;
-            protected internal Pelvera.SharePoint.Core.SPBaseType BaseType2;
-            protected internal bool EnableMinorVersions2;
-            protected internal string ParentWebUrl2;
-            protected internal int ItemCount2;
-            protected internal DateTime LastItemModifiedDate2;
-            protected internal string Title2;
-            protected internal string Description3;
-            protected internal bool Hidden2;
-            protected internal bool EnableModeration2;
-            protected internal string EntityTypeName2;
-            protected internal bool ContentTypesEnabled2;
-            protected internal bool ForceCheckout2;
-            protected internal bool EnableAttachments2;
-            protected internal string ImageUrl2;
+            protected internal bool EnableVersioning;
+            protected internal Pelvera.SharePoint.Core.SPBaseType BaseType;
+            protected internal bool EnableMinorVersions;
+            protected internal string ParentWebUrl;
+            protected internal int ItemCount;
+            protected internal DateTime LastItemModifiedDate;
+            protected internal string Title;
+            protected internal string Description;
+            protected internal bool Hidden;
+            protected internal bool EnableModeration;
+            protected internal string EntityTypeName;
+            protected internal bool ContentTypesEnabled;
+            protected internal bool ForceCheckout;
+            protected internal bool EnableAttachments;
+            protected internal string ImageUrl;
             protected internal Guid ListId;
             protected internal string _fieldsSchemaXml;
             protected internal string SourceXml;
-            protected internal Pelvera.SharePoint.Core.SPListTemplateType BaseTemplate2;
-            protected internal ListMetadataSettings ListMetadata2;
+            protected internal Pelvera.SharePoint.Core.SPListTemplateType BaseTemplate;
+            protected internal ListMetadataSettings ListMetadata;
 
             protected internal readonly AsyncLazy<bool> ContentTypesEnabledLazy;
             protected internal readonly AsyncLazy<SPListTemplateElements> SPListTemplateLazy;
@@ -476,25 +476,25 @@ namespace Core.Archive
             {
                 // EnsureAvailability is applied to the required REST properties. Description falls
                 // back to empty when absent.
-                EnableVersioning2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EnableVersioning", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EnableVersioning").ValueAsBoolean;
-                BaseTemplate2 = (Pelvera.SharePoint.Core.SPListTemplateType)(XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:BaseTemplate", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "BaseTemplate").ValueAsInt);
-                BaseType2 = (Pelvera.SharePoint.Core.SPBaseType)(XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:BaseType", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "BaseType").ValueAsInt);
-                EnableMinorVersions2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EnableMinorVersions", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EnableMinorVersions").ValueAsBoolean;
-                ParentWebUrl2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:ParentWebUrl", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "ParentWebUrl").Value;
-                ItemCount2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:ItemCount", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "ItemCount").ValueAsInt;
-                LastItemModifiedDate2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:LastItemModifiedDate", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "LastItemModifiedDate").ValueAsDateTime;
+                EnableVersioning = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EnableVersioning", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EnableVersioning").ValueAsBoolean;
+                BaseTemplate = (Pelvera.SharePoint.Core.SPListTemplateType)(XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:BaseTemplate", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "BaseTemplate").ValueAsInt);
+                BaseType = (Pelvera.SharePoint.Core.SPBaseType)(XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:BaseType", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "BaseType").ValueAsInt);
+                EnableMinorVersions = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EnableMinorVersions", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EnableMinorVersions").ValueAsBoolean;
+                ParentWebUrl = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:ParentWebUrl", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "ParentWebUrl").Value;
+                ItemCount = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:ItemCount", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "ItemCount").ValueAsInt;
+                LastItemModifiedDate = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:LastItemModifiedDate", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "LastItemModifiedDate").ValueAsDateTime;
                 ListId = new Guid(XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:Id", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "Id").Value);
-                Title2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:Title", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "Title").Value;
-                Description3 = XPathExtensions.GetNodeValueOrEmpty(propertiesNavigator.SelectSingleNode("d:Description", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces));
-                EntityTypeName2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EntityTypeName", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EntityTypeName").Value;
-                Hidden2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:Hidden", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "Hidden").ValueAsBoolean;
-                EnableModeration2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EnableModeration", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EnableModeration").ValueAsBoolean;
+                Title = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:Title", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "Title").Value;
+                Description = XPathExtensions.GetNodeValueOrEmpty(propertiesNavigator.SelectSingleNode("d:Description", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces));
+                EntityTypeName = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EntityTypeName", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EntityTypeName").Value;
+                Hidden = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:Hidden", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "Hidden").ValueAsBoolean;
+                EnableModeration = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:EnableModeration", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "EnableModeration").ValueAsBoolean;
                 // These three nodes are read without EnsureAvailability, so a missing node throws
                 // a null reference instead of the named-property error.
-                ContentTypesEnabled2 = propertiesNavigator.SelectSingleNode("d:ContentTypesEnabled", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces).ValueAsBoolean;
-                ForceCheckout2 = propertiesNavigator.SelectSingleNode("d:ForceCheckout", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces).ValueAsBoolean;
-                EnableAttachments2 = propertiesNavigator.SelectSingleNode("d:EnableAttachments", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces).ValueAsBoolean;
-                ImageUrl2 = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:ImageUrl", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "ImageUrl").Value;
+                ContentTypesEnabled = propertiesNavigator.SelectSingleNode("d:ContentTypesEnabled", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces).ValueAsBoolean;
+                ForceCheckout = propertiesNavigator.SelectSingleNode("d:ForceCheckout", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces).ValueAsBoolean;
+                EnableAttachments = propertiesNavigator.SelectSingleNode("d:EnableAttachments", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces).ValueAsBoolean;
+                ImageUrl = XPathExtensions.EnsureAvailability(propertiesNavigator.SelectSingleNode("d:ImageUrl", Pelvera.SharePoint.Core.SPClaimsContext.DefaultNamespaces), "ImageUrl").Value;
             }
 
             protected override Task<string> GetServerRelativeUrlAsync()
@@ -582,8 +582,8 @@ namespace Core.Archive
             protected override Task<SPListTemplateElements> GetListTemplateAsync()
             {
                 // The REST backend takes BaseTemplate from the list properties and leaves
-                // ContentTypeEnabled false. The REST flag comes from ContentTypesEnabled2 instead.
-                return Task.FromResult(new SPListTemplateElements() { BaseTemplate = this.BaseTemplate2 });
+                // ContentTypeEnabled false. The REST flag comes from ContentTypesEnabled instead.
+                return Task.FromResult(new SPListTemplateElements() { BaseTemplate = this.BaseTemplate });
             }
 
             protected override Task<List<ArchiveContentTypeCache>> GetContentTypesAsync()
@@ -641,7 +641,7 @@ namespace Core.Archive
 
             protected override Task<bool> IsContentTypeEnabled()
             {// See the ContentTypes enabled property loaded from List Properties
-                return Task.FromResult(ContentTypesEnabled2);
+                return Task.FromResult(ContentTypesEnabled);
 
             }
         }
@@ -669,24 +669,24 @@ namespace Core.Archive
                 {
                     ListId = Guid.Empty;
                 }
-                Title2 = document.GetAttributeValueOrEmpty("Title");
-                ParentWebUrl2 = document.GetAttributeValueOrEmpty("WebFullUrl");
+                Title = document.GetAttributeValueOrEmpty("Title");
+                ParentWebUrl = document.GetAttributeValueOrEmpty("WebFullUrl");
                 var modifiedDateText = document.GetAttributeValueOrEmpty("Modified");
 
                 // If Modified can't be parsed, the current UTC time is used in its place and an
                 // error is logged, so loading still goes on.
-                if (!DateTime.TryParse(modifiedDateText, out LastItemModifiedDate2))
+                if (!DateTime.TryParse(modifiedDateText, out LastItemModifiedDate))
                 {
-                    LastItemModifiedDate2 = DateTime.UtcNow;
+                    LastItemModifiedDate = DateTime.UtcNow;
                     ErrorLogger.GetLogger().WriteError(Guid.Empty, "SPListCache", "LoadProperties", new string[] { "Unable to parse the datetime string", modifiedDateText });
                 }
                 // RootFolder is cached here, and GetServerRelativeUrlAsync rereads List.xml only
                 // when this is blank.
                 _serverRelativeUrl = document.GetAttributeValueOrEmpty("RootFolder");
-                bool.TryParse(document.GetAttributeValueOrEmpty("EnableModeration"), out EnableModeration2);
-                bool.TryParse(document.GetAttributeValueOrEmpty("EnableAttachments"), out EnableAttachments2);
+                bool.TryParse(document.GetAttributeValueOrEmpty("EnableModeration"), out EnableModeration);
+                bool.TryParse(document.GetAttributeValueOrEmpty("EnableAttachments"), out EnableAttachments);
                 // Only a RootFolder longer than the parent web's URL yields an entity name;
-                // otherwise EntityTypeName2 stays null. For example, a parent web at "/sites/a"
+                // otherwise EntityTypeName stays null. For example, a parent web at "/sites/a"
                 // and a RootFolder of "/sites/a/Lists/Tasks" leave the segments "Lists" and
                 // "Tasks".
                 if (!string.IsNullOrWhiteSpace(_serverRelativeUrl) && _serverRelativeUrl.Length > ownerCache._parentWeb.ServerRelativeUrl.Length)
@@ -714,25 +714,25 @@ namespace Core.Archive
                     // The segment is URL-decoded first and then XML-name encoded, so "My%20Tasks"
                     // becomes "My Tasks" and then "My_x0020_Tasks".
                     var decodedEntityType = HttpUtility.UrlDecode(entityType);
-                    EntityTypeName2 = XmlConvert.EncodeName(decodedEntityType);
+                    EntityTypeName = XmlConvert.EncodeName(decodedEntityType);
                 }
                 // Unlike the attributes read with GetAttributeValueOrEmpty, ItemCount, BaseType,
                 // EnableVersioning, EnableMinorVersion and Hidden are read through the indexer, so
                 // a missing attribute throws here and CreateCache returns null.
-                if (!int.TryParse(document.Attributes["ItemCount"].Value, out ItemCount2))
+                if (!int.TryParse(document.Attributes["ItemCount"].Value, out ItemCount))
                 {
-                    ItemCount2 = 0;
+                    ItemCount = 0;
                     ErrorLogger.GetLogger().WriteWarning(Guid.Empty, "SPListCache.SoapHandler", "LoadProperties", new string[] { "Unable to parse item count from list document", ownerCache.ParentWebUrl, _serverRelativeUrl });
                 }
                 // Bad or missing values in these TryParse calls leave the field at the default
                 // TryParse gives on failure (false, or the enum's zero value) without any log
                 // entry.
-                Enum.TryParse<Pelvera.SharePoint.Core.SPBaseType>(document.Attributes["BaseType"].Value, out BaseType2);
-                bool.TryParse(document.Attributes["EnableVersioning"].Value, out EnableVersioning2);
+                Enum.TryParse<Pelvera.SharePoint.Core.SPBaseType>(document.Attributes["BaseType"].Value, out BaseType);
+                bool.TryParse(document.Attributes["EnableVersioning"].Value, out EnableVersioning);
                 //Major and minor versioning can be enabled at the same time, refer 'List.xml' file
-                bool.TryParse(document.Attributes["EnableMinorVersion"].Value, out EnableMinorVersions2);
-                bool.TryParse(document.Attributes["Hidden"].Value, out Hidden2);
-                ImageUrl2 = document.GetAttributeValueOrEmpty("ImageUrl");
+                bool.TryParse(document.Attributes["EnableMinorVersion"].Value, out EnableMinorVersions);
+                bool.TryParse(document.Attributes["Hidden"].Value, out Hidden);
+                ImageUrl = document.GetAttributeValueOrEmpty("ImageUrl");
             }
 
             protected override Task<SPListTemplateElements> GetListTemplateAsync()

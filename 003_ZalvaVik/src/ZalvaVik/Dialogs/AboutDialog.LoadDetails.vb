@@ -191,8 +191,8 @@ Partial Public Class AboutDialog
         Try
             Dim strLicInfo As String = ""
 
-            ' Both branches key on DecodeAt47092Len30 and DecodeAt46068Len6, as AboutDialog.5 does; the
-            ' module branch passes the module name and version, the core branch the product's.
+            ' Both branches key on DecodeAt47092Len30 and DecodeAt46068Len6, as AboutDialog.ModuleTabs
+            ' does; the module branch passes the module name and version, the core branch the product's.
             If Me._evaluation.IsModuleBased = True Then
                 ' UpdateLicenseInfo is called first on both branches, ahead of the read that fills
                 ' the license fields.

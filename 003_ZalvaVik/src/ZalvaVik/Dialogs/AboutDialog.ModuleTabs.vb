@@ -18,8 +18,8 @@ Partial Public Class AboutDialog
         Dim intActDuration As Integer
         Dim strLicensedDescription As String
         Dim strProdSupportSelectedExpiryDate As String
-        Dim dblue As Font
-        Dim dvilequt As Font
+        Dim regularFont As Font
+        Dim boldFont As Font
         Dim intLicType As Integer
 
 
@@ -38,16 +38,16 @@ Partial Public Class AboutDialog
 
         strLicensedDescription = ""
 
-        ' dblue is the regular text font and dvilequt its bold form, used for the
+        ' regularFont is the regular text font and boldFont its bold form, used for the
         ' expired-evaluation heading.
-        dblue = cmdLicenseAgreement.Font
-        dvilequt = New Font(dblue, FontStyle.Bold)
+        regularFont = cmdLicenseAgreement.Font
+        boldFont = New Font(regularFont, FontStyle.Bold)
 
-        ' dBlue2 is the regular maintenance status style and dBlue3 the bold style for expired
-        ' maintenance.
-        Dim dblue1 = txtMaintenanceStatus.Font
-        Dim dBlue2 = New Font(dblue1, FontStyle.Regular)
-        Dim dBlue3 = New Font(dBlue2, FontStyle.Bold)
+        ' maintenanceRegularFont is the regular maintenance status style and maintenanceBoldFont
+        ' the bold style for expired maintenance.
+        Dim maintenanceFont = txtMaintenanceStatus.Font
+        Dim maintenanceRegularFont = New Font(maintenanceFont, FontStyle.Regular)
+        Dim maintenanceBoldFont = New Font(maintenanceRegularFont, FontStyle.Bold)
 
         intActDuration = 0
         Try
@@ -122,7 +122,7 @@ Partial Public Class AboutDialog
                     End If
                     ' SelectionFont and SelectionColor must be set before SelectedText, because
                     ' they style the text inserted next.
-                    txtLicenseInfo.SelectionFont = dvilequt
+                    txtLicenseInfo.SelectionFont = boldFont
                     txtLicenseInfo.SelectionColor = Color.Red
                     txtLicenseInfo.SelectedText = strLicensedDescription
                     If _languageId = 1041 Then
@@ -134,7 +134,7 @@ Partial Public Class AboutDialog
                         strLicensedDescription = Environment.NewLine & Environment.NewLine & StringTable.TextAt39592Len180() & Environment.NewLine & Environment.NewLine
                         strLicensedDescription = strLicensedDescription & StringTable.TextAt10992Len180()
                     End If
-                    txtLicenseInfo.SelectionFont = dblue
+                    txtLicenseInfo.SelectionFont = regularFont
                     txtLicenseInfo.SelectionColor = Color.FromKnownColor(KnownColor.ControlText)
                     txtLicenseInfo.SelectedText = strLicensedDescription
                     cmdUpgrade.Text = StringTable.TextAt28710Len24()
@@ -399,7 +399,7 @@ Partial Public Class AboutDialog
                             txtExpiresOn.Text = LicenseManager.GetDateinCurrentCultureFormat(strProdMaintenanceSelectedExpiryDate)
                             ' Regular black first; the expired branch below changes it to bold
                             ' red.
-                            txtMaintenanceStatus.Font = dBlue2
+                            txtMaintenanceStatus.Font = maintenanceRegularFont
                             txtMaintenanceStatus.ForeColor = Color.Black
                             If _languageId = 1041 Then
                                 If Not _resourceManager Is Nothing Then
@@ -421,7 +421,7 @@ Partial Public Class AboutDialog
                                     txtRemainingDays.Text = intLicType
                                 Else
                                     txtExpiresOn.Text = LicenseManager.GetDateinCurrentCultureFormat(strProdMaintenanceSelectedExpiryDate)
-                                    txtMaintenanceStatus.Font = dBlue3
+                                    txtMaintenanceStatus.Font = maintenanceBoldFont
                                     txtMaintenanceStatus.ForeColor = Color.Red
 
                                     If _languageId = 1041 Then
@@ -452,7 +452,7 @@ Partial Public Class AboutDialog
                                     ' Single* controls, while font and colour still go to
                                     ' txtMaintenanceStatus.
                                     txtSingleExpiresOn.Text = LicenseManager.GetDateinCurrentCultureFormat(strProdMaintenanceSelectedExpiryDate)
-                                    txtMaintenanceStatus.Font = dBlue3
+                                    txtMaintenanceStatus.Font = maintenanceBoldFont
                                     txtMaintenanceStatus.ForeColor = Color.Red
                                     txtRemainingDays.Text = StringTable.TextAt412Len2()
 
@@ -498,7 +498,7 @@ Partial Public Class AboutDialog
                             lblRemainingDays.Visible = False
                             txtRemainingDays.Visible = False
 
-                            txtMaintenanceStatus.Font = dBlue2
+                            txtMaintenanceStatus.Font = maintenanceRegularFont
                             txtMaintenanceStatus.ForeColor = Color.Black
                             If _languageId = 1041 Then
                                 If Not _resourceManager Is Nothing Then

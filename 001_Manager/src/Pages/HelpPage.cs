@@ -297,7 +297,7 @@ namespace Manager.Pages
         /// </summary>
         protected override async void OnPageLoaded()
         {
-            await Application.Current.Dispatcher.BeginInvoke((Delegate)new Action(()=> {
+            await Application.Current.Dispatcher.BeginInvoke(new Action(()=> {
                 this.LoadLicenseInformation();
 
                 this.tb_ActivationKey.Text = string.Empty;
@@ -342,14 +342,14 @@ namespace Manager.Pages
                 // the value becomes a double.
                 num = bytes / 1024L;
                 str = num.ToString("#,#.000", CultureInfo.InvariantCulture);
-                if (num >= 1024.0)
+                if (num >= KILO)
                 {
-                    num /= 1024.0;
+                    num /= KILO;
                     str = num.ToString("#,#.000", CultureInfo.InvariantCulture);
                 }
-                if (num >= 1024.0)
+                if (num >= KILO)
                 {
-                    num /= 1024.0;
+                    num /= KILO;
                     str = num.ToString("#,#.000", CultureInfo.InvariantCulture);
                 }
                 return str;
@@ -377,19 +377,19 @@ namespace Manager.Pages
                         d /= 1099511627776.0;
                         str2 = "TB";
                     }
-                    else if (d >= 1073741824.0)
+                    else if (d >= GIGA)
                     {
-                        d /= 1073741824.0;
+                        d /= GIGA;
                         str2 = "GB";
                     }
-                    else if (d >= 1048576.0)
+                    else if (d >= MEGA)
                     {
-                        d /= 1048576.0;
+                        d /= MEGA;
                         str2 = "MB";
                     }
-                    else if (d >= 1024.0)
+                    else if (d >= KILO)
                     {
-                        d /= 1024.0;
+                        d /= KILO;
                         str2 = "KB";
                     }
                     else

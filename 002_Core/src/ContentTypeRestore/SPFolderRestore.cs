@@ -293,7 +293,7 @@ namespace ContentTypeRestore
                                                 continue;
                                             }
 
-                                            // Fix for Keyword metadata. Added here since "ApplyMappings" is not calling while restoring a folder. Fix for issue ID 50027
+                                            // Fix for Keyword metadata. Added here since "ApplyMappings" is not calling while restoring a folder.
                                             if (string.Equals(key, "TaxKeyword", StringComparison.InvariantCultureIgnoreCase))
                                             {
                                                 var metadataValueArray = this.FieldNameMap[key];
@@ -494,7 +494,6 @@ namespace ContentTypeRestore
                                                 }
                                             }
 
-                                            // Added for fixing Issue IDs 47847 and 48178
                                             if (targetField.FieldType == "TaxonomyFieldType" || targetField.FieldType == "TaxonomyFieldTypeMulti")
                                             {
                                                 try
@@ -789,7 +788,7 @@ namespace ContentTypeRestore
                                                 continue;
                                             }
 
-                                            // Fix for Keyword metadata. Added here since "ApplyMappings" is not calling while restoring a folder. Fix for issue ID 50027
+                                            // Fix for Keyword metadata. Added here since "ApplyMappings" is not calling while restoring a folder.
                                             if (string.Equals(key, "TaxKeyword", StringComparison.InvariantCultureIgnoreCase))
                                             {
                                                 var metadataValueArray = this.FieldNameMap[key];
@@ -972,7 +971,6 @@ namespace ContentTypeRestore
                                                 }
                                             }
 
-                                            // Added for fixing Issue IDs 47847 and 48178
                                             if (targetField.FieldType == "TaxonomyFieldType" || targetField.FieldType == "TaxonomyFieldTypeMulti")
                                             {
                                                 try
@@ -1234,7 +1232,7 @@ namespace ContentTypeRestore
                             this.FieldNameMap.Remove("ContentType");
                             this.FieldNameMap.Remove("DocIcon");
                             this.FieldNameMap.Remove("ID");
-                            this.FieldNameMap.Remove("_dlc_DocIdUrl"); // added to fix Issue ID 50885
+                            this.FieldNameMap.Remove("_dlc_DocIdUrl");
 
                             foreach (string key in this.FieldNameMap.Keys)
                             {
@@ -1305,7 +1303,7 @@ namespace ContentTypeRestore
                                             continue;
                                         }
 
-                                        // Fix for Keyword metadata. Added here since "ApplyMappings" is not calling while restoring a folder. Fix for issue ID 50027
+                                        // Fix for Keyword metadata. Added here since "ApplyMappings" is not calling while restoring a folder.
                                         if (string.Equals(key, "TaxKeyword", StringComparison.InvariantCultureIgnoreCase))
                                         {
                                             var metadataValueArray = this.FieldNameMap[key];
@@ -1497,7 +1495,6 @@ namespace ContentTypeRestore
                                             }
                                         }
 
-                                        // Added for fixing Issue IDs 47847 and 48178
                                         if (targetField.FieldType == "TaxonomyFieldType" || targetField.FieldType == "TaxonomyFieldTypeMulti")
                                         {
                                             try
@@ -1765,7 +1762,7 @@ namespace ContentTypeRestore
                 Dictionary<string, string> sharedFieldDictionary = GetSharedFields(docSetDocument, metadata, listfields, cc);
                 Folder folder = web.GetFolderByServerRelativeUrl(folderRelativeURL);
                 // This round trip is needed before the folder's files are loaded.
-                cc.ExecuteQuery(); //fix for Bug- 33889
+                cc.ExecuteQuery();
                 filesInFolder = folder.Files;
                 cc.Load(filesInFolder);
                 cc.ExecuteQuery();
@@ -1783,7 +1780,6 @@ namespace ContentTypeRestore
                             tartgetdefFileURl = "/" + folderRelativeURL + "/" + defaultDoc.Attribute("name").Value;
                         }
                         newFileCreationInformation = new FileCreationInformation();
-                        //fix for Issue ID 46213, 37817
                         using (FileInformation currentFile = File.OpenBinaryDirect(cc, formRelativeUrl + "/" + defaultDoc.Attribute("name").Value))
                         {
                             newFileCreationInformation.Content = CopyStream(currentFile.Stream);

@@ -46,7 +46,6 @@ namespace Core.FileSystem
 
                 string checkVersionFolder = metadataFile.Name.Replace(".metadata", "");
 
-                // V1-7781-HYDRATOR-TASK-HIVE
                 if (Int32.TryParse(checkVersionFolder, out chkInt) && string.Equals(checkVersionFolder, string.Format("{0:00000000}", chkInt), StringComparison.InvariantCultureIgnoreCase))
                 {
                     return new ListFileMount(metadataFile, containingFolder, useNativeFileSystemApi);
@@ -205,7 +204,6 @@ namespace Core.FileSystem
                     List<FileSystemInfoVersion> fileVersions = new List<FileSystemInfoVersion>();
                     List<ArchiveVersion> archiveVersions = new List<ArchiveVersion>();
                     long minorVersion = 0, majorVersion = 0;
-                    //V1-7781-HYDRATOR-TASK-HIVE
                     string originalFileName = metadataFile.Name.Replace(".folder.metadata", "");
                     string actualFolderPath = Path.Combine(containingFolder.FullName, originalFileName);
                     // The version history sidecar sits beside the proxy as
@@ -251,7 +249,6 @@ namespace Core.FileSystem
                             FileSystemInfoCache dirInfoWithInVersiosnHive = traversor.CreateDirectoryCache(actualFolderPath);
                             FileSystemArchiveEntity fileEntity = new FileSystemArchiveEntity(originalFileName, ArchiveEntityType.Folder, eachVersion.MajorVersion, eachVersion.MinorVersion);
                             dirInfoWithInVersiosnHive.SetArchiveEntity(fileEntity);
-                            // V1-7781-HYDRATOR-TASK-HIVE
                             dirInfoWithInVersiosnHive.SetAssociatedProxyFile(metadataFile);
                             dirInfoWithInVersiosnHive.SetParentFolder(containingFolder);
 
@@ -383,7 +380,6 @@ namespace Core.FileSystem
                             FileSystemInfoCache fileInfoWithInVersiosnHive = traversor.CreateFileCache(metadataFilePath);
                             FileSystemArchiveEntity fileEntity = new FileSystemArchiveEntity(fileInfoWithInVersiosnHive.Name, ArchiveEntityType.ListItem, eachVersion.MajorVersion, eachVersion.MinorVersion);
                             fileInfoWithInVersiosnHive.SetArchiveEntity(fileEntity);
-                            // V1-7781-HYDRATOR-TASK-HIVE
                             fileInfoWithInVersiosnHive.SetAssociatedProxyFile(metadataFile);
                             fileInfoWithInVersiosnHive.SetParentFolder(containingFolder);
                             fileInfoWithInVersiosnHive.SetContainingList(metadataFile);

@@ -15,7 +15,7 @@ using Xunit;
 
 namespace Tests.Core
 {
-    // The archive job (J6, J7, J15) against the sample site. ArchiveHandler is built by the job window with WPF parts
+    // The archive job against the sample site. ArchiveHandler is built by the job window with WPF parts
     // (a timer on the window's dispatcher, a WPF view model), which don't load here, so the tests build the handler's
     // other parts as its constructor does and start at the connect step its ExecuteAsync takes for each source.
     public class ArchiveJobTests

@@ -17,7 +17,7 @@ using Xunit;
 
 namespace Tests.Core
 {
-    // Repositories (J2), browsing (J8), search (J9), export (J11) and the archive activity log (J12) over an archive the
+    // Repositories, browsing, search, export and the archive activity log over an archive the
     // archive job made.
     public class ArchiveUseTests : IClassFixture<SampleArchive>
     {

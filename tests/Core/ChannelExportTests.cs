@@ -10,7 +10,7 @@ using Xunit;
 
 namespace Tests.Core
 {
-    // Browsing (J8) and export (J11) of an archived Teams channel: its messages as Message.txt and its attachments in a
+    // Browsing and export of an archived Teams channel: its messages as Message.txt and its attachments in a
     // folder beside it.
     public class ChannelExportTests
     {

@@ -22,7 +22,7 @@ using File = System.IO.File;
 
 namespace Tests.Core
 {
-    // The restore job (J10) from an archive the archive job made into another stand-in site. The job window's
+    // The restore job from an archive the archive job made into another stand-in site. The job window's
     // RestoreHandler is a WPF class (its timer runs on the window's dispatcher), so the tests start where it hands over:
     // a handler without its window, the settings and log it prepares, the connection it makes, RestoreClient.RunRestoreAsync.
     public class RestoreJobTests : IClassFixture<SampleArchive>

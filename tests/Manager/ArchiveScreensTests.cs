@@ -16,7 +16,7 @@ using Xunit;
 
 namespace Tests.Manager
 {
-    // The export, restore and restore settings screens and the permissions panel (J11, J10, J8) on the archive the archive
+    // The export, restore and restore settings screens and the permissions panel on the archive the archive
     // job made of the sample site. Where a view model is bound to WPF types the test makes the Core call the screen makes,
     // with the values it builds, or starts the view model past its WPF parts.
     public class ArchiveScreensTests : IClassFixture<SampleArchive>

@@ -9,7 +9,7 @@ using Xunit;
 
 namespace Tests.Manager
 {
-    // The developer dashboard (J16): "Update Metadata" goes through every snapshot folder with RunForFolder.
+    // The developer dashboard: "Update Metadata" goes through every snapshot folder with RunForFolder.
     public class DeveloperDashboardTests : IClassFixture<SampleArchive>
     {
         readonly SampleArchive archive;

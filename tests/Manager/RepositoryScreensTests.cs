@@ -14,7 +14,7 @@ using Xunit;
 
 namespace Tests.Manager
 {
-    // The repository, connect and archive settings screens (J2, J3, J4) through their view models, on repositories under a
+    // The repository, connect and archive settings screens through their view models, on repositories under a
     // temporary folder and the sample site of the SharePoint stand-in.
     public class RepositoryScreensTests
     {

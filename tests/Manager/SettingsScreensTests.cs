@@ -7,7 +7,7 @@ using Xunit;
 
 namespace Tests.Manager
 {
-    // The product settings screen (J13).
+    // The product settings screen.
     public class SettingsScreensTests
     {
         readonly string root = Path.Combine(Path.GetTempPath(), "settings-" + Guid.NewGuid().ToString("N"));

@@ -7,7 +7,7 @@ using Xunit;
 
 namespace Tests.Manager
 {
-    // The start (J1) as Manager.Startup.Main makes it before the window opens: configuration, general settings, then
+    // The start as Manager.Startup.Main makes it before the window opens: configuration, general settings, then
     // the single-instance lock. The window and its pages are WPF, so the test stops where Startup hands over to App.
     public class StartupTests
     {

@@ -3,7 +3,6 @@ using Core.Archive.Models;
 using Core.Utilities;
 using Manager.Utilities;
 using Manager.ViewModel;
-using Manager.Utilities;
 using System;
 using System.IO;
 using System.Linq;

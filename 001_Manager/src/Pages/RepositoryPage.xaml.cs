@@ -5,7 +5,6 @@ using Manager.Dialogs;
 using Manager.Utilities;
 using Manager.View;
 using Manager.ViewModel;
-using Manager.Utilities;
 using System;
 using System.Threading.Tasks;
 using System.Windows;

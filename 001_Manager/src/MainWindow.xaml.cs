@@ -225,12 +225,12 @@ namespace Manager
                             // The workspace lock check runs on the UI dispatcher; a failure only
                             // leaves IsRestoreJobRun unchanged and is logged.
                             await Application.Current.Dispatcher.BeginInvoke(
-                            (Action)(() =>
+                            () =>
                             {
                                 var restoreWorkspace = restoreHomeViewModel.Workspace;
                                 
                                 restoreHomeViewModel.IsRestoreJobRun = restoreWorkspace.IsLocked();
-                            }));
+                            });
                         }
                         catch (Exception ex)
                         {                            

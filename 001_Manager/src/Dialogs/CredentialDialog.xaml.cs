@@ -160,7 +160,7 @@ namespace Manager.Dialogs
 
             set
             {
-                this.UserCredentials = (ICredentials)value;
+                this.UserCredentials = value;
             }
         }
 
@@ -174,8 +174,8 @@ namespace Manager.Dialogs
             {
                 // Credentials and cookies from an earlier attempt are cleared, so a failed or
                 // different-mode attempt can't reuse them.
-                this.clientCredentials = (ICredentials)null;
-                this.cookieContainer = (CookieContainer)null;
+                this.clientCredentials = null;
+                this.cookieContainer = null;
                 if (Validate())
                 {
                     // The cast relies on the order of the cbAuthType items matching the
@@ -212,7 +212,7 @@ namespace Manager.Dialogs
                         NetworkCredential userCredentials = (NetworkCredential)this.UserCredentials;
                         this.signedInUserName = userCredentials.UserName;
                         this._password = userCredentials.Password;
-                        this.clientCredentials = (ICredentials)userCredentials;
+                        this.clientCredentials = userCredentials;
 
                         if (userCredentials.UserName != "" && userCredentials.Password != "")
                         {
@@ -225,7 +225,7 @@ namespace Manager.Dialogs
                         NetworkCredential userCredentials = (NetworkCredential)this.UserCredentials;
                         this.signedInUserName = $"{userCredentials.Domain}\\{userCredentials.UserName}";
                         this._password = userCredentials.Password;
-                        this.clientCredentials = (ICredentials)userCredentials;
+                        this.clientCredentials = userCredentials;
 
                         if (userCredentials.UserName != "" && userCredentials.Password != "")
                         {
@@ -357,7 +357,7 @@ namespace Manager.Dialogs
             {
                 ErrorLogger.Instance().WriteError(Guid.Empty, "CredentialDialog", "ConnectSourceSharePoint", ex.Message);
                 this.DialogResult = false;
-                string errMsg = string.Format("Unable to connect to the site '{0}' due to any ONE of the following reasons:\r\n" + "\r\n" + "1)  Incorrect User name or Password\r\n" + "2)  Insufficient permission\r\n" + "3)  Invalid Office 365 or On Premises site.", (object)this.cbUrl.Text);
+                string errMsg = string.Format("Unable to connect to the site '{0}' due to any ONE of the following reasons:\r\n" + "\r\n" + "1)  Incorrect User name or Password\r\n" + "2)  Insufficient permission\r\n" + "3)  Invalid Office 365 or On Premises site.", this.cbUrl.Text);
             }
             finally
             {

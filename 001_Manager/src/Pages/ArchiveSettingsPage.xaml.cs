@@ -52,12 +52,12 @@ namespace Manager.Pages
         protected override async void OnPageLoaded()
         {
             // Get the current application
-            await Application.Current.Dispatcher.BeginInvoke((Action)(() =>
+            await Application.Current.Dispatcher.BeginInvoke(() =>
             {
                 (DataContext as ArchiveSettingsPageViewModel).LoadSettingsCommand.Execute(this);
                 tabListView.Focus();
                 RenderGeneralSettings();
-            }), new object[] { });
+            }, new object[] { });
 
             // Call base
             base.OnPageLoaded();

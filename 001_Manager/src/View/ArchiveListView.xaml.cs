@@ -343,7 +343,7 @@ namespace Manager.View
                             await activityViewModel.GetArchiveJobStatistics;
                             activityPage.DataContext = activityViewModel;
                         }
-                        (this as ContentView).ContentViewHost?.ShowInsideFlyout(activityPage);
+                        this.ContentViewHost?.ShowInsideFlyout(activityPage);
                     }
                 }
                 // Resetting the selection makes the next pick of the same entry raise

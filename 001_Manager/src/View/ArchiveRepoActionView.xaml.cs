@@ -98,7 +98,7 @@ namespace Manager.View
                 {
                     this.IsComboBoxUserClicked = false;
                     var cmbSender = sender as ComboBox;
-                    var senderParent = (sender as ComboBox)?.DataContext as object;
+                    var senderParent = (sender as ComboBox)?.DataContext;
                     var snapmodel = senderParent as SnapViewModel;
 
                     // Setting FilterSelectedIndex to -1 in the branches below clears the selection

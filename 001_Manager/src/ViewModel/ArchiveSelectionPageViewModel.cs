@@ -66,7 +66,7 @@ namespace Manager.ViewModel
 
                 // The main window is set as the interactive sign-in owner before any context is
                 // created.
-                ClientApplicationContext.ParentWindowXaml = (Window)(Application.Current.MainWindow as MainWindow);
+                ClientApplicationContext.ParentWindowXaml = Application.Current.MainWindow as MainWindow;
 
                 ClientApplicationContext clientApplication = ClientApplicationContext.Create("00000000-0000-0000-0000-000000000000", _cacheFilePath);
 
@@ -104,7 +104,7 @@ namespace Manager.ViewModel
 
                 var _cacheFilePath = System.IO.Path.Combine(cacheFolderPath, fileName);
 
-                ClientApplicationContext.ParentWindowXaml = (Window)(Application.Current.MainWindow as MainWindow);
+                ClientApplicationContext.ParentWindowXaml = Application.Current.MainWindow as MainWindow;
 
                 ClientApplicationContext clientApplication = ClientApplicationContext.Create("00000000-0000-0000-0000-000000000000", _cacheFilePath);
 

@@ -201,11 +201,11 @@ namespace Manager.ViewModel
           // index 0. Otherwise the plain credentials are passed.
           if (this.eclClientContext != null && this.AuthenticationSelectedIndex != 0)
           {
-            this.eclSource = await SPClaimsContext.CreateContextAsync(this.SiteUrlText, (SPAuthenticationMode)this.AuthenticationMode, this.eclClientContext);
+            this.eclSource = await SPClaimsContext.CreateContextAsync(this.SiteUrlText, this.AuthenticationMode, this.eclClientContext);
           }
           else
           {
-            this.eclSource = await SPClaimsContext.CreateContextAsync(this.SiteUrlText, (SPAuthenticationMode)this.AuthenticationMode, this.eclUserCredentials);
+            this.eclSource = await SPClaimsContext.CreateContextAsync(this.SiteUrlText, this.AuthenticationMode, this.eclUserCredentials);
           }
 
           // The version is checked before the site and admin checks, so an old server is reported
@@ -783,7 +783,7 @@ namespace Manager.ViewModel
         {
           // Forms mode sends a cookie and the credentials together, and both are kept for
           // CreateContextAsync.
-          var cookie = SPClaimsContext.GetCookie(this.SiteUrlText, (SPAuthenticationMode)this.AuthenticationMode, this.UserCredentials);
+          var cookie = SPClaimsContext.GetCookie(this.SiteUrlText, this.AuthenticationMode, this.UserCredentials);
 
           this.eclClientContext = new CookieContainer();
           this.eclClientContext.Add(cookie);

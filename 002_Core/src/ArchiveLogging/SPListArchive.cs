@@ -150,7 +150,7 @@ namespace ArchiveLogging
                 return item;
             }, new ExecutionDataflowBlockOptions()
             {
-                BoundedCapacity = (int) Convert.ToInt16(Product.RepoSettings.Threshold.MaxConcurrentFileUploadCount),
+                BoundedCapacity = Convert.ToInt16(Product.RepoSettings.Threshold.MaxConcurrentFileUploadCount),
                 MaxDegreeOfParallelism = Core.Settings.ThresholdSettings.MaxDegreeOfParallelism,
             });
             // Folders arrive here already archived and are skipped. Only files are archived in
@@ -164,7 +164,7 @@ namespace ArchiveLogging
                 }
             }, new ExecutionDataflowBlockOptions()
             {
-                BoundedCapacity = (int) Convert.ToInt16(Product.RepoSettings.Threshold.MaxConcurrentFileUploadCount),
+                BoundedCapacity = Convert.ToInt16(Product.RepoSettings.Threshold.MaxConcurrentFileUploadCount),
                 MaxDegreeOfParallelism = Core.Settings.ThresholdSettings.MaxDegreeOfParallelism,
             });
             // Completion propagates along both links. Completing the buffer therefore ends the

@@ -118,7 +118,7 @@ namespace ChannelExport
 					FileSystemInfoCache repliesCache = traversor.CreateFileCache(repliesPath);
 					// Reply ids are sorted by their string form, so replies are written in ordinal
 					// text order of their ids rather than the order stored in the replies file.
-					foreach (JToken token in ((IEnumerable<JToken>)this.ReadJsonArray(repliesCache)).OrderBy(t => t.ToString()))
+					foreach (JToken token in this.ReadJsonArray(repliesCache).OrderBy(t => t.ToString()))
 					{
 						string replyId = token.ToString();
 						// The id is recorded before the existence check, so a reply whose file is

@@ -292,7 +292,7 @@ namespace ContentTypeRestore
 			{
 				// The callback runs for every file and folder under the list, recursively. It
 				// always returns Continue, so one entry never stops the walk.
-				await FileSystemTraversorFactory.CreateTraversor(traversalType: FileSystemFolderTraversalType.ArchiveFolderTraversal).TraverseAsync(element: (ArchiveElementBase)list, traversalOption: FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders | FileSystemTraversalOption.Recursive, traversor: async (FileSystemInfoCache source, string path, NameLiteral name) =>
+				await FileSystemTraversorFactory.CreateTraversor(traversalType: FileSystemFolderTraversalType.ArchiveFolderTraversal).TraverseAsync(element: list, traversalOption: FileSystemTraversalOption.Files | FileSystemTraversalOption.Folders | FileSystemTraversalOption.Recursive, traversor: async (FileSystemInfoCache source, string path, NameLiteral name) =>
 				{
 					if (list.BaseType == SPBaseType.DocumentLibrary)
 					{

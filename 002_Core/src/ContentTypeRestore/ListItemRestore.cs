@@ -1036,7 +1036,7 @@ namespace ContentTypeRestore
                 // return.
                 byte[] array = new byte[stream.Length - 1L + 1L];
                 int num = 0;
-                while ((long)num < stream.Length)
+                while (num < stream.Length)
                 {
                     num += stream.Read(array, num, Convert.ToInt32(stream.Length) - num);
                 }

@@ -43,7 +43,7 @@ namespace Core
          { 
             // Registered on Loaded, once the window exists, so other components can find the
             // parent window.
-            ClientApplicationContext.ParentWindowXaml = this as Window;
+            ClientApplicationContext.ParentWindowXaml = this;
 
             // The page and title follow the job type, matching the view model chosen in
             // App.ShowMainWindow.

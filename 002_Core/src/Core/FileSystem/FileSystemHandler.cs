@@ -66,8 +66,8 @@ namespace Core.FileSystem {
 			// Chosen from the product setting on every call, so a changed setting affects only
 			// handlers created afterwards.
 			return Product.UseNativeFileSystemApi ?
-				(FileSystemHandler)new Providers.NativeFileSystemHandler() :
-				(FileSystemHandler)new Providers.ManagedFileSystemHandler();
+				new Providers.NativeFileSystemHandler() :
+				new Providers.ManagedFileSystemHandler();
 		}
 		#endregion
 	}

@@ -58,7 +58,7 @@ namespace Core.Native
             // once.
             StringBuilder stringBuilder = new StringBuilder(path.Length + 1);
             uint fullPathName = FileSystemApi.GetFullPathName(path, (uint)stringBuilder.Capacity, stringBuilder, IntPtr.Zero);
-            if ((long)fullPathName > (long)stringBuilder.Capacity)
+            if (fullPathName > stringBuilder.Capacity)
             {
                 stringBuilder.Capacity = (int)fullPathName + 1;
                 fullPathName = FileSystemApi.GetFullPathName(path, fullPathName, stringBuilder, IntPtr.Zero);
@@ -465,7 +465,7 @@ namespace Core.Native
             if (!SUCCEEDED)
             {
                 var errorCode = Marshal.GetLastWin32Error();
-                var requestedException = new Win32Exception((int)errorCode);
+                var requestedException = new Win32Exception(errorCode);
                 Diagnostics2.ErrorLogger.GetLogger().WriteError(Guid.Empty, "FileSystemHelper", "Delete", new string[] { filePath, requestedException?.Message ?? $"The Win32 error code is {errorCode}" });
                 throw requestedException;
             }
@@ -478,7 +478,7 @@ namespace Core.Native
             if (!SUCCEEDED)
             {
                 var errorCode = Marshal.GetLastWin32Error();
-                var requestedException = new Win32Exception((int)errorCode);
+                var requestedException = new Win32Exception(errorCode);
                 Diagnostics2.ErrorLogger.GetLogger().WriteError(Guid.Empty, "FileSystemHelper", "Delete", new string[] { requestedException?.Message ?? $"The Win32 error code is {errorCode}" });
                 throw requestedException;
             }

@@ -298,8 +298,8 @@ namespace Microsoft.SharePoint.Client
                 case "_uiversionstring": return item.VersionLabel;
                 case "_moderationstatus": return item.ModerationStatus;
                 case "uniqueid": case "guid": return item.UniqueId;
-                case "file_x0020_size": return item.IsFile ? (object)item.Size : null;
-                case "checkoutuser": return item.CheckedOutById == 0 ? null : (object)item.CheckedOutById;
+                case "file_x0020_size": return item.IsFile ? item.Size : null;
+                case "checkoutuser": return item.CheckedOutById == 0 ? null : item.CheckedOutById;
                 case "attachments": return item.Attachments.Count > 0;
                 default: return item.Values.TryGetValue(name, out var v) ? Read(v) : null;
             }

@@ -112,7 +112,7 @@ namespace SharePointStandIn
             string.IsNullOrEmpty(relativePath) ? new byte[0] : System.IO.File.ReadAllBytes(FullPath(relativePath));
 
         public Stream OpenContent(string relativePath) =>
-            string.IsNullOrEmpty(relativePath) ? (Stream)new MemoryStream() : System.IO.File.OpenRead(FullPath(relativePath));
+            string.IsNullOrEmpty(relativePath) ? new MemoryStream() : System.IO.File.OpenRead(FullPath(relativePath));
 
         /// <summary>Stores file content in a new file under files/ and returns its path relative to the site's folder.</summary>
         public string WriteContent(string fileName, byte[] bytes)

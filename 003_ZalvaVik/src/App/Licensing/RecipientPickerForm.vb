@@ -537,10 +537,10 @@ Friend Class RecipientPickerForm
     Private Sub lvRecipients_ItemSelectionChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles RecipientsListview.SelectedIndexChanged
         ' SelectedIndexChanged fires on each selection change, so the count and the OK state track
         ' the list directly.
-        SelectedObjectLabel.Text = CStr(RecipientsListview.SelectedItems.Count) & " Object(s) selected"
+        SelectedObjectLabel.Text = RecipientsListview.SelectedItems.Count & " Object(s) selected"
 
         ' Enables or disables OK_Button.
-        OK_Button.Enabled = CBool(RecipientsListview.SelectedItems.Count > 0)
+        OK_Button.Enabled = RecipientsListview.SelectedItems.Count > 0
 
     End Sub
 

@@ -322,7 +322,6 @@ namespace Manager.Dialogs
         /// </summary>
         internal async Task<bool> ConnectSourceSharePointAsync()
         {
-            bool output = false;
             try
             {
                 this.connect.IsEnabled = false;
@@ -367,9 +366,7 @@ namespace Manager.Dialogs
             }
 
             // A DialogResult that was never set counts as false.
-            output = this.DialogResult.HasValue ? this.DialogResult.Value : false;
-
-            return output;
+            return this.DialogResult.HasValue ? this.DialogResult.Value : false;
         }
 
         /// <summary>

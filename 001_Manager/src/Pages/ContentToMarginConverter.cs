@@ -17,8 +17,7 @@ namespace Manager.Pages
             // a positive margin instead.
             double offsetMargin = -1 * control.ActualHeight + 5.0;
 
-            Thickness leftOffsetThickness = new Thickness(0.0, 0.0, offsetMargin, 0.0);
-            return leftOffsetThickness;
+            return new Thickness(0.0, 0.0, offsetMargin, 0.0);
         }
         public object ConvertBack(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture)
         {

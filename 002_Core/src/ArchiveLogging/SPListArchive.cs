@@ -194,9 +194,8 @@ namespace ArchiveLogging
             }
             catch (Exception ex)
             {
-                Exception exception = ex;
                 flag = false;
-                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListArchive", "PrepareAsync", new string[] {exception.Message});
+                ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListArchive", "PrepareAsync", new string[] {ex.Message});
             }
 
             return flag;
@@ -243,9 +242,8 @@ namespace ArchiveLogging
             }
             catch (Exception ex)
             {
-                Exception exception = ex;
                 ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListArchive", "ArchiveListAsync",
-                    new string[] {exception.Message});
+                    new string[] {ex.Message});
             }
         }
 
@@ -325,9 +323,8 @@ namespace ArchiveLogging
             }
             catch (Exception ex)
             {
-                Exception exception = ex;
                 ErrorLogger.GetInstance().WriteError(this.list.ID, "SPListArchive", "ArchiveConfigAsync",
-                    new string[] {this.list.Title, exception.Message});
+                    new string[] {this.list.Title, ex.Message});
             }
         }
 
@@ -370,9 +367,8 @@ namespace ArchiveLogging
                     }
                     catch (Exception ex)
                     {
-                        Exception exception = ex;
                         ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListArchive", "WriteTermSetsAsync",
-                            new string[] {field.DisplayName, field.InternalName, exception.Message});
+                            new string[] {field.DisplayName, field.InternalName, ex.Message});
                     }
                 }
 
@@ -382,9 +378,8 @@ namespace ArchiveLogging
             }
             catch (Exception ex)
             {
-                Exception exception = ex;
                 ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListArchive", "WriteTermSetsAsync",
-                    new string[] {exception.Message});
+                    new string[] {ex.Message});
             }
         }
 
@@ -402,9 +397,8 @@ namespace ArchiveLogging
             }
             catch (Exception ex)
             {
-                Exception exception = ex;
                 ErrorLogger.GetInstance().WriteError(this.list.ID, "SPListArchive", "WriteListRoleAssignmentsAsync",
-                    new string[] {this.list.Title, exception.Message});
+                    new string[] {this.list.Title, ex.Message});
             }
         }
 
@@ -443,9 +437,8 @@ namespace ArchiveLogging
             }
             catch (Exception ex)
             {
-                Exception exception = ex;
                 ErrorLogger.GetInstance().WriteError(this.list.ID, "SPListArchive", "WriteBaseTemplateFileAsync",
-                    new string[] {this.list.Title, exception.Message});
+                    new string[] {this.list.Title, ex.Message});
             }
         }
 
@@ -478,9 +471,8 @@ namespace ArchiveLogging
             }
             catch (Exception ex)
             {
-                Exception exception = ex;
                 ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListArchive", "ArchiveItemsAsync",
-                    new string[] {exception.Message});
+                    new string[] {ex.Message});
             }
         }
 
@@ -506,9 +498,8 @@ namespace ArchiveLogging
             }
             catch (Exception ex)
             {
-                Exception exception = ex;
                 ErrorLogger.GetInstance().WriteError(Guid.Empty, "SPListArchive", "CompleteArchiveAsync",
-                    new string[] {exception.Message});
+                    new string[] {ex.Message});
             }
         }
 

@@ -284,8 +284,7 @@ namespace ArchiveLogging
                 {
                     // Reads d:Length from the Atom properties of the response. Null-conditional
                     // access returns null if the node is missing.
-                    var len = doc.CreateNavigator()?.SelectSingleNode("//m:properties//d:Length", SPClaimsContext.DefaultNamespaces)?.Value;
-                    return len;
+                    return doc.CreateNavigator()?.SelectSingleNode("//m:properties//d:Length", SPClaimsContext.DefaultNamespaces)?.Value;
                 }
             }
             catch (Exception ex)

@@ -703,13 +703,12 @@ namespace ContentTypeRestore
 
                                 string targetlist = pair.Value.Title;
                                 var targetlistCache = await _client.Context.Web.GetListByUrlAsync(new Uri(_client.Context.BaseAddress.OriginalString + "/" + targetlist));
-                                var targetLookUpList = targetlistCache;
-                                await targetLookUpList.MountAsync();
+                                await targetlistCache.MountAsync();
                                 // An empty id means no target list exists at that URL, so the
                                 // column is not mapped and an empty string is returned.
-                                if (!object.Equals(targetLookUpList.ID, Guid.Empty))
+                                if (!object.Equals(targetlistCache.ID, Guid.Empty))
                                 {
-                                    wssFieldEle.Attribute("List").Value = targetLookUpList.ID.ToString();
+                                    wssFieldEle.Attribute("List").Value = targetlistCache.ID.ToString();
                                     if (isSiteField)
                                     {
                                         // For a site column, Version is removed and SourceID is
@@ -762,11 +761,10 @@ namespace ContentTypeRestore
                                         {
                                             string name = sourceList.Title;
                                             var targetListCache = await _client.Context.Web.GetListByUrlAsync(new Uri(_client.Context.BaseAddress.OriginalString + "/" + name));
-                                            var targetList1 = targetListCache;
-                                            await targetList1.MountAsync();
-                                            if (!object.Equals(targetList1.ID, Guid.Empty))
+                                            await targetListCache.MountAsync();
+                                            if (!object.Equals(targetListCache.ID, Guid.Empty))
                                             {
-                                                wssFieldEle.Attribute("List").Value = targetList1.ID.ToString();
+                                                wssFieldEle.Attribute("List").Value = targetListCache.ID.ToString();
                                                 if (isSiteField)
                                                 {
                                                     if (wssFieldEle.Attribute("Version") != null)
@@ -831,9 +829,7 @@ namespace ContentTypeRestore
                                 EntityNamespace = wssFieldEle.Attribute("EntityNamespace").Value;
                             }
 
-                            var xEntityName = EntityName;
-                            var xEntityNamespace = EntityNamespace;
-                            var entity = targetClientContext.Web.GetEntity(xEntityNamespace, xEntityName);
+                            var entity = targetClientContext.Web.GetEntity(EntityNamespace, EntityName);
                             targetClientContext.Load(entity);
                             await targetClientContext.ExecuteQueryAsync();
                             if (entity != null)

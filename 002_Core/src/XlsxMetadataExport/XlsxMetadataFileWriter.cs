@@ -225,14 +225,13 @@ namespace XlsxMetadataExport
                                         cell.CellReference = cellNames[columnIndex] + currentRow.ToString();
                                         cell.DataType = CellValues.String;
                                         cell.StyleIndex = 0;
-                                        Cell cellValue = cell;
 
                                         string formulaLiteral = ToFormulaStringLiteral(value);
                                         // The same literal serves as both link target and display
                                         // text. For example, the value a"b becomes the literal
                                         // "a""b", giving HYPERLINK("a""b","a""b").
-                                        cellValue.CellFormula = new CellFormula(string.Format("HYPERLINK({0},{1})", formulaLiteral, formulaLiteral));
-                                        this.AppendHyperLinkCell(cellValue);
+                                        cell.CellFormula = new CellFormula(string.Format("HYPERLINK({0},{1})", formulaLiteral, formulaLiteral));
+                                        this.AppendHyperLinkCell(cell);
                                     }
                                     else if (long.TryParse(value, out intValue))
                                     {
@@ -545,13 +544,12 @@ namespace XlsxMetadataExport
             try
             {
                 // Add a new Excel Cell to our Row
-                OpenXmlWriter cellValue = writer;
                 Cell cell = new Cell();
                 cell.CellValue = new CellValue(cellStringValue);
                 cell.CellReference = cellReference;
                 cell.DataType = CellValues.String;
                 cell.StyleIndex = (uint)styleId;
-                cellValue.WriteElement(cell);
+                writer.WriteElement(cell);
             }
             catch (Exception ex)
             {
@@ -572,13 +570,12 @@ namespace XlsxMetadataExport
             try
             {
                 // Add a new Excel Cell to our Row
-                OpenXmlWriter cellValue = writer;
                 Cell cell = new Cell();
                 cell.CellValue = new CellValue(cellStringValue);
                 cell.CellReference = cellReference;
                 cell.DataType = CellValues.Number;
                 cell.StyleIndex = (uint)styleId;
-                cellValue.WriteElement(cell);
+                writer.WriteElement(cell);
             }
             catch (Exception ex)
             {

@@ -620,8 +620,7 @@ namespace Core.Archive
 									{
 										while (iterator.MoveNext())
 										{
-											var termSetName = iterator.Current.GetAttribute("a12", "");
-											return termSetName;
+											return iterator.Current.GetAttribute("a12", "");
 										}
 									}
 								}

@@ -179,9 +179,7 @@ namespace Core.Restore
                 lookupListGuid = this.GetFieldLookupListGuid(@field)
             }).Where(c => this.IsFieldsLookupListReferenced(c.lookupListGuid)).Select(c => c.lookupListGuid);
 
-            ListEntry splist = new ListEntry(splist_cache, dependencies);
-
-            return splist;
+            return new ListEntry(splist_cache, dependencies);
         }
 
         /// <summary>

@@ -166,6 +166,9 @@ Namespace App.Licensing
                     Exit For
                 End If
             Next
+            results.Dispose()
+            searcher.Dispose()
+            rootItem.Dispose()
             RaiseEvent SearchCompleted()
         End Sub
 #End Region

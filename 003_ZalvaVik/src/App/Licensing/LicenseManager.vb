@@ -2142,6 +2142,10 @@ ExitCode:
             WriteToLogFile(gstrProductLogFilePath, Err.Number, ex.Message, StringTable.LogModuleName(), StringTable.GetDefContextFunctionName())
             MessageBox.Show(ex.Message, gstrProductLongName & StringTable.GetDefContextTitleSuffix(), MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
         Finally
+            If Not rootEntry Is Nothing Then
+                rootEntry.Close()
+                rootEntry = Nothing
+            End If
             GetDefContext = strDefContextPath
         End Try
     End Function
@@ -2162,7 +2166,7 @@ ExitCode:
                 objSearchString = StringTable.RecipientFilterC()
             ElseIf String.Compare(RecipientObjectClassName, StringTable.RecipientClassD(), True) = 0 Then
                 objSearchString = StringTable.RecipientFilterD()
-            ElseIf String.Compare(RecipientObjectClassName, StringTable.RecipientClassE()) = 0 Then
+            ElseIf String.Compare(RecipientObjectClassName, StringTable.RecipientClassE(), True) = 0 Then
                 objSearchString = StringTable.RecipientFilterE()
 
             Else

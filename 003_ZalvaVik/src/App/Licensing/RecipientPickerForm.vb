@@ -283,8 +283,8 @@ Friend Class RecipientPickerForm
             If Not String.IsNullOrEmpty(strFilterText) Then
                 ' The term is inserted before the filter's last character, so the filter must end
                 ' with the ")" that closes its outer clause. For a filter such as
-                ' "(&(objectClass=user))" and the term "(*ab*)", the result is
-                ' "(&(objectClass=user)(*ab*))".
+                ' "(&(objectClass=user))" and the term "(attr=*ab*)", the result is
+                ' "(&(objectClass=user)(attr=*ab*))".
                 strFilter = strFilter.Insert(strFilter.Length - 1, strFilterText)
             End If
 
@@ -315,6 +315,8 @@ Friend Class RecipientPickerForm
 
                         'Try to bind to the base path; if success apply search criteria.
                         'Sets the LDAP filter string and then sets the path.
+                        ExitSearch()
+                        bkgSearch = New DirectoryQuery
                         With bkgSearch
 
                             .RootPath = strGCPath
@@ -327,6 +329,7 @@ Friend Class RecipientPickerForm
 
                             ' for the new search
                             RecipientsListview.Items.Clear()
+                            Items = Nothing
                             SelectedObjectLabel.Text = String.Empty
 
                             'The Maximum number of items to return while searching.
@@ -365,6 +368,10 @@ Friend Class RecipientPickerForm
 
             ' Show Error message to the user.
             MessageBox.Show(excError.Message, gstrProductLongName & " - Select recipients", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Finally
+            If deDomain IsNot Nothing Then
+                deDomain.Close()
+            End If
         End Try
 
     End Sub
@@ -559,9 +566,9 @@ Friend Class RecipientPickerForm
 
         If Not String.IsNullOrEmpty(SearchTextbox.Text) Then
             ' The backslash is escaped first so the "\" in "\28", "\29" and "\00" is not escaped
-            ' again. For example, "a(b" becomes "(*a\28b*)". "*" is not escaped, so it still acts
-            ' as a wildcard.
-            strFilterText = "(*" & SearchTextbox.Text.Trim.Replace("\", "\5c").Replace("(", "\28").Replace(")", "\29").Replace(ChrW(0), "\00") & "*)"
+            ' again. For example, "a(b" becomes "*a\28b*" in the name term. "*" is not escaped, so
+            ' it still acts as a wildcard.
+            strFilterText = "(" & adsName & "=*" & SearchTextbox.Text.Trim.Replace("\", "\5c").Replace("(", "\28").Replace(")", "\29").Replace(ChrW(0), "\00") & "*)"
             Me.ProgressBar.Visible = True
         End If
         SearchGC(strFilterText)

@@ -67,6 +67,7 @@ Public Class ActiveDirectory
                 ' one resolves them and may change the text length.
                 For intIndex = 0 To strNamesArray.Length - 1
                     strDisplayName = String.Empty
+                    blnIsDeleteThisList = False
                     ' A blank or whitespace-only entry is trimmed to "" and the dialog call
                     ' returns at once. The display name then stays empty and the flag ends False
                     ' for that entry.
@@ -77,7 +78,7 @@ Public Class ActiveDirectory
                         AllNamesAreExplicitAddresses = True
                     End If
                     If blnIsDeleteThisList = True Then
-                        AddressTextBox.Select(AddressTextBox.Text.IndexOf(strNamesArray(intIndex)), strNamesArray(intIndex).Length)
+                        AddressTextBox.Select(AddressTextBox.Text.IndexOf(strNamesArray(intIndex), intEditBoxIndex), strNamesArray(intIndex).Length)
                         intEditBoxIndex = AddressTextBox.SelectionStart
                         AddressTextBox.SelectedText = String.Empty
                     ElseIf Not String.IsNullOrEmpty(strDisplayName) Then
@@ -88,7 +89,7 @@ Public Class ActiveDirectory
                         ' makes the next search begin at 8.
                         intEditBoxIndex = AddressTextBox.SelectionStart + strDisplayName.Length
                         AddressTextBox.SelectedText = strDisplayName
-                        AddressTextBox.SelectionStart = AddressTextBox.Text.IndexOf(strDisplayName)
+                        AddressTextBox.SelectionStart = intEditBoxIndex - strDisplayName.Length
                         AddressTextBox.SelectionLength = strDisplayName.Length
                         AddressTextBox.SelectionColor = SystemColors.WindowText
                         AddressTextBox.SelectionFont = objListFont
@@ -135,9 +136,9 @@ Public Class ActiveDirectory
                                         ByRef ISDeleteThisList As Boolean, _
                                         ByVal m_LanguageCode As Short) As Boolean
         Dim ADfound As Boolean = False
-        Dim objSearchResultCollection As SearchResultCollection
+        Dim objSearchResultCollection As SearchResultCollection = Nothing
         Dim objSearchResult As SearchResult
-        Dim objdlgCheckNames As UserSelectionForm
+        Dim objdlgCheckNames As UserSelectionForm = Nothing
         Try
             If Not String.IsNullOrEmpty(ToAddressName) Then
                 objSearchResultCollection = Nothing
@@ -155,7 +156,7 @@ Public Class ActiveDirectory
                         objdlgCheckNames.ToAddressName = ToAddressName
                         'show dialog
                         objdlgCheckNames.ShowDialog()
-                        If objdlgCheckNames.DialogResult Then
+                        If objdlgCheckNames.DialogResult <> Windows.Forms.DialogResult.Cancel Then
                             DisplayName = objdlgCheckNames.UserDisplayName
                             'user's option whether to keep on searching or to delete the name
                             ISDeleteThisList = objdlgCheckNames.ISDeleteThisList
@@ -183,7 +184,9 @@ Public Class ActiveDirectory
             MessageBox.Show(ex.Message, LicenseManager.gstrProductLongName + StringTable.TextAt27932Len14(), MessageBoxButtons.OK, MessageBoxIcon.Information)
         Finally
             ShowCheckNameDialog = ADfound
+            If objdlgCheckNames IsNot Nothing Then objdlgCheckNames.Dispose()
             objdlgCheckNames = Nothing
+            If objSearchResultCollection IsNot Nothing Then objSearchResultCollection.Dispose()
         End Try
     End Function
         
@@ -310,7 +313,7 @@ Public Class ActiveDirectory
         Dim objDirectoryEntry As DirectoryEntry = Nothing
         Dim objDirectorySearcher As DirectorySearcher = Nothing
         Dim objResult As SearchResult
-        Dim objAllResults As SearchResultCollection
+        Dim objAllResults As SearchResultCollection = Nothing
         Try
             If ListofADObjectDisplayName.Length > 0 Then
                 For LoopIndex = 0 To ListofADObjectDisplayName.GetUpperBound(0)
@@ -377,6 +380,9 @@ Public Class ActiveDirectory
             MessageBox.Show(ex.Message, LicenseManager.gstrProductLongName + StringTable.TextAt30512Len16(), MessageBoxButtons.OK, MessageBoxIcon.Information)
             ADObjectEmailAddressFound = False
         Finally
+            If objAllResults IsNot Nothing Then objAllResults.Dispose()
+            If objDirectorySearcher IsNot Nothing Then objDirectorySearcher.Dispose()
+            If objDirectoryEntry IsNot Nothing Then objDirectoryEntry.Close()
             objDirectorySearcher = Nothing
             objDirectoryEntry = Nothing
             objAllResults = Nothing
@@ -513,6 +519,7 @@ Public Class ActiveDirectory
                 objFindNameDialog.ShowDialog()
             End If
 
+            objFindNameDialog.Dispose()
             objFindNameDialog = Nothing
 
         Catch ex As Exception
@@ -578,6 +585,8 @@ Public Class ActiveDirectory
             ' Nothing first, so that caller sees no result.
             ADObjectsListed = False
         Finally
+            If objDirectorySearcher IsNot Nothing Then objDirectorySearcher.Dispose()
+            If objDirectoryEntry IsNot Nothing Then objDirectoryEntry.Close()
             objDirectorySearcher = Nothing
             objDirectoryEntry = Nothing
             ListMatchingADObjects = ADObjectsListed

@@ -540,11 +540,10 @@ Partial Public Class AboutDialog
                 Try
                     ' The callback receives the old folder first and the new one second.
                     _appDataFolderChangeCallback.Invoke(_appDataFolder, newProgramDataPath)
-                Catch ex2 As Exception
-                Finally
-                    ' An exception from the callback is discarded, and the stored folder still
-                    ' moves to the new path.
+                    ' The stored folder moves to the new path only when the callback succeeds.
                     _appDataFolder = newProgramDataPath
+                Catch ex2 As Exception
+                    MessageBox.Show(Me, ex2.Message, ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
             End If
 

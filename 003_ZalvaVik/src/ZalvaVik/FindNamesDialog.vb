@@ -160,7 +160,7 @@ Public Class FindNamesDialog
     Private Sub FillRecipientsList(ByVal strSearchText As String)
         Dim objDirectoryEntry As System.DirectoryServices.DirectoryEntry = Nothing
         Dim objDirectorySearch As System.DirectoryServices.DirectorySearcher = Nothing
-        Dim colFilterResults As System.DirectoryServices.SearchResultCollection
+        Dim colFilterResults As System.DirectoryServices.SearchResultCollection = Nothing
         Dim strNamingContext As String = String.Empty
         Dim strDomainName As String = String.Empty
         Dim bFlag As Boolean = False
@@ -190,7 +190,8 @@ Public Class FindNamesDialog
                             ' map to the ImageList keys of the same text set in
                             ' InitializeComponent. Every other class gets the key at image index
                             ' 0.
-                            Select Case objSearchResult.GetDirectoryEntry().SchemaClassName.ToLower()
+                            Using objResultEntry As System.DirectoryServices.DirectoryEntry = objSearchResult.GetDirectoryEntry()
+                            Select Case objResultEntry.SchemaClassName.ToLower()
                                 Case StringTable.LoadText232()
                                     StrFilter = StringTable.LoadText232()
                                 Case StringTable.LoadText233()
@@ -198,6 +199,7 @@ Public Class FindNamesDialog
                                 Case Else
                                     StrFilter = StringTable.LoadText234()
                             End Select
+                            End Using
                             ' Items.Add takes the key, the text and the image key. The key is the
                             ' second attribute of the load list and later becomes EMail in
                             ' cmdProperties_Click. The text is the first attribute. Both are read
@@ -246,6 +248,15 @@ Public Class FindNamesDialog
             WriteToLogFile(gstrProductLogFilePath, Err.Number, eX.Message, StringTable.LoadText235(), StringTable.LoadText236())
             MessageBox.Show(eX.Message, gstrProductLongName & StringTable.LoadText237(), MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
         Finally
+            If colFilterResults IsNot Nothing Then
+                colFilterResults.Dispose()
+            End If
+            If objDirectorySearch IsNot Nothing Then
+                objDirectorySearch.Dispose()
+            End If
+            If objDirectoryEntry IsNot Nothing Then
+                objDirectoryEntry.Dispose()
+            End If
             objDirectorySearch = Nothing
             objDirectoryEntry = Nothing
         End Try

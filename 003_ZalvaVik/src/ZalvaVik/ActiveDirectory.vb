@@ -408,7 +408,7 @@ Public Class ActiveDirectory
         Dim objResult As SearchResult = Nothing
         Dim objDirectoryEntry As DirectoryEntry = Nothing
         Dim objDirectorySearcher As DirectorySearcher = Nothing
-        Dim objAllResults As SearchResultCollection
+        Dim objAllResults As SearchResultCollection = Nothing
         Dim strDisplayName As String = ""
         Try
             'checking input email address is not null or empty
@@ -452,7 +452,9 @@ Public Class ActiveDirectory
             MessageBox.Show(ex.Message, LicenseManager.gstrProductLongName + StringTable.TextAt19262Len16(), MessageBoxButtons.OK, MessageBoxIcon.Information)
             ADObjectDisplayNameFound = False
         Finally
-
+            If objAllResults IsNot Nothing Then objAllResults.Dispose()
+            If objDirectorySearcher IsNot Nothing Then objDirectorySearcher.Dispose()
+            If objDirectoryEntry IsNot Nothing Then objDirectoryEntry.Close()
             objDirectorySearcher = Nothing
             objDirectoryEntry = Nothing
             objAllResults = Nothing

@@ -637,7 +637,7 @@ Friend Class SendMailForm
         Dim strLevelForestRoot As String = String.Empty
         Dim de As System.DirectoryServices.DirectoryEntry
         Dim ds As System.DirectoryServices.DirectorySearcher
-        Dim resCol As System.DirectoryServices.SearchResultCollection
+        Dim resCol As System.DirectoryServices.SearchResultCollection = Nothing
         Dim res As System.DirectoryServices.SearchResult
 
         Try
@@ -668,6 +668,9 @@ Friend Class SendMailForm
             LicenseManager.WriteToLogFile(LicenseManager.gstrProductLogFilePath, Err.Number, ex.Message, StringTable.LoadText316(), StringTable.LoadText317())
             strRetVal = String.Empty
         Finally
+            If resCol IsNot Nothing Then resCol.Dispose()
+            If ds IsNot Nothing Then ds.Dispose()
+            If de IsNot Nothing Then de.Close()
             GetCurrentUserEMailAddress = strRetVal
         End Try
     End Function

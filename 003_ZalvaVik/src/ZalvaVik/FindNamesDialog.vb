@@ -325,6 +325,7 @@ Public Class FindNamesDialog
                 frmProperties.DisplayName = lvwRecipients.SelectedItems(0).Text
                 frmProperties.EMail = lvwRecipients.SelectedItems(0).Name
                 frmProperties.ShowDialog()
+                frmProperties.Dispose()
                 frmProperties = Nothing
             End If
         Catch eX As Exception

@@ -115,6 +115,7 @@ Friend Class ContactDetailsForm
 
                         Next
                     End If
+                    resultCol.Dispose()
                 End If
 
                 mSearcher.Dispose()

@@ -341,13 +341,6 @@ Friend Class RecipientPickerForm
                             'To enable and disable some controls while running search.
                             ControlsEnabler(False)
 
-                            ' To close the thread first before a next one is run
-                            ExitSearch()
-                            ' ExitSearch has just set the shared stop flag, so it must be cleared
-                            ' before the new thread starts. Otherwise the new search would stop at
-                            ' once.
-                            bkgSearch.ISThreadStoped = False
-
                             'starting search
                             thThread = New Thread(AddressOf bkgSearch.StartSearch)
                             thThread.Start()

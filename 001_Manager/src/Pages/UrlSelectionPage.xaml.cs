@@ -75,13 +75,14 @@ namespace Manager.Pages
                 }
                 else
                 {
-                    // With no site option chosen, execution still falls through to the lines below
-                    // with sPClaimsContext still null.
+                    // With no site option chosen, the page shows the notification and returns
+                    // before the repository context is replaced.
                     urlSelectionPageViewModel!.LoadingProgressBar = false;
                     Utilities.NotificationBoxHelper.OpenNotification("Enter a valid SharePoint site URL.", "Notification");
+                    return;
                 }
                 // The repository context is updated after navigation. ManipulateUi
-                // then runs with whatever context was created, including null.
+                // then runs with the context that was created.
                 urlSelectionPageViewModel!.ArchiveSelectionVM!.RepoViewModel!.Context = sPClaimsContext;
                 urlSelectionPageViewModel!.ArchiveSelectionVM!.RepoViewModel!.ManipulateUi();
                 urlSelectionPageViewModel = null;

@@ -90,12 +90,11 @@ namespace Manager.View
                     }
 
                     // SelectedIndex follows the combo order Daily, Weekly, Monthly, One time.
-                    // Daily and Once both map to Daily, Boot maps to Weekly, and AtLogon selects
+                    // Once and OnIdle map to One time, Boot maps to Weekly, and AtLogon selects
                     // nothing.
                     switch (schT.ScheduleRunType)
                     {
                         case ScheduleTaskRunType.Daily:
-                        case ScheduleTaskRunType.Once:
                             // One NumericUpDownVM backs the daily, weekly and monthly counters, so
                             // the value written last is the one every counter shows.
                             dataContext.NumericUpDownVM.NumValue = schT.DaysInterval;
@@ -174,6 +173,7 @@ namespace Manager.View
                             this.cmbMonthlyWeekPart.SelectedValue = wpart;
                             this.cmbMonthlyWeekDay.SelectedValue = weekdays;
                             break;
+                        case ScheduleTaskRunType.Once:
                         case ScheduleTaskRunType.OnIdle:
                             // Indices 3 and 4 lie past the four items in cmbSchedule: 3 selects
                             // One time, and 4 leaves the selection unchanged.

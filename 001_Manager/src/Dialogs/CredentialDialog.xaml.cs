@@ -74,6 +74,7 @@ namespace Manager.Dialogs
                 {
                     this.tbURL.Visibility = System.Windows.Visibility.Visible;
                     this.tbURL.Text = "Enter the Url";
+                    return false;
                 }
                 else if (this.cbAuthType.SelectedIndex != 3)
                 {

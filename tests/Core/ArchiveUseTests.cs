@@ -78,6 +78,8 @@ namespace Tests.Core
 
             Assert.Equal(new[] { "Report.txt" }, Query(index, "SELECT title FROM repo WHERE metadata match @searchText", "Quarterly"));
             Assert.Empty(Query(index, "SELECT title FROM repo WHERE metadata match @searchText", "zeppelin"));
+            // The web's own folder lies outside any list and is indexed too.
+            Assert.NotEmpty(Query(index, "SELECT title FROM repo WHERE listElement = @searchText", ""));
         }
 
         [Fact]

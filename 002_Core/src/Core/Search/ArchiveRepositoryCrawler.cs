@@ -84,7 +84,7 @@ namespace Core.Search
                                     MergePropertiesToMetadata(metadata, properties);
 
                                     // Attachment names are gathered only for generic lists.
-                                    if (info.ContainingList.BaseType == SPBaseType.GenericList)
+                                    if (info.ContainingList?.BaseType == SPBaseType.GenericList)
                                     {
                                         List<string> attachments = await info.Attachments;
                                         MergeListAttachmentsToMetadata(metadata, attachments);

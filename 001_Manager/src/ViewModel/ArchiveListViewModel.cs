@@ -104,28 +104,29 @@ namespace Manager.ViewModel
                     ExplorerViewModel.DetailViewModel.CurrentItem = null;
                     return;
                 }
-                // The detail work runs off the calling thread. It reads m_selectedItem rather than
-                // value, so a newer selection made meanwhile is the one processed.
+                // The detail work runs off the calling thread. It reads value rather than
+                // m_selectedItem, so a selection cleared meanwhile does not reach it.
                 _ = Task.Run(async () =>
                 {
                     // Only the selected item shows the triple-dot menu, and never when that item
                     // is a repository.
                     foreach (var item in ArchiveItems) item.TripleDotVisibility = false;
-                    if (m_selectedItem.ItemType == ArchiveListViewItemType.ArchiveRepository) m_selectedItem.TripleDotVisibility = false;
-                    else m_selectedItem.TripleDotVisibility = true;
+                    if (value.ItemType == ArchiveListViewItemType.ArchiveRepository) value.TripleDotVisibility = false;
+                    else value.TripleDotVisibility = true;
 
                     // Restore is offered only below snapshot level. Repositories and snapshots
                     // hide it.
-                    if (m_selectedItem.ItemType == ArchiveListViewItemType.ArchiveSnap
-                    || m_selectedItem.ItemType == ArchiveListViewItemType.ArchiveRepository) IsRestoreMenuButton = false;
+                    if (value.ItemType == ArchiveListViewItemType.ArchiveSnap
+                    || value.ItemType == ArchiveListViewItemType.ArchiveRepository) IsRestoreMenuButton = false;
                     else IsRestoreMenuButton = true;
 
-                    ExplorerViewModel.Initialize(m_selectedItem.Repo, m_selectedItem.Snap);
-                    var currentItem = new ArchiveDetailViewItemViewModel(ExplorerViewModel.DetailViewModel, m_selectedItem);
+                    ExplorerViewModel.Initialize(value.Repo, value.Snap);
+                    var currentItem = new ArchiveDetailViewItemViewModel(ExplorerViewModel.DetailViewModel, value);
                     // CurrentItem is assigned only after initialization finishes, so the detail
-                    // view never shows a half-built item.
+                    // view never shows a half-built item, and only while the item is still the
+                    // selected one, so a slower earlier task does not overwrite a newer item.
                     await currentItem.LoadItemProperties(ExplorerViewModel.SelectedFields);
-                    ExplorerViewModel.DetailViewModel.CurrentItem = currentItem;
+                    if (m_selectedItem == value) ExplorerViewModel.DetailViewModel.CurrentItem = currentItem;
                 });
             }
         }

@@ -128,7 +128,7 @@ namespace Manager.ViewModel
 
                 List<ArchiveItemHistoryProperty> historyProperties = new List<ArchiveItemHistoryProperty>();
                 // If ContainingList is null, awaiting the null task throws. The outer catch then
-                // logs the error and leaves ItemHistory unchanged.
+                // logs the error and clears ItemHistory.
                 List<ArchiveFieldCache> itemFields = await file.ContainingList?.Fields;
 
                 foreach (var itemField in itemFields)
@@ -193,8 +193,8 @@ namespace Manager.ViewModel
 
                 ArchiveItemHistoryViewModel lastFileHistory = new ArchiveItemHistoryViewModel(file, historyProperties, itemFields);
                 // The current item's row is labelled with the entity's version label plus "*", for
-                // example "3.0*".
-                lastFileHistory.VersionNo = file.ArchiveEntity.VersionLabel + "*";
+                // example "3.0*"; a file that is no archive entity is labelled "*" alone.
+                lastFileHistory.VersionNo = file.ArchiveEntity?.VersionLabel + "*";
                 fileHistory.Add(lastFileHistory);
 
                 fileHistory.Add(
@@ -222,6 +222,10 @@ namespace Manager.ViewModel
                 // This uses the same error-logging call as the other view models, with fixed
                 // source and method names.
                 ErrorLogger.GetLogger().WriteError(Guid.Empty, "ArchiveExplorerPageViewModel", "LoadVersionProperties", ex.Message);
+                lock (_lockObject)
+                {
+                    this.ItemHistory.Clear();
+                }
             }
         }
 

@@ -90,29 +90,29 @@ namespace Manager.ViewModel
                 if (value != null)
                 {
                     // Loading details runs on a worker thread so that awaiting list fields does
-                    // not block the UI. Each task reads _selectedItem when it runs, not the value
-                    // passed to this setter.
+                    // not block the UI. Each task reads the value passed to this setter, and only
+                    // the task of the item still selected sets the current item.
                     Task.Run(async () =>
                     {
-                        ArchiveDetailViewItemViewModel currentItem = new ArchiveDetailViewItemViewModel(this._parentViewModel.DetailViewModel, this._selectedItem, this._parentViewModel.SearchText);
+                        ArchiveDetailViewItemViewModel currentItem = new ArchiveDetailViewItemViewModel(this._parentViewModel.DetailViewModel, value, this._parentViewModel.SearchText);
 
-                        if (this._selectedItem.ArchiveList != null)
+                        if (value.ArchiveList != null)
                         {
                             // Items inside a list load with that list's field definitions and may
                             // be added to an export. Webs, teams and channels load without fields
                             // and hide the export command.
-                            List<ArchiveFieldCache> fields = await this._selectedItem.ArchiveList?.Fields;
+                            List<ArchiveFieldCache> fields = await value.ArchiveList?.Fields;
                             await currentItem.LoadItemProperties(fields);
 
                             currentItem.AddToExportCommandVisible = true;
 
-                            this._parentViewModel.DetailViewModel.CurrentItem = currentItem;
+                            if (this._selectedItem == value) this._parentViewModel.DetailViewModel.CurrentItem = currentItem;
                         }
                         else
                         {
                             currentItem.AddToExportCommandVisible = false;
                             await currentItem.LoadItemPropertiesAsync();
-                            this._parentViewModel.DetailViewModel.CurrentItem = currentItem;
+                            if (this._selectedItem == value) this._parentViewModel.DetailViewModel.CurrentItem = currentItem;
                         }
                     });
                 }

@@ -115,13 +115,20 @@ namespace Tests.Manager
         public async Task AnItemAddedToTheRestorePagesQueueIsSavedForTheRestoreJob()
         {
             var screen = new RestoreHomePageViewModel(new RestoreSettings());
-            var source = new RestoreSource { Type = RestoreSourceType.File, AbsolutePath = Directory.GetFiles(archive.Snap.SnapFolderPath, "*.content", SearchOption.AllDirectories).First() };
-            screen.ItemsToRestoreViewModel.AddItem(new RestoreItem(source, new RestoreTarget { Url = "http://localhost/sites/target" }));
+            var source = new RestoreSource { Type = RestoreSourceType.File, AbsolutePath = Directory.GetFiles(archive.Snap.SnapFolderPath, "*.content", SearchOption.AllDirectories).First(), Url = "http://localhost/sites/demo" };
+            screen.ItemsToRestoreViewModel.AddItem(new RestoreItem(source, new RestoreTarget { Url = "http://localhost/sites/target", ID = "b1c2d3e4-0000-4000-8000-000000000001" }));
 
             RestoreSettings loaded = await SavedForTheRestoreJobAsync(() => screen.SaveSettingsCommand.Execute(null));
 
             Assert.Single(screen.ItemsToRestoreViewModel.RestoreItems);
             Assert.Equal(source.AbsolutePath, loaded.RestoreItems.Single().Source.AbsolutePath);
+
+            // Refreshing a queued file's figures counts the items of its list (the sample's Documents), not a whole site.
+            await Pelvera.SharePoint.Core.SPClaimsContext.CreateContextAsync(source.Url, Pelvera.SharePoint.Core.SPAuthenticationMode.Windows, new System.Net.NetworkCredential());
+            var queued = screen.ItemsToRestoreViewModel.RestoreItems.Single();
+            queued.RefreshStatsCommand.Execute(null);
+            for (int wait = 0; wait < 100 && queued.StatsText == "Refreshing..."; wait++) await Task.Delay(50);
+            Assert.Matches(@"^\d+ Items$", queued.StatsText);
         }
 
         // Moving a queued item up changes the order the restore job runs the queue in, not only the list shown.

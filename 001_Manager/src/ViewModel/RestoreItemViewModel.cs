@@ -47,9 +47,9 @@ namespace Manager.ViewModel
             }
 
             this.url = item.Source.Url;
-            // Any source type other than List is shown as Web, so File sources never reach the
-            // File branch of the refresh command.
-            this.type = item.Source.Type == RestoreSourceType.List ? RestoreSourceType.List : RestoreSourceType.Web;
+            // List and File sources keep their type, so the refresh command counts their list;
+            // any other source type is shown as Web.
+            this.type = item.Source.Type == RestoreSourceType.List || item.Source.Type == RestoreSourceType.File ? item.Source.Type : RestoreSourceType.Web;
             this.snapTime = item.Source.SnapTime;
             this.snapDisplayName = item.Source.SnapTime.GetLocalDateString();
 

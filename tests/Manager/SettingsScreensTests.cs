@@ -38,6 +38,7 @@ namespace Tests.Manager
             Assert.False(Product.UseNativeFileSystemApi);
             Assert.Equal(DateFormatType.UseSimpleText, Product.GeneralSettings.DateFormat);
             Assert.Equal(Path.Combine(root, "Archives"), Product.CommonArchiveRepositoryFolderPath);
+            Assert.Equal(new GeneralSettings().ServerRenderingFileExtensions, Product.GeneralSettings.ServerRenderingFileExtensions);
         }
     }
 }

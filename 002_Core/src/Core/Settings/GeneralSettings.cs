@@ -3,6 +3,7 @@ using Diagnostics2;
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Threading.Tasks;
 using System.Xml.Serialization;
 
@@ -83,7 +84,12 @@ namespace Core.Settings
             {
                 if (File.Exists(GeneralSettingsFilePath))
                 {
-                    return XmlSerializationManager<GeneralSettings>.Deserialize(GeneralSettingsFilePath);
+                    var settings = XmlSerializationManager<GeneralSettings>.Deserialize(GeneralSettingsFilePath);
+                    // The serializer adds the saved extensions to the defaults that the
+                    // constructor filled in, so each extension is kept once.
+                    if (settings != null)
+                        settings.ServerRenderingFileExtensions = settings.ServerRenderingFileExtensions.Distinct().ToList();
+                    return settings;
                 }
                 else
                 {
@@ -103,7 +109,12 @@ namespace Core.Settings
             {
                 if (File.Exists(GeneralSettingsFilePath))
                 {
-                    return await XmlSerializationManager<GeneralSettings>.DeserializeAsync(GeneralSettingsFilePath);
+                    var settings = await XmlSerializationManager<GeneralSettings>.DeserializeAsync(GeneralSettingsFilePath);
+                    // The serializer adds the saved extensions to the defaults that the
+                    // constructor filled in, so each extension is kept once.
+                    if (settings != null)
+                        settings.ServerRenderingFileExtensions = settings.ServerRenderingFileExtensions.Distinct().ToList();
+                    return settings;
                 }
                 else
                 {

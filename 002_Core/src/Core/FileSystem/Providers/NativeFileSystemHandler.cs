@@ -43,9 +43,8 @@ namespace Core.FileSystem.Providers {
 		}
 
 		public override FileStream OpenFile(string filePath) {
-			// OpenOrCreate means a missing file is created rather than reported, unlike the
-			// managed handler.
-			return FileSystemHelper.CreateFileStream(filePath, FileMode.OpenOrCreate, FileAccess.Read);
+			// Open reports a missing file rather than creating it, as the managed handler does.
+			return FileSystemHelper.CreateFileStream(filePath, FileMode.Open, FileAccess.Read);
 		}
 
 		public override StreamWriter StreamWriter(string filePath, bool append, Encoding encoding) {

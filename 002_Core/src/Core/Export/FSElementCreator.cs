@@ -216,21 +216,28 @@ namespace Core.Export
 
                 foreach (var sList in lists)
                 {
-                    if (sList != null)
+                    // A list that fails is logged and the remaining lists are still exported.
+                    try
                     {
-                        var targetpath = Path.Combine(path, sList.Title);
-                        var sWebPath = sourceWeb.ElementContentFolderPath;
-                        var contentpath = Path.Combine(sWebPath, sList.ID.ToString());
+                        if (sList != null)
+                        {
+                            var targetpath = Path.Combine(path, sList.Title);
+                            var sWebPath = sourceWeb.ElementContentFolderPath;
+                            var contentpath = Path.Combine(sWebPath, sList.ID.ToString());
 
-                        this.FileSystem.CreateDirectory(targetpath);
-                        FSListExport flist = new FSListExport(client, sList, contentpath, targetpath);
-                        if (!this.client.Handler.ExportSettings.CreateMetadataForEachFile)
-                            await flist.ExecuteMetaDataOperationAsync();
-                        await flist.ExecuteAsync();
-                        if (!this.client.Handler.ExportSettings.CreateMetadataForEachFile)
-                            flist.MoveMetadataFile2();
+                            this.FileSystem.CreateDirectory(targetpath);
+                            FSListExport flist = new FSListExport(client, sList, contentpath, targetpath);
+                            if (!this.client.Handler.ExportSettings.CreateMetadataForEachFile)
+                                await flist.ExecuteMetaDataOperationAsync();
+                            await flist.ExecuteAsync();
+                            if (!this.client.Handler.ExportSettings.CreateMetadataForEachFile)
+                                flist.MoveMetadataFile2();
+                        }
                     }
-
+                    catch (Exception ex)
+                    {
+                        ErrorLogger.Instance().WriteError(Guid.Empty, "FSElementCreator", "EnumerateListAsync", new string[] { sList?.Title, ex.Message });
+                    }
                 }
 
             }

@@ -54,7 +54,9 @@ namespace Tests.Core
         public async Task ArchivingATeamWritesItsChannelMessagesAndReplies()
         {
             var source = TeamSource();
-            await RunAsync(Prepare("TeamRepo", source, 1L << 30, site => { }), "ConnectTeamAsync", source);
+            // The welcome message's first attachment is gone from the site; its other attachment is still archived.
+            await RunAsync(Prepare("TeamRepo", source, 1L << 30, site => ((JArray)site["Teams"][0]["Channels"][0]["Messages"][0]["Attachments"]).AddFirst(
+                new JObject { ["Id"] = Guid.NewGuid().ToString(), ["Name"] = "Gone.txt", ["ContentUrl"] = "/sites/demo/Shared Documents/Gone.txt" })), "ConnectTeamAsync", source);
 
             var team = Path.Combine(Product.ArchiveTimestampFolder, source.Team.ID);
             Assert.Contains("Demo Team", File.ReadAllText(Path.Combine(team + ".config", "Team.json")));
@@ -62,6 +64,7 @@ namespace Tests.Core
             Assert.Contains("Welcome to the team", File.ReadAllText(Path.Combine(channel, "1707120000001.json")));
             Assert.Contains("Thanks!", File.ReadAllText(Path.Combine(channel, "1707120000002.json")));
             Assert.Contains("1707120000002", File.ReadAllText(Path.Combine(channel, "1707120000001", "1707120000001_Replies.json")));
+            Assert.Equal(File.ReadAllText(Sample("report-v2.txt")), File.ReadAllText(Directory.GetFiles(team, "Report.txt", SearchOption.AllDirectories).Single()));
         }
 
         [Fact]

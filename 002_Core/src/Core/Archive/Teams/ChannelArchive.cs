@@ -217,30 +217,39 @@ namespace Core.Archive.Teams
                             ErrorLogger.GetInstance().WriteError(Guid.Empty,"ChannelArchive","DownloadAttachmentsAsync",$"Attachment name '{attachment.Name}' resolves outside the archive folder.");
                             continue;
                         }
-                        using (var spClaimsContext = await claimsContextOfArchiveApp.CreateSharePointContextAsync(attachment.ContentUrl, client.Handler.SPScopes))
+                        // An attachment that fails is logged, and the message's other attachments are
+                        // still downloaded.
+                        try
                         {
-                            await spClaimsContext.Web.MountAsync();
-                            using (var stream = FileHandler.CreateFile(downloadPath))
+                            using (var spClaimsContext = await claimsContextOfArchiveApp.CreateSharePointContextAsync(attachment.ContentUrl, client.Handler.SPScopes))
                             {
-                                using (var clientContext = client.Context.CreateClientContext(spClaimsContext.Web.Url, spClaimsContext.AccessToken))
+                                await spClaimsContext.Web.MountAsync();
+                                using (var stream = FileHandler.CreateFile(downloadPath))
                                 {
-                                    var webToDownload = clientContext.Web;
-                                    var fileToDownload = webToDownload.GetFileByUrl(attachment.ContentUrl);
-                                    var result = fileToDownload.OpenBinaryStream();
-                                    clientContext.Load(webToDownload);
-                                    clientContext.Load(fileToDownload);
-                                    // The binary stream is only filled after ExecuteQuery, so the
-                                    // CopyTo must come after it. The retry arguments are passed
-                                    // through as they stand.
-                                    clientContext.ExecuteQueryWithIncrementalRetry(4, 80);
-                                    result?.Value.CopyTo(stream);
+                                    using (var clientContext = client.Context.CreateClientContext(spClaimsContext.Web.Url, spClaimsContext.AccessToken))
+                                    {
+                                        var webToDownload = clientContext.Web;
+                                        var fileToDownload = webToDownload.GetFileByUrl(attachment.ContentUrl);
+                                        var result = fileToDownload.OpenBinaryStream();
+                                        clientContext.Load(webToDownload);
+                                        clientContext.Load(fileToDownload);
+                                        // The binary stream is only filled after ExecuteQuery, so the
+                                        // CopyTo must come after it. The retry arguments are passed
+                                        // through as they stand.
+                                        clientContext.ExecuteQueryWithIncrementalRetry(4, 80);
+                                        result?.Value.CopyTo(stream);
+                                    }
+                                    // The length is read before Close, because a closed FileStream
+                                    // throws on Length.
+                                    var streamLength = stream.Length;
+                                    stream.Close();
+                                    Interlocked.Add(ref client.ArchiveStats.archivedSizeKb, streamLength);
                                 }
-                                // The length is read before Close, because a closed FileStream
-                                // throws on Length.
-                                var streamLength = stream.Length;
-                                stream.Close();
-                                Interlocked.Add(ref client.ArchiveStats.archivedSizeKb, streamLength);
                             }
+                        }
+                        catch (Exception exception)
+                        {
+                            ErrorLogger.GetInstance().WriteError(Guid.Empty,"ChannelArchive","DownloadAttachmentsAsync",attachment.Name,exception.Message);
                         }
                     }
                 }

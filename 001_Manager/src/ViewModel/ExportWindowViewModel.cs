@@ -126,7 +126,8 @@ namespace Manager.ViewModel
                         ExportSettings settings = null;
 
                         // IsTeam decides between team/channel and web/list settings; a null result
-                        // from either loader makes the handler receive null settings.
+                        // from either loader ends the export with an error instead of running the
+                        // handler on null settings.
                         if (IsTeam)
                         {
                             settings = await LoadTeamExportSettings();
@@ -136,7 +137,8 @@ namespace Manager.ViewModel
                             settings = await LoadArchiveExportSettings();
                         }
 
-                        
+                        if (settings == null)
+                            throw new InvalidOperationException("Unable to read the export settings of the selected item.");
                         await new ExportHandler(settings, UpdateExportStatusAsync).ExecuteAsync();
                     }
                     else
@@ -147,8 +149,7 @@ namespace Manager.ViewModel
                         }
                     }
 
-                    // This runs even when neither an archive item nor a snapshot was set, or when
-                    // a settings loader caught and logged an error.
+                    // This runs even when neither an archive item nor a snapshot was set.
                     StatusMessage = "Exported Successfully";
                     this.ExportLoaderVisibility = false;
                     this.ExportOptionsVisibility = false;
@@ -160,6 +161,9 @@ namespace Manager.ViewModel
             catch (Exception ex)
             {
                 ErrorLogger.GetLogger().WriteError(Guid.Empty, nameof(ExportWindowViewModel), nameof(ExportContentsAsync), ex.Message);
+                // The loader goes and the error takes the place of the waiting message.
+                this.ExportLoaderVisibility = false;
+                this.StatusMessage = "Export failed. " + ex.Message;
             }
 
         }

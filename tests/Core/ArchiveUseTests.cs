@@ -129,16 +129,23 @@ namespace Tests.Core
             Assert.Equal(File.ReadAllText(Path.Combine(sample, "report-v2.txt")), File.ReadAllText(Path.Combine(target, "Documents", "Reports", "Report.txt")));
             Assert.Equal(File.ReadAllText(Path.Combine(sample, "report-v1.txt")), File.ReadAllText(Path.Combine(target, "Documents", "Reports", "v1.0", "Report.txt")));
             Assert.Equal(2, sizes.Count(s => s > 0));
+            var cells = SheetCells(Path.Combine(target, "Documents.xlsx"));
+            Assert.Contains("Source Path", cells);
+            Assert.Contains("Quarterly report", cells);
+            Assert.Contains("Report draft", cells);
             using (var sheet = SpreadsheetDocument.Open(Path.Combine(target, "Documents.xlsx"), false))
-            {
-                var strings = sheet.WorkbookPart.SharedStringTablePart?.SharedStringTable.Elements<SharedStringItem>().Select(i => i.InnerText).ToList();
-                var cells = sheet.WorkbookPart.WorksheetParts.Single().Worksheet.Descendants<Cell>()
-                    .Select(c => c.DataType?.Value == CellValues.SharedString ? strings[int.Parse(c.CellValue.Text)] : c.InnerText).ToList();
-                Assert.Contains("Source Path", cells);
-                Assert.Contains("Quarterly report", cells);
-                Assert.Contains("Report draft", cells);
                 foreach (var row in sheet.WorkbookPart.WorksheetParts.Single().Worksheet.Descendants<Row>())
                     Assert.All(row.Elements<Cell>(), c => Assert.Matches("^[A-Z]+" + row.RowIndex + "$", c.CellReference.Value));
+        }
+
+        // The texts of a metadata sheet's cells.
+        internal static List<string> SheetCells(string path)
+        {
+            using (var sheet = SpreadsheetDocument.Open(path, false))
+            {
+                var strings = sheet.WorkbookPart.SharedStringTablePart?.SharedStringTable.Elements<SharedStringItem>().Select(i => i.InnerText).ToList();
+                return sheet.WorkbookPart.WorksheetParts.Single().Worksheet.Descendants<Cell>()
+                    .Select(c => c.DataType?.Value == CellValues.SharedString ? strings[int.Parse(c.CellValue.Text)] : c.InnerText).ToList();
             }
         }
         internal static List<string> Query(string index, string sql, string text)

@@ -56,6 +56,9 @@ namespace Tests.Manager
             Assert.Contains(written, f => Path.GetFileName(f) == "Report.txt");
             Assert.Contains(written, f => Path.GetFileName(f) == "Report.txt.xlsx");
             Assert.Contains(written, f => Path.GetFileName(f) == "Plan kickoff.xlsx");
+            // A file's own sheet links the exported file itself, not the export's root folder.
+            var cells = ArchiveUseTests.SheetCells(written.Single(f => Path.GetFileName(f) == "Report.txt.xlsx"));
+            Assert.EndsWith("Report.txt\"", cells.First(c => c.StartsWith("HYPERLINK(")));
         }
 
         // "Export This Item" on a snapshot (ExportWindowViewModel.EnumerateSnapAsync; the dialog's command hands over to

@@ -48,7 +48,7 @@ namespace Core.Export
                 if (_exportClient.Handler.ExportSettings.CreateMetadataForEachFile)
                 {
                     // Per-file metadata is keyed by the rebuilt path of the current file.
-                    await ExportMetadataForEachFileAsync(properties, fName, revisionFilePath);
+                    await ExportMetadataForEachFileAsync(properties, _fileSystemInfoCache.FullName, fName, revisionFilePath);
                 }
                 else
                 {

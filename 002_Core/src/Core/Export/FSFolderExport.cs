@@ -68,7 +68,7 @@ namespace Core.Export
 
                 if (client.Handler.ExportSettings.CreateMetadataForEachFile)
                 {
-                    await ExportMetadataForEachFileAsync(Properties, FolderName, filePath);
+                    await ExportMetadataForEachFileAsync(Properties, _filesystemInfoCache.FullName, FolderName, filePath);
                     // The metadata file is moved only after the per-file metadata has been
                     // written.
                     MoveMetadataFile();

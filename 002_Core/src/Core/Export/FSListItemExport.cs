@@ -62,7 +62,7 @@ namespace Core.Export
                 // itself; earlier versions below always go to the shared file.
                 if (_exportClient.Handler.ExportSettings.CreateMetadataForEachFile)
                 {
-                    await ExportMetadataForEachFileAsync(properties, _fileName, _targetPath);
+                    await ExportMetadataForEachFileAsync(properties, _fileSystemInfoCache.FullName, _fileName, _targetPath);
                 }
                 else
                 {

@@ -229,10 +229,11 @@ namespace Core.FileSystem
         /// Export file metadata to a metadata file of its own  
         /// </summary> 
         /// <param name="properties"></param> 
+        /// <param name="sourcePath"></param> 
         /// <param name="fileName"></param> 
         /// <param name="filePath"></param> 
         /// <returns></returns> 
-        internal async Task ExportMetadataForEachFileAsync(Dictionary<string, string> properties, string fileName, string filePath)
+        internal async Task ExportMetadataForEachFileAsync(Dictionary<string, string> properties, string sourcePath, string fileName, string filePath)
         {
             try
             {
@@ -264,8 +265,8 @@ namespace Core.FileSystem
                 _metadataJsonKeys.AddRange(metadataJsonKeys);
 
                 //Adding Source Path & Destination Path & ContentType In Properties
-                properties.Add("Source Path", this.client.Handler.ExportSettings.AbsolutePath);
-                properties.Add("Destination Path", this.client.Handler.ExportSettings.TargetPath);
+                properties.Add("Source Path", sourcePath);
+                properties.Add("Destination Path", filePath);
                 // Remove before Add so an existing "ContentType" value is replaced.
                 properties.Remove("ContentType");
                 properties.Add("ContentType", _contentType);

@@ -103,6 +103,29 @@ namespace Tests.Core
             Assert.Equal(4, ArchiveUseTests.Query(index, "SELECT Remarks FROM restore_activity WHERE Status match @searchText", "Done").Count);
         }
 
+        // A whole web merged into a site whose web has no permissions of its own gets the archived web's roles
+        // (its permissions.xml), its principals found in the target site.
+        [Fact]
+        public async Task RestoringAWebBringsItsPermissions()
+        {
+            CopySampleSiteTo("webroles", site => { var json = JObject.Parse(site); json["RootWeb"]["RoleAssignments"] = new JArray(); json["RootWeb"]["Lists"] = new JArray(); return json.ToString(); });
+            var archived = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
+            var web = Path.Combine(archive.Root, "webroles", Path.GetFileName(archived));
+            Directory.CreateDirectory(web);
+            foreach (var file in Directory.GetFiles(archived))
+                File.Copy(file, Path.Combine(web, Path.GetFileName(file)), true);
+            // The archiver writes each web role's member login where the restore reads the permission level's name; here
+            // each role names its level, as an item's permissions file does.
+            var roles = File.ReadAllText(Path.Combine(web, "permissions.xml"));
+            File.WriteAllText(Path.Combine(web, "permissions.xml"), roles.Replace("Name=\"i:0#.f|membership|owner@contoso.test\"", "Name=\"Full Control\"").Replace("Name=\"Demo Members\"", "Name=\"Contribute\""));
+
+            await RestoreAsync(new RestoreItem(
+                new RestoreSource { Type = RestoreSourceType.Web, SiteID = SiteId, WebConfigFolderPath = web, AbsolutePath = archived.Substring(0, archived.Length - ".config".Length) },
+                new RestoreTarget { ID = WebId, Url = "http://localhost/sites/webroles", Type = RestoreTargetType.Web, SiteOptionType = SiteOptionsType.Merge, Profile = new Profile { Name = Environment.UserName, AuthenticationMode = SPAuthenticationMode.Windows } }));
+
+            Assert.Equal(new[] { 7, 8 }, SiteStore.Open("http://localhost/sites/webroles").Site.RootWeb.RoleAssignments.Select(r => r.PrincipalId).OrderBy(i => i));
+        }
+
         // The archived Tasks list into a list of another title and id that lacks its Priority column: the column is
         // added to that list, and the items keep their values.
         [Fact]

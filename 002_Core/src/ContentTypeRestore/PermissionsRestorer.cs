@@ -36,6 +36,12 @@ namespace ContentTypeRestore
         internal ConcurrentDictionary<int, SPPrincipalCache> PrincipalCache = new ConcurrentDictionary<int, SPPrincipalCache>();
 
         /// <summary>
+        /// The target site's context for principal lookups. Web scope has no target list, so it
+        /// uses the restore client's context.
+        /// </summary>
+        SPClaimsContext TargetContext => m_sourceList?.Context ?? m_client.Context;
+
+        /// <summary>
         /// Web scope: m_archiveList and m_archiveItem stay null, so ExecuteAsync restores web-level
         /// permissions.
         /// </summary>
@@ -870,7 +876,7 @@ namespace ContentTypeRestore
                 string restore_user_id = "-1";
                 string target_login = "";
                 var archiveSiteUserInfo = await m_archiveWeb.SiteUserInfoCache;
-                var targetSiteUserInfo = await m_sourceList.ParentWeb.Context.SiteUserInfoList;
+                var targetSiteUserInfo = await TargetContext.SiteUserInfoList;
                 // sourceUserId must parse as an int. If no archived principal has that key,
                 // site_user.Value is null and both mapping steps are skipped, which leads to the
                 // fallback.
@@ -880,7 +886,7 @@ namespace ContentTypeRestore
                 // fallback to the current user.
                 if (site_user.Value != null && site_user.Value.Type == SPPrincipalType.SharePointGroup)
                 {
-                    restore_user_mapped = await m_sourceList.Context.QueryUserIDAsync(site_user.Value.Name);
+                    restore_user_mapped = await TargetContext.QueryUserIDAsync(site_user.Value.Name);
                     return restore_user_mapped;
                 }
 
@@ -894,7 +900,7 @@ namespace ContentTypeRestore
                         // A hit returns at once and skips the domain rewrite.
                         if (!site_user.Value.Name.Contains('|'))
                         {
-                            restore_user_mapped = await m_sourceList.Context.QueryUserIDAsync(site_user.Value.Name);
+                            restore_user_mapped = await TargetContext.QueryUserIDAsync(site_user.Value.Name);
                             if (restore_user_mapped != null && restore_user_mapped.Status == SPUserQueryResultStatus.Found)
                             {
                                 return restore_user_mapped;
@@ -941,15 +947,15 @@ namespace ContentTypeRestore
                                     // When the rewritten login fails, the bare account name is
                                     // tried, then the archived email. Later matching mappings
                                     // overwrite earlier results.
-                                    restore_user_mapped = await m_sourceList.Context.QueryUserIDAsync(target_login);
+                                    restore_user_mapped = await TargetContext.QueryUserIDAsync(target_login);
                                     if (restore_user_mapped == null || restore_user_mapped.Status == SPUserQueryResultStatus.NotFound)
                                     {
-                                        restore_user_mapped = await m_sourceList.Context.QueryUserIDAsync(domainName);
+                                        restore_user_mapped = await TargetContext.QueryUserIDAsync(domainName);
                                     }
 
                                     if (restore_user_mapped == null || restore_user_mapped.Status == SPUserQueryResultStatus.NotFound)
                                     {
-                                        restore_user_mapped = await m_sourceList.Context.QueryUserIDAsync(site_user.Value.Email);
+                                        restore_user_mapped = await TargetContext.QueryUserIDAsync(site_user.Value.Email);
                                     }
 
                                     // The sentinel is cleared whenever a result object comes back,
@@ -973,15 +979,15 @@ namespace ContentTypeRestore
                     // map claim value, login name or email
                     if (site_user.Value != null && restore_user_id == "-1")
                     {
-                        restore_user_mapped = await m_sourceList.Context.QueryUserIDAsync(site_user.Value.Name);
+                        restore_user_mapped = await TargetContext.QueryUserIDAsync(site_user.Value.Name);
                         if (restore_user_mapped == null || restore_user_mapped.Status == SPUserQueryResultStatus.NotFound)
                         {
-                            restore_user_mapped = await m_sourceList.Context.QueryUserIDAsync(site_user.Value.LoginName);
+                            restore_user_mapped = await TargetContext.QueryUserIDAsync(site_user.Value.LoginName);
                         }
 
                         if (restore_user_mapped == null || restore_user_mapped.Status == SPUserQueryResultStatus.NotFound)
                         {
-                            restore_user_mapped = await m_sourceList.Context.QueryUserIDAsync(site_user.Value.Email);
+                            restore_user_mapped = await TargetContext.QueryUserIDAsync(site_user.Value.Email);
                         }
 
                         if (restore_user_mapped != null)
@@ -1003,11 +1009,11 @@ namespace ContentTypeRestore
                     // authentication mode does not change the fallback.
                     if (m_client.currentItem.Target.Profile.AuthenticationMode == SPAuthenticationMode.ClaimsBased)
                     {
-                        destRestoreOwnerId = m_sourceList.ParentWeb.Context.UserID;
+                        destRestoreOwnerId = TargetContext.UserID;
                     }
                     else
                     {
-                        destRestoreOwnerId = m_sourceList.ParentWeb.Context.UserID;
+                        destRestoreOwnerId = TargetContext.UserID;
                     }
 
                     // Finds the fallback principal in the target site's user list. If it is
@@ -1019,15 +1025,15 @@ namespace ContentTypeRestore
                         )
                     );
 
-                    restore_user_mapped = await m_sourceList.Context.QueryUserIDAsync(destRestoreOwner.Value.Name);
+                    restore_user_mapped = await TargetContext.QueryUserIDAsync(destRestoreOwner.Value.Name);
                     if (restore_user_mapped == null || restore_user_mapped.Status == SPUserQueryResultStatus.NotFound)
                     {
-                        restore_user_mapped = await m_sourceList.Context.QueryUserIDAsync(destRestoreOwner.Value.LoginName);
+                        restore_user_mapped = await TargetContext.QueryUserIDAsync(destRestoreOwner.Value.LoginName);
                     }
 
                     if (restore_user_mapped == null || restore_user_mapped.Status == SPUserQueryResultStatus.NotFound)
                     {
-                        restore_user_mapped = await m_sourceList.Context.QueryUserIDAsync(destRestoreOwner.Value.Email);
+                        restore_user_mapped = await TargetContext.QueryUserIDAsync(destRestoreOwner.Value.Email);
                     }
                 }
             }

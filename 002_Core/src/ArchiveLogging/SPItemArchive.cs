@@ -336,12 +336,13 @@ namespace ArchiveLogging
 		}
 
 		/// <summary>
-		/// Replaces each known placeholder in the name template. [Index] is replaced by the first
-		/// number, starting at 1, for which no file with that name exists in the target folder.
+		/// Replaces each known placeholder in the name template "[FileName]_[Index]". [Index] is
+		/// replaced by the first number, starting at 1, for which no file with that name exists in
+		/// the target folder.
 		/// </summary>
 		private async Task<string> GetNameTagAsync(string path, string createdBy, string modifiedBy)
 		{
-			string nameTag = string.Empty;
+			string nameTag = "[FileName]_[Index]";
 			try
 			{
 				string[] array = (await this.item.ServerRelativeUrl).Split(new char[]

@@ -113,6 +113,25 @@ namespace Tests.Core
             Assert.All(Directory.GetFiles(Product.ArchiveTimestampFolder, "List.xml", SearchOption.AllDirectories), l => Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(l), "ListItems.csv"))));
         }
 
+        // A server-rendered file of an on-premises source is fetched over RPC, each older version from its own URL.
+        [Fact]
+        public async Task ServerRenderedFilesKeepEachVersionsContent()
+        {
+            Product.GeneralSettings.ServerRenderingFileExtensions.Add(".txt");
+            try
+            {
+                var web = await ArchiveSiteAsync("RpcRepo", 1L << 30, site => { }, profile: new Profile { AuthenticationMode = Pelvera.SharePoint.Core.SPAuthenticationMode.Windows });
+
+                var report = Path.Combine(web, Library, "Reports", "Report.txt");
+                Assert.Equal(File.ReadAllText(Sample("report-v1.txt")), File.ReadAllText(report + ".v1.0.content"));
+                Assert.Equal(File.ReadAllText(Sample("report-v2.txt")), File.ReadAllText(report + ".v2.0.content"));
+            }
+            finally
+            {
+                Product.GeneralSettings.ServerRenderingFileExtensions.Remove(".txt");
+            }
+        }
+
         [Fact]
         public async Task WithoutLicensedUnitsNothingIsArchived()
         {
@@ -128,9 +147,9 @@ namespace Tests.Core
             Team = new Team { ID = "2f6c1d3e-0000-4000-8000-000000000001" } };
 
         // Archives the site as an online source, with its site id as the explorer records it; returns the web's folder.
-        static async Task<string> ArchiveSiteAsync(string name, long licensedBytes, Action<JObject> changeSite, ArchiveJobType type = ArchiveJobType.Office365)
+        static async Task<string> ArchiveSiteAsync(string name, long licensedBytes, Action<JObject> changeSite, ArchiveJobType type = ArchiveJobType.Office365, Profile profile = null)
         {
-            var source = new ArchiveSource { Title = "Demo", Url = SiteUrl, WebUrl = SiteUrl, ID = WebId, SiteId = "5d1b2c7e-1a0f-4c43-9a55-2f0d3b6e7a01", Type = "Web", TypeOfArchive = type };
+            var source = new ArchiveSource { Title = "Demo", Url = SiteUrl, WebUrl = SiteUrl, ID = WebId, SiteId = "5d1b2c7e-1a0f-4c43-9a55-2f0d3b6e7a01", Type = "Web", TypeOfArchive = type, Profile = profile };
             var handler = Prepare(name, source, licensedBytes, changeSite);
             await RunAsync(handler, "ConnectSharePointAsync", source, handler.GetType().GetField("online", Hidden).GetValue(handler), false);
             return Path.Combine(Product.ArchiveTimestampFolder, WebId);

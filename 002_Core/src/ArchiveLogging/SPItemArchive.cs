@@ -581,16 +581,19 @@ namespace ArchiveLogging
 				{
 					SPClaimsContext context = this.item.Context;
 					string serverRelativeUrl = await this.item.ServerRelativeUrl;
+					// An older version is fetched from its own URL, sourcePath; only the latest
+					// version is the item's own content, which the offline copy holds.
+					bool latestVersion = sourcePath == new Uri(this.item.ContainingList.ParentWeb.Url).SanitizeUrl(serverRelativeUrl);
 					// Each branch ends by setting the shared CurrentState, so it reflects only the
 					// most recent download.
 					if (this.item.HasSupport(SPItemCache.FeatureSupported.OfflineAvailableFeatureSet))
 					{
-						bool flag = await this.item.CopyToAsync(outputFile);
+						bool flag = latestVersion && await this.item.CopyToAsync(outputFile);
 						if (flag)
 						{
 							this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.Completed;
 						}
-						else if (this.DownloadFileUsingRpcLegacy(context, this.item.ContainingList.ParentWeb.Url, serverRelativeUrl, outputFile))
+						else if (this.DownloadFileUsingRpcLegacy(context, this.item.ContainingList.ParentWeb.Url, sourcePath, outputFile))
 						{
 							this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.Completed;
 						}
@@ -603,7 +606,7 @@ namespace ArchiveLogging
 					}
 					else if (this.IsServerRenderedFile(originalPath) && this.client.ContentSource.Profile.AuthenticationMode != SPAuthenticationMode.OnlineJobTask)
 					{
-						if (this.DownloadFileUsingRpcLegacy(context, this.item.ContainingList.ParentWeb.Url, serverRelativeUrl, outputFile))
+						if (this.DownloadFileUsingRpcLegacy(context, this.item.ContainingList.ParentWeb.Url, sourcePath, outputFile))
 						{
 							this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.Completed;
 						}
@@ -632,7 +635,7 @@ namespace ArchiveLogging
 								await outputFile.FlushAsync();
 								this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.Completed;
 							}
-							else if (this.DownloadFileUsingRpcLegacy(context, this.item.ContainingList.ParentWeb.Url, serverRelativeUrl, outputFile))
+							else if (this.DownloadFileUsingRpcLegacy(context, this.item.ContainingList.ParentWeb.Url, sourcePath, outputFile))
 							{
 								this.client.Handler.jobStatistics.ArchiveStatistics.CurrentState = State.Completed;
 							}

@@ -220,7 +220,7 @@ namespace Manager.ViewModel
                             {
                                 // Only a site whose URL equals the admin URL, ignoring case,
                                 // triggers a full reconnect. A different site under a tenant
-                                // context reloads nothing here.
+                                // context gets the plain reload.
                                 if (string.Equals(rootUrl, item.AssociatedWeb.Url, StringComparison.InvariantCultureIgnoreCase))
                                 {
                                     // The client context is built from a settings file kept in the
@@ -240,6 +240,10 @@ namespace Manager.ViewModel
                                     parentViewModel.MasterListViewModel.IsArchiveJobType = ArchiveJobType.SiteCollections;
                                     await parentViewModel.MasterListViewModel.LoadSiteCollectionAsync(sites);
                                 }                                
+                                else
+                                {
+                                    await parentViewModel.MasterListViewModel.LoadAsync(item.AssociatedWeb, false);
+                                }
                             }
                             else
                             {

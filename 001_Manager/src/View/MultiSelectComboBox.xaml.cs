@@ -175,19 +175,20 @@ namespace Manager.View
         /// </summary>
         private void BindSelectedItems()
         {
-            // This only adds selections: nodes absent from SelectedItems keep whatever state they
-            // had, and keys with no matching node are ignored.
+            // Each node is checked exactly when SelectedItems holds its title, and "Select All"
+            // when every other node is; keys with no matching node are ignored.
             if (SelectedItems == null)
             {
                 return;
             }
-            foreach (KeyValuePair<string, object> keyValue in SelectedItems)
+            foreach (Node node in nodeCollection.Where(a => a.Title != "Select All"))
             {
-                Node node = nodeCollection.FirstOrDefault(a => a.Title == keyValue.Key);
-                if (node != null)
-                {
-                    node.IsSelected = true;
-                }
+                node.IsSelected = SelectedItems.ContainsKey(node.Title);
+            }
+            Node selectAllNode = nodeCollection.FirstOrDefault(a => a.Title == "Select All");
+            if (selectAllNode != null)
+            {
+                selectAllNode.IsSelected = nodeCollection.All(a => a == selectAllNode || a.IsSelected);
             }
         }
 
@@ -243,22 +244,20 @@ namespace Manager.View
         /// </summary>
         internal void UpdateSelectedItems()
         {
-            // A new dictionary is only created when none is bound; otherwise the bound instance is
-            // cleared and refilled in place, which raises no property change.
-            if (SelectedItems == null)
-            {
-                SelectedItems = new Dictionary<string, object>();
-            }
-            SelectedItems.Clear();
+            // A new dictionary is only assigned when none is bound, once it is filled; otherwise the
+            // bound instance is cleared and refilled in place, which raises no property change.
+            Dictionary<string, object> selectedItems = SelectedItems ?? new Dictionary<string, object>();
+            selectedItems.Clear();
             foreach (Node node in nodeCollection)
             {
                 // ItemsSource[node.Title] throws if a node title is missing from ItemsSource; the
                 // Count check only guards the empty case. Add also throws on a repeated title.
                 if (node.IsSelected && node.Title != "Select All" && ItemsSource.Count > 0)
                 {
-                    SelectedItems.Add(node.Title, ItemsSource[node.Title]);
+                    selectedItems.Add(node.Title, ItemsSource[node.Title]);
                 }
             }
+            SelectedItems = selectedItems;
         }
 
         /// <summary>

@@ -89,6 +89,7 @@ namespace Tests.Core
             var tasks = store.Site.RootWeb.Lists.Single(l => l.Title == "Tasks");
             Assert.Equal("Choice", tasks.FindField("Priority").TypeAsString);
             Assert.Contains("Priority", tasks.ContentTypes.Single(c => c.Name == "Item").FieldLinks);
+            Assert.Equal("Lookup", tasks.FindField("After").TypeAsString); // its lookup list found at the archived list's URL
             Assert.Equal(new[] { "Plan kickoff:High", "Book room:Normal" }, tasks.Items.Select(i => i.Values["Title"] + ":" + i.Values["Priority"]));
             Assert.Equal(new[] { "Plan:Normal" }, tasks.Items[0].Versions.Select(v => v.Values["Title"] + ":" + v.Values["Priority"]));
             Assert.Equal("7 2024-02-05T08:00:00", tasks.Items[0].EditorId + " " + tasks.Items[0].Modified.ToUniversalTime().ToString("s")); // the current version's archived editor and time
@@ -126,21 +127,23 @@ namespace Tests.Core
             Assert.Equal(new[] { 7, 8 }, SiteStore.Open("http://localhost/sites/webroles").Site.RootWeb.RoleAssignments.Select(r => r.PrincipalId).OrderBy(i => i));
         }
 
-        // The archived Tasks list into a list of another title and id that lacks its Priority column: the column is
-        // added to that list, and the items keep their values.
+        // The archived Tasks list into a list of another title and id, at the same URL in another site collection, that lacks
+        // its Priority and After columns: the columns are added to that list, and the items keep their values, a lookup
+        // found by the looked-up item's name in the list at the archived list's URL.
         [Fact]
         public async Task RestoringAListIntoAnExistingListOfAnotherTitleAddsItsColumns()
         {
             const string Jobs = "b1c2d3e4-0000-4000-8000-000000000009";
             CopySampleSiteTo("retitled", site =>
             {
-                var json = JObject.Parse(site);
+                var json = JObject.Parse(site.Replace(SiteId, "6e2c3d8f-2b1a-4d54-8a66-3a1e4c7f8b02"));
                 var list = json["RootWeb"]["Lists"][1];
                 list["Id"] = Jobs;
                 list["Title"] = "Jobs";
                 list["Fields"] = new JArray(list["Fields"][0]);
                 list["ContentTypes"][0]["FieldLinks"] = new JArray("Title");
                 list["Items"] = new JArray();
+                list["NextItemId"] = 1;
                 return json.ToString();
             });
             var web = Directory.GetDirectories(archive.Snap.SnapFolderPath, "*.config").Single();
@@ -153,6 +156,7 @@ namespace Tests.Core
             var jobs = SiteStore.Open("http://localhost/sites/retitled").Site.RootWeb.FindList(Guid.Parse(Jobs));
             Assert.Equal("Choice", jobs.FindField("Priority").TypeAsString);
             Assert.Equal(new[] { "Plan kickoff:High", "Book room:Normal" }, jobs.Items.Select(i => i.Values["Title"] + ":" + i.Values["Priority"]));
+            Assert.Equal("1", jobs.Items[1].Values["After"]?.ToString());
         }
 
         [Fact]

@@ -689,9 +689,9 @@ namespace ContentTypeRestore
                     {
                         bool isMapped = false;
                         // When restoring a whole web, the lookup list is found among the archived
-                        // lists by its archived id. Its title then gives the target list's URL,
-                        // the site URL plus "/" plus the title. When no archived list matches,
-                        // pair.Value is null, which throws and yields an empty string.
+                        // lists by its archived id. Its URL name in its web then gives the target
+                        // list's URL, the site URL plus "/" plus that name. When no archived list
+                        // matches, pair.Value is null, which throws and yields an empty string.
                         if (_restoreItem.Source.Type == RestoreSourceType.Web)
                         {
                             XElement wssFieldEle = XElement.Parse(fieldNewSchema);
@@ -701,7 +701,7 @@ namespace ContentTypeRestore
 
                                 var pair = _client.archiveListCaches.FirstOrDefault((KeyValuePair<Guid, ArchiveListCache> i) => object.Equals(i.Value.ID, new Guid(lookupId)));
 
-                                string targetlist = pair.Value.Title;
+                                string targetlist = (await pair.Value.ServerRelativeUrl).Substring(pair.Value.ParentWeb.ServerRelativeUrl.Length).Trim('/');
                                 var targetlistCache = await _client.Context.Web.GetListByUrlAsync(new Uri(_client.Context.BaseAddress.OriginalString + "/" + targetlist));
                                 await targetlistCache.MountAsync();
                                 // An empty id means no target list exists at that URL, so the
@@ -759,7 +759,7 @@ namespace ContentTypeRestore
                                     {
                                         if (object.Equals(sourceList.ID, new Guid(listId)))
                                         {
-                                            string name = sourceList.Title;
+                                            string name = (await sourceList.ServerRelativeUrl).Substring(sourceWeb.ServerRelativeUrl.Length).Trim('/');
                                             var targetListCache = await _client.Context.Web.GetListByUrlAsync(new Uri(_client.Context.BaseAddress.OriginalString + "/" + name));
                                             await targetListCache.MountAsync();
                                             if (!object.Equals(targetListCache.ID, Guid.Empty))

@@ -300,7 +300,9 @@ namespace Core.Restore
 				{
 					string empty2 = string.Empty;
 					await spItem.TargetList.ServerRelativeUrl;
-					string title = lookupList.Title;
+					// The list's URL name in its web, which can differ from its title (a generic list
+					// lies under "Lists/").
+					string title = (await lookupList.ServerRelativeUrl).Substring(lookupList.ParentWeb.ServerRelativeUrl.Length).Trim('/');
 					string webServerRelativeUrl = ((!string.IsNullOrEmpty(spItem.RestoreUrl)) ? (spItem.TargetList.ParentWeb.Url.TrimEnd('/') + "/" + spItem.RestoreUrl.TrimEnd('/') + "/" + title) : (spItem.TargetList.ParentWeb.Url.TrimEnd('/') + "/" + title));
 					SPListCache list = await spItem.TargetList.ParentWeb.GetListByUrlAsync(new Uri(webServerRelativeUrl));
 					empty2 = await list.AbsoluteUrl;
